@@ -403,7 +403,7 @@ Partial Public Class GenReports
 
                     isColumnFound = False
 
-                    For x = 0 To rowPay.GetUpperBound(0)
+                    For x As Integer = 0 To rowPay.GetUpperBound(0)
 
                         If ColumnData.Rows(j).Item("ProductGroupCode") = rowPay(x).Item("ProductGroupCode") Then
                             If ShowVatField = "V" Then
