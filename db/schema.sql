@@ -33,6 +33,7 @@ CREATE TABLE ErrorLog (
 );
 
 CREATE TABLE ProductLevel (
+  CalculateCostType int DEFAULT 0,
   ProductLevelID int NOT NULL PRIMARY KEY,
   ProductLevelCode varchar(50),
   ProductLevelName varchar(255),
@@ -52,6 +53,10 @@ CREATE TABLE StaffRoleProductLevelAccess (
 );
 
 CREATE TABLE DocumentType (
+  MovementInStock int DEFAULT 0,
+  CalculateStandardProfitLoss int DEFAULT 0,
+  CalculateNetUse int DEFAULT 0,
+  CalculateInProfitLoss int DEFAULT 0,
   DocumentTypeID int NOT NULL,
   ShopID int NOT NULL DEFAULT 0,
   ComputerID int NOT NULL DEFAULT 1,
@@ -127,6 +132,7 @@ CREATE TABLE Staffs (
 );
 
 CREATE TABLE OrderTransaction (
+  OtherAmountDiscount decimal(18,4) DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -315,4 +321,169 @@ CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE Document (
+  DocumentID int NOT NULL,
+  ShopID int NOT NULL,
+  DocumentTypeID int,
+  ProductLevelID int,
+  DocumentStatus int DEFAULT 2,
+  DocumentDate date,
+  DocumentMonth int DEFAULT 0,
+  DocumentYear int DEFAULT 0,
+  DocumentNumber int DEFAULT 0,
+  Remark varchar(255),
+  ToInvID int DEFAULT 0,
+  VendorID int DEFAULT 0,
+  VendorGroupID int DEFAULT 0,
+  VendorShopID int DEFAULT 0,
+  ApproveBy int DEFAULT 0,
+  InputBy int DEFAULT 0,
+  DocumentIDRef int DEFAULT 0,
+  DocIDRefShopID int DEFAULT 0,
+  FromTemplateID int DEFAULT 0,
+  FromTemplateShopID int DEFAULT 0,
+  PRIMARY KEY (DocumentID, ShopID)
+);
+
+CREATE TABLE DocDetail (
+  DocDetailID int NOT NULL,
+  DocumentID int NOT NULL,
+  ShopID int NOT NULL,
+  ProductID int,
+  ProductUnit int DEFAULT 0,
+  UnitID int DEFAULT 0,
+  UnitName varchar(50),
+  ProductAmount decimal(18,4) DEFAULT 0,
+  ProductPricePerUnit decimal(18,4) DEFAULT 0,
+  ProductNetPrice decimal(18,4) DEFAULT 0,
+  UnitSmallAmount decimal(18,4) DEFAULT 0,
+  PRIMARY KEY (DocDetailID, DocumentID, ShopID)
+);
+
+CREATE TABLE DocumentTypeGroup (
+  DocumentTypeGroupID int NOT NULL PRIMARY KEY,
+  GroupHeader varchar(50),
+  Ordering int DEFAULT 0
+);
+
+CREATE TABLE DocumentTypeGroupValue (
+  DocumentTypeGroupID int NOT NULL,
+  DocumentTypeID int NOT NULL,
+  PRIMARY KEY (DocumentTypeGroupID, DocumentTypeID)
+);
+
+CREATE TABLE DocumentTemplate (
+  TemplateID int NOT NULL,
+  TemplateShopID int NOT NULL,
+  TemplateCode varchar(50),
+  PRIMARY KEY (TemplateID, TemplateShopID)
+);
+
+CREATE TABLE Vendors (
+  VendorID int NOT NULL,
+  VendorGroupID int DEFAULT 0,
+  ShopID int DEFAULT 0,
+  VendorName varchar(255),
+  PRIMARY KEY (VendorID)
+);
+
+CREATE TABLE MaterialGroup (
+  MaterialGroupID int NOT NULL PRIMARY KEY,
+  MaterialGroupCode varchar(100),
+  MaterialGroupName varchar(255)
+);
+
+CREATE TABLE MaterialDept (
+  MaterialDeptID int NOT NULL PRIMARY KEY,
+  MaterialGroupID int,
+  MaterialDeptCode varchar(100),
+  MaterialDeptName varchar(255)
+);
+
+CREATE TABLE Materials (
+  MaterialID int NOT NULL PRIMARY KEY,
+  MaterialDeptID int,
+  MaterialCode varchar(100),
+  MaterialName varchar(255),
+  UnitSmallID int,
+  MaterialAccountID int DEFAULT 0,
+  Deleted int DEFAULT 0
+);
+
+CREATE TABLE MaterialAccountData (
+  MaterialAccountID int NOT NULL PRIMARY KEY,
+  MaterialAccountCode varchar(100),
+  MaterialAccountName varchar(255)
+);
+
+CREATE TABLE UnitSmall (
+  UnitSmallID int NOT NULL PRIMARY KEY,
+  UnitSmallName varchar(50)
+);
+
+CREATE TABLE UnitLarge (
+  UnitLargeID int NOT NULL PRIMARY KEY,
+  UnitLargeName varchar(50)
+);
+
+CREATE TABLE UnitRatio (
+  UnitLargeID int NOT NULL,
+  UnitSmallID int NOT NULL,
+  UnitSmallRatio decimal(18,4) DEFAULT 1,
+  PRIMARY KEY (UnitLargeID, UnitSmallID)
+);
+
+CREATE TABLE MaterialDocumentTypeUnitSetting (
+  MaterialID int NOT NULL,
+  DocumentTypeID int NOT NULL,
+  SelectUnitLargeID int,
+  UnitSmallID int,
+  IsDefault int DEFAULT 0
+);
+
+CREATE TABLE PComponentGroup (
+  PGroupID int NOT NULL,
+  ProductID int NOT NULL,
+  StartDate date,
+  EndDate date,
+  PRIMARY KEY (PGroupID, ProductID)
+);
+
+CREATE TABLE ProductComponent (
+  PGroupID int NOT NULL,
+  ProductID int NOT NULL,
+  MaterialID int NOT NULL,
+  MaterialAmount decimal(18,4) DEFAULT 0,
+  UnitSmallID int,
+  PRIMARY KEY (PGroupID, ProductID, MaterialID)
+);
+
+CREATE TABLE OrderUnselectComponent (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  MaterialID int NOT NULL,
+  MaterialAmount decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE OrderSpaProductSetLinkDetail (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderLinkID int NOT NULL,
+  ProductID int
+);
+
+CREATE TABLE ProductType (
+  ProductTypeID int NOT NULL PRIMARY KEY,
+  CalculateProfitLoss int DEFAULT 0
+);
+
+CREATE TABLE PackageHistory (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderDetailID int NOT NULL,
+  CommissionPrice decimal(18,4) DEFAULT 0
 );

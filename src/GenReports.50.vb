@@ -249,6 +249,7 @@ Partial Public Class GenReports
         objDB.sqlExecute(Cmd, objCnn)
 
         objDB.sqlExecute("insert into " & TableNameString & strCom, objCnn)
+        dtTable = objDB.List(strCom & OrderByString, objCnn)
 
         DocumentByGroupReport = dtTable
     End Function

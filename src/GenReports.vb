@@ -46,7 +46,7 @@ Partial Public Class GenReports
         ExtendQuery = "SELECT e.MaterialCode,e.MaterialName,SUM(b.Amount*(d.MaterialAmount-IF(g.MaterialAmount is NULL,0,g.MaterialAmount) )) AS TotalAmount, f.UnitSmallName " & ExtCol & _
         " from ordertransaction a " & _
         "inner join orderdetail b ON a.transactionid=b.transactionid AND a.computerid=b.computerid " & _
-        "inner join pcomponentgroup c ON productcomponent d " & _
+        "inner join pcomponentgroup c ON b.ProductID=c.ProductID inner join productcomponent d ON c.PGroupID=d.PGroupID " & _
         "inner join Materials e ON d.MaterialID=e.MaterialID " & _
         "inner join UnitSmall f ON d.UnitSmallID=f.UnitSmallID " & _
         "LEFT OUTER JOIN OrderUnselectComponent g ON b.OrderDetailID=g.OrderDetailID AND b.TransactionID=g.TransactionID AND b.ComputerID=g.ComputerID AND e.MaterialID=g.MaterialID" & _
