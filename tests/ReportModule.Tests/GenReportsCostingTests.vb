@@ -82,6 +82,10 @@ Public Class GenReportsCostingTests
         Near(4, days.Select("MaterialCode='M1' AND SaleDate='2024-03-01'").Single()("TotalAmount"))
         Near(6, days.Select("MaterialCode='M1' AND SaleDate='2024-03-02'").Single()("TotalAmount"))
         Near(2.5, days.Select("MaterialCode='M2'").Single()("TotalAmount"))   ' 1 + 4 Green Tea x 0.5
+
+        ' A range without dates takes every day.
+        Dim any As DataTable = report.MaterialReports(False, True, False, False, 0, 0, "", "", 1, cnn)
+        Near(10, Row(any, "MaterialCode", "M1")("TotalAmount"))
     End Sub
 
     <Fact>
@@ -268,5 +272,13 @@ Public Class GenReportsCostingTests
         Dim work As New DataTable
         Call New MySql.Data.MySqlClient.MySqlDataAdapter("select * from DummyDocByGroup", cnn).Fill(work)
         Assert.Equal(2, work.Rows.Count)
+
+        ' Shop 0: every shop, at the cost of every shop; shop 2's 10 Rice x 6.6.
+        Dim all As DataTable = New GenReports().DocumentByGroupReport("DummyDocByGroup", 0, 1, "'2024-03-01'", "'2024-04-01'", 3, 2024, 1, "", cnn)
+        Assert.Equal(3, all.Rows.Count)
+        Near(66, all.Rows(2)("TotalDocPrice"))
+        ' Group 0: the stock counts.
+        Dim counts As DataTable = New GenReports().DocumentByGroupReport("DummyDocByGroup", 1, 0, "'2024-03-01'", "'2024-04-01'", 3, 2024, 1, "", cnn)
+        Assert.Equal({"Count", "Count"}, counts.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DocumentTypeName"))))
     End Sub
 End Class
