@@ -33,6 +33,7 @@ CREATE TABLE ErrorLog (
 );
 
 CREATE TABLE ProductLevel (
+  OpenHour time,
   ProductLevelID int NOT NULL PRIMARY KEY,
   ProductLevelCode varchar(50),
   ProductLevelName varchar(255),
@@ -62,6 +63,8 @@ CREATE TABLE DocumentType (
 );
 
 CREATE TABLE ProductGroup (
+  IsComment int DEFAULT 0,
+  Deleted int DEFAULT 0,
   ProductGroupID int NOT NULL PRIMARY KEY,
   ProductGroupCode varchar(100),
   ProductGroupName varchar(255),
@@ -77,6 +80,7 @@ CREATE TABLE ProductDept (
 );
 
 CREATE TABLE Products (
+  CriticalTime int DEFAULT 0,
   ProductID int NOT NULL PRIMARY KEY,
   ProductDeptID int,
   ProductCode varchar(100),
@@ -290,6 +294,8 @@ CREATE TABLE OrderTransactionFullTaxInvoice (
 );
 
 CREATE TABLE TableNo (
+  Capacity int DEFAULT 0,
+  Deleted int DEFAULT 0,
   TableID int NOT NULL PRIMARY KEY,
   TableNumber varchar(50),
   TableName varchar(255),
@@ -315,4 +321,118 @@ CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE TableZone (
+  ZoneID int NOT NULL PRIMARY KEY,
+  ZoneName varchar(255),
+  ActualZone int DEFAULT 1,
+  Deleted int DEFAULT 0
+);
+
+CREATE TABLE OrderTransactionFront (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  TableID int DEFAULT 0,
+  NoCustomer int DEFAULT 1,
+  TransactionStatusID int DEFAULT 1,
+  ReferenceNo varchar(50),
+  PRIMARY KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE OrderDetailFront (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ProductID int,
+  Amount decimal(18,4) DEFAULT 0,
+  OrderStatusID int DEFAULT 1,
+  ProductSetType int DEFAULT 0,
+  ProcessID int DEFAULT 0,
+  SubmitOrderDateTime datetime,
+  PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
+);
+
+CREATE TABLE OrderDetailPriceCalculateTemp (
+  OrderID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  CalculatePrice decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE OrderProcessDetailFront (
+  ProcessID int NOT NULL,
+  OrderDetailID int DEFAULT 0,
+  ProductLevelID int NOT NULL,
+  OrderDate date,
+  TableID int DEFAULT 0,
+  ProductID int,
+  ProductName varchar(255),
+  ProductAmount decimal(18,4) DEFAULT 0,
+  ProcessStatus int DEFAULT 0,
+  SubmitOrderDateTime datetime,
+  SubmitOrderStaffID int DEFAULT 0,
+  FinishDateTime datetime,
+  PRIMARY KEY (ProcessID, ProductLevelID)
+);
+
+CREATE TABLE OrderProcessDetail (
+  ProcessID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  OrderDate date,
+  ProductID int,
+  ProductAmount decimal(18,4) DEFAULT 0,
+  ProcessStatus int DEFAULT 0,
+  SubmitOrderDateTime datetime,
+  FinishDateTime datetime,
+  PRIMARY KEY (ProcessID, ProductLevelID)
+);
+
+CREATE TABLE QueueCustomerStatus (
+  QueueStatusID int NOT NULL PRIMARY KEY,
+  QueueStatus varchar(255)
+);
+
+CREATE TABLE QueueCustomerFront (
+  QueueID int NOT NULL,
+  ShopID int NOT NULL,
+  QueueDate date,
+  QueueStatusID int DEFAULT 1,
+  InsertDateTime datetime,
+  CheckInDateTime datetime,
+  PRIMARY KEY (QueueID, ShopID)
+);
+
+CREATE TABLE ProductTargetShop (
+  ProductLevelID int NOT NULL,
+  TargetDate date NOT NULL,
+  Target decimal(18,4) DEFAULT 0,
+  PRIMARY KEY (ProductLevelID, TargetDate)
+);
+
+CREATE TABLE RecordOrderTransaction (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  FrontFunctionID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  TotalProductAmount decimal(18,4) DEFAULT 0,
+  TotalPayAmount decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE DummyTran (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderDetailID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  OpenTime datetime,
+  TransactionStatusID int DEFAULT 2,
+  ReceiptID int DEFAULT 0,
+  ProductID int,
+  ProductSetType int DEFAULT 0,
+  Amount decimal(18,4) DEFAULT 0,
+  SalePrice decimal(18,4) DEFAULT 0
 );
