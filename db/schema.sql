@@ -131,6 +131,7 @@ CREATE TABLE Staffs (
 );
 
 CREATE TABLE OrderTransaction (
+  Deleted int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -213,6 +214,8 @@ CREATE TABLE OrderProductLinkDetail (
 );
 
 CREATE TABLE PayDetail (
+  PaidByName varchar(255),
+  Paid int DEFAULT 0,
   PayDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -248,6 +251,13 @@ CREATE TABLE PromotionPriceGroup (
 );
 
 CREATE TABLE PayByCreditMoney (
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  DocType int DEFAULT 0,
+  CMComputerID int DEFAULT 1,
+  PaidStaffID int DEFAULT 0,
+  VoidStaffID int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -282,8 +292,6 @@ CREATE TABLE OrderTransactionFullTaxInvoice (
   FullTaxInvoiceComputerID int NOT NULL,
   TransactionID int,
   ComputerID int,
-  ShopID int,
-  SaleDate date,
   DocType int,
   CloseComputerID int DEFAULT 1,
   ReceiptID int DEFAULT 0,
@@ -430,9 +438,76 @@ CREATE TABLE DummyTran (
   SaleDate date,
   OpenTime datetime,
   TransactionStatusID int DEFAULT 2,
+  DocType int DEFAULT 8,
+  CloseComputerID int DEFAULT 1,
   ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  TableName varchar(255),
+  TransactionVATable decimal(18,4) DEFAULT 0,
+  TransactionVAT decimal(18,4) DEFAULT 0,
+  TransactionExcludeVAT decimal(18,4) DEFAULT 0,
+  OtherAmountDiscount decimal(18,4) DEFAULT 0,
+  ServiceCharge decimal(18,4) DEFAULT 0,
+  ServiceChargeVAT decimal(18,4) DEFAULT 0,
   ProductID int,
+  OtherFoodName varchar(255) DEFAULT '',
+  OrderStatusID int DEFAULT 1,
   ProductSetType int DEFAULT 0,
+  VATType int DEFAULT 1,
   Amount decimal(18,4) DEFAULT 0,
-  SalePrice decimal(18,4) DEFAULT 0
+  TotalPrice decimal(18,4) DEFAULT 0,
+  TotalRetailPrice decimal(18,4) DEFAULT 0,
+  SalePrice decimal(18,4) DEFAULT 0,
+  MemberDiscount decimal(18,4) DEFAULT 0,
+  StaffDiscount decimal(18,4) DEFAULT 0,
+  CouponDiscount decimal(18,4) DEFAULT 0,
+  VoucherDiscount decimal(18,4) DEFAULT 0,
+  OtherPercentDiscount decimal(18,4) DEFAULT 0,
+  EachProductOtherDiscount decimal(18,4) DEFAULT 0,
+  PricePromotionDiscount decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE DummyTranPayment (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  OpenTime datetime,
+  TransactionStatusID int DEFAULT 2,
+  DocType int DEFAULT 8,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  PayTypeID int,
+  PayTypeName varchar(255),
+  PaidAmount decimal(18,4) DEFAULT 0,
+  PrepaidDiscountPercent decimal(18,4) DEFAULT 0,
+  PaymentVAT decimal(18,4) DEFAULT 0,
+  IsSale int DEFAULT 1,
+  IsVAT int DEFAULT 1,
+  IsOtherReceipt int DEFAULT 0
+);
+
+CREATE TABLE Members (
+  MemberID int NOT NULL PRIMARY KEY,
+  MemberFirstName varchar(255),
+  MemberLastName varchar(255)
+);
+
+CREATE TABLE ProductType (
+  ProductTypeID int NOT NULL PRIMARY KEY,
+  ProductTypeName varchar(255),
+  NotInRevenue int DEFAULT 0
+);
+
+CREATE TABLE ProductNotInRevenueType (
+  NotInRevenueID int NOT NULL PRIMARY KEY,
+  NotInRevenueName varchar(255)
+);
+
+CREATE TABLE ReportLog (
+  LogID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  LogDateTime datetime,
+  LogDetail text
 );
