@@ -34,6 +34,7 @@ CREATE TABLE ErrorLog (
 
 CREATE TABLE ProductLevel (
   CalculateCostType int DEFAULT 0,
+  OpenHour time,
   ProductLevelID int NOT NULL PRIMARY KEY,
   ProductLevelCode varchar(50),
   ProductLevelName varchar(255),
@@ -67,6 +68,8 @@ CREATE TABLE DocumentType (
 );
 
 CREATE TABLE ProductGroup (
+  IsComment int DEFAULT 0,
+  Deleted int DEFAULT 0,
   ProductGroupID int NOT NULL PRIMARY KEY,
   ProductGroupCode varchar(100),
   ProductGroupName varchar(255),
@@ -82,6 +85,7 @@ CREATE TABLE ProductDept (
 );
 
 CREATE TABLE Products (
+  CriticalTime int DEFAULT 0,
   ProductID int NOT NULL PRIMARY KEY,
   ProductDeptID int,
   ProductCode varchar(100),
@@ -133,6 +137,7 @@ CREATE TABLE Staffs (
 
 CREATE TABLE OrderTransaction (
   OtherAmountDiscount decimal(18,4) DEFAULT 0,
+  Deleted int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -215,6 +220,8 @@ CREATE TABLE OrderProductLinkDetail (
 );
 
 CREATE TABLE PayDetail (
+  PaidByName varchar(255),
+  Paid int DEFAULT 0,
   PayDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -250,6 +257,13 @@ CREATE TABLE PromotionPriceGroup (
 );
 
 CREATE TABLE PayByCreditMoney (
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  DocType int DEFAULT 0,
+  CMComputerID int DEFAULT 1,
+  PaidStaffID int DEFAULT 0,
+  VoidStaffID int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -284,8 +298,6 @@ CREATE TABLE OrderTransactionFullTaxInvoice (
   FullTaxInvoiceComputerID int NOT NULL,
   TransactionID int,
   ComputerID int,
-  ShopID int,
-  SaleDate date,
   DocType int,
   CloseComputerID int DEFAULT 1,
   ReceiptID int DEFAULT 0,
@@ -296,6 +308,8 @@ CREATE TABLE OrderTransactionFullTaxInvoice (
 );
 
 CREATE TABLE TableNo (
+  Capacity int DEFAULT 0,
+  Deleted int DEFAULT 0,
   TableID int NOT NULL PRIMARY KEY,
   TableNumber varchar(50),
   TableName varchar(255),
@@ -474,6 +488,168 @@ CREATE TABLE OrderSpaProductSetLinkDetail (
   ComputerID int NOT NULL,
   OrderLinkID int NOT NULL,
   ProductID int
+CREATE TABLE TableZone (
+  ZoneID int NOT NULL PRIMARY KEY,
+  ZoneName varchar(255),
+  ActualZone int DEFAULT 1,
+  Deleted int DEFAULT 0
+);
+
+CREATE TABLE OrderTransactionFront (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  TableID int DEFAULT 0,
+  NoCustomer int DEFAULT 1,
+  TransactionStatusID int DEFAULT 1,
+  ReferenceNo varchar(50),
+  PRIMARY KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE OrderDetailFront (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ProductID int,
+  Amount decimal(18,4) DEFAULT 0,
+  OrderStatusID int DEFAULT 1,
+  ProductSetType int DEFAULT 0,
+  ProcessID int DEFAULT 0,
+  SubmitOrderDateTime datetime,
+  PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
+);
+
+CREATE TABLE OrderDetailPriceCalculateTemp (
+  OrderID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  CalculatePrice decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE OrderProcessDetailFront (
+  ProcessID int NOT NULL,
+  OrderDetailID int DEFAULT 0,
+  ProductLevelID int NOT NULL,
+  OrderDate date,
+  TableID int DEFAULT 0,
+  ProductID int,
+  ProductName varchar(255),
+  ProductAmount decimal(18,4) DEFAULT 0,
+  ProcessStatus int DEFAULT 0,
+  SubmitOrderDateTime datetime,
+  SubmitOrderStaffID int DEFAULT 0,
+  FinishDateTime datetime,
+  PRIMARY KEY (ProcessID, ProductLevelID)
+);
+
+CREATE TABLE OrderProcessDetail (
+  ProcessID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  OrderDate date,
+  ProductID int,
+  ProductAmount decimal(18,4) DEFAULT 0,
+  ProcessStatus int DEFAULT 0,
+  SubmitOrderDateTime datetime,
+  FinishDateTime datetime,
+  PRIMARY KEY (ProcessID, ProductLevelID)
+);
+
+CREATE TABLE QueueCustomerStatus (
+  QueueStatusID int NOT NULL PRIMARY KEY,
+  QueueStatus varchar(255)
+);
+
+CREATE TABLE QueueCustomerFront (
+  QueueID int NOT NULL,
+  ShopID int NOT NULL,
+  QueueDate date,
+  QueueStatusID int DEFAULT 1,
+  InsertDateTime datetime,
+  CheckInDateTime datetime,
+  PRIMARY KEY (QueueID, ShopID)
+);
+
+CREATE TABLE ProductTargetShop (
+  ProductLevelID int NOT NULL,
+  TargetDate date NOT NULL,
+  Target decimal(18,4) DEFAULT 0,
+  PRIMARY KEY (ProductLevelID, TargetDate)
+);
+
+CREATE TABLE RecordOrderTransaction (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  FrontFunctionID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  TotalProductAmount decimal(18,4) DEFAULT 0,
+  TotalPayAmount decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE DummyTran (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderDetailID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  OpenTime datetime,
+  TransactionStatusID int DEFAULT 2,
+  DocType int DEFAULT 8,
+  CloseComputerID int DEFAULT 1,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  TableName varchar(255),
+  TransactionVATable decimal(18,4) DEFAULT 0,
+  TransactionVAT decimal(18,4) DEFAULT 0,
+  TransactionExcludeVAT decimal(18,4) DEFAULT 0,
+  OtherAmountDiscount decimal(18,4) DEFAULT 0,
+  ServiceCharge decimal(18,4) DEFAULT 0,
+  ServiceChargeVAT decimal(18,4) DEFAULT 0,
+  ProductID int,
+  OtherFoodName varchar(255) DEFAULT '',
+  OrderStatusID int DEFAULT 1,
+  ProductSetType int DEFAULT 0,
+  VATType int DEFAULT 1,
+  Amount decimal(18,4) DEFAULT 0,
+  TotalPrice decimal(18,4) DEFAULT 0,
+  TotalRetailPrice decimal(18,4) DEFAULT 0,
+  SalePrice decimal(18,4) DEFAULT 0,
+  MemberDiscount decimal(18,4) DEFAULT 0,
+  StaffDiscount decimal(18,4) DEFAULT 0,
+  CouponDiscount decimal(18,4) DEFAULT 0,
+  VoucherDiscount decimal(18,4) DEFAULT 0,
+  OtherPercentDiscount decimal(18,4) DEFAULT 0,
+  EachProductOtherDiscount decimal(18,4) DEFAULT 0,
+  PricePromotionDiscount decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE DummyTranPayment (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  OpenTime datetime,
+  TransactionStatusID int DEFAULT 2,
+  DocType int DEFAULT 8,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  PayTypeID int,
+  PayTypeName varchar(255),
+  PaidAmount decimal(18,4) DEFAULT 0,
+  PrepaidDiscountPercent decimal(18,4) DEFAULT 0,
+  PaymentVAT decimal(18,4) DEFAULT 0,
+  IsSale int DEFAULT 1,
+  IsVAT int DEFAULT 1,
+  IsOtherReceipt int DEFAULT 0
+);
+
+CREATE TABLE Members (
+  MemberID int NOT NULL PRIMARY KEY,
+  MemberFirstName varchar(255),
+  MemberLastName varchar(255)
 );
 
 CREATE TABLE ProductType (
@@ -486,4 +662,17 @@ CREATE TABLE PackageHistory (
   ComputerID int NOT NULL,
   OrderDetailID int NOT NULL,
   CommissionPrice decimal(18,4) DEFAULT 0
+  ProductTypeName varchar(255),
+  NotInRevenue int DEFAULT 0
+);
+
+CREATE TABLE ProductNotInRevenueType (
+  NotInRevenueID int NOT NULL PRIMARY KEY,
+  NotInRevenueName varchar(255)
+);
+
+CREATE TABLE ReportLog (
+  LogID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  LogDateTime datetime,
+  LogDetail text
 );
