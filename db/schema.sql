@@ -34,7 +34,6 @@ CREATE TABLE ErrorLog (
 
 CREATE TABLE ProductLevel (
   CalculateCostType int DEFAULT 0,
-  OpenHour time,
   ProductLevelID int NOT NULL PRIMARY KEY,
   ProductLevelCode varchar(50),
   ProductLevelName varchar(255),
@@ -44,7 +43,8 @@ CREATE TABLE ProductLevel (
   ShopType int DEFAULT 0,
   ShowInReport int DEFAULT 1,
   DisplayReceiptVATableType int DEFAULT 0,
-  Deleted int DEFAULT 0
+  Deleted int DEFAULT 0,
+  OpenHour time
 );
 
 CREATE TABLE StaffRoleProductLevelAccess (
@@ -68,13 +68,13 @@ CREATE TABLE DocumentType (
 );
 
 CREATE TABLE ProductGroup (
-  IsComment int DEFAULT 0,
-  Deleted int DEFAULT 0,
   ProductGroupID int NOT NULL PRIMARY KEY,
   ProductGroupCode varchar(100),
   ProductGroupName varchar(255),
   ProductGroupOrdering int DEFAULT 0,
-  ProductLevelID int DEFAULT 0
+  ProductLevelID int DEFAULT 0,
+  IsComment int DEFAULT 0,
+  Deleted int DEFAULT 0
 );
 
 CREATE TABLE ProductDept (
@@ -85,7 +85,6 @@ CREATE TABLE ProductDept (
 );
 
 CREATE TABLE Products (
-  CriticalTime int DEFAULT 0,
   ProductID int NOT NULL PRIMARY KEY,
   ProductDeptID int,
   ProductCode varchar(100),
@@ -94,7 +93,8 @@ CREATE TABLE Products (
   ProductName1 varchar(255),
   ProductDesp varchar(255),
   ProductSet int DEFAULT 0,
-  Deleted int DEFAULT 0
+  Deleted int DEFAULT 0,
+  CriticalTime int DEFAULT 0
 );
 
 CREATE TABLE SaleMode (
@@ -137,7 +137,6 @@ CREATE TABLE Staffs (
 
 CREATE TABLE OrderTransaction (
   OtherAmountDiscount decimal(18,4) DEFAULT 0,
-  Deleted int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -176,6 +175,7 @@ CREATE TABLE OrderTransaction (
   VATPercent decimal(18,4) DEFAULT 0,
   TransactionName varchar(255),
   QueueName varchar(255),
+  Deleted int DEFAULT 0,
   PRIMARY KEY (TransactionID, ComputerID)
 );
 
@@ -220,8 +220,6 @@ CREATE TABLE OrderProductLinkDetail (
 );
 
 CREATE TABLE PayDetail (
-  PaidByName varchar(255),
-  Paid int DEFAULT 0,
   PayDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -232,6 +230,8 @@ CREATE TABLE PayDetail (
   SmartcardType int DEFAULT 0,
   CreditCardType int DEFAULT 0,
   CreditCardNo varchar(50),
+  PaidByName varchar(255),
+  Paid int DEFAULT 0,
   PRIMARY KEY (PayDetailID, TransactionID, ComputerID)
 );
 
@@ -257,13 +257,6 @@ CREATE TABLE PromotionPriceGroup (
 );
 
 CREATE TABLE PayByCreditMoney (
-  ReceiptID int DEFAULT 0,
-  ReceiptMonth int DEFAULT 0,
-  ReceiptYear int DEFAULT 0,
-  DocType int DEFAULT 0,
-  CMComputerID int DEFAULT 1,
-  PaidStaffID int DEFAULT 0,
-  VoidStaffID int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -271,7 +264,14 @@ CREATE TABLE PayByCreditMoney (
   PayTypeID int,
   PayAmount decimal(18,4) DEFAULT 0,
   PaymentVAT decimal(18,4) DEFAULT 0,
-  CreditMoneyStatusID int DEFAULT 2
+  CreditMoneyStatusID int DEFAULT 2,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  DocType int DEFAULT 0,
+  CMComputerID int DEFAULT 1,
+  PaidStaffID int DEFAULT 0,
+  VoidStaffID int DEFAULT 0
 );
 
 CREATE TABLE EDC_TypeName (
@@ -308,12 +308,12 @@ CREATE TABLE OrderTransactionFullTaxInvoice (
 );
 
 CREATE TABLE TableNo (
-  Capacity int DEFAULT 0,
-  Deleted int DEFAULT 0,
   TableID int NOT NULL PRIMARY KEY,
   TableNumber varchar(50),
   TableName varchar(255),
-  ZoneID int DEFAULT 0
+  ZoneID int DEFAULT 0,
+  Capacity int DEFAULT 0,
+  Deleted int DEFAULT 0
 );
 
 CREATE TABLE CompanyProfile (
@@ -488,6 +488,22 @@ CREATE TABLE OrderSpaProductSetLinkDetail (
   ComputerID int NOT NULL,
   OrderLinkID int NOT NULL,
   ProductID int
+);
+
+CREATE TABLE ProductType (
+  ProductTypeID int NOT NULL PRIMARY KEY,
+  CalculateProfitLoss int DEFAULT 0,
+  ProductTypeName varchar(255),
+  NotInRevenue int DEFAULT 0
+);
+
+CREATE TABLE PackageHistory (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderDetailID int NOT NULL,
+  CommissionPrice decimal(18,4) DEFAULT 0
+);
+
 CREATE TABLE TableZone (
   ZoneID int NOT NULL PRIMARY KEY,
   ZoneName varchar(255),
@@ -650,20 +666,6 @@ CREATE TABLE Members (
   MemberID int NOT NULL PRIMARY KEY,
   MemberFirstName varchar(255),
   MemberLastName varchar(255)
-);
-
-CREATE TABLE ProductType (
-  ProductTypeID int NOT NULL PRIMARY KEY,
-  CalculateProfitLoss int DEFAULT 0
-);
-
-CREATE TABLE PackageHistory (
-  TransactionID int NOT NULL,
-  ComputerID int NOT NULL,
-  OrderDetailID int NOT NULL,
-  CommissionPrice decimal(18,4) DEFAULT 0
-  ProductTypeName varchar(255),
-  NotInRevenue int DEFAULT 0
 );
 
 CREATE TABLE ProductNotInRevenueType (
