@@ -127,6 +127,11 @@ CREATE TABLE Staffs (
 );
 
 CREATE TABLE OrderTransaction (
+  CouponDiscountID int DEFAULT 0,
+  CouponDiscountTypeID int DEFAULT 0,
+  MemberPriceGroupID int DEFAULT 0,
+  StaffPriceGroupID int DEFAULT 0,
+  Deleted int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -169,6 +174,10 @@ CREATE TABLE OrderTransaction (
 );
 
 CREATE TABLE OrderDetail (
+  PromotionPriceID int DEFAULT 0,
+  Price decimal(18,4) DEFAULT 0,
+  StartTime datetime,
+  DurationTime int DEFAULT 0,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -185,6 +194,7 @@ CREATE TABLE OrderDetail (
 );
 
 CREATE TABLE OrderDiscountDetail (
+  FoodID int,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -209,6 +219,15 @@ CREATE TABLE OrderProductLinkDetail (
 );
 
 CREATE TABLE PayDetail (
+  BankName int DEFAULT 0,
+  ExpireMonth int DEFAULT 0,
+  ExpireYear int DEFAULT 0,
+  CardHolderName varchar(255),
+  PaidByName varchar(255),
+  SmartCardID int DEFAULT 0,
+  ChequeNumber varchar(50),
+  ChequeDate date,
+  Paid int DEFAULT 0,
   PayDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -223,6 +242,12 @@ CREATE TABLE PayDetail (
 );
 
 CREATE TABLE PayByVoucher (
+  TypeID int DEFAULT 0,
+  VoucherID int,
+  VoucherTypeID int DEFAULT 0,
+  AuthorizeStaffID int DEFAULT 0,
+  OriginalAmount decimal(18,4) DEFAULT 0,
+  UsedAmount decimal(18,4) DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   PriceGroupID int,
@@ -244,6 +269,13 @@ CREATE TABLE PromotionPriceGroup (
 );
 
 CREATE TABLE PayByCreditMoney (
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  DocType int DEFAULT 0,
+  CMComputerID int DEFAULT 1,
+  PaidStaffID int DEFAULT 0,
+  VoidStaffID int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -315,4 +347,186 @@ CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE Members (
+  MemberID int NOT NULL PRIMARY KEY,
+  MemberCode varchar(100),
+  MemberFirstName varchar(255),
+  MemberLastName varchar(255),
+  MemberTelephone varchar(50),
+  MemberMobile varchar(50),
+  MemberGroupID int DEFAULT 0,
+  Deleted int DEFAULT 0
+);
+
+CREATE TABLE MemberGroup (
+  MemberGroupID int NOT NULL PRIMARY KEY,
+  MemberGroupName varchar(255)
+);
+
+CREATE TABLE SmartCardInfo (
+  CardID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  MemberID int DEFAULT 0,
+  MemberOrStaff int DEFAULT 0,
+  CurrentAmountMoney decimal(18,4) DEFAULT 0,
+  ExpireDate date,
+  Deleted int DEFAULT 0,
+  PRIMARY KEY (CardID, ProductLevelID)
+);
+
+CREATE TABLE SmartCardHistory (
+  CardID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  TransactionID int DEFAULT 0,
+  ComputerID int DEFAULT 0,
+  Amount decimal(18,4) DEFAULT 0,
+  HistoryDateTime datetime,
+  InsertProductLevelID int,
+  StaffID int
+);
+
+CREATE TABLE PrepaidCardInfo (
+  CardID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  MemberID int DEFAULT 0,
+  MemberOrStaff int DEFAULT 0,
+  CurrentAmountMoney decimal(18,4) DEFAULT 0,
+  ExpireDate date,
+  Deleted int DEFAULT 0,
+  PRIMARY KEY (CardID, ProductLevelID)
+);
+
+CREATE TABLE PrepaidCardHistory (
+  CardID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  TransactionID int DEFAULT 0,
+  ComputerID int DEFAULT 0,
+  PayTypeID int DEFAULT 0,
+  Amount decimal(18,4) DEFAULT 0,
+  HistoryDateTime datetime,
+  InsertProductLevelID int,
+  StaffID int
+);
+
+CREATE TABLE CreditCardType (
+  CCTypeID int NOT NULL PRIMARY KEY,
+  CreditCardType varchar(255)
+);
+
+CREATE TABLE EDC_PaymentInfo (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  PayDetailID int DEFAULT 0,
+  EDC_TerminalID varchar(50),
+  EDC_MerchantNo varchar(50),
+  EDC_PayCreditCardAmount decimal(18,4) DEFAULT 0,
+  EDC_UseRedeemAmount decimal(18,4) DEFAULT 0,
+  BlueCardNumber varchar(50),
+  EDC_CardIssueName varchar(255)
+);
+
+CREATE TABLE PackageDetail (
+  PackageID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  ProductCode varchar(100),
+  PackageNumber varchar(50),
+  ExpireDate date,
+  TransactionID int DEFAULT 0,
+  ComputerID int DEFAULT 0,
+  OrderDetailID int DEFAULT 0,
+  MemberID int DEFAULT 0,
+  PackageFirstName varchar(255),
+  PackageLastName varchar(255),
+  VATType int DEFAULT 0,
+  Deleted int DEFAULT 0,
+  PRIMARY KEY (PackageID, ProductLevelID)
+);
+
+CREATE TABLE PackageHistory (
+  PackageHistoryID int NOT NULL,
+  PackageID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  TransactionID int DEFAULT 0,
+  ComputerID int DEFAULT 0,
+  OrderDetailID int DEFAULT 0,
+  PackageStatus int DEFAULT 0,
+  CommissionPrice decimal(18,4) DEFAULT 0,
+  CommissionPriceVAT decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE PackageHistoryRecord (
+  PackageID int NOT NULL,
+  ProductLevelID int NOT NULL,
+  HistoryStatus int DEFAULT 0
+);
+
+CREATE TABLE OrderStaffDetail (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  StaffID int
+);
+
+CREATE TABLE VoucherDetail (
+  VoucherTypeID int NOT NULL PRIMARY KEY,
+  TypeID int DEFAULT 0,
+  VoucherHeader varchar(50)
+);
+
+CREATE TABLE Vouchers (
+  VoucherTypeID int NOT NULL,
+  VoucherID int NOT NULL,
+  ComputerID int NOT NULL DEFAULT 1
+);
+
+CREATE TABLE UserDefineOption (
+  UDDID int NOT NULL,
+  OptionID int NOT NULL,
+  OptionName varchar(255),
+  PRIMARY KEY (UDDID, OptionID)
+);
+
+CREATE TABLE UserDefineValue (
+  UDDID int NOT NULL,
+  OptionID int NOT NULL,
+  MemberStaffID int NOT NULL,
+  MemberOrStaff int DEFAULT 1
+);
+
+CREATE TABLE RewardPointGroup (
+  PointTypeGroupID int NOT NULL PRIMARY KEY,
+  PointTypeGroupName varchar(255)
+);
+
+CREATE TABLE RewardPointType (
+  PointTypeID int NOT NULL PRIMARY KEY,
+  PointTypeGroup int,
+  PointTypeName varchar(255)
+);
+
+CREATE TABLE RewardPointHistory (
+  ShopID int,
+  MemberID int,
+  StaffID int,
+  PointType int,
+  TotalPoint decimal(18,4) DEFAULT 0,
+  PointDate date,
+  HistoryDateTime datetime
+);
+
+CREATE TABLE Session (
+  SessionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OpenStaffID int DEFAULT 0,
+  CloseStaffID int DEFAULT 0,
+  OpenSessionDateTime datetime,
+  CloseSessionDateTime datetime,
+  PRIMARY KEY (SessionID, ComputerID)
+);
+
+CREATE TABLE ComputerName (
+  ComputerID int NOT NULL PRIMARY KEY,
+  RegistrationNumber varchar(50)
 );
