@@ -170,7 +170,8 @@ Public Class GenReportsMemberTests
         Assert.Equal({"Green Tea"}, Rows(g.ServicePackageReports("Mary", "", False, True, False, False, 0, 0, March, April, "1", 1, cnn), "ProductName"))
     End Sub
 
-    ' Bills 1 (shop 1) and 4 (shop 2) paid with vouchers 101 (type 1, "VA") and 102 (type 2, "VB").
+    ' Bills 1 (shop 1, John) and 4 (shop 2) paid with vouchers 101 (type 1, "VA") and 102 (type 2, "VB");
+    ' voucher type 3 ("CP") is a coupon.
     Private Function Vouchers() As MySqlConnection
         Dim cnn = Members()
         Exec("UPDATE OrderTransaction SET MemberDiscountID=1 WHERE TransactionID=1",
@@ -232,7 +233,7 @@ Public Class GenReportsMemberTests
         Assert.Equal(0, g.PayTypeDetail(1, 1, 0, "", "", 1, cnn).Rows.Count)
     End Sub
 
-    ' John bought bills 1, 2 and 3 of shop 1 (bill 2 on credit, paid back 10 and 20 in March), Mary bill 4.
+    ' John bought bills 1, 2 and 3 of shop 1, Mary bill 4 of shop 2.
     Private Function MemberBills() As MySqlConnection
         Dim cnn = Members()
         Exec("UPDATE OrderTransaction SET MemberDiscountID=IF(TransactionID=4,2,1)")
@@ -252,6 +253,7 @@ Public Class GenReportsMemberTests
 
     <Fact>
     Public Sub CreditMoneyReportGivesRepaymentsAndCreditSales()
+        ' Bills 2 (30) and 3 (150) on credit: bill 2 paid back 10 and 20 in March, bill 3 in April.
         Dim cnn = MemberBills()
         Exec("INSERT INTO PayType (TypeID, PayType, PayTypeCode) VALUES (5,'Credit','CR')",
              "UPDATE PayDetail SET PayTypeID=5, PaidByName='John' WHERE TransactionID IN (2,3)",
