@@ -140,6 +140,7 @@ Public Class PromiseDashBoardTests
         Shop.Bill(1, 1, "2024-03-01", 1, 2, 50, 1)
         Shop.Bill(2, 1, "2024-03-01", 2, 1, 30, 2)
         Shop.Bill(3, 1, "2024-03-02", 1, 3, 50, 1)
+        Exec("UPDATE PayType SET PaytypeOrdering=TypeID")
         Dim text As String = "", data As New DataSet
         Assert.Equal("Success", board.MonthlyFinancialReport(text, data, "'2024-03-01'", "'2024-03-31'", 1, 3, 2024, 1, cnn))
         Dim days As DataTable = data.Tables("MonthlySaleData")
