@@ -96,6 +96,7 @@ CREATE TABLE SaleMode (
 );
 
 CREATE TABLE PayType (
+  ConvertPayTypeTo int DEFAULT 0,
   TypeID int NOT NULL PRIMARY KEY,
   PayType varchar(255),
   PayTypeCode varchar(50),
@@ -120,6 +121,7 @@ CREATE TABLE PaymentTypeMaterialDocument (
 );
 
 CREATE TABLE Staffs (
+  StaffIDNumber varchar(50),
   StaffID int NOT NULL PRIMARY KEY,
   StaffCode varchar(50),
   StaffFirstName varchar(255),
@@ -127,6 +129,7 @@ CREATE TABLE Staffs (
 );
 
 CREATE TABLE OrderTransaction (
+  OtherAmountDiscount decimal(18,4) DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -169,6 +172,7 @@ CREATE TABLE OrderTransaction (
 );
 
 CREATE TABLE OrderDetail (
+  OrderStaffID int DEFAULT 0,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -209,6 +213,7 @@ CREATE TABLE OrderProductLinkDetail (
 );
 
 CREATE TABLE PayDetail (
+  SmartCardID int DEFAULT 0,
   PayDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -244,6 +249,8 @@ CREATE TABLE PromotionPriceGroup (
 );
 
 CREATE TABLE PayByCreditMoney (
+  SessionID int DEFAULT 0,
+  CloseComputerID int DEFAULT 1,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -315,4 +322,73 @@ CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE ComputerName (
+  ComputerID int NOT NULL PRIMARY KEY,
+  ComputerName varchar(255),
+  RegistrationNumber varchar(255)
+);
+
+CREATE TABLE Session (
+  SessionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ProductLevelID int,
+  SessionDate date,
+  OpenStaffID int DEFAULT 0,
+  CloseStaffID int DEFAULT 0,
+  OpenSessionDateTime datetime,
+  CloseSessionDateTime datetime,
+  OpenSessionAmount decimal(18,4) DEFAULT 0,
+  CloseSessionAmount decimal(18,4) DEFAULT 0,
+  PRIMARY KEY (SessionID, ComputerID)
+);
+
+CREATE TABLE PickTransactionDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0
+);
+
+CREATE TABLE SessionEndDayDetail (
+  SessionDate date NOT NULL,
+  ProductLevelID int NOT NULL,
+  EndDayStaffID int DEFAULT 0
+);
+
+CREATE TABLE CashOutOrderTransaction (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SessionID int DEFAULT 0,
+  CashOutDate date,
+  CashMovement int DEFAULT 1,
+  TransactionStatusID int DEFAULT 2,
+  TotalCashOutPrice decimal(18,4) DEFAULT 0,
+  CashOutStaffID int DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE CashOutOrderDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  CashOutType int DEFAULT 0,
+  CashOutPrice decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE EDC_PaymentInfo (
+  PaymentAmount decimal(18,4) DEFAULT 0,
+  IsManualVoid int DEFAULT 0,
+  VoidSessionID int DEFAULT 0,
+  VoidSessionComputerID int DEFAULT 0
+);
+
+CREATE TABLE StaffWorkingSession (
+  StaffID int NOT NULL,
+  ProductLevelID int,
+  SessionDate date,
+  StartTime datetime,
+  EndTime datetime
 );

@@ -53,7 +53,7 @@ Partial Public Class GenReports
             strSQL &= " AND ss.OpenStaffID=" & StaffID.ToString
         End If
         If SessionID > 0 Then
-            strSQL &= " AND SessionID=" & SessionID.ToString
+            strSQL &= " AND ss.SessionID=" & SessionID.ToString
         End If
         strRoundColumns = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
         strGroupBy = ""

@@ -564,6 +564,7 @@ Partial Public Class GenReports
         propCollection = priv.PropertyValue(1, 23, 2, objCnn)
         If propCollection.Rows.Count > 0 Then
             If propCollection.Rows(0)("PropertyValue") = 1 Then
+                showOtherPayment = True
             End If
         End If
 

@@ -1,0 +1,186 @@
+Imports MySql.Data.MySqlClient
+Imports System.Text.RegularExpressions
+Imports ReportModule
+
+Public Class GenReportsSessionTests
+    Private Const Range1 As String = "'2024-03-01'", Range2 As String = "'2024-03-03'"
+
+    ' Shop.TwoDaysTwoShops in three sessions of 500 opening money: session 1 (computer 1, shop 1,
+    ' 2024-03-01, Ann) holds bills 1 (100 cash) and 2 (30 card) and counts 610; session 2 (computer 1,
+    ' shop 1, 2024-03-02, Ann) bill 3 (150 cash), counts 640; session 3 (computer 2, shop 2,
+    ' 2024-03-01, Bob) bill 4 (120 cash), counts 620.
+    Private Function Sessions() As MySqlConnection
+        Dim cnn = Db.Fresh()
+        Shop.TwoDaysTwoShops()
+        Exec("INSERT INTO Staffs (StaffID, StaffCode, StaffFirstName, StaffLastName) VALUES (2,'ST2','Bob','Kim')",
+             "INSERT INTO ComputerName (ComputerID, ComputerName, RegistrationNumber) VALUES (1,'POS1','Front 1'),(2,'POS2','Front 2')",
+             "INSERT INTO Session (SessionID, ComputerID, ProductLevelID, SessionDate, OpenStaffID, CloseStaffID, OpenSessionDateTime, CloseSessionDateTime, OpenSessionAmount, CloseSessionAmount) VALUES " &
+             "(1,1,1,'2024-03-01',1,1,'2024-03-01 09:00:00','2024-03-01 18:00:00',500,610),(2,1,1,'2024-03-02',1,1,'2024-03-02 09:00:00','2024-03-02 18:00:00',500,640)," &
+             "(3,2,2,'2024-03-01',2,2,'2024-03-01 08:00:00','2024-03-01 17:00:00',500,620)",
+             "UPDATE OrderTransaction SET SessionID=2 WHERE TransactionID=3",
+             "UPDATE OrderTransaction SET SessionID=3, CloseComputerID=2, OpenStaffID=2, PaidStaffID=2 WHERE TransactionID=4")
+        Return cnn
+    End Function
+
+    ' Cash in 200 and out 50 in session 1, out 20 in session 3, and session 4 (computer 2, shop 1,
+    ' 2024-03-02, Bob) with no bill but a cash in of 80; cash rows are shown (program settings 1/23).
+    Private Sub CashInOut()
+        Exec("INSERT INTO Session (SessionID, ComputerID, ProductLevelID, SessionDate, OpenStaffID, CloseStaffID, OpenSessionDateTime, CloseSessionDateTime, OpenSessionAmount, CloseSessionAmount) VALUES (4,2,1,'2024-03-02',2,2,'2024-03-02 12:00:00','2024-03-02 13:00:00',0,80)",
+             "INSERT INTO CashOutOrderTransaction (TransactionID, ComputerID, ShopID, SessionID, CashOutDate, CashMovement, TotalCashOutPrice, CashOutStaffID) VALUES " &
+             "(1,1,1,1,'2024-03-01',1,200,1),(2,1,1,1,'2024-03-01',-1,50,1),(3,2,2,3,'2024-03-01',-1,20,2),(4,2,1,4,'2024-03-02',1,80,2)",
+             "INSERT INTO CashOutOrderDetail (TransactionID, ComputerID, CashOutType, CashOutPrice) VALUES (1,1,1,200),(2,1,2,50),(3,2,2,20),(4,2,1,80)",
+             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,23,1,1),(1,23,2,1)")
+    End Sub
+
+    ' Voided QR payments: by hand 15 in session 1 and 5 in session 2 (99 not by hand), and a voided
+    ' bill 5 of session 1 paid 25 by QR.
+    Private Sub ManualVoids()
+        Exec("INSERT INTO EDC_PaymentInfo (PaymentAmount, IsManualVoid, VoidSessionID, VoidSessionComputerID) VALUES (15,1,1,1),(99,0,1,1),(5,1,2,1)")
+        Shop.Bill(5, 1, "2024-03-01", 1, 1, 25, 2)
+        Exec("UPDATE OrderTransaction SET TransactionStatusID=8 WHERE TransactionID=5",
+             "UPDATE PayDetail SET SmartCardID=13, CreditCardType=2 WHERE TransactionID=5")
+    End Sub
+
+    ' The text of an HTML report, one table row a line.
+    Private Function Rows(ByVal html As String) As String
+        Dim text As String = Regex.Replace(html.Replace("<tr", vbLf & "<tr"), "<[^>]*>", " ")
+        Return Regex.Replace(text, " +", " ")
+    End Function
+
+    <Fact>
+    Public Sub SessionReportsShowEachSessionOfTheShopWithItsCash()
+        Dim cnn = Sessions()
+        Dim products As DataTable = Nothing, payments As DataTable = Nothing
+        Dim html As String = New GenReports().SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn)
+        Dim text As String = Rows(html)
+        Assert.Contains(" Front 1 Duration: 09:00 - 18:00 Opened By: Ann Lee Closed By: Ann Lee ", text)
+        Assert.Contains(" 1) P1 Fried Rice 2 0.00 100.00 V ", text)
+        Assert.Contains(" 1) P2 Green Tea 1 0.00 30.00 V ", text)
+        Assert.Contains(" Total Cash For this Session 600.00 ", text)
+        Assert.Contains(" Cash Diff 10.00 ", text)
+        Assert.Contains(" 1) P1 Fried Rice 3 0.00 150.00 V ", text)
+        Assert.Contains(" Cash Diff (10.00) ", text)
+        Assert.Contains(" Total Cash for All Sessions 1,250.00 ", text)
+        Assert.DoesNotContain("120.00", text)   ' shop 2
+    End Sub
+
+    <Fact>
+    Public Sub SessionReportByProductAddsCashInOutAndManualQRVoids()
+        Dim cnn = Sessions()
+        CashInOut()
+        ManualVoids()
+        Dim report As New GenReports, products As DataTable = Nothing, payments As DataTable = Nothing
+        report.SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 1, cnn)
+        Dim html As String = "", cash As Double
+        report.SessionReportByProduct(html, cash, "#eee", "#ccc", 1, 0, Range1, Range2, products, payments, New DataTable, True, 1, 1, 1, cnn)
+        Dim text As String = Rows(html)
+        Assert.Contains(" Cash Only 100.00 ", text)
+        Assert.Contains(" Cash In 200.00 ", text)
+        Assert.Contains(" Cash Out -50.00 ", text)
+        Assert.Contains(" Manual Void From QR -40.00 ", text)
+        Assert.Contains(" Total Cash For this Session 710.00 ", text)   ' 100 + 500 + 200 - 50 - 40
+        Assert.Contains(" Cash Diff (100.00) ", text)   ' counted 610
+        Assert.Equal(710, cash)
+    End Sub
+
+    <Fact>
+    Public Sub SessionReportsBShowsTheEndOfDayOfTheShop()
+        Dim cnn = Sessions()
+        Exec("INSERT INTO PickTransactionDetail (TransactionID, ComputerID) VALUES (1,1),(2,1),(3,1),(4,1)",
+             "INSERT INTO SessionEndDayDetail (SessionDate, ProductLevelID, EndDayStaffID) VALUES ('2024-03-01',1,2),('2024-03-02',1,2)")
+        Dim products As DataTable = Nothing, payments As DataTable = Nothing
+        Dim text As String = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn))
+        Assert.Contains(" Front 1 End Day By: Bob Kim ", text)
+        Assert.Contains(" 1) P1 Fried Rice 5 0.00 250.00 V ", text)
+        Assert.Contains(" 1) P2 Green Tea 1 0.00 30.00 V ", text)
+        Assert.Contains(" Total Sale (Include VAT) 280.00 ", text)
+        Assert.Contains(" Cash 250.00 ", text)
+        Assert.Contains(" Credit Card 30.00 ", text)
+        Assert.Contains(" Total Payment 280.00 ", text)
+        Assert.Contains(" Diff Sale and Payment 0.00 ", text)
+        Assert.DoesNotContain("120.00", text)   ' shop 2
+    End Sub
+
+    <Fact>
+    Public Sub SessionEndDayReportByProductAddsTheCashInOutOfTheShop()
+        Dim cnn = Sessions()
+        CashInOut()
+        Exec("INSERT INTO PickTransactionDetail (TransactionID, ComputerID) VALUES (1,1),(2,1),(3,1)")
+        Dim report As New GenReports, products As DataTable = Nothing, payments As DataTable = Nothing
+        report.SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn)
+        Dim html As String = "", total As Double
+        report.SessionEndDayReportByProduct(html, total, "#eee", "#ccc", 1, 0, Range1, Range2, products, payments, New DataTable, True, 1, 1, 1, cnn)
+        Dim text As String = Rows(html)
+        Assert.Contains(" End Day By: N/A ", text)
+        Assert.Contains(" Total Payment 280.00 ", text)
+        Assert.Contains(" Total Cash In/Out 230.00 ", text)   ' 200 - 50 + 80
+    End Sub
+
+    <Fact>
+    Public Sub SessionStaffReportsShowTheSalesAndCashOfOneStaff()
+        Dim cnn = Sessions()
+        Exec("INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount, SessionID, CloseComputerID) VALUES (1,1,1,'2024-03-01',1,40,1,1)")
+        Dim products As DataTable = Nothing, payments As DataTable = Nothing
+        Dim text As String = Rows(New GenReports().SessionStaffReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 1, 0, cnn))
+        Assert.Contains(" 1) P1 Fried Rice 5 0.00 250.00 V ", text)
+        Assert.Contains(" 1) P2 Green Tea 1 0.00 30.00 V ", text)
+        Assert.Contains(" Cash Only 250.00 ", text)
+        Assert.Contains(" Initial Money 1,000.00 ", text)
+        Assert.Contains(" Total Cash For this Session 1,250.00 ", text)
+        Assert.Contains(" Cash Count 1,250.00 ", text)
+        Assert.Contains(" Credit Money: Paid By Cash 40.00 ", text)
+        Assert.Contains(" Total Amount 1,290.00 ", text)
+        Assert.DoesNotContain("120.00", text)   ' Bob's session in shop 2
+    End Sub
+
+    <Fact>
+    Public Sub SessionReportStaffByProductAddsTheCashInOutOfTheStaff()
+        Dim cnn = Sessions()
+        CashInOut()
+        Dim report As New GenReports, products As DataTable = Nothing, payments As DataTable = Nothing
+        report.SessionStaffReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 1, 0, cnn)
+        Dim html As String = "", cash As Double
+        report.SessionReportStaffByProduct(html, cash, "#eee", "#ccc", 1, 0, Range1, Range2, products, payments, New DataTable, True, 1, 1, cnn)
+        Dim text As String = Rows(html)
+        Assert.Contains(" Cash In 200.00 ", text)
+        Assert.Contains(" Cash Out (50.00) ", text)
+        Assert.Contains(" Total Cash For this Session 1,400.00 ", text)   ' 250 + 1000 + 200 - 50
+        Assert.Contains(" Cash Diff (150.00) ", text)
+        Assert.Equal(1400, cash)
+    End Sub
+
+    <Fact>
+    Public Sub SessionReportByStaffListsThePaymentsOfEachSession()
+        Dim cnn = Sessions()
+        CashInOut()
+        Dim report As New GenReports
+        Dim plain As DataTable = report.SessionReportByStaff(Range1, Range2, 1, cnn)
+        Assert.Equal({"1 1 100.0000", "1 2 30.0000", "2 1 150.0000"}, plain.Rows.Cast(Of DataRow).Select(Function(r) $"{r("sessionid")} {r("PayTypeID")} {r("PayAmount")}"))
+        Assert.Equal("Ann Lee", CStr(plain.Rows(0)("OpenStaff")))
+        Assert.Equal("Front 1", CStr(plain.Rows(0)("registrationnumber")))
+        Dim cash As DataTable = Nothing
+        Dim withCash As DataTable = report.SessionReportByStaff(cash, Range1, Range2, 1, cnn)
+        Assert.Equal({"1 1 100.0000", "1 2 30.0000", "2 1 150.0000", "4 -1 "}, withCash.Rows.Cast(Of DataRow).Select(Function(r) $"{r("sessionid")} {r("PayTypeID")} {r("PayAmount")}"))
+        Assert.Equal({"1 1 -1 -50.0000", "1 1 1 200.0000", "4 2 1 80.0000"}, cash.Rows.Cast(Of DataRow).Select(Function(r) $"{r("SessionID")} {r("ComputerID")} {r("CashMovement")} {r("TotalAmount")}"))
+    End Sub
+
+    <Fact>
+    Public Sub ManualQRVoidsAreSummedBySession()
+        Dim cnn = Sessions()
+        ManualVoids()
+        Dim report As New GenReports
+        Assert.Equal(40D, report.Session_GetManualVoidQRPayment(cnn, 1, 1))
+        Dim detail As DataTable = report.Session_GetManualVoidQRPaymentDetail(cnn, Range1, Range2, 1)
+        Assert.Equal({"1 1 40.0000", "2 1 5.0000"}, detail.Rows.Cast(Of DataRow).Select(Function(r) $"{r("SessionID")} {r("ComputerID")} {r("VoidQRPaymentAmount")}"))
+    End Sub
+
+    <Fact>
+    Public Sub CashInOutDetailsListTheMovementsOfASession()
+        Dim cnn = Sessions()
+        CashInOut()
+        Dim rows As DataTable = New GenReports().CashInOutDetails(1, 1, -1, Range1, Range2, cnn)
+        Assert.Single(rows.Rows)
+        Assert.Equal(50D, CDec(rows.Rows(0)("TotalCashOutPrice")))
+        Assert.Equal("Ann", CStr(rows.Rows(0)("StaffFirstName")))
+    End Sub
+End Class
