@@ -183,4 +183,72 @@ Public Class GenReportsSessionTests
         Assert.Equal(50D, CDec(rows.Rows(0)("TotalCashOutPrice")))
         Assert.Equal("Ann", CStr(rows.Rows(0)("StaffFirstName")))
     End Sub
+
+    ' Sessions, cash in and out, and a deposit (sale mode 4) of 60 paid cash in session 2.
+    Private Function SessionsWithDeposit() As MySqlConnection
+        Dim cnn = Sessions()
+        CashInOut()
+        Shop.Bill(6, 1, "2024-03-02", 2, 2, 30, 1)
+        Exec("UPDATE OrderTransaction SET SessionID=2, SaleMode=4 WHERE TransactionID=6")
+        Return cnn
+    End Function
+
+    Private Function Summary(ByVal rows As DataTable) As IEnumerable(Of String)
+        Return rows.Rows.Cast(Of DataRow).Select(Function(r) $"{r("SessionID")}/{r("ComputerID")} {r("OpenStaff")} {r("PayType")} {r("PayAmount")} {r("TotalCashInOut")} {r("TotalDeposit")}")
+    End Function
+
+    <Fact>
+    Public Sub SessionReportSummaryReadsTheOrderTablesWithoutASummaryTable()
+        Dim cnn = SessionsWithDeposit()
+        Dim report As New GenReports
+        Dim payTypes As DataTable = report.SessionReport_PayType(Range1, Range2, "1", cnn)
+        Assert.Equal({"Cash 3", "Credit Card 1"}, payTypes.Rows.Cast(Of DataRow).Select(Function(r) $"{r("PayType")} {r(0)}"))
+        Assert.Equal({"1/1 Ann Lee Cash 100.0000 150.0000 ", "1/1 Ann Lee Credit Card 30.0000 150.0000 ", "2/1 Ann Lee Cash 210.0000  60.0000", "4/2 Bob Kim   80.0000 "},
+                     Summary(report.SessionReportSummary(Range1, Range2, 1, cnn)))
+    End Sub
+
+    <Fact>
+    Public Sub SessionReportPayTypeRefreshesTheSummaryTableThatSessionReportSummaryReads()
+        Dim cnn = SessionsWithDeposit()
+        Exec("CREATE TABLE Summary_SessionSummary (ShopID int, SessionID int, ComputerID int, SessionDate date, OpenSessionAmount decimal(18,4), CloseSessionAmount decimal(18,4), " &
+             "OpenSessionDateTime datetime, CloseSessionDateTime datetime, OpenStaffID int, OpenStaff varchar(255), CloseStaffID int, CloseStaff varchar(255), ComputerName varchar(255), " &
+             "RegistrationNumber varchar(255), PayType varchar(255), IsSale int, PayTypeID int, ConvertPayTypeTo int, PayAmount decimal(18,4), TotalCashInOut decimal(18,4), TotalDeposit decimal(18,4))")
+        Try
+            ' A stale row of the range, replaced, and one of a later day, kept.
+            Exec("INSERT INTO Summary_SessionSummary (ShopID, SessionID, ComputerID, SessionDate, PayTypeID, PayType, PayAmount) VALUES (1,1,1,'2024-03-01',1,'Cash',999),(1,9,1,'2024-03-05',1,'Cash',7)")
+            Dim report As New GenReports
+            Dim payTypes As DataTable = report.SessionReport_PayType(Range1, Range2, "0", cnn)
+            Assert.Equal({"1 Cash 3", "2 Credit Card 1"}, payTypes.Rows.Cast(Of DataRow).Select(Function(r) $"{r("PayTypeID")} {r("PayType")} {r(0)}"))
+            Assert.Equal({"3/2 Bob Kim Cash 120.0000 -20.0000 ", "1/1 Ann Lee Cash 100.0000 150.0000 ", "1/1 Ann Lee Credit Card 30.0000 150.0000 ", "2/1 Ann Lee Cash 210.0000  60.0000", "4/2 Bob Kim   80.0000 "},
+                         Summary(report.SessionReportSummary(Range1, Range2, 0, cnn)))
+            Assert.Equal(7D, CDec(New MySqlCommand("select SUM(PayAmount) from Summary_SessionSummary where SessionDate='2024-03-05'", cnn).ExecuteScalar()))
+        Finally
+            Exec("DROP TABLE Summary_SessionSummary")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClockInOutReportAndExportListTheStaffTimes()
+        Dim cnn = Sessions()
+        Exec("INSERT INTO StaffWorkingSession (StaffID, ProductLevelID, SessionDate, StartTime, EndTime) VALUES " &
+             "(1,1,'2024-03-01','2024-03-01 09:00:00','2024-03-01 18:00:00'),(2,2,'2024-03-01','2024-03-01 08:00:00',NULL),(1,1,'2024-03-02','2024-03-02 09:30:00','2024-03-02 17:30:00'),(1,1,'2024-03-03','2024-03-03 09:00:00',NULL)")
+        Dim report As New GenReports, result As New DataSet
+        report.ClockInOutReport(result, Range1, Range2, 0, 0, "", 1, cnn)
+        Assert.Equal("Shop Code|Shop Name|Staff Code|Staff Name|Date|Time In|Time Out", String.Join("|", result.Tables("ColumnData").Rows(0).ItemArray.Skip(1)))
+        Assert.Equal({"S1|Shop One|ST1|Ann Lee|01 March 2024|09:00:00|18:00:00", "S1|Shop One|ST1|Ann Lee|02 March 2024|09:30:00|17:30:00", "S2|Shop Two|ST2|Bob Kim|01 March 2024|08:00:00|-"},
+                     result.Tables("DataOutput").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Skip(1))))
+        Dim export As DataTable = Nothing
+        report.ClockInOutExport(export, Range1, Range2, 1, 0, "", cnn)
+        Assert.Equal({"ST1 2024-03-01 09:00 18:00", "ST1 2024-03-02 09:30 17:30"}, export.Rows.Cast(Of DataRow).Select(Function(r) $"{r("StaffCode")} {CDate(r("SessionDate")):yyyy-MM-dd} {CDate(r("ClockInTime")):HH:mm} {CDate(r("ClockOutTime")):HH:mm}"))
+    End Sub
+
+    <Fact>
+    Public Sub OrderStaffReportSumsTheProductsEachStaffOrdered()
+        Dim cnn = Sessions()
+        Exec("UPDATE OrderDetail SET OrderStaffID=IF(TransactionID IN (1,3),1,2)")
+        Dim report As New GenReports
+        Assert.Equal({"ST1 Ann Lee P1 Fried Rice 5.0000 250.0000", "ST2 Bob Kim P2 Green Tea 5.0000 150.0000"},
+                     report.OrderStaffReport(1, 0, "", Range1, Range2, 0, cnn).Rows.Cast(Of DataRow).Select(Function(r) $"{r("StaffCode")} {r("OrderStaffName")} {r("ProductCode")} {r("ProductName")} {r("TotalQty")} {r("TotalSale")}"))
+        Assert.Equal({"ST2 30.0000"}, report.OrderStaffReport(1, 1, "G2", Range1, Range2, 1, cnn).Rows.Cast(Of DataRow).Select(Function(r) $"{r("StaffCode")} {r("TotalSale")}"))
+    End Sub
 End Class
