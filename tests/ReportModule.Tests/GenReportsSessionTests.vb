@@ -62,18 +62,28 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Cash Diff (10.00) ", text)
         Assert.Contains(" Total Cash for All Sessions 1,250.00 ", text)
         Assert.DoesNotContain("120.00", text)   ' shop 2
+        ' Shop 0 is every shop.
+        text = Rows(New GenReports().SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 0, 0, 0, cnn))
+        Assert.Contains(" Front 2 Duration: 08:00 - 17:00 Opened By: Bob Kim Closed By: Bob Kim ", text)
+        Assert.Contains(" 1) P2 Green Tea 4 0.00 120.00 V ", text)
+        Assert.Contains(" Total Cash for All Sessions 1,870.00 ", text)
     End Sub
+
+    ' The product report of session 1 with its cash rows, as SessionReports hands it on.
+    Private Function SessionOneByProduct(ByVal cnn As MySqlConnection, ByRef cash As Double) As String
+        Dim report As New GenReports, products As DataTable = Nothing, payments As DataTable = Nothing
+        report.SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 1, cnn)
+        Dim html As String = ""
+        report.SessionReportByProduct(html, cash, "#eee", "#ccc", 1, 0, Range1, Range2, products, payments, New DataTable, True, 1, 1, 1, cnn)
+        Return Rows(html)
+    End Function
 
     <Fact>
     Public Sub SessionReportByProductAddsCashInOutAndManualQRVoids()
-        Dim cnn = Sessions()
+        Dim cnn = Sessions(), cash As Double
         CashInOut()
         ManualVoids()
-        Dim report As New GenReports, products As DataTable = Nothing, payments As DataTable = Nothing
-        report.SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 1, cnn)
-        Dim html As String = "", cash As Double
-        report.SessionReportByProduct(html, cash, "#eee", "#ccc", 1, 0, Range1, Range2, products, payments, New DataTable, True, 1, 1, 1, cnn)
-        Dim text As String = Rows(html)
+        Dim text As String = SessionOneByProduct(cnn, cash)
         Assert.Contains(" Cash Only 100.00 ", text)
         Assert.Contains(" Cash In 200.00 ", text)
         Assert.Contains(" Cash Out -50.00 ", text)
@@ -81,6 +91,23 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Total Cash For this Session 710.00 ", text)   ' 100 + 500 + 200 - 50 - 40
         Assert.Contains(" Cash Diff (100.00) ", text)   ' counted 610
         Assert.Equal(710, cash)
+    End Sub
+
+    <Fact>
+    Public Sub SessionReportByProductFollowsTheOptionalCashAndVoidColumns()
+        Dim cnn = Sessions(), cash As Double
+        CashInOut()
+        ManualVoids()
+        Exec("ALTER TABLE CashOutOrderDetail ADD CashOutAmount int DEFAULT 1", "ALTER TABLE EDC_PaymentInfo DROP COLUMN IsManualVoid")
+        Try
+            Exec("UPDATE CashOutOrderDetail SET CashOutAmount=2 WHERE TransactionID=1")
+            Dim text As String = SessionOneByProduct(cnn, cash)
+            Assert.Contains(" Cash In 400.00 ", text)   ' 2 x 200
+            Assert.DoesNotContain("Manual Void", text)
+            Assert.Equal(950, cash)   ' 100 + 500 + 400 - 50
+        Finally
+            Exec("ALTER TABLE CashOutOrderDetail DROP COLUMN CashOutAmount", "ALTER TABLE EDC_PaymentInfo ADD IsManualVoid int DEFAULT 0")
+        End Try
     End Sub
 
     <Fact>
@@ -159,6 +186,7 @@ Public Class GenReportsSessionTests
         Assert.Equal("Ann Lee", CStr(plain.Rows(0)("OpenStaff")))
         Assert.Equal("Front 1", CStr(plain.Rows(0)("registrationnumber")))
         Dim cash As DataTable = Nothing
+        Assert.Equal(4, report.SessionReportByStaff("", "", 0, cnn).Rows.Count)   ' no dates and shop 0: every session
         Dim withCash As DataTable = report.SessionReportByStaff(cash, Range1, Range2, 1, cnn)
         Assert.Equal({"1 1 100.0000", "1 2 30.0000", "2 1 150.0000", "4 -1 "}, withCash.Rows.Cast(Of DataRow).Select(Function(r) $"{r("sessionid")} {r("PayTypeID")} {r("PayAmount")}"))
         Assert.Equal({"1 1 -1 -50.0000", "1 1 1 200.0000", "4 2 1 80.0000"}, cash.Rows.Cast(Of DataRow).Select(Function(r) $"{r("SessionID")} {r("ComputerID")} {r("CashMovement")} {r("TotalAmount")}"))
@@ -182,6 +210,8 @@ Public Class GenReportsSessionTests
         Assert.Single(rows.Rows)
         Assert.Equal(50D, CDec(rows.Rows(0)("TotalCashOutPrice")))
         Assert.Equal("Ann", CStr(rows.Rows(0)("StaffFirstName")))
+        ' No session, computer or dates: every cash in.
+        Assert.Equal({80D, 200D}, New GenReports().CashInOutDetails(0, 0, 1, "", "", cnn).Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TotalCashOutPrice"))).OrderBy(Function(x) x))
     End Sub
 
     ' Sessions, cash in and out, and a deposit (sale mode 4) of 60 paid cash in session 2.
@@ -237,6 +267,9 @@ Public Class GenReportsSessionTests
         Assert.Equal("Shop Code|Shop Name|Staff Code|Staff Name|Date|Time In|Time Out", String.Join("|", result.Tables("ColumnData").Rows(0).ItemArray.Skip(1)))
         Assert.Equal({"S1|Shop One|ST1|Ann Lee|01 March 2024|09:00:00|18:00:00", "S1|Shop One|ST1|Ann Lee|02 March 2024|09:30:00|17:30:00", "S2|Shop Two|ST2|Bob Kim|01 March 2024|08:00:00|-"},
                      result.Tables("DataOutput").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Skip(1))))
+        result = New DataSet
+        report.ClockInOutReport(result, "", "", 0, 0, "", 1, cnn)   ' no dates: every day
+        Assert.Equal(4, result.Tables("DataOutput").Rows.Count)
         Dim export As DataTable = Nothing
         report.ClockInOutExport(export, Range1, Range2, 1, 0, "", cnn)
         Assert.Equal({"ST1 2024-03-01 09:00 18:00", "ST1 2024-03-02 09:30 17:30"}, export.Rows.Cast(Of DataRow).Select(Function(r) $"{r("StaffCode")} {CDate(r("SessionDate")):yyyy-MM-dd} {CDate(r("ClockInTime")):HH:mm} {CDate(r("ClockOutTime")):HH:mm}"))
