@@ -114,7 +114,8 @@ CREATE TABLE PayType (
   IsOtherReceipt int DEFAULT 0,
   PrepaidDiscountPercent decimal(18,4) DEFAULT 0,
   PayTypeGroupID int DEFAULT 1,
-  Deleted int DEFAULT 0
+  Deleted int DEFAULT 0,
+  ConvertPayTypeTo int DEFAULT 0
 );
 
 CREATE TABLE PayTypeGroup (
@@ -132,7 +133,8 @@ CREATE TABLE Staffs (
   StaffID int NOT NULL PRIMARY KEY,
   StaffCode varchar(50),
   StaffFirstName varchar(255),
-  StaffLastName varchar(255)
+  StaffLastName varchar(255),
+  StaffIDNumber varchar(50)
 );
 
 CREATE TABLE OrderTransaction (
@@ -200,6 +202,7 @@ CREATE TABLE OrderDetail (
   Price decimal(18,4) DEFAULT 0,
   StartTime datetime,
   DurationTime int DEFAULT 0,
+  OrderStaffID int DEFAULT 0,
   PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
 );
 
@@ -293,7 +296,9 @@ CREATE TABLE PayByCreditMoney (
   DocType int DEFAULT 0,
   CMComputerID int DEFAULT 1,
   PaidStaffID int DEFAULT 0,
-  VoidStaffID int DEFAULT 0
+  VoidStaffID int DEFAULT 0,
+  SessionID int DEFAULT 0,
+  CloseComputerID int DEFAULT 1
 );
 
 CREATE TABLE EDC_TypeName (
@@ -775,7 +780,11 @@ CREATE TABLE EDC_PaymentInfo (
   EDC_PayCreditCardAmount decimal(18,4) DEFAULT 0,
   EDC_UseRedeemAmount decimal(18,4) DEFAULT 0,
   BlueCardNumber varchar(50),
-  EDC_CardIssueName varchar(255)
+  EDC_CardIssueName varchar(255),
+  PaymentAmount decimal(18,4) DEFAULT 0,
+  IsManualVoid int DEFAULT 0,
+  VoidSessionID int DEFAULT 0,
+  VoidSessionComputerID int DEFAULT 0
 );
 
 CREATE TABLE PackageDetail (
@@ -862,10 +871,57 @@ CREATE TABLE Session (
   CloseStaffID int DEFAULT 0,
   OpenSessionDateTime datetime,
   CloseSessionDateTime datetime,
+  ProductLevelID int,
+  SessionDate date,
+  OpenSessionAmount decimal(18,4) DEFAULT 0,
+  CloseSessionAmount decimal(18,4) DEFAULT 0,
   PRIMARY KEY (SessionID, ComputerID)
 );
 
 CREATE TABLE ComputerName (
   ComputerID int NOT NULL PRIMARY KEY,
-  RegistrationNumber varchar(50)
+  RegistrationNumber varchar(50),
+  ComputerName varchar(255)
+);
+
+CREATE TABLE PickTransactionDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0
+);
+
+CREATE TABLE SessionEndDayDetail (
+  SessionDate date NOT NULL,
+  ProductLevelID int NOT NULL,
+  EndDayStaffID int DEFAULT 0
+);
+
+CREATE TABLE CashOutOrderTransaction (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SessionID int DEFAULT 0,
+  CashOutDate date,
+  CashMovement int DEFAULT 1,
+  TransactionStatusID int DEFAULT 2,
+  TotalCashOutPrice decimal(18,4) DEFAULT 0,
+  CashOutStaffID int DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE CashOutOrderDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  CashOutType int DEFAULT 0,
+  CashOutPrice decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE StaffWorkingSession (
+  StaffID int NOT NULL,
+  ProductLevelID int,
+  SessionDate date,
+  StartTime datetime,
+  EndTime datetime
 );
