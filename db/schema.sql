@@ -33,6 +33,8 @@ CREATE TABLE ErrorLog (
 );
 
 CREATE TABLE ProductLevel (
+  MasterShopLink int DEFAULT 0,
+  MasterShop int DEFAULT 0,
   ProductLevelID int NOT NULL PRIMARY KEY,
   ProductLevelCode varchar(50),
   ProductLevelName varchar(255),
@@ -116,6 +118,7 @@ CREATE TABLE PayTypeGroup (
 );
 
 CREATE TABLE PaymentTypeMaterialDocument (
+  SaleDocumentTypeID int DEFAULT 0,
   PayTypeID int NOT NULL PRIMARY KEY
 );
 
@@ -127,6 +130,7 @@ CREATE TABLE Staffs (
 );
 
 CREATE TABLE OrderTransaction (
+  OtherAmountDiscount decimal(18,4) DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -169,6 +173,7 @@ CREATE TABLE OrderTransaction (
 );
 
 CREATE TABLE OrderDetail (
+  HasServiceCharge int DEFAULT 0,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -315,4 +320,59 @@ CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE CreditCardType (
+  CCTypeID int NOT NULL PRIMARY KEY,
+  CreditCardType varchar(255)
+);
+
+CREATE TABLE TableZone (
+  ZoneID int NOT NULL PRIMARY KEY,
+  ZoneName varchar(255)
+);
+
+CREATE TABLE ProductNotInRevenueType (
+  NotInRevenueID int NOT NULL PRIMARY KEY,
+  NotInRevenueName varchar(255)
+);
+
+CREATE TABLE ProductType (
+  ProductTypeID int NOT NULL PRIMARY KEY,
+  NotInRevenue int DEFAULT 0
+);
+
+CREATE TABLE ProductGroupMapping (
+  ProductGroupCode varchar(100),
+  NewProductGroupCode varchar(100),
+  ProductGroupName varchar(255),
+  ProductGroupOrdering int DEFAULT 0
+);
+
+CREATE TABLE ProductNewGroup (
+  ProductNewGroupID int NOT NULL PRIMARY KEY,
+  ProductNewGroupCode varchar(100),
+  ProductNewGroupName varchar(255),
+  ProductNewGroupType int DEFAULT 0,
+  ProductNewGroupOrdering int DEFAULT 0
+);
+
+CREATE TABLE ProductNewGroupMapping (
+  ProductDeptCode varchar(100),
+  ProductNewGroupID int
+);
+
+CREATE TABLE Session (
+  SessionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OpenStaffID int DEFAULT 0,
+  CloseStaffID int DEFAULT 0,
+  OpenSessionDateTime datetime,
+  CloseSessionDateTime datetime,
+  PRIMARY KEY (SessionID, ComputerID)
+);
+
+CREATE TABLE ComputerName (
+  ComputerID int NOT NULL PRIMARY KEY,
+  RegistrationNumber varchar(50)
 );
