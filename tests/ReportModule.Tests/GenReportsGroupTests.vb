@@ -79,4 +79,59 @@ Public Class GenReportsGroupTests
         Assert.Equal(150D, CDec(modes.Rows(1)("SalePrice")))
         Assert.Equal(5D, CDec(modes.Rows(1)("Amount")))
     End Sub
+
+    ' SaleReportByGroup then GenSaleReportByGroup, as the page does. Bill 2 is paid by Visa.
+    Private Shared Function ByGroup(ByVal ViewOption As Integer, ByVal ShopID As Integer, ByRef CCTypeList As DataTable, Optional ByRef columns As DataTable = Nothing, Optional ByVal mapping As String = "SELECT 1") As String
+        Dim cnn = Open()
+        Db.Exec("INSERT INTO CreditCardType (CCTypeID, CreditCardType) VALUES (1,'Visa'),(2,'Master')",
+                "UPDATE PayDetail SET CreditCardType=1 WHERE TransactionID=2",
+                "INSERT INTO Session (SessionID, ComputerID, OpenStaffID, CloseStaffID, OpenSessionDateTime, CloseSessionDateTime) VALUES (1,1,1,1,'2024-03-01 08:00:00','2024-03-02 22:00:00')",
+                "INSERT INTO ComputerName (ComputerID, RegistrationNumber) VALUES (1,'POS-1')", mapping)
+        Dim report As New GenReports
+        Dim payTypes As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
+        Dim rows As DataTable = report.SaleReportByGroup(columns, payTypes, payData, CCTypeList, ccData, voids, ViewOption, StartDate, EndDate, ShopID, 0, 0, 1, cnn)
+        Return report.GenSaleReportByGroup(20, "#eee", "#ccc", ShopID, ViewOption, StartDate, EndDate, columns, rows, payTypes, payData, CCTypeList, ccData, voids, "01/03/2024", 1, Db.LangPath, cnn)
+    End Function
+
+    <Fact>
+    Public Sub SaleReportByGroupPerBillHasTheSessionSubtotal()
+        Dim cards As DataTable = Nothing
+        Dim html As String = ByGroup(1, 1, cards)
+        Assert.Equal(1, cards.Rows.Count)
+        Assert.Equal("Visa", CStr(cards.Rows(0)("CreditCardType")))
+        Assert.Contains("Ann Lee (Closed By Ann Lee) Reg. No. POS-1", html)
+        Assert.Contains(">R2403/000001</a>", html)
+        Assert.Contains(">R2403/000003</a>", html)
+        Assert.Contains(Cell("150.00"), html)
+        Assert.Contains(Cell("Sub Total") & "<td align=""right"" class=""smallText"">3</td>", html)   ' GenSubSaleReportByGroup: 3 bills
+        Assert.Contains(Cell("Total"), html)
+        Assert.Contains(Cell("280.00"), html)
+        Assert.Contains(Cell("93.33"), html)   ' 280 / 3 bills
+        Assert.DoesNotContain("120.00", html)
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportByGroupPerDayAndPerShop()
+        Dim cards As DataTable = Nothing
+        Dim html As String = ByGroup(0, 1, cards)
+        Assert.Contains(">01/03/2024</a>", html)
+        Assert.Contains(">02/03/2024</a>", html)
+        Assert.Contains(Cell("130.00"), html)
+        Assert.Contains(Cell("280.00"), html)
+
+        ' Shop 0: one row per shop.
+        html = ByGroup(0, 0, cards)
+        Assert.Contains(">Shop One</a>", html)
+        Assert.Contains(">Shop Two</a>", html)
+        Assert.Contains(Cell("120.00"), html)
+        Assert.Contains(Cell("400.00"), html)
+        Assert.Contains(Cell("30.00"), html)   ' Visa
+
+        ' With rows in ProductGroupMapping the columns are the mapped groups.
+        Dim columns As DataTable = Nothing
+        html = ByGroup(0, 1, cards, columns, "INSERT INTO ProductGroupMapping (ProductGroupCode, NewProductGroupCode, ProductGroupName) VALUES ('G1','M','Menu'),('G2','M','Menu')")
+        Assert.Equal(1, columns.Rows.Count)
+        Assert.Equal("Menu", CStr(columns.Rows(0)("ProductGroupName")))
+        Assert.Contains(Cell("150.00"), html)
+    End Sub
 End Class
