@@ -134,4 +134,53 @@ Public Class GenReportsGroupTests
         Assert.Equal("Menu", CStr(columns.Rows(0)("ProductGroupName")))
         Assert.Contains(Cell("150.00"), html)
     End Sub
+
+    ' Bills 1 and 3 at table T1 in the Garden, bill 2 at T2 in the Hall.
+    Private Shared Function Tables() As MySqlConnection
+        Dim cnn = Open()
+        Db.Exec("INSERT INTO TableZone (ZoneID, ZoneName) VALUES (1,'Garden'),(2,'Hall')",
+                "INSERT INTO TableNo (TableID, TableNumber, TableName, ZoneID) VALUES (1,'1','T1',1),(2,'2','T2',2)",
+                "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)")
+        Return cnn
+    End Function
+
+    <Fact>
+    Public Sub SaleReportByZoneHasGroupsPerZone()
+        Dim cnn = Tables()
+        Dim report As New GenReports
+        Dim output As String = "", header As String = "", zones As DataTable = Nothing, groups As DataTable = Nothing
+        report.SaleReportByZone(output, zones, groups, "DummyZoneSale", StartDate, EndDate, 1, cnn)
+        Assert.Equal(2, zones.Rows.Count)
+        Assert.Equal(2, groups.Rows.Count)
+        report.GenOutputSaleByZone(output, header, "DummyZoneSale", zones, groups, "#eee", "#ccc", 1, cnn)
+        Assert.Contains(">Food</td>", header)
+        Assert.Contains(">Drink</td>", header)
+        Assert.Contains(">Garden</td>", output)
+        Assert.Contains(Cell("250.00"), output)
+        Assert.Contains(Cell("30.00"), output)
+        Assert.Contains(">Summary</td>", output)
+        Assert.Contains(Cell("280.00"), output)
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportByTableHasGroupsPerTable()
+        Dim cnn = Tables()
+        Dim report As New GenReports
+        Dim output As String = "", header As String = "", zones As DataTable = Nothing, groups As DataTable = Nothing
+        report.SaleReportByTable(output, zones, groups, "DummyTableSale", StartDate, EndDate, 1, "1", "1", cnn)
+        Assert.Equal(1, zones.Rows.Count)
+        report.GenOutputSaleByTable(output, header, "DummyTableSale", zones, groups, "#eee", "#ccc", 1, cnn)
+        Assert.Contains(">Table Name</td>", header)
+        Assert.Contains(">T1</td><td class=""smallText"" align=""left"">Garden</td>", output)
+        Assert.Contains(Cell("250.00"), output)
+        Assert.DoesNotContain(">T2</td>", output)
+
+        ' Table names rather than numbers: T1 to T2.
+        output = ""
+        report.SaleReportByTable(output, zones, groups, "DummyTableSale", StartDate, EndDate, 1, "T1", "T2", cnn)
+        Assert.Equal(2, zones.Rows.Count)
+        report.GenOutputSaleByTable(output, header, "DummyTableSale", zones, groups, "#eee", "#ccc", 1, cnn)
+        Assert.Contains(">T2</td><td class=""smallText"" align=""left"">Hall</td>", output)
+        Assert.Contains(Cell("280.00"), output)
+    End Sub
 End Class
