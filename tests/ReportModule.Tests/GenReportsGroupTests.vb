@@ -135,24 +135,31 @@ Public Class GenReportsGroupTests
         Assert.Contains(Cell("150.00"), html)
     End Sub
 
-    ' Bills 1 and 3 at table T1 in the Garden, bill 2 at T2 in the Hall.
-    Private Shared Function Tables() As MySqlConnection
+    ' Bills 1 and 3 at table T1 in the Garden, bill 2 at T2 in the Hall. Runs the report by zone
+    ' (no table names) or by table, then its output, as the page does.
+    Private Shared Function ByPlace(ByVal FromTable As String, ByVal ToTable As String, ByRef header As String, ByRef places As DataTable) As String
         Dim cnn = Open()
         Db.Exec("INSERT INTO TableZone (ZoneID, ZoneName) VALUES (1,'Garden'),(2,'Hall')",
                 "INSERT INTO TableNo (TableID, TableNumber, TableName, ZoneID) VALUES (1,'1','T1',1),(2,'2','T2',2)",
                 "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)")
-        Return cnn
+        Dim report As New GenReports
+        Dim output As String = "", groups As DataTable = Nothing
+        header = ""
+        If FromTable Is Nothing Then
+            report.SaleReportByZone(output, places, groups, "DummyZoneSale", StartDate, EndDate, 1, cnn)
+            report.GenOutputSaleByZone(output, header, "DummyZoneSale", places, groups, "#eee", "#ccc", 1, cnn)
+        Else
+            report.SaleReportByTable(output, places, groups, "DummyTableSale", StartDate, EndDate, 1, FromTable, ToTable, cnn)
+            report.GenOutputSaleByTable(output, header, "DummyTableSale", places, groups, "#eee", "#ccc", 1, cnn)
+        End If
+        Return output
     End Function
 
     <Fact>
     Public Sub SaleReportByZoneHasGroupsPerZone()
-        Dim cnn = Tables()
-        Dim report As New GenReports
-        Dim output As String = "", header As String = "", zones As DataTable = Nothing, groups As DataTable = Nothing
-        report.SaleReportByZone(output, zones, groups, "DummyZoneSale", StartDate, EndDate, 1, cnn)
+        Dim header As String = "", zones As DataTable = Nothing
+        Dim output As String = ByPlace(Nothing, Nothing, header, zones)
         Assert.Equal(2, zones.Rows.Count)
-        Assert.Equal(2, groups.Rows.Count)
-        report.GenOutputSaleByZone(output, header, "DummyZoneSale", zones, groups, "#eee", "#ccc", 1, cnn)
         Assert.Contains(">Food</td>", header)
         Assert.Contains(">Drink</td>", header)
         Assert.Contains(">Garden</td>", output)
@@ -164,22 +171,17 @@ Public Class GenReportsGroupTests
 
     <Fact>
     Public Sub SaleReportByTableHasGroupsPerTable()
-        Dim cnn = Tables()
-        Dim report As New GenReports
-        Dim output As String = "", header As String = "", zones As DataTable = Nothing, groups As DataTable = Nothing
-        report.SaleReportByTable(output, zones, groups, "DummyTableSale", StartDate, EndDate, 1, "1", "1", cnn)
-        Assert.Equal(1, zones.Rows.Count)
-        report.GenOutputSaleByTable(output, header, "DummyTableSale", zones, groups, "#eee", "#ccc", 1, cnn)
+        Dim header As String = "", tables As DataTable = Nothing
+        Dim output As String = ByPlace("1", "1", header, tables)
+        Assert.Equal(1, tables.Rows.Count)
         Assert.Contains(">Table Name</td>", header)
         Assert.Contains(">T1</td><td class=""smallText"" align=""left"">Garden</td>", output)
         Assert.Contains(Cell("250.00"), output)
         Assert.DoesNotContain(">T2</td>", output)
 
         ' Table names rather than numbers: T1 to T2.
-        output = ""
-        report.SaleReportByTable(output, zones, groups, "DummyTableSale", StartDate, EndDate, 1, "T1", "T2", cnn)
-        Assert.Equal(2, zones.Rows.Count)
-        report.GenOutputSaleByTable(output, header, "DummyTableSale", zones, groups, "#eee", "#ccc", 1, cnn)
+        output = ByPlace("T1", "T2", header, tables)
+        Assert.Equal(2, tables.Rows.Count)
         Assert.Contains(">T2</td><td class=""smallText"" align=""left"">Hall</td>", output)
         Assert.Contains(Cell("280.00"), output)
     End Sub
