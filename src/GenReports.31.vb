@@ -490,6 +490,7 @@ Partial Public Class GenReports
 
         OtherDiscSum(0) = TotalSale + TotalOtherSale
         OtherDiscSum(1) += TotalSale
+        GraphData.Tables.Add(dtSaleGroup)
 
         Return sql
 

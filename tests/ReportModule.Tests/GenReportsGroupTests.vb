@@ -185,4 +185,47 @@ Public Class GenReportsGroupTests
         Assert.Contains(">T2</td><td class=""smallText"" align=""left"">Hall</td>", output)
         Assert.Contains(Cell("280.00"), output)
     End Sub
+
+    ' Rice maps to the new group Kitchen; Tea has no mapping of type 1.
+    Private Shared Function NewGroups(ByRef payments As DataTable, Optional ByRef cnn As MySqlConnection = Nothing) As DataTable
+        cnn = Open()
+        Db.Exec("INSERT INTO ProductNewGroup (ProductNewGroupID, ProductNewGroupCode, ProductNewGroupName, ProductNewGroupType) VALUES (1,'K','Kitchen',1)",
+                "INSERT INTO ProductNewGroupMapping (ProductDeptCode, ProductNewGroupID) VALUES ('D1',1)")
+        Dim output As String = "", total As Double, vat As Double, credit As DataTable = Nothing
+        Return New GenReports().SaleReportByNewGroup(1, output, total, vat, New DataSet, payments, credit, StartDate, EndDate, 1, 0, 0, cnn)
+    End Function
+
+    <Fact>
+    Public Sub SaleReportByNewGroupHasTheMappedGroups()
+        Dim payments As DataTable = Nothing
+        Dim rows As DataTable = NewGroups(payments)
+        Assert.Equal(2, rows.Rows.Count)
+        Assert.Equal("No Mapping", CStr(rows.Rows(0)("ProductGroupName")))
+        Assert.Equal("Green Tea", CStr(rows.Rows(0)("ProductDeptName")))
+        Assert.Equal("Kitchen", CStr(rows.Rows(1)("ProductGroupName")))
+        Assert.Equal(5D, CDec(rows.Rows(1)("Amount")))
+        Assert.Equal(250D, CDec(rows.Rows(1)("SalePrice")))
+        Assert.Equal(2, payments.Rows.Count)
+        Assert.Equal(250D, CDec(payments.Rows(0)("TotalPay")))
+    End Sub
+
+    <Fact>
+    Public Sub SalePaymentSummarySharesEachPaymentOverTheGroups()
+        Dim payments As DataTable = Nothing
+        Dim cnn As MySqlConnection = Nothing
+        Dim rows As DataTable = NewGroups(payments, cnn)
+        Dim graph As New DataSet, html As String = "", total As Double, vat As Double
+        Dim report As New GenReports
+        report.GenOutputSaleByDept(graph, False, html, total, vat, True, "#eee", "#ccc", rows, payments, Nothing, 1, StartDate, EndDate, 1, Db.LangPath, cnn)
+        Dim groups As DataTable = graph.Tables("ParentTable")
+        Assert.Equal(2, groups.Rows.Count)
+        Dim summary As String = report.SalePaymentSummary(groups, "#eee", "#ccc", 1, 0, StartDate, EndDate, payments, False, 1, cnn)
+        Assert.Contains(">No Mapping</td>", summary)
+        Assert.Contains(">Kitchen</td>", summary)
+        Assert.Contains(Cell("26.79"), summary)    ' cash 250 / 280 of the 30 of No Mapping
+        Assert.Contains(Cell("223.21"), summary)   ' the rest of the cash
+        Assert.Contains(Cell("3.21"), summary)     ' card 30 / 280 of 30
+        Assert.Contains(">Summary</td>" & "<td class=""smallText"" align=""right"">30.00</td><td class=""smallText"" align=""right"">30.00</td>", summary)
+        Assert.Contains(Cell("280.00"), summary)
+    End Sub
 End Class
