@@ -228,4 +228,91 @@ Public Class GenReportsGroupTests
         Assert.Contains(">Summary</td>" & "<td class=""smallText"" align=""right"">30.00</td><td class=""smallText"" align=""right"">30.00</td>", summary)
         Assert.Contains(Cell("280.00"), summary)
     End Sub
+
+    <Fact>
+    Public Sub MelvilorSaleByGroupHasOneRowPerDay()
+        Dim cnn = Open()
+        Dim result As New DataSet, columns As DataTable = Nothing
+        Assert.True(New GenReports().MelvilorSaleByGroup(result, columns, StartDate, EndDate, 1, 1, cnn))
+        Dim days As DataTable = result.Tables("DataOutput")
+        Assert.Equal(2, days.Rows.Count)
+        Assert.Equal("S1", CStr(days.Rows(0)("OutletNo")))
+        Assert.Equal("100.00", CStr(days.Rows(0)("GroupCode_G1")))
+        Assert.Equal("30.00", CStr(days.Rows(0)("GroupCode_G2")))
+        Assert.Equal("130.00", CStr(days.Rows(0)("TotalSale")))
+        Assert.Equal("150.00", CStr(days.Rows(1)("GroupCode_G1")))
+        Assert.Equal("-", CStr(days.Rows(1)("GroupCode_G2")))
+        Assert.Equal(2, result.Tables("GroupData").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub SharingSaleReportsSumsTheMembersSales()
+        Dim cnn = Open()
+        Db.Exec("UPDATE OrderTransaction SET MemberDiscountID=7 WHERE TransactionID IN (1,4)")
+        Dim report As New GenReports
+        Dim rows As DataTable = Nothing, total As Double
+        report.SharingSaleReports(rows, total, New DataSet, StartDate, EndDate, "1,2", 0, 0, False, 1, "7", cnn)
+        Assert.Equal(2, rows.Rows.Count)
+        Assert.Equal("Drink", CStr(rows.Rows(0)("PName")))
+        Assert.Equal(120D, CDec(rows.Rows(0)("TotalSale")))
+        Assert.Equal(100D, CDec(rows.Rows(1)("TotalSale")))
+        Assert.Equal(220.0, total)
+
+        ' A group and a department: the products of that department, for every member.
+        report.SharingSaleReports(rows, total, New DataSet, StartDate, EndDate, "1", 1, 1, False, 1, "", cnn)
+        Assert.Equal(1, rows.Rows.Count)
+        Assert.Equal("Fried Rice", CStr(rows.Rows(0)("PName")))
+        Assert.Equal(250.0, total)
+    End Sub
+
+    ' Two more products that nothing sold: Iced Tea in the Drink group of shop 1, Cake in the
+    ' Dessert group of shop 2.
+    Private Shared Function Unsold() As MySqlConnection
+        Dim cnn = Open()
+        Db.Exec("UPDATE ProductGroup SET ProductLevelID=1",
+                "INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName, ProductLevelID) VALUES (3,'G3','Dessert',2)",
+                "INSERT INTO ProductDept (ProductDeptID, ProductGroupID, ProductDeptCode, ProductDeptName) VALUES (3,3,'D3','Cake')",
+                "INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES (3,2,'P3','Iced Tea'),(4,3,'P4','Cake')")
+        Return cnn
+    End Function
+
+    <Fact>
+    Public Sub TopSaleReportsOfOneShop()
+        Dim cnn = Unsold()
+        Dim report As New GenReports
+        Dim rows As DataTable = Nothing, qty As Double, total As Double
+        report.TopSaleReports(rows, qty, total, New DataSet, 2, StartDate, EndDate, "", "", 1, "0", "0", 1, False, 1, "", 1, cnn)
+        Assert.Equal(1, rows.Rows.Count)
+        Assert.Equal("Fried Rice", CStr(rows.Rows(0)("ProductName")))
+        Assert.Equal(5D, CDec(rows.Rows(0)("TotalQty")))
+        Assert.Equal(6.0, qty)
+        Assert.Equal(280.0, total)
+
+        ' 5: the products that did not sell, less those of groups of other shops.
+        total = 0
+        report.TopSaleReports(rows, qty, total, New DataSet, 5, StartDate, EndDate, "", "", 1, "0", "0", 10, False, 1, "", 1, cnn)
+        Assert.Equal(1, rows.Rows.Count)
+        Assert.Equal("Iced Tea", CStr(rows.Rows(0)("ProductName")))
+    End Sub
+
+    <Fact>
+    Public Sub TopSaleReportsOfAGroupOfShops()
+        Dim cnn = Unsold()
+        Db.Exec("UPDATE OrderDetail SET SaleMode=2 WHERE TransactionID=4")
+        Dim report As New GenReports
+        Dim rows As DataTable = Nothing, qty As Double, total As Double
+        report.TopSaleReports(rows, qty, total, New DataSet, 1, StartDate, EndDate, "", "", "1,2", 0, "G2", "0", 10, False, 1, "", 1, cnn)
+        Assert.Equal(1, rows.Rows.Count)
+        Assert.Equal("Green Tea", CStr(rows.Rows(0)("ProductName")))
+        Assert.Equal(150D, CDec(rows.Rows(0)("TotalSale")))
+        Assert.Equal(5.0, qty)
+
+        report.TopSaleReports(rows, qty, total, New DataSet, 1, StartDate, EndDate, "", "", "1,2", 2, "0", "0", 10, False, 1, "", 1, cnn)
+        Assert.Equal(120.0, total)   ' sale mode 2 only
+
+        ' Shop 1 linked to master shop 5, whose member is shop 2: the unsold Cake stays too.
+        Db.Exec("UPDATE ProductLevel SET MasterShopLink=5 WHERE ProductLevelID=1", "UPDATE ProductLevel SET MasterShop=5 WHERE ProductLevelID=2")
+        report.TopSaleReports(rows, qty, total, New DataSet, 5, StartDate, EndDate, "", "", "1", 0, "0", "0", 10, False, 1, "", 1, cnn)
+        Assert.Equal(2, rows.Rows.Count)
+    End Sub
 End Class
