@@ -315,4 +315,60 @@ Public Class GenReportsGroupTests
         report.TopSaleReports(rows, qty, total, New DataSet, 5, StartDate, EndDate, "", "", "1", 0, "0", "0", 10, False, 1, "", 1, cnn)
         Assert.Equal(2, rows.Rows.Count)
     End Sub
+
+    <Fact>
+    Public Sub GetSalePayTypeLeavesOutStockDocuments()
+        Dim cnn = Open()
+        ' Pay type 3 pays stock documents (DocType 20): bill 5 is one and is left out.
+        Db.Exec("INSERT INTO PayType (TypeID, PayType, PayTypeCode, IsOtherReceipt, PayTypeGroupID) VALUES (3,'Stock Voucher','SV',1,2)",
+                "INSERT INTO PayTypeGroup (PayTypeGroupID, LangID, PayTypeGroupName) VALUES (2,1,'Stock')",
+                "INSERT INTO PaymentTypeMaterialDocument (PayTypeID, SaleDocumentTypeID) VALUES (3,20)")
+        Shop.Bill(5, 1, "2024-03-01", 1, 1, 50, 3)
+        Db.Exec("UPDATE OrderTransaction SET DocType=20 WHERE TransactionID=5")
+        Dim report As New GenReports
+        Dim stock As DataTable = report.PayTypeOnlyStockData(0, 0, 1, cnn)
+        Assert.Equal(1, stock.Rows.Count)
+        Assert.Equal("Stock", CStr(stock.Rows(0)("PayTypeGroupName")))
+        Assert.Equal(20, CInt(stock.Rows(0)("SaleDocumentTypeID")))
+
+        Dim pays As DataTable = report.GetSalePayType("1", StartDate, EndDate, cnn)
+        Assert.Equal(2, pays.Rows.Count)
+        Assert.Equal("Cash", CStr(pays.Rows(0)("PayTypeName")))
+        Assert.Equal(2L, CLng(pays.Rows(0)(0)))   ' bills 1 and 3
+        Assert.Equal("Credit Card", CStr(pays.Rows(1)("PayTypeName")))
+        ' Shop "0" is every shop; no dates, no rows.
+        Assert.Equal(3L, CLng(report.GetSalePayType("0", StartDate, EndDate, cnn).Rows(0)(0)))
+        Assert.Equal(0, report.GetSalePayType("1", "", "", cnn).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub LookUpsThePagesCall()
+        Dim cnn = Open()
+        Dim report As New GenReports
+        report.GroupingByReport(1, " AND a.ShopID IN (2)", "", "p.ProductName, p.ProductCode, p.ProductID", "p.ProductID, p.ProductName, p.ProductCode", "", cnn)
+        Dim output As DataTable = New POSMySQL.POSControl.CDBUtil().List("select PName, TotalQty, TotalSale from DummyOutput", cnn)
+        Assert.Equal(1, output.Rows.Count)
+        Assert.Equal("Green Tea", CStr(output.Rows(0)("PName")))
+        Assert.Equal(120D, CDec(output.Rows(0)("TotalSale")))
+
+        Db.Exec("INSERT INTO ProductNotInRevenueType (NotInRevenueID, NotInRevenueName) VALUES (1,'Deposit'),(2,'Gift Card')",
+                "INSERT INTO ProductType (ProductTypeID, NotInRevenue) VALUES (14,2),(16,1)")
+        Dim types As DataTable = report.NotInRevenueType(cnn)
+        Assert.Equal(2, types.Rows.Count)
+        Assert.Equal("Gift Card", CStr(types.Rows(1)("NotInRevenueName")))
+
+        Assert.True(report.CheckTableColumn("OrderTransaction", "TableID", cnn))
+        Assert.False(report.CheckTableColumn("OrderTransaction", "ZoneID", cnn))
+    End Sub
+
+    <Fact>
+    Public Sub NotInRevenueTypeWithoutItsTablesIsEmpty()
+        Dim cnn = Db.Fresh()
+        Db.Exec("RENAME TABLE ProductType TO ProductTypeAway")
+        Try
+            Assert.Equal(0, New GenReports().NotInRevenueType(cnn).Rows.Count)
+        Finally
+            Db.Exec("RENAME TABLE ProductTypeAway TO ProductType")
+        End Try
+    End Sub
 End Class
