@@ -15,8 +15,9 @@ Public Class GenReportsGroupTests
         Return cnn
     End Function
 
-    Private Shared Function Cell(ByVal text As String) As String
-        Return ">" & text & "</td>"
+    ' Cells next to each other in a row of the HTML, the first one's text and the others whole.
+    Private Shared Function Cell(ByVal ParamArray texts() As String) As String
+        Return ">" & String.Join("</td><td align=""right"" class=""smallText"">", texts) & "</td>"
     End Function
 
     <Fact>
@@ -44,10 +45,8 @@ Public Class GenReportsGroupTests
 
         Dim graph As New DataSet, html As String = ""
         report.GenOutputSaleByDept(graph, False, html, total, vat, True, "#eee", "#ccc", dept, pay, credit, 1, StartDate, EndDate, 1, Db.LangPath, cnn)
-        Assert.Contains(Cell("Total Food"), html)
-        Assert.Contains(Cell("250.00"), html)
-        Assert.Contains(Cell("Grand Total"), html)
-        Assert.Contains(Cell("280.00"), html)
+        Assert.Contains(Cell("Total Food", "5", "83.33%", "250.00"), html)
+        Assert.Contains(Cell("Grand Total", "6", "100.00%", "280.00"), html)
         Assert.Equal(2, graph.Tables("Data").Rows.Count)
 
         ' Shop 0 is every shop, and ShowGroup gives one row per group under "All Groups".
@@ -103,7 +102,7 @@ Public Class GenReportsGroupTests
         Assert.Contains(">R2403/000001</a>", html)
         Assert.Contains(">R2403/000003</a>", html)
         Assert.Contains(Cell("150.00"), html)
-        Assert.Contains(Cell("Sub Total") & "<td align=""right"" class=""smallText"">3</td>", html)   ' GenSubSaleReportByGroup: 3 bills
+        Assert.Contains(Cell("Sub Total", "3", "3", "30.00", "250.00"), html)   ' GenSubSaleReportByGroup
         Assert.Contains(Cell("Total"), html)
         Assert.Contains(Cell("280.00"), html)
         Assert.Contains(Cell("93.33"), html)   ' 280 / 3 bills
@@ -114,25 +113,22 @@ Public Class GenReportsGroupTests
     Public Sub SaleReportByGroupPerDayAndPerShop()
         Dim cards As DataTable = Nothing
         Dim html As String = ByGroup(0, 1, cards)
-        Assert.Contains(">01/03/2024</a>", html)
-        Assert.Contains(">02/03/2024</a>", html)
-        Assert.Contains(Cell("130.00"), html)
+        Assert.Contains(Cell("01/03/2024</a>", "2", "2", "30.00", "100.00", "130.00"), html)
+        Assert.Contains(Cell("02/03/2024</a>", "1", "1", "-", "150.00"), html)
         Assert.Contains(Cell("280.00"), html)
 
         ' Shop 0: one row per shop.
         html = ByGroup(0, 0, cards)
-        Assert.Contains(">Shop One</a>", html)
-        Assert.Contains(">Shop Two</a>", html)
-        Assert.Contains(Cell("120.00"), html)
+        Assert.Contains(Cell("Shop One</a>", "3", "3", "30.00", "250.00", "280.00"), html)
+        Assert.Contains(Cell("Shop Two</a>", "1", "1", "120.00", "-", "120.00"), html)
         Assert.Contains(Cell("400.00"), html)
-        Assert.Contains(Cell("30.00"), html)   ' Visa
 
         ' With rows in ProductGroupMapping the columns are the mapped groups.
         Dim columns As DataTable = Nothing
         html = ByGroup(0, 1, cards, columns, "INSERT INTO ProductGroupMapping (ProductGroupCode, NewProductGroupCode, ProductGroupName) VALUES ('G1','M','Menu'),('G2','M','Menu')")
         Assert.Equal(1, columns.Rows.Count)
         Assert.Equal("Menu", CStr(columns.Rows(0)("ProductGroupName")))
-        Assert.Contains(Cell("150.00"), html)
+        Assert.Contains(Cell("01/03/2024</a>", "2", "2", "130.00"), html)
     End Sub
 
     ' Bills 1 and 3 at table T1 in the Garden, bill 2 at T2 in the Hall. Runs the report by zone
