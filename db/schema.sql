@@ -44,7 +44,9 @@ CREATE TABLE ProductLevel (
   ShowInReport int DEFAULT 1,
   DisplayReceiptVATableType int DEFAULT 0,
   Deleted int DEFAULT 0,
-  OpenHour time
+  OpenHour time,
+  MasterShopLink int DEFAULT 0,
+  MasterShop int DEFAULT 0
 );
 
 CREATE TABLE StaffRoleProductLevelAccess (
@@ -126,7 +128,8 @@ CREATE TABLE PayTypeGroup (
 );
 
 CREATE TABLE PaymentTypeMaterialDocument (
-  PayTypeID int NOT NULL PRIMARY KEY
+  PayTypeID int NOT NULL PRIMARY KEY,
+  SaleDocumentTypeID int DEFAULT 0
 );
 
 CREATE TABLE Staffs (
@@ -203,6 +206,7 @@ CREATE TABLE OrderDetail (
   StartTime datetime,
   DurationTime int DEFAULT 0,
   OrderStaffID int DEFAULT 0,
+  HasServiceCharge int DEFAULT 0,
   PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
 );
 
@@ -924,4 +928,24 @@ CREATE TABLE StaffWorkingSession (
   SessionDate date,
   StartTime datetime,
   EndTime datetime
+);
+
+CREATE TABLE ProductGroupMapping (
+  ProductGroupCode varchar(100),
+  NewProductGroupCode varchar(100),
+  ProductGroupName varchar(255),
+  ProductGroupOrdering int DEFAULT 0
+);
+
+CREATE TABLE ProductNewGroup (
+  ProductNewGroupID int NOT NULL PRIMARY KEY,
+  ProductNewGroupCode varchar(100),
+  ProductNewGroupName varchar(255),
+  ProductNewGroupType int DEFAULT 0,
+  ProductNewGroupOrdering int DEFAULT 0
+);
+
+CREATE TABLE ProductNewGroupMapping (
+  ProductDeptCode varchar(100),
+  ProductNewGroupID int
 );
