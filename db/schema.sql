@@ -96,6 +96,7 @@ CREATE TABLE SaleMode (
 );
 
 CREATE TABLE PayType (
+  DisplayName varchar(255),
   TypeID int NOT NULL PRIMARY KEY,
   PayType varchar(255),
   PayTypeCode varchar(50),
@@ -127,6 +128,7 @@ CREATE TABLE Staffs (
 );
 
 CREATE TABLE OrderTransaction (
+  CloseTime datetime,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -169,6 +171,9 @@ CREATE TABLE OrderTransaction (
 );
 
 CREATE TABLE OrderDetail (
+  Price decimal(18,4) DEFAULT 0,
+  OrderStaffID int DEFAULT 0,
+  SubmitOrderDateTime datetime,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -209,6 +214,7 @@ CREATE TABLE OrderProductLinkDetail (
 );
 
 CREATE TABLE PayDetail (
+  IsFromEDC int DEFAULT 0,
   PayDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -244,6 +250,11 @@ CREATE TABLE PromotionPriceGroup (
 );
 
 CREATE TABLE PayByCreditMoney (
+  CMTransactionID int DEFAULT 0,
+  CMComputerID int DEFAULT 0,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -274,6 +285,16 @@ CREATE TABLE OrderFullTaxInvoiceLink (
 );
 
 CREATE TABLE OrderTransactionFullTaxInvoice (
+  RefDocType int DEFAULT 8,
+  InvoiceName varchar(255),
+  InvoiceNote varchar(255),
+  InvoiceDate date,
+  TotalSalePrice decimal(18,4) DEFAULT 0,
+  ServiceCharge decimal(18,4) DEFAULT 0,
+  TransactionVAT decimal(18,4) DEFAULT 0,
+  InvoiceTaxID varchar(50),
+  InvoiceCompanyType int DEFAULT 0,
+  InvoiceCompanyBranchNo varchar(50),
   FullTaxInvoiceID int NOT NULL,
   FullTaxInvoiceComputerID int NOT NULL,
   TransactionID int,
@@ -315,4 +336,168 @@ CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE Members (
+  MemberID int NOT NULL PRIMARY KEY,
+  MemberFirstName varchar(255),
+  MemberLastName varchar(255)
+);
+
+CREATE TABLE ReasonText (
+  ReasonID int NOT NULL PRIMARY KEY,
+  ReasonText varchar(255)
+);
+
+CREATE TABLE ReasonOrderDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ReasonID int NOT NULL,
+  FrontFunctionID int DEFAULT 0
+);
+
+CREATE TABLE ReserveDetail (
+  ReserveID int NOT NULL PRIMARY KEY,
+  ProductLevelID int,
+  ReserveDate date,
+  ReserveStatusID int DEFAULT 1,
+  ReferenceID int DEFAULT 0,
+  ReferenceMonth int DEFAULT 0,
+  ReferenceYear int DEFAULT 0,
+  ReserveFirstName varchar(255),
+  ReserveLastName varchar(255),
+  InsertStaffID int DEFAULT 0,
+  CancelStaffID int DEFAULT 0
+);
+
+CREATE TABLE ComputerName (
+  ComputerID int NOT NULL PRIMARY KEY,
+  RegistrationNumber varchar(50)
+);
+
+CREATE TABLE PickTransactionDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0
+);
+
+CREATE TABLE HistoryOfChangeDetailSubmitOrder (
+  HistoryID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  TableID int DEFAULT 0,
+  ProductID int DEFAULT 0,
+  ProductName varchar(255),
+  OrderAmount decimal(18,4) DEFAULT 0,
+  ChangeAmount decimal(18,4) DEFAULT 0,
+  ProductPrice decimal(18,4) DEFAULT 0,
+  StaffID int DEFAULT 0,
+  ChangeDateTime datetime,
+  ChangeComputerID int DEFAULT 0,
+  FrontFunctionID int DEFAULT 0,
+  HistoryNote varchar(255),
+  OrderDateTime datetime
+);
+
+CREATE TABLE HistoryOfPrintBillDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  PrintStaffID int DEFAULT 0,
+  PrintDateTime datetime,
+  FrontFunctionID int DEFAULT 0
+);
+
+CREATE TABLE OrderBookRecord (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderDetailID int NOT NULL,
+  OrderBookNo varchar(50),
+  OrderNumber int DEFAULT 0
+);
+
+CREATE TABLE OrderTransactionFront (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  OpenTime datetime,
+  PRIMARY KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE HistoryOfMoveTable (
+  HistoryID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  TableID int DEFAULT 0,
+  ToTransactionID int DEFAULT 0,
+  ToComputerID int DEFAULT 0,
+  ToTableID int DEFAULT 0,
+  MoveStaffID int DEFAULT 0,
+  MoveDateTime datetime,
+  FrontFunctionID int DEFAULT 0,
+  HistoryNote varchar(255)
+);
+
+CREATE TABLE HistoryOfMoveOrderDetail (
+  HistoryID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderDetailID int DEFAULT 0,
+  TableID int DEFAULT 0,
+  ProductID int DEFAULT 0,
+  OtherProductName varchar(255),
+  OrderAmount decimal(18,4) DEFAULT 0,
+  ToTransactionID int DEFAULT 0,
+  ToComputerID int DEFAULT 0,
+  ToTableID int DEFAULT 0,
+  MoveAmount decimal(18,4) DEFAULT 0,
+  MoveStaffID int DEFAULT 0,
+  MoveDateTime datetime,
+  MoveComputerID int DEFAULT 0,
+  FrontFunctionID int DEFAULT 0,
+  HistoryNote varchar(255),
+  ProductPrice decimal(18,4) DEFAULT 0,
+  ToTransactionOriginalAmount decimal(18,4) DEFAULT 0,
+  OrderDateTime datetime
+);
+
+CREATE TABLE FrontFunctionDescription (
+  FrontFunctionID int NOT NULL PRIMARY KEY,
+  FrontFunctionGroupID int DEFAULT 0,
+  FrontFunctionCode varchar(10),
+  Description varchar(255),
+  Description_TH varchar(255),
+  DisplayInReport int DEFAULT 1
+);
+
+CREATE TABLE ProgramProperty (
+  ProgramTypeID int NOT NULL,
+  PropertyID int NOT NULL,
+  PRIMARY KEY (ProgramTypeID, PropertyID)
+);
+
+CREATE TABLE TransferDataType (
+  DataTypeID int NOT NULL PRIMARY KEY,
+  DataTypeName varchar(255)
+);
+
+CREATE TABLE TransferDataLog (
+  LogID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  FromShopID int,
+  DestinationShopID int,
+  LogDateTime datetime,
+  FileName varchar(255),
+  DataType int DEFAULT 0,
+  GroupType int DEFAULT 0
+);
+
+CREATE TABLE EDC_PaymentInfo (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  PayDetailID int DEFAULT 0,
+  EDC_ReferenceNo varchar(50),
+  EDC_CreditCardNo varchar(50),
+  PaymentAmount decimal(18,4) DEFAULT 0
 );

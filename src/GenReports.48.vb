@@ -209,13 +209,13 @@ Partial Public Class GenReports
                     & "(ot.TransactionID = hmo.ToTransactionID" _
                     & " AND ot.ComputerID = hmo.ToComputerID)) AND hmo.MoveDateTime >= ot.OpenTime "
 
-                If CheckTableColumn("HistoryOfMoveOrderDetail", "ProductPrice", objCnn) = False Then
+                If CheckTableColumn("HistoryOfMoveOrderDetail", "ProductPrice", objCnn) = True Then
                     orderConditionStr &= ", hmo.ProductPrice, hmo.OrderDateTime "
                 Else
                     orderConditionStr &= ", -99 as ProductPrice, NULL as OrderDateTime "
                 End If
 
-                If CheckTableColumn("HistoryOfMoveOrderDetail", "ToTransactionOriginalAmount", objCnn) = False Then
+                If CheckTableColumn("HistoryOfMoveOrderDetail", "ToTransactionOriginalAmount", objCnn) = True Then
                     orderConditionStr &= ", hmo.ToTransactionOriginalAmount "
                 Else
                     orderConditionStr &= ", 0 as ToTransactionOriginalAmount  "
@@ -314,7 +314,7 @@ Partial Public Class GenReports
                 ReDim Preserve frontFunctionIdList(frontFunctionIdList.Length)
                 frontFunctionIdList(frontFunctionIdList.Length - 1) = "1,2,6,7,27,28"
 
-                If CheckTableColumn("HistoryOfChangeDetailSubmitOrder", "OrderDateTime", objCnn) = False Then
+                If CheckTableColumn("HistoryOfChangeDetailSubmitOrder", "OrderDateTime", objCnn) = True Then
                     orderConditionStr = ", Min(hcs.OrderDateTime) as OrderDateTime "
                 Else
                     orderConditionStr = ", NULL as OrderDateTime "
