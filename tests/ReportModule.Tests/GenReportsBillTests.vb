@@ -141,6 +141,21 @@ Public Class GenReportsBillTests
         Columns(dt, "TransactionVatable:130.0000|150.0000", "TransactionVAT:13.0000|15.0000", "ReceiptID:1|3", "MaxReceiptID:2|3")
     End Sub
 
+    ' With front system type 1 both VAT reports go by day and computer, with its registration; a
+    ' shop that picks its receipts (property 30) shows the picked receipt numbers in the second.
+    <Fact>
+    Public Sub SaleVATOfRegisteredComputersByDay()
+        Dim cnn = Db.Fresh()
+        Shop.TwoDaysTwoShops()
+        Exec("UPDATE Property SET FrontSystemType=1", "UPDATE OrderTransaction SET TransactionVATable=ReceiptPayPrice",
+             "INSERT INTO ComputerName (ComputerID, RegistrationNumber) VALUES (1,'REG-1')",
+             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,30,1,2)",
+             "INSERT INTO PickTransactionDetail (TransactionID, ComputerID, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1,1,11,3,2024),(2,1,12,3,2024),(3,1,13,3,2024)")
+        Dim report As New GenReports
+        Columns(report.SaleVATReports(Start, Finish, 1, 1, 0, cnn), "LinkRef:1:1:1:3:2024|1:1:2:3:2024", "RegistrationNumber:REG-1|REG-1", "TransactionVatable:130.0000|150.0000")
+        Columns(report.SaleVATReports_A(Start, Finish, 1, 1, 0, cnn), "ReceiptID:11|13", "MaxReceiptID:12|13", "RegistrationNumber:REG-1|REG-1", "TransactionVatable:130.0000|150.0000")
+    End Sub
+
     <Fact>
     Public Sub DeletedItemsOfOneShop()
         Dim cnn = Db.Fresh()
