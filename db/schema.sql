@@ -117,7 +117,8 @@ CREATE TABLE PayType (
   PrepaidDiscountPercent decimal(18,4) DEFAULT 0,
   PayTypeGroupID int DEFAULT 1,
   Deleted int DEFAULT 0,
-  ConvertPayTypeTo int DEFAULT 0
+  ConvertPayTypeTo int DEFAULT 0,
+  DisplayName varchar(255)
 );
 
 CREATE TABLE PayTypeGroup (
@@ -185,6 +186,7 @@ CREATE TABLE OrderTransaction (
   CouponDiscountTypeID int DEFAULT 0,
   MemberPriceGroupID int DEFAULT 0,
   StaffPriceGroupID int DEFAULT 0,
+  CloseTime datetime,
   PRIMARY KEY (TransactionID, ComputerID)
 );
 
@@ -207,6 +209,7 @@ CREATE TABLE OrderDetail (
   DurationTime int DEFAULT 0,
   OrderStaffID int DEFAULT 0,
   HasServiceCharge int DEFAULT 0,
+  SubmitOrderDateTime datetime,
   PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
 );
 
@@ -255,6 +258,7 @@ CREATE TABLE PayDetail (
   SmartCardID int DEFAULT 0,
   ChequeNumber varchar(50),
   ChequeDate date,
+  IsFromEDC int DEFAULT 0,
   PRIMARY KEY (PayDetailID, TransactionID, ComputerID)
 );
 
@@ -302,7 +306,8 @@ CREATE TABLE PayByCreditMoney (
   PaidStaffID int DEFAULT 0,
   VoidStaffID int DEFAULT 0,
   SessionID int DEFAULT 0,
-  CloseComputerID int DEFAULT 1
+  CloseComputerID int DEFAULT 1,
+  CMTransactionID int DEFAULT 0
 );
 
 CREATE TABLE EDC_TypeName (
@@ -335,6 +340,17 @@ CREATE TABLE OrderTransactionFullTaxInvoice (
   ReceiptMonth int DEFAULT 0,
   ReceiptYear int DEFAULT 0,
   FullTaxStatus int DEFAULT 2,
+  RefDocType int DEFAULT 8,
+  InvoiceName varchar(255),
+  InvoiceNote varchar(255),
+  InvoiceDate date,
+  TotalSalePrice decimal(18,4) DEFAULT 0,
+  ServiceCharge decimal(18,4) DEFAULT 0,
+  TransactionVAT decimal(18,4) DEFAULT 0,
+  InvoiceTaxID varchar(50),
+  InvoiceCompanyType int DEFAULT 0,
+  InvoiceCompanyBranchNo varchar(50),
+  ShopID int,
   PRIMARY KEY (FullTaxInvoiceID, FullTaxInvoiceComputerID)
 );
 
@@ -556,6 +572,7 @@ CREATE TABLE OrderTransactionFront (
   NoCustomer int DEFAULT 1,
   TransactionStatusID int DEFAULT 1,
   ReferenceNo varchar(50),
+  OpenTime datetime,
   PRIMARY KEY (TransactionID, ComputerID)
 );
 
@@ -788,7 +805,9 @@ CREATE TABLE EDC_PaymentInfo (
   PaymentAmount decimal(18,4) DEFAULT 0,
   IsManualVoid int DEFAULT 0,
   VoidSessionID int DEFAULT 0,
-  VoidSessionComputerID int DEFAULT 0
+  VoidSessionComputerID int DEFAULT 0,
+  EDC_ReferenceNo varchar(50),
+  EDC_CreditCardNo varchar(50)
 );
 
 CREATE TABLE PackageDetail (
@@ -948,4 +967,131 @@ CREATE TABLE ProductNewGroup (
 CREATE TABLE ProductNewGroupMapping (
   ProductDeptCode varchar(100),
   ProductNewGroupID int
+);
+
+CREATE TABLE ReasonText (
+  ReasonID int NOT NULL PRIMARY KEY,
+  ReasonText varchar(255)
+);
+
+CREATE TABLE ReasonOrderDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ReasonID int NOT NULL,
+  FrontFunctionID int DEFAULT 0
+);
+
+CREATE TABLE ReserveDetail (
+  ReserveID int NOT NULL PRIMARY KEY,
+  ProductLevelID int,
+  ReserveDate date,
+  ReserveStatusID int DEFAULT 1,
+  ReferenceID int DEFAULT 0,
+  ReferenceMonth int DEFAULT 0,
+  ReferenceYear int DEFAULT 0,
+  ReserveFirstName varchar(255),
+  ReserveLastName varchar(255),
+  InsertStaffID int DEFAULT 0,
+  CancelStaffID int DEFAULT 0
+);
+
+CREATE TABLE HistoryOfChangeDetailSubmitOrder (
+  HistoryID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  TableID int DEFAULT 0,
+  ProductID int DEFAULT 0,
+  ProductName varchar(255),
+  OrderAmount decimal(18,4) DEFAULT 0,
+  ChangeAmount decimal(18,4) DEFAULT 0,
+  ProductPrice decimal(18,4) DEFAULT 0,
+  StaffID int DEFAULT 0,
+  ChangeDateTime datetime,
+  ChangeComputerID int DEFAULT 0,
+  FrontFunctionID int DEFAULT 0,
+  HistoryNote varchar(255),
+  OrderDateTime datetime
+);
+
+CREATE TABLE HistoryOfPrintBillDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  PrintStaffID int DEFAULT 0,
+  PrintDateTime datetime,
+  FrontFunctionID int DEFAULT 0
+);
+
+CREATE TABLE OrderBookRecord (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderDetailID int NOT NULL,
+  OrderBookNo varchar(50),
+  OrderNumber int DEFAULT 0
+);
+
+CREATE TABLE HistoryOfMoveTable (
+  HistoryID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  TableID int DEFAULT 0,
+  ToTransactionID int DEFAULT 0,
+  ToComputerID int DEFAULT 0,
+  ToTableID int DEFAULT 0,
+  MoveStaffID int DEFAULT 0,
+  MoveDateTime datetime,
+  FrontFunctionID int DEFAULT 0,
+  HistoryNote varchar(255)
+);
+
+CREATE TABLE HistoryOfMoveOrderDetail (
+  HistoryID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OrderDetailID int DEFAULT 0,
+  TableID int DEFAULT 0,
+  ProductID int DEFAULT 0,
+  OtherProductName varchar(255),
+  OrderAmount decimal(18,4) DEFAULT 0,
+  ToTransactionID int DEFAULT 0,
+  ToComputerID int DEFAULT 0,
+  ToTableID int DEFAULT 0,
+  MoveAmount decimal(18,4) DEFAULT 0,
+  MoveStaffID int DEFAULT 0,
+  MoveDateTime datetime,
+  MoveComputerID int DEFAULT 0,
+  FrontFunctionID int DEFAULT 0,
+  HistoryNote varchar(255),
+  ProductPrice decimal(18,4) DEFAULT 0,
+  ToTransactionOriginalAmount decimal(18,4) DEFAULT 0,
+  OrderDateTime datetime
+);
+
+CREATE TABLE FrontFunctionDescription (
+  FrontFunctionID int NOT NULL PRIMARY KEY,
+  FrontFunctionGroupID int DEFAULT 0,
+  FrontFunctionCode varchar(10),
+  Description varchar(255),
+  Description_TH varchar(255),
+  DisplayInReport int DEFAULT 1
+);
+
+CREATE TABLE ProgramProperty (
+  ProgramTypeID int NOT NULL,
+  PropertyID int NOT NULL,
+  PRIMARY KEY (ProgramTypeID, PropertyID)
+);
+
+CREATE TABLE TransferDataType (
+  DataTypeID int NOT NULL PRIMARY KEY,
+  DataTypeName varchar(255)
+);
+
+CREATE TABLE TransferDataLog (
+  LogID int NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  FromShopID int,
+  DestinationShopID int,
+  LogDateTime datetime,
+  FileName varchar(255),
+  DataType int DEFAULT 0,
+  GroupType int DEFAULT 0
 );
