@@ -96,6 +96,7 @@ CREATE TABLE SaleMode (
 );
 
 CREATE TABLE PayType (
+  EDCType int DEFAULT 0,
   TypeID int NOT NULL PRIMARY KEY,
   PayType varchar(255),
   PayTypeCode varchar(50),
@@ -202,6 +203,7 @@ CREATE TABLE OrderDiscountDetail (
 );
 
 CREATE TABLE OrderProductLinkDetail (
+  OrderLinkID int DEFAULT 0,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -315,4 +317,67 @@ CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE PromotionLevels (
+  PriceGroupID int NOT NULL,
+  SubPriceGroupID int NOT NULL
+);
+
+CREATE TABLE Session (
+  SessionID int NOT NULL,
+  ComputerID int NOT NULL,
+  OpenStaffID int DEFAULT 0,
+  CloseStaffID int DEFAULT 0,
+  OpenSessionDateTime datetime,
+  CloseSessionDateTime datetime,
+  PRIMARY KEY (SessionID, ComputerID)
+);
+
+CREATE TABLE ComputerName (
+  ComputerID int NOT NULL PRIMARY KEY,
+  RegistrationNumber varchar(255)
+);
+
+CREATE TABLE CreditCardType (
+  CCTypeID int NOT NULL PRIMARY KEY,
+  CreditCardType varchar(255)
+);
+
+CREATE TABLE TableZone (
+  ZoneID int NOT NULL PRIMARY KEY,
+  ZoneName varchar(255),
+  ShopID int
+);
+
+CREATE TABLE TELRETRO_PaymentInfo (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL
+);
+
+CREATE TABLE CashOutOrderTransaction (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  CashOutDate date,
+  TransactionStatusID int DEFAULT 2,
+  CashMovement int DEFAULT 1,
+  ReferenceTransactionID int DEFAULT 0,
+  ReferenceComputerID int DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE CashOutOrderDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  CashOutType int DEFAULT 0,
+  CashOutPrice decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE HistoryOfPrintBillDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  FrontFunctionID int DEFAULT 0,
+  RequestPrintBillStaffID int DEFAULT 0,
+  PrintDateTime datetime
 );
