@@ -413,7 +413,6 @@ Partial Public Class ReportV6
                                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>-</td>")
                                 End If
 
-                                strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" + ColumnData.Rows(k)("ProductGroupCode") + "</td>")
                                 Firstline = True
                             End If
                         Next

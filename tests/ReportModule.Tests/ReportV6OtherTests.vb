@@ -79,4 +79,110 @@ Public Class ReportV6OtherTests
         Assert.Equal({"T=1:C=1", "T=2:C=1", "T=3:C=1"}, byBill.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TransactionKey"))))
         Assert.Equal(-20.0, CDbl(byBill.Rows(0)("RefundCash")))
     End Sub
+
+    ' Sale by group as report_sale_bygroup.aspx shows it: the rows, then their HTML. Bill 3 is in
+    ' a second session, bill 7 (40 cash, shop 1, day 2) was voided; the card paid is a Visa.
+    Private Shared Function ByGroup(ByVal ViewOption As Integer, ByVal ShopID As String, ByRef dtTable As DataTable, Optional ByVal ZoneID As Integer = -1) As String
+        Dim cnn = Db.Fresh()
+        Shop.TwoDaysTwoShops()
+        Shop.Bill(7, 1, "2024-03-02", 1, 1, 40, 1)
+        Db.Exec("UPDATE OrderTransaction SET SessionID=2, TransactionStatusID=IF(TransactionID=7,5,2) WHERE TransactionID IN (3,7)",
+                "INSERT INTO CreditCardType (CCTypeID, CreditCardType) VALUES (1,'Visa')",
+                "UPDATE PayDetail SET CreditCardType=1 WHERE PayTypeID=2",
+                "INSERT INTO Session (SessionID, ComputerID, OpenStaffID, CloseStaffID, OpenSessionDateTime, CloseSessionDateTime) VALUES (1,1,1,1,'2024-03-01 08:00:00','2024-03-01 22:00:00'),(2,1,1,1,'2024-03-02 08:00:00','2024-03-02 22:00:00')",
+                "INSERT INTO ComputerName (ComputerID, RegistrationNumber) VALUES (1,'REG-1')",
+                "INSERT INTO TableZone (ZoneID, ZoneName, ShopID) VALUES (1,'Garden',1),(2,'Hall',1)",
+                "INSERT INTO TableNo (TableID, TableNumber, TableName, ZoneID) VALUES (1,'T1','T1',1),(2,'T2','T2',2)",
+                "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)")
+        Dim report As New ReportV6
+        Dim columns As DataTable = Nothing, payList As DataTable = Nothing, payData As DataTable = Nothing, ccList As DataTable = Nothing, ccData As DataTable = Nothing
+        Dim voids As DataTable = Nothing, incomeType As DataTable = Nothing, income As DataTable = Nothing
+        If ZoneID < 0 Then
+            dtTable = report.SaleReportByGroup(columns, payList, payData, ccList, ccData, voids, incomeType, income, ViewOption, "'2024-03-01'", "'2024-03-03'", ShopID, "1,2", 1, 0, 0, 1, cnn)
+        Else
+            dtTable = report.SaleReportByGroupZone(columns, payList, payData, ccList, ccData, voids, incomeType, income, ViewOption, 1, "'2024-03-01'", "'2024-03-03'", ShopID, ZoneID, 1, cnn)
+        End If
+        Dim saleModes As New DataTable
+        Call New MySql.Data.MySqlClient.MySqlDataAdapter("select * from SaleMode", cnn).Fill(saleModes)
+        Return report.GenSaleReportByGroup(20, "#eee", "#ccc", ShopID, ViewOption, "'2024-03-01'", "'2024-03-03'", columns, dtTable, payList, payData, ccList, ccData,
+                                           voids, incomeType, income, "01/03/2024 - 02/03/2024", 1, Db.LangPath, saleModes, 1, cnn)
+    End Function
+
+    ' The cells of each row of report HTML, tags taken out.
+    Private Shared Function Cells(ByVal html As String) As List(Of String())
+        Return html.Split("<tr").Skip(1).Select(Function(r) Text.RegularExpressions.Regex.Matches(r, "<td[^>]*>(.*?)</td>").Select(Function(m) Text.RegularExpressions.Regex.Replace(m.Groups(1).Value, "<[^>]+>", "")).ToArray()).ToList()
+    End Function
+
+    ' Each expected row, its cells joined by "|", is one of the rows of the HTML.
+    Private Shared Sub HasRows(ByVal html As String, ByVal ParamArray expected() As String)
+        Dim rows = Cells(html).Select(Function(r) String.Join("|", r)).ToList()
+        For Each e As String In expected
+            Assert.Contains(e, rows)
+        Next
+    End Sub
+
+    ' Columns: name, bills, customers, Drink, Food, amount, discount, net, service, total, before
+    ' VAT, VAT, per customer, per bill, Cash, Credit Card, Visa, paid, difference.
+    <Fact>
+    Public Sub SaleByGroupPerBillHasGroupsPaymentsAndSessionSubTotals()
+        Dim dt As DataTable = Nothing
+        Dim html As String = ByGroup(1, "1", dt)
+        Assert.Equal(4, dt.Rows.Count)
+        Assert.Contains(">Ann Lee (Closed By Ann Lee) Reg. No. REG-1 Time 08:00 - 22:00<", html)
+        HasRows(html, "R2403/000007 (Void)|1|1|-|40.00|40.00|0.00|40.00|0.00|40.00|40.00|0.00|40.00|40.00|40.00|-||40.00|-",
+                "R2403/000001|1|1|-|100.00|100.00|0.00|100.00|0.00|100.00|100.00|0.00|100.00|100.00|100.00|-||100.00|-",
+                "R2403/000002|1|1|30.00|-|30.00|0.00|30.00|0.00|30.00|30.00|0.00|30.00|30.00|-|30.00|30.00|30.00|-",
+                "Sub Total|2|2|30.00|100.00|130.00|0.00|130.00|0.00|130.00|130.00|0.00|65.00|65.00|100.00|30.00|30.00|130.00|-",
+                "Sub Total|1|1|0.00|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-|-|150.00|-",
+                "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-")
+    End Sub
+
+    ' Per day of one shop, and per shop when shop 0 asks for every shop.
+    <Theory>
+    <InlineData("1", "01/03/2024|2|2|30.00|100.00|130.00|0.00|130.00|0.00|130.00|130.00|0.00|65.00|65.00|100.00|30.00|30.00|130.00|-|&nbsp;|&nbsp;",
+                "02/03/2024|1|1|-|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-||150.00|-|1|40.00",
+                "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-|1|40.00")>
+    <InlineData("0", "S1|Shop One|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-|1|40.00",
+                "S2|Shop Two|1|1|120.00|-|120.00|0.00|120.00|0.00|120.00|120.00|0.00|120.00|120.00|120.00|-||120.00|-|&nbsp;|&nbsp;",
+                "Total|4|4|150.00|250.00|400.00|0.00|400.00|0.00|400.00|400.00|0.00|100.00|100.00|370.00|30.00|30.00|400.00|-|1|40.00")>
+    Public Sub SaleByGroupPerDayOrPerShopHasTotalsAndVoids(ByVal ShopID As String, ByVal first As String, ByVal second As String, ByVal total As String)
+        Dim dt As DataTable = Nothing
+        HasRows(ByGroup(2, ShopID, dt), first, second, total)
+    End Sub
+
+    ' Zone 0 means every zone of the shop: Garden holds bills 1 and 3, Hall bill 2.
+    <Fact>
+    Public Sub SaleByGroupZoneHasEachZone()
+        Dim dt As DataTable = Nothing
+        Dim html As String = ByGroup(2, "1", dt, 0)
+        Assert.Equal({"Garden", "Garden", "Hall"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ZoneName"))))
+        Assert.Equal({100.0, 150.0, 30.0}, dt.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("RetailPrice"))))
+        HasRows(html, "02/03/2024|1|1|-|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-||150.00|-|1|40.00",
+                "01/03/2024|1|1|30.00|-|30.00|0.00|30.00|0.00|30.00|30.00|0.00|30.00|30.00|-|30.00|30.00|30.00|-|&nbsp;|&nbsp;",
+                "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-|1|40.00")
+    End Sub
+
+    ' Lunch Set bills: day 1 one Fried Rice (40) and one Green Tea (20), day 2 two of each.
+    <Fact>
+    Public Sub FlexibleProductBreaksDownIntoItsParts()
+        Dim cnn = Db.Fresh()
+        Shop.TwoDaysTwoShops()
+        Db.Exec("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES (3,1,'P3','Lunch Set')",
+                "INSERT INTO Session (SessionID, ComputerID, OpenStaffID, CloseStaffID, OpenSessionDateTime) VALUES (1,1,1,1,'2024-03-01 08:00:00')")
+        For Each b In {(5, "2024-03-01", 1), (6, "2024-03-02", 2)}
+            Shop.Bill(b.Item1, 1, b.Item2, 3, 1, 0, 1)
+            Db.Exec($"UPDATE PayDetail SET Amount={b.Item3 * 60} WHERE TransactionID={b.Item1}",
+                    $"INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, RetailPrice) VALUES (2,{b.Item1},1,1,{b.Item3},40),(3,{b.Item1},1,2,{b.Item3},20)",
+                    $"INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, TotalPrice, TotalRetailPrice, SalePrice) VALUES (2,{b.Item1},1,{b.Item3 * 40},{b.Item3 * 40},{b.Item3 * 40}),(3,{b.Item1},1,{b.Item3 * 20},{b.Item3 * 20},{b.Item3 * 20})",
+                    $"INSERT INTO OrderProductLinkDetail (OrderDetailID, TransactionID, ComputerID, OrderLinkID) VALUES (2,{b.Item1},1,1),(3,{b.Item1},1,1)")
+        Next
+        Dim report As New ReportV6, parts As DataTable = Nothing
+        Dim byBill As DataTable = report.SaleReportByProductBreakDownByFlexibleProduct(parts, 1, "'2024-03-01'", "'2024-03-03'", "1", "1,2", 1, 0, 0, 1, cnn)
+        Assert.Equal({"Fried Rice:3", "Green Tea:3"}, parts.Rows.Cast(Of DataRow).Select(Function(r) $"{r(0)}:{CDbl(r(1))}"))
+        Assert.Equal({"T=5:C=1 Lunch Set Fried Rice 40", "T=5:C=1 Lunch Set Green Tea 20", "T=6:C=1 Lunch Set Fried Rice 80", "T=6:C=1 Lunch Set Green Tea 40"},
+                     byBill.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("FlexibleProductName")} {r("ProductName")} {CDbl(r("RetailPrice"))}"))
+        Dim byDay As DataTable = report.SaleReportByProductBreakDownByFlexibleProduct(parts, 2, "'2024-03-01'", "'2024-03-03'", "1", "1,2", 1, 0, 0, 1, cnn)
+        Assert.Equal({"01032024 Fried Rice 1 40 3", "01032024 Green Tea 1 20 3", "02032024 Fried Rice 2 80 2", "02032024 Green Tea 2 40 2"},
+                     byDay.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("ProductName")} {CDbl(r("Amount"))} {CDbl(r("RetailPrice"))} {r("TotalBill")}"))
+    End Sub
 End Class
