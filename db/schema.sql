@@ -381,3 +381,10 @@ CREATE TABLE HistoryOfPrintBillDetail (
   RequestPrintBillStaffID int DEFAULT 0,
   PrintDateTime datetime
 );
+
+CREATE TABLE ProductGroupMapping (
+  ProductGroupCode varchar(100) NOT NULL PRIMARY KEY,
+  NewProductGroupCode varchar(100),
+  ProductGroupName varchar(255),
+  ProductGroupOrdering int DEFAULT 0
+);

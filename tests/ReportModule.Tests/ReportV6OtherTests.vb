@@ -82,7 +82,7 @@ Public Class ReportV6OtherTests
 
     ' Sale by group as report_sale_bygroup.aspx shows it: the rows, then their HTML. Bill 3 is in
     ' a second session, bill 7 (40 cash, shop 1, day 2) was voided; the card paid is a Visa.
-    Private Shared Function ByGroup(ByVal ViewOption As Integer, ByVal ShopID As String, ByRef dtTable As DataTable, Optional ByVal ZoneID As Integer = -1) As String
+    Private Shared Function ByGroup(ByVal ViewOption As Integer, ByVal ShopID As String, ByRef dtTable As DataTable, Optional ByVal ZoneID As Integer = -1, Optional ByVal Mapping As String = "SELECT 1", Optional ByVal Render As Boolean = True) As String
         Dim cnn = Db.Fresh()
         Shop.TwoDaysTwoShops()
         Shop.Bill(7, 1, "2024-03-02", 1, 1, 40, 1)
@@ -93,7 +93,7 @@ Public Class ReportV6OtherTests
                 "INSERT INTO ComputerName (ComputerID, RegistrationNumber) VALUES (1,'REG-1')",
                 "INSERT INTO TableZone (ZoneID, ZoneName, ShopID) VALUES (1,'Garden',1),(2,'Hall',1)",
                 "INSERT INTO TableNo (TableID, TableNumber, TableName, ZoneID) VALUES (1,'T1','T1',1),(2,'T2','T2',2)",
-                "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)")
+                "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)", Mapping)
         Dim report As New ReportV6
         Dim columns As DataTable = Nothing, payList As DataTable = Nothing, payData As DataTable = Nothing, ccList As DataTable = Nothing, ccData As DataTable = Nothing
         Dim voids As DataTable = Nothing, incomeType As DataTable = Nothing, income As DataTable = Nothing
@@ -102,6 +102,7 @@ Public Class ReportV6OtherTests
         Else
             dtTable = report.SaleReportByGroupZone(columns, payList, payData, ccList, ccData, voids, incomeType, income, ViewOption, 1, "'2024-03-01'", "'2024-03-03'", ShopID, ZoneID, 1, cnn)
         End If
+        If Not Render Then Return ""
         Dim saleModes As New DataTable
         Call New MySql.Data.MySqlClient.MySqlDataAdapter("select * from SaleMode", cnn).Fill(saleModes)
         Return report.GenSaleReportByGroup(20, "#eee", "#ccc", ShopID, ViewOption, "'2024-03-01'", "'2024-03-03'", columns, dtTable, payList, payData, ccList, ccData,
@@ -150,7 +151,17 @@ Public Class ReportV6OtherTests
         HasRows(ByGroup(2, ShopID, dt), first, second, total)
     End Sub
 
-    ' Zone 0 means every zone of the shop: Garden holds bills 1 and 3, Hall bill 2.
+    ' Mapped, both groups are counted as one.
+    <Fact>
+    Public Sub SaleByGroupTakesTheGroupMapping()
+        Dim dt As DataTable = Nothing
+        HasRows(ByGroup(2, "1", dt, Mapping:="INSERT INTO ProductGroupMapping (ProductGroupCode, NewProductGroupCode, ProductGroupName) VALUES ('G1','M1','Menu'),('G2','M1','Menu')"),
+                "01/03/2024|2|2|130.00|130.00|0.00|130.00|0.00|130.00|130.00|0.00|65.00|65.00|100.00|30.00|30.00|130.00|-|&nbsp;|&nbsp;",
+                "Total|3|3|280.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-|1|40.00")
+    End Sub
+
+    ' Zone 0 means every zone of the shop: Garden holds bills 1 and 3, Hall bill 2; per month of
+    ' zone 1 only Garden.
     <Fact>
     Public Sub SaleByGroupZoneHasEachZone()
         Dim dt As DataTable = Nothing
@@ -160,6 +171,8 @@ Public Class ReportV6OtherTests
         HasRows(html, "02/03/2024|1|1|-|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-||150.00|-|1|40.00",
                 "01/03/2024|1|1|30.00|-|30.00|0.00|30.00|0.00|30.00|30.00|0.00|30.00|30.00|-|30.00|30.00|30.00|-|&nbsp;|&nbsp;",
                 "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-|1|40.00")
+        ByGroup(3, "1", dt, 1, Render:=False)
+        Assert.Equal("032024:Z=1 Garden 5 250", String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("ZoneName")} {CDbl(r("Amount"))} {CDbl(r("RetailPrice"))}")))
     End Sub
 
     ' Lunch Set bills: day 1 one Fried Rice (40) and one Green Tea (20), day 2 two of each.
