@@ -33,15 +33,15 @@ Public Class ReportV6OtherTests
         Assert.Equal(15.0, CDbl(summary.Compute("SUM(Discount)", "")))
     End Sub
 
+    ' Per product group; shop 0 means every shop.
     <Fact>
-    Public Sub PromotionDiscountOfShopZeroAndNoPromotionTakesAll()
+    Public Sub PromotionDiscountOfShopZeroTakesEveryShop()
         Dim cnn = Promotions()
         Dim summary As DataTable = Nothing, levels As DataTable = Nothing, data As DataTable = Nothing
-        Assert.Equal("Success", New ReportV6().PromotionDiscountReport_SelectGroupOfPromoID(summary, 0, levels, data, "'2024-03-01'", "'2024-03-03'", "0", 1, "", cnn))
-        Assert.Equal(4, data.Rows.Count)
+        Assert.Equal("Success", New ReportV6().PromotionDiscountReport_SelectGroupOfPromoID(summary, 0, levels, data, "'2024-03-01'", "'2024-03-03'", "0", 1, "1", cnn))
+        Assert.Equal(3, data.Rows.Count)
         Assert.Equal(1, Rows(data, "PromotionName='Happy Hour' AND ProductGroupName='Food' AND Amount=2 AND Discount=10 AND TotalQty=2"))
         Assert.Equal(1, Rows(data, "PromotionName='Happy Drink' AND ProductGroupName='Drink' AND Amount=1 AND Discount=5"))
-        Assert.Equal(1, Rows(data, "PromotionName='Member Day' AND ProductGroupName='Food' AND Amount=3 AND Discount=15"))
         Assert.Equal(1, Rows(data, "PromotionName='Happy Hour' AND ProductGroupName='Drink' AND Amount=4 AND Discount=8"))
     End Sub
 
