@@ -175,15 +175,16 @@ Public Class ReportV6OtherTests
         Assert.Equal("032024:Z=1 Garden 5 250", String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("ZoneName")} {CDbl(r("Amount"))} {CDbl(r("RetailPrice"))}")))
     End Sub
 
-    ' Lunch Set bills: day 1 one Fried Rice (40) and one Green Tea (20), day 2 two of each.
+    ' Lunch Set bills: day 1 one Fried Rice (40) and one Green Tea (20) in each shop, day 2 two of
+    ' each in shop 1. Per bill of shop 1, then per day of shop 0, meaning every shop.
     <Fact>
     Public Sub FlexibleProductBreaksDownIntoItsParts()
         Dim cnn = Db.Fresh()
         Shop.TwoDaysTwoShops()
         Db.Exec("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES (3,1,'P3','Lunch Set')",
                 "INSERT INTO Session (SessionID, ComputerID, OpenStaffID, CloseStaffID, OpenSessionDateTime) VALUES (1,1,1,1,'2024-03-01 08:00:00')")
-        For Each b In {(5, "2024-03-01", 1), (6, "2024-03-02", 2)}
-            Shop.Bill(b.Item1, 1, b.Item2, 3, 1, 0, 1)
+        For Each b In {(5, "2024-03-01", 1, 1), (6, "2024-03-02", 2, 1), (8, "2024-03-01", 1, 2)}
+            Shop.Bill(b.Item1, b.Item4, b.Item2, 3, 1, 0, 1)
             Db.Exec($"UPDATE PayDetail SET Amount={b.Item3 * 60} WHERE TransactionID={b.Item1}",
                     $"INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, RetailPrice) VALUES (2,{b.Item1},1,1,{b.Item3},40),(3,{b.Item1},1,2,{b.Item3},20)",
                     $"INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, TotalPrice, TotalRetailPrice, SalePrice) VALUES (2,{b.Item1},1,{b.Item3 * 40},{b.Item3 * 40},{b.Item3 * 40}),(3,{b.Item1},1,{b.Item3 * 20},{b.Item3 * 20},{b.Item3 * 20})",
@@ -191,11 +192,11 @@ Public Class ReportV6OtherTests
         Next
         Dim report As New ReportV6, parts As DataTable = Nothing
         Dim byBill As DataTable = report.SaleReportByProductBreakDownByFlexibleProduct(parts, 1, "'2024-03-01'", "'2024-03-03'", "1", "1,2", 1, 0, 0, 1, cnn)
-        Assert.Equal({"Fried Rice:3", "Green Tea:3"}, parts.Rows.Cast(Of DataRow).Select(Function(r) $"{r(0)}:{CDbl(r(1))}"))
         Assert.Equal({"T=5:C=1 Lunch Set Fried Rice 40", "T=5:C=1 Lunch Set Green Tea 20", "T=6:C=1 Lunch Set Fried Rice 80", "T=6:C=1 Lunch Set Green Tea 40"},
                      byBill.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("FlexibleProductName")} {r("ProductName")} {CDbl(r("RetailPrice"))}"))
-        Dim byDay As DataTable = report.SaleReportByProductBreakDownByFlexibleProduct(parts, 2, "'2024-03-01'", "'2024-03-03'", "1", "1,2", 1, 0, 0, 1, cnn)
-        Assert.Equal({"01032024 Fried Rice 1 40 3", "01032024 Green Tea 1 20 3", "02032024 Fried Rice 2 80 2", "02032024 Green Tea 2 40 2"},
+        Dim byDay As DataTable = report.SaleReportByProductBreakDownByFlexibleProduct(parts, 2, "'2024-03-01'", "'2024-03-03'", "0", "1,2", 1, 0, 0, 1, cnn)
+        Assert.Equal({"Fried Rice:4", "Green Tea:4"}, parts.Rows.Cast(Of DataRow).Select(Function(r) $"{r(0)}:{CDbl(r(1))}"))
+        Assert.Equal({"01032024 Fried Rice 2 80 5", "01032024 Green Tea 2 40 5", "02032024 Fried Rice 2 80 2", "02032024 Green Tea 2 40 2"},
                      byDay.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("ProductName")} {CDbl(r("Amount"))} {CDbl(r("RetailPrice"))} {r("TotalBill")}"))
     End Sub
 End Class
