@@ -57,6 +57,8 @@ Public Class ReportV6OtherTests
         Assert.Contains("value=""2"" name=""ShopID"" checked/><label for=""chkListGroup_2"">Shop Two</label>", html)
     End Sub
 
+    ' These look-ups take the end day itself (SaleDate <= EndDate); shop 2 and other cash-out and
+    ' print kinds stay out.
     <Fact>
     Public Sub BillLookUpsReadTheirRowsOfTheShopAndDays()
         Dim cnn = Db.Fresh()
