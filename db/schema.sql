@@ -118,7 +118,8 @@ CREATE TABLE PayType (
   PayTypeGroupID int DEFAULT 1,
   Deleted int DEFAULT 0,
   ConvertPayTypeTo int DEFAULT 0,
-  DisplayName varchar(255)
+  DisplayName varchar(255),
+  EDCType int DEFAULT 0
 );
 
 CREATE TABLE PayTypeGroup (
@@ -235,7 +236,8 @@ CREATE TABLE OrderProductLinkDetail (
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
-  ProductID int
+  ProductID int,
+  OrderLinkID int DEFAULT 0
 );
 
 CREATE TABLE PayDetail (
@@ -560,7 +562,8 @@ CREATE TABLE TableZone (
   ZoneID int NOT NULL PRIMARY KEY,
   ZoneName varchar(255),
   ActualZone int DEFAULT 1,
-  Deleted int DEFAULT 0
+  Deleted int DEFAULT 0,
+  ShopID int
 );
 
 CREATE TABLE OrderTransactionFront (
@@ -931,6 +934,8 @@ CREATE TABLE CashOutOrderTransaction (
   TransactionStatusID int DEFAULT 2,
   TotalCashOutPrice decimal(18,4) DEFAULT 0,
   CashOutStaffID int DEFAULT 0,
+  ReferenceTransactionID int DEFAULT 0,
+  ReferenceComputerID int DEFAULT 0,
   PRIMARY KEY (TransactionID, ComputerID)
 );
 
@@ -1018,7 +1023,8 @@ CREATE TABLE HistoryOfPrintBillDetail (
   ComputerID int NOT NULL,
   PrintStaffID int DEFAULT 0,
   PrintDateTime datetime,
-  FrontFunctionID int DEFAULT 0
+  FrontFunctionID int DEFAULT 0,
+  RequestPrintBillStaffID int DEFAULT 0
 );
 
 CREATE TABLE OrderBookRecord (
@@ -1094,4 +1100,14 @@ CREATE TABLE TransferDataLog (
   FileName varchar(255),
   DataType int DEFAULT 0,
   GroupType int DEFAULT 0
+);
+
+CREATE TABLE PromotionLevels (
+  PriceGroupID int NOT NULL,
+  SubPriceGroupID int NOT NULL
+);
+
+CREATE TABLE TELRETRO_PaymentInfo (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL
 );
