@@ -33,6 +33,8 @@ CREATE TABLE ErrorLog (
 );
 
 CREATE TABLE ProductLevel (
+  OpenHour datetime,
+  CloseHour datetime,
   ProductLevelID int NOT NULL PRIMARY KEY,
   ProductLevelCode varchar(50),
   ProductLevelName varchar(255),
@@ -96,6 +98,7 @@ CREATE TABLE SaleMode (
 );
 
 CREATE TABLE PayType (
+  EDCType int DEFAULT 0,
   TypeID int NOT NULL PRIMARY KEY,
   PayType varchar(255),
   PayTypeCode varchar(50),
@@ -169,6 +172,11 @@ CREATE TABLE OrderTransaction (
 );
 
 CREATE TABLE OrderDetail (
+  Price decimal(18,4) DEFAULT 0,
+  SubmitOrderDateTime datetime,
+  OrderStaffID int DEFAULT 0,
+  VoidStaffID int DEFAULT 0,
+  OrderComputerID int DEFAULT 0,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -209,6 +217,9 @@ CREATE TABLE OrderProductLinkDetail (
 );
 
 CREATE TABLE PayDetail (
+  PaidByName varchar(255) DEFAULT '',
+  ChequeNumber varchar(255),
+  BankName int DEFAULT 0,
   PayDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -223,6 +234,8 @@ CREATE TABLE PayDetail (
 );
 
 CREATE TABLE PayByVoucher (
+  ReuseCoupon int DEFAULT 0,
+  CouponVoucherNo varchar(255),
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   PriceGroupID int,
@@ -230,6 +243,7 @@ CREATE TABLE PayByVoucher (
 );
 
 CREATE TABLE OrderPromotionDiscountDetail (
+  OtherPercentDiscount decimal(18,4) DEFAULT 0,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -312,7 +326,36 @@ CREATE TABLE OrderTransactionOtherIncomeDetail (
 );
 
 CREATE TABLE OtherIncomeType (
+  DisplayName varchar(255),
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE Members (
+  MemberID int NOT NULL PRIMARY KEY,
+  MemberFirstName varchar(255),
+  MemberLastName varchar(255)
+);
+
+CREATE TABLE OrderBookRecord (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL
+);
+
+CREATE TABLE ComputerName (
+  ComputerID int NOT NULL PRIMARY KEY,
+  ComputerName varchar(255)
+);
+
+CREATE TABLE OrderSpaProductSetLinkDetail (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL
+);
+
+CREATE TABLE CreditCardType (
+  CCTypeID int NOT NULL PRIMARY KEY,
+  CreditCardType varchar(255)
 );

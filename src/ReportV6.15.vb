@@ -240,11 +240,11 @@ Partial Public Class ReportV6
 
         Select Case receiptSaleNonSaleType
             Case 2
-                TimeStr &= "AND IsOtherReceipt = 1 "
+                TimeStr &= " AND IsOtherReceipt = 1 "
             Case 3
                 TimeStr &= " "
             Case Else
-                TimeStr &= "AND IsOtherReceipt = 0 "
+                TimeStr &= " AND IsOtherReceipt = 0 "
         End Select
 
         If filterOnlySaleModeID = "" Then
