@@ -74,9 +74,11 @@ Namespace Global.POSMySQL.GlobalFunctions
             Return "'" & New Date(CInt(YearValue), CInt(MonthValue), CInt(DayValue)).ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "'"
         End Function
 
-        ' A date as display text: "DateOnly" gives the day, "DateAndTime" the day and time.
+        ' A date as display text: "DateOnly" gives the day, "DateAndTime" the day and time,
+        ' "TimeOnly" the time.
         Public Function FormatDateTime(ByVal DateValue As Date, ByVal FormatType As String, Optional ByVal LangID As Integer = 1, Optional ByVal cnn As MySqlConnection = Nothing) As String
             If FormatType = "DateAndTime" Then Return DateValue.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+            If FormatType = "TimeOnly" Then Return DateValue.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
             Return DateValue.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
         End Function
     End Class
