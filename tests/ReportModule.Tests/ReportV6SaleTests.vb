@@ -1,27 +1,249 @@
+Imports System.Text.RegularExpressions
+Imports POSMySQL.POSControl
 Imports ReportModule
 
+' The sale report of ReportV6 on the rows of Shop.TwoDaysTwoShops: shop 1 has bills 1 (2 x Fried
+' Rice 50, cash) and 2 (1 x Green Tea 30, card) on 2024-03-01 and bill 3 (3 x Fried Rice, cash) on
+' 2024-03-02; shop 2 has bill 4 (4 x Green Tea, cash) on 2024-03-01. All bills open at 10:15.
 Public Class ReportV6SaleTests
-    Private Function SaleReport(ByVal ShopID As String, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False, Optional ByVal ReportByTime As Boolean = False, Optional ByVal GroupByParam As Integer = 0, Optional ByVal ViewOption As Integer = 0) As String
-        Dim cnn = Db.Fresh()
+    Private cnn As MySql.Data.MySqlClient.MySqlConnection
+
+    Private Sub Setup(ByVal ParamArray extra() As String)
+        cnn = Db.Fresh()
         Shop.TwoDaysTwoShops()
-        Dim report As New ReportV6
-        report.CheckConfigReport(1, cnn)
-        Dim income As DataTable = Nothing, payTypes As DataTable = Nothing, graph As New DataSet
+        Db.Exec("UPDATE OrderDetail SET Price=RetailPrice, SubmitOrderDateTime=CONCAT((SELECT SaleDate FROM OrderTransaction t WHERE t.TransactionID=OrderDetail.TransactionID), ' 10:20:00')")
+        Db.Exec(extra)
+        Call New ReportV6().CheckConfigReport(1, cnn)
+    End Sub
+
+    ' The report as a page asks for it, from 2024-03-01 up to 2024-03-03, as table rows whose
+    ' cells are joined by "|", one row a line.
+    Private Function Sale(ByVal ShopID As String, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False,
+                          Optional ByVal ReportByTime As Boolean = False, Optional ByVal GroupByParam As Integer = 0, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal BySaleMode As Boolean = False,
+                          Optional ByVal SaleModeID As String = "", Optional ByVal TransactionID As Integer = 0, Optional ByVal StaffRoleID As Integer = 1) As String
+        Dim income As DataTable = Nothing, payTypes As DataTable = Nothing, graph As New DataSet, additional As New DataSet
         Dim output As String = "", grandTotal As Double, vat As Double
-        Dim html As String = report.SaleReports(income, payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, GroupByParam,
-                                             "'2024-03-01'", "'2024-03-03'", "", "", "", "", ShopID, 0, 0, True, False, False, Db.LangPath, False, 1, cnn)
-        Return html & output
+        Dim html As String = New ReportV6().SaleReports(income, payTypes, additional, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, 1, SaleModeID, GroupByParam,
+                                             "'2024-03-01'", "'2024-03-03'", "", "", "", "", ShopID, TransactionID, If(TransactionID > 0, 1, 0), True, ExpandReceipt, False, Db.LangPath, BySaleMode, StaffRoleID, cnn)
+        Return Rows(html)
+    End Function
+
+    Private Shared Function Rows(ByVal html As String) As String
+        Dim s As String = Regex.Replace(html, "</tr>", vbLf, RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "</t[dh]>", "|", RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "<[^>]*>|&nbsp;", "")
+        Return vbLf & Regex.Replace(s, "[ \t\r]*(\||\n)[ \t\r]*", "$1")
+    End Function
+
+    ' Each row must begin a line of the report.
+    Private Shared Sub HasRows(ByVal report As String, ByVal ParamArray rows() As String)
+        For Each row As String In rows
+            Assert.Contains(vbLf & row, report)
+        Next
+    End Sub
+
+    Private Shared Function Names(ByVal dt As DataTable, ByVal column As String) As String
+        Return String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(column))))
     End Function
 
     <Fact>
+    Public Sub CheckConfigKeepsRecentOrderingAndRebuildsOldOne()
+        cnn = Db.Fresh()
+        Shop.Seed()
+        Dim report As New ReportV6
+        report.CheckConfigReport(1, cnn)
+        Dim views = New CDBUtil().List("select TABLE_NAME from information_schema.VIEWS where TABLE_SCHEMA=DATABASE() order by TABLE_NAME", cnn)
+        Assert.Contains("summary_productreport,summary_productreportall", Names(views, "TABLE_NAME").ToLower())
+        Assert.Contains("summary_tranreport,summary_transalemodereport", Names(views, "TABLE_NAME").ToLower())
+        Assert.Equal("G1,G2", Names(New CDBUtil().List("select ProductGroupCode from DummyGroupOrdering order by GroupOrdering", cnn), "ProductGroupCode"))
+
+        Db.Exec("INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName) VALUES (3,'G0','Dessert')",
+                "INSERT INTO ProductDept (ProductDeptID, ProductGroupID, ProductDeptCode, ProductDeptName) VALUES (3,3,'D0','Cake')")
+        report.CheckConfigReport(1, cnn)
+        Assert.Equal("G1,G2", Names(New CDBUtil().List("select ProductGroupCode from DummyGroupOrdering order by GroupOrdering", cnn), "ProductGroupCode"))
+
+        Db.Exec("UPDATE DummyGroupOrdering SET UpdateDate = NOW() - INTERVAL 2 HOUR", "UPDATE DummyDeptOrdering SET UpdateDate = NOW() - INTERVAL 2 HOUR")
+        report.CheckConfigReport(1, cnn)
+        Assert.Equal("G0,G1,G2", Names(New CDBUtil().List("select ProductGroupCode from DummyGroupOrdering order by GroupOrdering", cnn), "ProductGroupCode"))
+        Assert.Equal("D0,D1,D2", Names(New CDBUtil().List("select ProductDeptCode from DummyDeptOrdering order by DeptOrdering", cnn), "ProductDeptCode"))
+    End Sub
+
+    <Fact>
     Public Sub ByDateForOneShopHasTheDaysAndPayments()
-        Dim html As String = SaleReport("1", ViewOption:=1)
-        Assert.Contains("130.00", html)   ' 2024-03-01: 100 + 30
-        Assert.Contains("150.00", html)   ' 2024-03-02
-        Assert.Contains("280.00", html)   ' total
+        Setup()
+        Dim html As String = Sale("1", ViewOption:=1)
+        HasRows(html, "01/03/2024|2|130.00|", "02/03/2024|1|150.00|", "Total|3|280.00|")
         Assert.DoesNotContain("120.00", html)   ' shop 2
-        Assert.Contains("Cash", html)
-        Assert.Contains("250.00", html)   ' cash
-        Assert.Contains("Credit Card", html)
+        HasRows(html, "Cash|250.00|89.29%|", "Credit Card|30.00|10.71%|")
+    End Sub
+
+    <Fact>
+    Public Sub ByDateListsTheBillsOrTheMonths()
+        Setup()
+        Dim bills As String = Sale("1", ViewOption:=0)
+        HasRows(bills, "R2403/000001|100.00|", "R2403/000002|30.00|", "R2403/000003|150.00|", "Total|280.00|")
+        Assert.DoesNotContain("R2403/000004", bills)
+
+        Dim months As String = Sale("1", ViewOption:=4)
+        HasRows(months, "March|3|280.00|")
+        Assert.DoesNotContain("01/03/2024", months)
+    End Sub
+
+    <Fact>
+    Public Sub ByDateForGroupOfShopsAndForAllShopsOfARole()
+        Setup("INSERT INTO StaffRoleProductLevelAccess (StaffRoleID, ProductLevelID) VALUES (2,2)")
+        For Each shops As String In {"1, 2", "0"}
+            Dim html As String = Sale(shops)
+            HasRows(html, "01/03/2024|3|250.00|", "02/03/2024|1|150.00|", "Cash|370.00|92.50%|")
+        Next
+        Dim role2 As String = Sale("0", StaffRoleID:=2)   ' role 2 sees shop 2 only
+        HasRows(role2, "01/03/2024|1|120.00|")
+        Assert.DoesNotContain("02/03/2024", role2)
+    End Sub
+
+    <Fact>
+    Public Sub ByBillForGroupOfShopsHasOneRowPerShop()
+        Setup()
+        Dim html As String = Sale("1, 2", ReportByBill:=True)
+        HasRows(html, "S1:Shop One|3|280.00|", "S2:Shop Two|1|120.00|", "Total|4|400.00|")
+    End Sub
+
+    <Fact>
+    Public Sub ByBillExpandedShowsEachBillWithItsItemsAndPayments()
+        Setup("INSERT INTO CreditCardType (CCTypeID, CreditCardType) VALUES (1,'Visa')",
+              "UPDATE PayDetail SET CreditCardType=1, CreditCardNo='4111222233334444' WHERE TransactionID=2")
+        Dim html As String = Sale("1", ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True)
+        Assert.Contains("Receipt No. R2403/000001 : Sale Date 01/03/2024|", html)
+        HasRows(html, "1)|P1|Fried Rice|50.00|2|100.00|V||||10:20:00|", "1)|P2|Green Tea|30.00|1|30.00|V|", "Credit Card(Visa; No: xxxx-xxxx-xxxx-4444;")
+        Assert.Contains("Receipt No. R2403/000003 : Sale Date 02/03/2024|", html)
+        HasRows(html, "1)|P1|Fried Rice|50.00|3|150.00|")
+        Assert.DoesNotContain("R2403/000004", html)
+    End Sub
+
+    <Fact>
+    Public Sub OneBillByTransactionAndComputer()
+        Setup()
+        Dim list As String = Sale("1", ViewOption:=0, TransactionID:=2)
+        HasRows(list, "R2403/000002|30.00|", "Total|30.00|")
+        Assert.DoesNotContain("R2403/000001", list)
+
+        Dim detail As String = ""
+        detail = Rows(New ReportV6().BillDetailReport(detail, "#eee", "#ccc", False, 1, "", "", "1", 3, 1, Db.LangPath, New DataTable, New DataTable, "", 1, cnn))
+        Assert.Contains("Receipt No. R2403/000003", detail)
+        HasRows(detail, "1)|P1|Fried Rice|50.00|3|150.00|V|")
+        Assert.DoesNotContain("R2403/000001", detail)
+    End Sub
+
+    <Fact>
+    Public Sub ByTimeGroupsByWeekdayOpenHourOrPaidHour()
+        Setup("UPDATE OrderTransaction SET PaidTime='2024-03-02 11:05:00' WHERE TransactionID=3")
+        Dim weekday As String = Sale("1", ReportByTime:=True, GroupByParam:=1)
+        HasRows(weekday, "Friday|2|130.00|", "Saturday|1|150.00|")
+
+        Dim opened As String = Sale("1", ReportByTime:=True, GroupByParam:=2)
+        HasRows(opened, "10:00 - 11:00|3|280.00|", "11:00 - 12:00|0|0.00|")
+
+        Dim paid As String = Sale("1", ReportByTime:=True, GroupByParam:=3)
+        HasRows(paid, "10:00 - 11:00|2|130.00|", "11:00 - 12:00|1|150.00|", "Total|3|280.00|")
+    End Sub
+
+    <Fact>
+    Public Sub ByProductHasEachProductInItsGroup()
+        Setup()
+        Dim html As String = Sale("1", ReportByProduct:=True)
+        HasRows(html, "Food :: Rice|" & vbLf & "1)|P1|Fried Rice|50.00|5|83.33%|250.00|", "Drink :: Tea|" & vbLf & "1)|P2|Green Tea|30.00|1|16.67%|30.00|", "Total|6|100.00%|280.00|", "Cash|250.00|")
+    End Sub
+
+    ' Bill 2 (the green tea on card) is taken away; the others are eaten in.
+    Private Const TakeAway As String = "UPDATE OrderTransaction t, OrderDetail d SET t.SaleMode=2, d.SaleMode=2 WHERE t.TransactionID=2 AND d.TransactionID=2"
+
+    <Fact>
+    Public Sub ByProductBySaleModeHasASectionPerSaleMode()
+        Setup(TakeAway)
+        Dim html As String = Sale("1", ReportByProduct:=True, BySaleMode:=True)
+        HasRows(html, "Summary for Sale Mode Dine In|5|83.33%|250.00|", "Summary for Sale Mode Take Away|1|16.67%|30.00|")
+        Assert.True(html.IndexOf("Fried Rice") < html.IndexOf("Take Away|") AndAlso html.IndexOf("Take Away|") < html.IndexOf("Green Tea"))
+    End Sub
+
+    <Fact>
+    Public Sub FilteredToOneSaleModeLeavesTheOtherModesOut()
+        Setup(TakeAway, "INSERT INTO PromotionPriceGroup (PriceGroupID, PromotionPriceName) VALUES (1,'Happy Hour')",
+              "INSERT INTO OrderPromotionDiscountDetail (OrderDetailID, TransactionID, ComputerID, PriceGroupID, DiscountPrice, PriceAfterDiscount) VALUES (1,1,1,1,10,90),(1,2,1,1,5,25)")
+        HasRows(Sale("1"), "Happy Hour|15.00|")
+        Dim byDate As String = Sale("1", SaleModeID:="1")
+        HasRows(byDate, "Happy Hour|10.00|4.00%|", "01/03/2024|1|100.00|", "Total|2|250.00|", "Cash|250.00|100.00%|")
+        Assert.DoesNotContain("Credit Card", byDate)
+
+        Dim bills As String = Sale("1", ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True, SaleModeID:="1")
+        Assert.Contains("R2403/000001", bills)
+        Assert.Contains("R2403/000003", bills)
+        Assert.DoesNotContain("R2403/000002", bills)
+    End Sub
+
+    <Theory>
+    <InlineData("ProductName", "Fried Rice", "Rice Soup")>
+    <InlineData("ProductCode", "Rice Soup", "Fried Rice")>
+    Public Sub GreyhoundByProductInTheOrderAsked(ByVal ordering As String, ByVal first As String, ByVal second As String)
+        Setup("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductName1) VALUES (3,1,'P0','Rice Soup','Rice Soup 1')")
+        Shop.Bill(5, 1, "2024-03-02", 3, 1, 40, 1)
+        Dim payTypes As DataTable = Nothing, additional As New DataSet, graph As New DataSet, columns As String() = {}
+        Dim html As String = Rows(New ReportV6().GH_SaleReportByProduct(payTypes, additional, graph, columns, ordering, True, "#eee", "#ccc", 1, 1, 1, "", "'2024-03-01'", "'2024-03-03'", "1", True, False, Db.LangPath, False, 1, cnn))
+        Assert.Contains("|" & first & "|", html)
+        Assert.True(html.IndexOf("|" & first & "|") < html.IndexOf("|" & second & "|"))
+        Assert.Contains("|Rice Soup|40.00|1|", html)
+        Assert.Contains("|Fried Rice|50.00|5|", html)
+        HasRows(html, "Total|7|")
+    End Sub
+
+    <Fact>
+    Public Sub PayTypesAndCardTypesUsedInARange()
+        Setup("INSERT INTO CreditCardType (CCTypeID, CreditCardType) VALUES (1,'Visa'),(2,'Master')")
+        Shop.Bill(5, 1, "2024-03-02", 2, 2, 30, 2)
+        Db.Exec("UPDATE PayDetail SET CreditCardType=TransactionID DIV 2 WHERE PayTypeID=2", "UPDATE OrderTransaction SET SaleMode=2 WHERE TransactionID=5")
+        Dim report As New ReportV6
+        Assert.Equal("Cash,Credit Card", Names(report.GetSalePayType("1", "'2024-03-01'", "'2024-03-03'", cnn), "PayTypeName"))
+        Assert.Equal("Cash", Names(report.GetSalePayType("2", "'2024-03-01'", "'2024-03-03'", cnn), "PayTypeName"))
+        Assert.Empty(report.GetSalePayType("1", "", "", cnn).Rows)   ' no range
+        Assert.Equal("Cash,Credit Card", Names(report.GetSalePayType("0", "'2024-03-01'", "'2024-03-02'", cnn), "PayTypeName"))
+        Assert.Equal(2, CInt(report.GetSalePayType("1", "'2024-03-01'", "'2024-03-03'", cnn).Rows(1)(0)))   ' two card bills
+
+        Dim fromSummary As DataTable = report.GetSalePayTypeFromSummaryPaymentReport("1", "'2024-03-01'", "'2024-03-02'", 1, cnn)
+        Assert.Equal("Cash,Credit Card", Names(fromSummary, "PayTypeName"))
+        Assert.Equal("Cash", Names(report.GetSalePayTypeFromSummaryPaymentReport("2", "'2024-03-01'", "'2024-03-03'", 1, cnn), "PayTypeName"))
+        Assert.Empty(report.GetSalePayTypeFromSummaryPaymentReport("1", "", "", 1, cnn).Rows)
+
+        Db.Exec("CREATE TABLE PaymentCopy AS SELECT * FROM Summary_PaymentReport", "DROP VIEW Summary_PaymentReport", "RENAME TABLE PaymentCopy TO Summary_PaymentReport")
+        Try   ' pre-generated summary data in a table instead of the view
+            Assert.Equal("Cash,Credit Card", Names(report.GetSalePayType("1", "'2024-03-01'", "'2024-03-03'", cnn), "PayTypeName"))
+            Assert.Equal("Cash", Names(report.GetSalePayType("2", "'2024-03-01'", "'2024-03-03'", 0, 1, cnn), "PayTypeName"))
+        Finally
+            Db.Exec("DROP TABLE Summary_PaymentReport")
+            report.CheckConfigReport(1, cnn)
+        End Try
+
+        Assert.Equal("Visa,Master", Names(report.GetSaleCCType("1", "'2024-03-01'", "'2024-03-03'", 0, cnn), "CreditCardType"))
+        Assert.Equal("Master", Names(report.GetSaleCCType("1", "'2024-03-01'", "'2024-03-03'", 5, cnn), "CreditCardType"))   ' sale mode 2 only
+        Assert.Equal("Visa", Names(report.GetSaleCCType("0", "'2024-03-01'", "'2024-03-02'", 0, cnn), "CreditCardType"))
+    End Sub
+
+    <Fact>
+    Public Sub CompanyReportTypeAndRefundCashSetting()
+        cnn = Db.Fresh()
+        Dim util As New CDBUtil
+        Assert.Equal(0, ReportMySQL.ReportTypeForCompany(util, cnn))
+        Assert.False(ReportMySQL.IsDisplayRefundCashInSaleReport(util, cnn))
+        Db.Exec("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (2,15,1,91),(2,14,1,90)",
+                "INSERT INTO EDC_TypeName (EDCTypeID, EDCTypeName, Deleted) VALUES (21,'QR refund',1),(5,'Card',0)")
+        Assert.Equal(ReportV6.FORCOMPANY_LANLAVEL, ReportMySQL.ReportTypeForCompany(util, cnn))
+        Assert.False(ReportMySQL.IsDisplayRefundCashInSaleReport(util, cnn))   ' only a deleted one
+        Db.Exec("INSERT INTO EDC_TypeName (EDCTypeID, EDCTypeName, Deleted) VALUES (22,'QR void',0)")
+        Assert.True(ReportMySQL.IsDisplayRefundCashInSaleReport(util, cnn))
+    End Sub
+
+    <Fact>
+    Public Sub CreditCardNumberShowsOnlyItsLastFourDigits()
+        Assert.Equal("xxxx-xxxx-xxxx-4444", ReportV6.DisplayCreditCardNumberInReport("4111222233334444"))
+        Assert.Equal("xxxx-x-2345", ReportV6.DisplayCreditCardNumberInReport("123412345"))
+        Assert.Equal("1234", ReportV6.DisplayCreditCardNumberInReport("1234"))
     End Sub
 End Class
