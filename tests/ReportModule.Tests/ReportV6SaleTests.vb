@@ -20,10 +20,10 @@ Public Class ReportV6SaleTests
     ' cells are joined by "|", one row a line.
     Private Function Sale(ByVal ShopID As String, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False,
                           Optional ByVal ReportByTime As Boolean = False, Optional ByVal GroupByParam As Integer = 0, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal BySaleMode As Boolean = False,
-                          Optional ByVal SaleModeID As String = "", Optional ByVal TransactionID As Integer = 0, Optional ByVal StaffRoleID As Integer = 1) As String
+                          Optional ByVal SaleModeID As String = "", Optional ByVal TransactionID As Integer = 0, Optional ByVal StaffRoleID As Integer = 1, Optional ByVal ReceiptType As Integer = 1) As String
         Dim income As DataTable = Nothing, payTypes As DataTable = Nothing, graph As New DataSet, additional As New DataSet
         Dim output As String = "", grandTotal As Double, vat As Double
-        Dim html As String = New ReportV6().SaleReports(income, payTypes, additional, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, 1, SaleModeID, GroupByParam,
+        Dim html As String = New ReportV6().SaleReports(income, payTypes, additional, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, ReceiptType, SaleModeID, GroupByParam,
                                              "'2024-03-01'", "'2024-03-03'", "", "", "", "", ShopID, TransactionID, If(TransactionID > 0, 1, 0), True, ExpandReceipt, False, Db.LangPath, BySaleMode, StaffRoleID, cnn)
         Return Rows(html)
     End Function
@@ -74,6 +74,7 @@ Public Class ReportV6SaleTests
         Dim html As String = Sale("1", ViewOption:=1)
         HasRows(html, "01/03/2024|2|130.00|", "02/03/2024|1|150.00|", "Total|3|280.00|")
         Assert.DoesNotContain("120.00", html)   ' shop 2
+        Assert.Equal(html, Sale("1", ReceiptType:=9))   ' an unknown receipt type means sale receipts
         HasRows(html, "Cash|250.00|89.29%|", "Credit Card|30.00|10.71%|")
     End Sub
 
@@ -99,6 +100,9 @@ Public Class ReportV6SaleTests
         Dim role2 As String = Sale("0", StaffRoleID:=2)   ' role 2 sees shop 2 only
         HasRows(role2, "01/03/2024|1|120.00|")
         Assert.DoesNotContain("02/03/2024", role2)
+        Dim role3 As String = Sale("0", StaffRoleID:=3)   ' a role without shops sees nothing
+        HasRows(role3, "Total|0|0.00|")
+        Assert.DoesNotContain("01/03/2024", role3)
     End Sub
 
     <Fact>
