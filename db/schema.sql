@@ -46,7 +46,8 @@ CREATE TABLE ProductLevel (
   Deleted int DEFAULT 0,
   OpenHour time,
   MasterShopLink int DEFAULT 0,
-  MasterShop int DEFAULT 0
+  MasterShop int DEFAULT 0,
+  CloseHour datetime
 );
 
 CREATE TABLE StaffRoleProductLevelAccess (
@@ -211,6 +212,8 @@ CREATE TABLE OrderDetail (
   OrderStaffID int DEFAULT 0,
   HasServiceCharge int DEFAULT 0,
   SubmitOrderDateTime datetime,
+  VoidStaffID int DEFAULT 0,
+  OrderComputerID int DEFAULT 0,
   PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
 );
 
@@ -251,7 +254,7 @@ CREATE TABLE PayDetail (
   SmartcardType int DEFAULT 0,
   CreditCardType int DEFAULT 0,
   CreditCardNo varchar(50),
-  PaidByName varchar(255),
+  PaidByName varchar(255) DEFAULT '',
   Paid int DEFAULT 0,
   BankName int DEFAULT 0,
   ExpireMonth int DEFAULT 0,
@@ -274,7 +277,9 @@ CREATE TABLE PayByVoucher (
   VoucherTypeID int DEFAULT 0,
   AuthorizeStaffID int DEFAULT 0,
   OriginalAmount decimal(18,4) DEFAULT 0,
-  UsedAmount decimal(18,4) DEFAULT 0
+  UsedAmount decimal(18,4) DEFAULT 0,
+  ReuseCoupon int DEFAULT 0,
+  CouponVoucherNo varchar(255)
 );
 
 CREATE TABLE OrderPromotionDiscountDetail (
@@ -283,7 +288,8 @@ CREATE TABLE OrderPromotionDiscountDetail (
   ComputerID int NOT NULL,
   PriceGroupID int NOT NULL,
   DiscountPrice decimal(18,4) DEFAULT 0,
-  PriceAfterDiscount decimal(18,4) DEFAULT 0
+  PriceAfterDiscount decimal(18,4) DEFAULT 0,
+  OtherPercentDiscount decimal(18,4) DEFAULT 0
 );
 
 CREATE TABLE PromotionPriceGroup (
@@ -383,7 +389,8 @@ CREATE TABLE OrderTransactionOtherIncomeDetail (
 CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
-  IncomeName varchar(255)
+  IncomeName varchar(255),
+  DisplayName varchar(255)
 );
 
 CREATE TABLE Document (
