@@ -127,6 +127,12 @@ CREATE TABLE Staffs (
 );
 
 CREATE TABLE OrderTransaction (
+  OtherAmountDiscount decimal(18,4) DEFAULT 0,
+  StaffDiscountID int DEFAULT 0,
+  CouponDiscountID int DEFAULT 0,
+  CouponDiscountTypeID int DEFAULT 0,
+  MemberPriceGroupID int DEFAULT 0,
+  StaffPriceGroupID int DEFAULT 0,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   ShopID int,
@@ -169,6 +175,12 @@ CREATE TABLE OrderTransaction (
 );
 
 CREATE TABLE OrderDetail (
+  OtherProductGroupID int DEFAULT 0,
+  StaffID int DEFAULT 0,
+  SubRoomID int DEFAULT 0,
+  StartTime datetime,
+  DurationTime int DEFAULT 0,
+  Price decimal(18,4) DEFAULT 0,
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -209,6 +221,10 @@ CREATE TABLE OrderProductLinkDetail (
 );
 
 CREATE TABLE PayDetail (
+  PaidByName varchar(255),
+  ExpireMonth int DEFAULT 0,
+  ExpireYear int DEFAULT 0,
+  BankName int DEFAULT 0,
   PayDetailID int NOT NULL,
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
@@ -223,6 +239,10 @@ CREATE TABLE PayDetail (
 );
 
 CREATE TABLE PayByVoucher (
+  VoucherTypeID int DEFAULT 0,
+  VoucherID int,
+  ReferenceNo varchar(255),
+  CouponVoucherNo varchar(100),
   TransactionID int NOT NULL,
   ComputerID int NOT NULL,
   PriceGroupID int,
@@ -315,4 +335,112 @@ CREATE TABLE OtherIncomeType (
   IncomeTypeID int NOT NULL PRIMARY KEY,
   IncomeCode varchar(50),
   IncomeName varchar(255)
+);
+
+CREATE TABLE Members (
+  MemberID int NOT NULL PRIMARY KEY,
+  MemberCode varchar(50),
+  MemberFirstName varchar(255),
+  MemberLastName varchar(255)
+);
+
+CREATE TABLE CreditCardType (
+  CCTypeID int NOT NULL PRIMARY KEY,
+  CreditCardType varchar(255)
+);
+
+CREATE TABLE OrderBookRecord (
+  OrderDetailID int NOT NULL,
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL
+);
+
+CREATE TABLE VoucherDetail (
+  VoucherTypeID int NOT NULL PRIMARY KEY,
+  VoucherHeader varchar(50),
+  TypeID int DEFAULT 0
+);
+
+CREATE TABLE DummyTran (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  OpenTime datetime,
+  DocType int DEFAULT 8,
+  TransactionStatusID int DEFAULT 2,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  CloseComputerID int DEFAULT 1,
+  TableName varchar(255),
+  NoCustomer int DEFAULT 1,
+  ProductID int,
+  ProductSetType int DEFAULT 0,
+  OrderStatusID int DEFAULT 1,
+  Amount decimal(18,4) DEFAULT 0,
+  TotalPrice decimal(18,4) DEFAULT 0,
+  TotalRetailPrice decimal(18,4) DEFAULT 0,
+  SalePrice decimal(18,4) DEFAULT 0,
+  MemberDiscount decimal(18,4) DEFAULT 0,
+  StaffDiscount decimal(18,4) DEFAULT 0,
+  CouponDiscount decimal(18,4) DEFAULT 0,
+  VoucherDiscount decimal(18,4) DEFAULT 0,
+  OtherPercentDiscount decimal(18,4) DEFAULT 0,
+  EachProductOtherDiscount decimal(18,4) DEFAULT 0,
+  PricePromotionDiscount decimal(18,4) DEFAULT 0,
+  OtherAmountDiscount decimal(18,4) DEFAULT 0,
+  TransactionVATable decimal(18,4) DEFAULT 0,
+  TransactionVAT decimal(18,4) DEFAULT 0,
+  TransactionExcludeVAT decimal(18,4) DEFAULT 0,
+  ServiceCharge decimal(18,4) DEFAULT 0,
+  ServiceChargeVAT decimal(18,4) DEFAULT 0
+);
+
+CREATE TABLE DummyTranPayment (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  ShopID int,
+  SaleDate date,
+  OpenTime datetime,
+  DocType int DEFAULT 8,
+  TransactionStatusID int DEFAULT 2,
+  ReceiptID int DEFAULT 0,
+  ReceiptMonth int DEFAULT 0,
+  ReceiptYear int DEFAULT 0,
+  PayTypeID int,
+  PayTypeName varchar(255),
+  PaidAmount decimal(18,4) DEFAULT 0,
+  PrepaidDiscountPercent decimal(18,4) DEFAULT 0,
+  PaymentVAT decimal(18,4) DEFAULT 0,
+  IsSale int DEFAULT 1,
+  IsVAT int DEFAULT 1,
+  IsOtherReceipt int DEFAULT 0
+);
+
+CREATE TABLE ShopType (
+  ShopTypeID int NOT NULL PRIMARY KEY,
+  ShopTypeCode varchar(50),
+  ShopTypeName varchar(255),
+  ShopTypeOrdering int DEFAULT 0
+);
+
+CREATE TABLE SessionEndDayDetail (
+  ProductLevelID int NOT NULL,
+  SessionDate date NOT NULL,
+  IsEndDay int DEFAULT 0,
+  TotalPayPrice decimal(18,4) DEFAULT 0,
+  TotalReceipt int DEFAULT 0
+);
+
+CREATE TABLE Summary_SaleSummaryFromOrderDetail (
+  ShopID int,
+  SaleDate date,
+  TransactionStatusID int DEFAULT 2,
+  TotalAmount decimal(18,4) DEFAULT 0,
+  TotalRetailPrice decimal(18,4) DEFAULT 0,
+  SalePrice decimal(18,4) DEFAULT 0,
+  TotalDiscount decimal(18,4) DEFAULT 0,
+  TotalPay decimal(18,4) DEFAULT 0,
+  TotalReceipt int DEFAULT 0
 );

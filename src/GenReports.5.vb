@@ -551,7 +551,6 @@ Partial Public Class GenReports
                         Else
                             TotalRetailTotalFood = dtTable.Rows(CurrentRow).Item("RetailPrice")
                         End If
-                        TotalRetailTotalFood = dtTable.Rows(CurrentRow).Item("Price")
                         If TickVatType = "V" Then
                             sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strClass & Chr(34) & ">" & TotalRetailTotalFood.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
                             sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strClass & Chr(34) & ">" & CDbl(dtTable.Rows(CurrentRow).Item("Amount")).ToString(FormatObject.QtyFormat, tmpCurrencyFormat) & "</td>")

@@ -396,7 +396,7 @@ Partial Public Class GenReports
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & strAdminCssClass & """>" & ((TotalAmount + TotalQtyPerGroup) / TotalAmount1).ToString(FormatObject.PercentFormat, myCulture) & "</td>")
 
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & strAdminCssClass & """>" & (TotalAmountPerGroup + TotalSaleAmount).ToString(FormatObject.CurrencyFormat, myCulture) & "</td>")
-                strBuilder = strBuilder.Append("<td align=""right"" class=""" & strAdminCssClass & """>" & (TotalAmountPerGroup / SubTotalPriceValue).ToString(FormatObject.PercentFormat, myCulture) & "</td>")
+                strBuilder = strBuilder.Append("<td align=""right"" class=""" & strAdminCssClass & """>" & ((TotalAmountPerGroup + TotalSaleAmount) / SubTotalPriceValue).ToString(FormatObject.PercentFormat, myCulture) & "</td>")
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & strAdminCssClass & """>" & (GrandTotalAmount1 + GroupSpacialDiscount + GrandTotalAmountAll + GroupSaleDiscount).ToString(FormatObject.CurrencyFormat, myCulture) & "</td>")
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & strAdminCssClass & """>" & (SaleAmountAll + TotalMoneyDiscount).ToString(FormatObject.CurrencyFormat, myCulture) & "</td>")
                 strBuilder = strBuilder.Append("<td align=""right"" class=""" & strAdminCssClass & """>" & ((SaleAmountAll + TotalMoneyDiscount) / SubTotalSaleValue).ToString(FormatObject.PercentFormat, myCulture) & "</td>")

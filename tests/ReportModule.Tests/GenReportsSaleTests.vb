@@ -1,0 +1,214 @@
+Imports System.Text.RegularExpressions
+Imports ReportModule
+
+' GenReports sale reports, called as the back-office sale report pages call them, on the bills of
+' Shop.TwoDaysTwoShops: shop 1 sells 2 x 50 cash and 1 x 30 card on 2024-03-01 and 3 x 50 cash on
+' 2024-03-02; shop 2 sells 4 x 30 cash on 2024-03-01.
+Public Class GenReportsSaleTests
+    Private Const StartDate As String = "'2024-03-01'", EndDate As String = "'2024-03-03'"
+
+    ' The HTML as one line a table row, each cell's text between bars: "|Cash|250.00|".
+    Private Shared Function Cells(ByVal html As String) As String
+        Dim text As String = Regex.Replace(Regex.Replace(html, "<tr", vbLf & "<tr"), "<[^>]*>", "|")
+        Return Regex.Replace(Regex.Replace(text, "\|[ \t]*(?=\|)", ""), " +\|", "|")
+    End Function
+
+    Private Shared Sub HasRows(ByVal html As String, ByVal ParamArray rows() As String)
+        For Each row As String In rows
+            Assert.Contains(row, html)
+        Next
+    End Sub
+
+    Private Shared cnn As MySql.Data.MySqlClient.MySqlConnection
+
+    Private Shared Function Query(ByVal sql As String) As DataTable
+        Return New POSMySQL.POSControl.CDBUtil().List(sql, cnn)
+    End Function
+
+    Private Shared Function SaleReport(ByVal ShopID As Integer, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False, Optional ByVal ExpandReceipt As Boolean = False) As String
+        Dim payTypes As DataTable = Nothing, graph As New DataSet
+        Dim output As String = "", grandTotal As Double, vat As Double
+        Dim html As String = New GenReports().SaleReports(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, False, 0,
+                                                          StartDate, EndDate, "", "", "", "", ShopID, 0, 0, True, ExpandReceipt, False, Db.LangPath, cnn)
+        Return Cells(html)
+    End Function
+
+    Private Shared Sub TwoDaysTwoShops()
+        cnn = Db.Fresh()
+        Shop.TwoDaysTwoShops()
+        Db.Exec("UPDATE OrderDetail SET Price=RetailPrice")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsByDateHasTheDaysPaymentsAndSummary()
+        TwoDaysTwoShops()
+        Dim html As String = SaleReport(1)
+        HasRows(html, "|01/03/2024|2|130.00|0.00|130.00|",
+                "|02/03/2024|1|150.00|0.00|150.00|",
+                "|Total|3|280.00|0.00|280.00|")
+        Assert.DoesNotContain("120.00", html)
+        ' SaleReportSummaryNew: payments and statistics.
+        HasRows(html, "|Cash|250.00|89.29%|",
+                "|Credit Card|30.00|10.71%|",
+                "|Total Payment|280.00|100.00%|",
+                "|Avg Per Bill|3|280.00|93.33|",
+                "|Used Bills|3|280.00|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsOfShopZeroHasEveryShopAndItsPayments()
+        TwoDaysTwoShops()
+        Dim html As String = SaleReport(0, ReportByBill:=True)
+        HasRows(html, "|S1:Shop One|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|",
+                "|S2:Shop Two|1|120.00|0.00|120.00|0.00|120.00|120.00|0.00|120.00|-|120.00|-|",
+                "|Total|4|400.00|0.00|400.00|0.00|400.00|400.00|0.00|370.00|30.00|400.00|-|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsByProductHasGroupsAndProducts()
+        TwoDaysTwoShops()
+        Dim html As String = SaleReport(1, ReportByProduct:=True)
+        HasRows(html, "|P1|Fried Rice|50.00|5|83.33%|250.00|89.29%|",
+                "|P2|Green Tea|30.00|1|16.67%|30.00|10.71%|",
+                "|Total Food Group|5|83.33%|250.00|89.29%|",
+                "|Total Drink Group|1|16.67%|30.00|10.71%|",
+                "|Total|6|100.00%|280.00|100.00%|0.00|280.00|100.00%|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportDetailsListsEachReceiptWithItsPriceCut()
+        TwoDaysTwoShops()
+        ' Bill 1 sells its two lines at 50, cut from a retail price of 60.
+        Db.Exec("UPDATE OrderDetail SET RetailPrice=60 WHERE TransactionID=1", "UPDATE OrderDiscountDetail SET TotalRetailPrice=120 WHERE TransactionID=1")
+        Dim html As String = SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True)
+        ' Each receipt with its lines and payment, then the grand total: sub total, discount,
+        ' service charge, net sale.
+        HasRows(html, "|R2403/000001 : 01/03/2024 10:45:00|",
+                "|P1|Fried Rice|60.00|2|120.00|20.00|100.00|V|",
+                "|P2|Green Tea|30.00|1|30.00|0.00|30.00|V|",
+                "|Paid By Credit Card|30.00|",
+                "|R2403/000003 : 02/03/2024 10:45:00|",
+                "|300.00|20.00|0.00|280.00|",
+                "|Price Discount|20.00|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportSummaryListsThePaymentsAndCreditMoney()
+        TwoDaysTwoShops()
+        Db.Exec("UPDATE PayType SET IsSale=0 WHERE TypeID=2",
+                "INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount) VALUES (1,1,1,'2024-03-01',1,40)")
+        Dim payments As DataTable = Query("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(b.PaymentVAT) AS TotalVAT,c.IsSale,c.IsVAT,c.IsOtherReceipt from OrderTransaction a, PayDetail b, PayType c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND a.ShopID=1 group by b.PayTypeID,c.PayType,c.IsSale,c.IsVAT,c.IsOtherReceipt order by b.PayTypeID")
+        Dim credit As DataTable = Query("select sum(a.PayAmount) AS TotalPay, sum(a.PaymentVAT) AS TotalVAT, a.PayTypeID, b.PayType AS PayTypeName from PayByCreditMoney a left outer join PayType b ON a.PayTypeID=b.TypeID group by a.PayTypeID, b.PayType")
+        Dim final As Double
+        Dim html As String = Cells(New GenReports().SaleReportSummary(final, "#eee", "#ccc", 1, 1, StartDate, EndDate, 0, 280, payments, credit, New Double(7) {}, 5, False, 1, cnn))
+        HasRows(html, "|Cash|250.00|",
+                "|Credit Card|30.00|",
+                "|Total Payment|280.00|",
+                "|Total Payment (Not count prepaid payment)|250.00|",
+                "|Credit Money: Paid By Cash|40.00|",
+                "|Total Payment (include credit money)|290.00|")
+        Assert.Equal(290, final)
+    End Sub
+
+    ' DummyTran and DummyTranPayment hold one row a bill line and one a payment, as the back
+    ' office readies them for the all-shops report.
+    Private Shared Sub FillDummyTran()
+        Db.Exec("INSERT INTO DummyTran (TransactionID, ComputerID, ShopID, SaleDate, OpenTime, DocType, TransactionStatusID, ReceiptID, NoCustomer, ProductID, ProductSetType, Amount, TotalPrice, TotalRetailPrice, SalePrice, TransactionVATable) select a.TransactionID,a.ComputerID,a.ShopID,a.SaleDate,a.OpenTime,a.DocType,a.TransactionStatusID,a.ReceiptID,a.NoCustomer,b.ProductID,b.ProductSetType,b.Amount,c.TotalPrice,c.TotalRetailPrice,c.SalePrice,a.TransactionVATable from OrderTransaction a, OrderDetail b, OrderDiscountDetail c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID",
+                "INSERT INTO DummyTranPayment (TransactionID, ComputerID, ShopID, SaleDate, OpenTime, DocType, TransactionStatusID, ReceiptID, PayTypeID, PayTypeName, PaidAmount, IsSale, IsVAT, IsOtherReceipt) select a.TransactionID,a.ComputerID,a.ShopID,a.SaleDate,a.OpenTime,a.DocType,a.TransactionStatusID,a.ReceiptID,b.PayTypeID,c.PayType,b.Amount,c.IsSale,c.IsVAT,c.IsOtherReceipt from OrderTransaction a, PayDetail b, PayType c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsAllHasTheShopsSideBySide()
+        TwoDaysTwoShops()
+        FillDummyTran()
+        Dim payTypes As DataTable = Nothing, graph As New DataSet, output As String = "", grandTotal As Double
+        Dim html As String = Cells(New GenReports().SaleReportsAll(payTypes, output, grandTotal, graph, True, "#eee", "#ccc", 1, 1, True, False, False, 0, StartDate, EndDate, 0, 0, 0, True, False, False, cnn))
+        ' Each shop, then SaleReportSummary: the payments and statistics of both shops.
+        HasRows(html, "|Shop One|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|",
+                "|Shop Two|1|120.00|0.00|120.00|0.00|120.00|120.00|0.00|120.00|-|120.00|-|",
+                "|Summary|4|400.00|0.00|400.00|0.00|400.00|400.00|0.00|370.00|30.00|400.00|-|",
+                "|Cash|370.00|92.50%|",
+                "|Avg Items Per Bill|4|10.00|2.50|",
+                "|Used Bills|4|400.00|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportAllByProductSumsTheProductsOfAllShops()
+        TwoDaysTwoShops()
+        Dim products As DataTable = Query("select a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName,SUM(b.Amount) AS Amount,SUM(c.TotalRetailPrice) AS TotalRetailPrice,SUM(c.TotalPrice) AS TotalPrice,SUM(c.SalePrice) AS SalePriceBeforeVAT,0 AS ProductVAT,0 AS ProductExcludeVAT,0 AS CompensateOtherDiscount,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount,SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount,SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" &
+            " from OrderTransaction a, OrderDetail b, OrderDiscountDetail c, Products p, ProductDept pd, ProductGroup pg where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.ProductID=p.ProductID AND p.ProductDeptID=pd.ProductDeptID AND pd.ProductGroupID=pg.ProductGroupID" &
+            " group by a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName order by pg.ProductGroupCode,pd.ProductDeptCode")
+        Dim payments As DataTable = Query("select a.ShopID,pl.ProductLevelName AS ShopName,b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(b.PaymentVAT) AS TotalVAT,c.IsSale,c.IsVAT from OrderTransaction a, PayDetail b, PayType c, ProductLevel pl where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND a.ShopID=pl.ProductLevelID group by a.ShopID,pl.ProductLevelName,b.PayTypeID,c.PayType,c.IsSale,c.IsVAT order by a.ShopID,b.PayTypeID")
+        Dim output As String = "", grandTotal As Double
+        Call New GenReports().SaleReportAllByProduct(output, grandTotal, True, "#eee", "#ccc", "0", 1, StartDate, EndDate, products, payments, New DataTable, "OrderTransaction", 1, cnn)
+        Dim html As String = Cells(output)
+        HasRows(html, "|P1|Fried Rice|5|250.00|0.00|0.00|250.00|0.00|250.00|V|",
+                "|P2|Green Tea|5|150.00|0.00|0.00|150.00|0.00|150.00|V|",
+                "|Summary for Drink group|150.00|")
+        Assert.Equal(400, grandTotal)
+        ' SaleReportSummaryAll: each shop's payments, then the statistics of the bills.
+        HasRows(html, "|Shop One|Cash|-|250.00|",
+                "|Shop Two|Cash|-|120.00|",
+                "|Total Payment|400.00|",
+                "|Avg Per Bill|4.00|400.00|100.00|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsAGoesByDate()
+        TwoDaysTwoShops()
+        Dim payTypes As DataTable = Nothing, graph As New DataSet, output As String = "", grandTotal As Double, vat As Double
+        Dim html As String = Cells(New GenReports().SaleReports_A(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, False, False, 0, StartDate, EndDate, "", "", "", "", 1, 0, 0, True, False, False, Db.LangPath, cnn))
+        ' SaleReportByDate_B: a row a day, each pay type, and the total.
+        HasRows(html, "|01/03/2024|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|",
+                "|02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|",
+                "|Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsByTimeKeepsTheBillsOpenedInTheHours()
+        TwoDaysTwoShops()
+        ' A bill of shop 1 opened at 15:15, after the hours asked for.
+        Shop.Bill(5, 1, "2024-03-02", 2, 2, 30, 1)
+        Db.Exec("UPDATE OrderTransaction SET OpenTime='2024-03-02 15:15:00' WHERE TransactionID=5")
+        Dim payTypes As DataTable = Nothing, graph As New DataSet, output As String = "", grandTotal As Double, vat As Double
+        Dim html As String = Cells(New GenReports().SaleReportsByTime(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, True, True, 0, StartDate, EndDate, "10", "00", "11", "00", 1, 0, 0, True, False, False, cnn))
+        ' SaleReportByProductByTime: the products sold between 10:00 and 11:00.
+        HasRows(html, "|P1|Fried Rice|50.00|5|83.33%|250.00|89.29%|",
+                "|P2|Green Tea|30.00|1|16.67%|30.00|10.71%|",
+                "|Summary for Drink group|1|16.67%|30.00|10.71%|",
+                "|6|280.00|0.00|0.00|280.00|")
+        Assert.Equal(280, grandTotal)
+    End Sub
+
+    <Fact>
+    Public Sub SaleSummaryReportComparesEachShopDayWithItsEndOfDay()
+        TwoDaysTwoShops()
+        Db.Exec("INSERT INTO SessionEndDayDetail (ProductLevelID, SessionDate, IsEndDay, TotalPayPrice, TotalReceipt) VALUES (1,'2024-03-01',1,100,2)")
+        Dim data As New DataSet
+        Call New GenReports().SaleSummaryReport(data, StartDate, EndDate, 0, "ProductLevelCode,SaleDate", "t1", False, cnn)
+        Dim rows As DataTable = data.Tables("DataOutput")
+        Assert.Equal({"S1", "S1", "S2"}, rows.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ProductLevelCode"))))
+        Assert.Equal({130D, 150D, 120D}, rows.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TotalSale"))))
+        Assert.Equal({2L, 1L, 1L}, rows.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("TotalBill"))))
+        Assert.Equal(30D, CDec(rows.Rows(0)("DiffAmount")))
+        Assert.Equal(1L, CLng(rows.Rows(0)("EndDayStatus")))
+        Assert.Equal(-1L, CLng(rows.Rows(1)("EndDayStatus")))
+        Assert.Equal(2, data.Tables("RowData").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub SaleSummaryReportFromOrderDetailSummaryOfOneShopType()
+        TwoDaysTwoShops()
+        Db.Exec("INSERT INTO ShopType (ShopTypeID, ShopTypeCode, ShopTypeName, ShopTypeOrdering) VALUES (1,'T1','Cafe',1),(2,'T2','Kiosk',2)",
+                "UPDATE ProductLevel SET ShopTypeID=ProductLevelID",
+                "INSERT INTO Summary_SaleSummaryFromOrderDetail (ShopID, SaleDate, TransactionStatusID, TotalAmount, TotalRetailPrice, SalePrice, TotalDiscount, TotalPay, TotalReceipt) VALUES (1,'2024-03-01',2,3,140,130,10,130,2),(1,'2024-03-02',2,3,150,150,0,150,1),(2,'2024-03-01',2,4,120,120,0,120,1)")
+        Dim data As New DataSet
+        Call New GenReports().SaleSummaryReport(data, StartDate, EndDate, 1, "", "t2", True, cnn)
+        Dim rows As DataTable = data.Tables("DataOutput")
+        Assert.Equal(2, rows.Rows.Count)
+        Assert.Equal(280D, rows.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("TotalSale"))))
+        Assert.Equal(290D, rows.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("TotalRetailPrice"))))
+        Assert.Equal("Cafe", CStr(rows.Rows(0)("ShopTypeName")))
+        Assert.Equal(1, data.Tables("RowData").Rows.Count)
+    End Sub
+End Class
