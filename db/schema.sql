@@ -33,6 +33,8 @@ CREATE TABLE ErrorLog (
 );
 
 CREATE TABLE ProductLevel (
+  OpenHour datetime,
+  CloseHour datetime,
   ProductLevelID int NOT NULL PRIMARY KEY,
   ProductLevelCode varchar(50),
   ProductLevelName varchar(255),

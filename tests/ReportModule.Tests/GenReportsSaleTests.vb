@@ -25,10 +25,10 @@ Public Class GenReportsSaleTests
         Return New POSMySQL.POSControl.CDBUtil().List(sql, cnn)
     End Function
 
-    Private Shared Function SaleReport(ByVal ShopID As Integer, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False, Optional ByVal ExpandReceipt As Boolean = False) As String
+    Private Shared Function SaleReport(ByVal ShopID As Integer, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal ReportByTime As Boolean = False) As String
         Dim payTypes As DataTable = Nothing, graph As New DataSet
         Dim output As String = "", grandTotal As Double, vat As Double
-        Dim html As String = New GenReports().SaleReports(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, False, 0,
+        Dim html As String = New GenReports().SaleReports(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, 0,
                                                           StartDate, EndDate, "", "", "", "", ShopID, 0, 0, True, ExpandReceipt, False, Db.LangPath, cnn)
         Return Cells(html)
     End Function
@@ -53,6 +53,29 @@ Public Class GenReportsSaleTests
                 "|Total Payment|280.00|100.00%|",
                 "|Avg Per Bill|3|280.00|93.33|",
                 "|Used Bills|3|280.00|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsListsTheReceiptsOfOneShop()
+        TwoDaysTwoShops()
+        Dim html As String = SaleReport(1, ViewOption:=0)
+        HasRows(html, "|R2403/000001|100.00|0.00|100.00|0.00|100.00|100.00|0.00|100.00|-|100.00|-|100.00|",
+                "|R2403/000002|30.00|0.00|30.00|0.00|30.00|30.00|0.00|-|30.00|30.00|-|30.00|",
+                "|R2403/000003|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|",
+                "|Total|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsByHourWithinTheShopHours()
+        TwoDaysTwoShops()
+        Db.Exec("UPDATE ProductLevel SET OpenHour='2024-01-01 09:00:00', CloseHour='2024-01-01 11:00:00' WHERE ProductLevelID=1")
+        Dim html As String = SaleReport(1, ReportByTime:=True)
+        HasRows(html, "|9:00 - 10:00|0|0.00|",
+                "|10:00 - 11:00|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|",
+                "|11:00 - 12:00|0|0.00|",
+                "|Total|3|280.00|")
+        Assert.DoesNotContain("|12:00 - 13:00|", html)
+        Assert.DoesNotContain("|8:00 - 9:00|", html)
     End Sub
 
     <Fact>
