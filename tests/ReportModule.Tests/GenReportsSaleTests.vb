@@ -176,15 +176,26 @@ Public Class GenReportsSaleTests
                 "|Avg Per Bill|4.00|400.00|100.00|")
     End Sub
 
+    Private Shared Function SaleReportA(ByVal ReportByProduct As Boolean) As String
+        Dim payTypes As DataTable = Nothing, graph As New DataSet, output As String = "", grandTotal As Double, vat As Double
+        Return Cells(New GenReports().SaleReports_A(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, ReportByProduct, False, 0, StartDate, EndDate, "", "", "", "", 1, 0, 0, True, False, False, Db.LangPath, cnn))
+    End Function
+
     <Fact>
     Public Sub SaleReportsAGoesByDate()
         TwoDaysTwoShops()
-        Dim payTypes As DataTable = Nothing, graph As New DataSet, output As String = "", grandTotal As Double, vat As Double
-        Dim html As String = Cells(New GenReports().SaleReports_A(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, False, False, 0, StartDate, EndDate, "", "", "", "", 1, 0, 0, True, False, False, Db.LangPath, cnn))
         ' SaleReportByDate_B: a row a day, each pay type, and the total.
-        HasRows(html, "|01/03/2024|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|",
+        HasRows(SaleReportA(False), "|01/03/2024|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|",
                 "|02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|",
                 "|Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsAByProduct()
+        TwoDaysTwoShops()
+        HasRows(SaleReportA(True), "|P1|Fried Rice|50.00|5|83.33%|250.00|89.29%|",
+                "|P2|Green Tea|30.00|1|16.67%|30.00|10.71%|",
+                "|Total|6|100.00%|280.00|100.00%|0.00|280.00|100.00%|")
     End Sub
 
     <Fact>
