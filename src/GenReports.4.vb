@@ -377,7 +377,7 @@ Partial Public Class GenReports
                 Else
                     CriteriaColPayment = " AND IF(SmartcardType <> 0,b.SmartcardType,b.PayTypeID)=c.TypeID "
                 End If
-                DocumentPayList = "select DAYNAME(a.SaleDate) AS SaleDate, c.TypeID As PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,  SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, c.IsSale, c.IsVAT, c.IsOtherReceipt from ordertransaction a, paydetail" & ShopIn & " b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid " & _
+                DocumentPayList = "select DAYNAME(a.SaleDate) AS SaleDate, c.TypeID As PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,  SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, c.IsSale, c.IsVAT, c.IsOtherReceipt from ordertransaction a, paydetail" & ShopIn & " b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid AND a.TransactionStatusID = 2 " & _
                 CriteriaColPayment & whereSQL & " group by c.TypeID,c.PayType,IsSale,IsVAT,c.IsOtherReceipt,WEEKDAY(a.SaleDate) " & _
                 "order by WEEKDAY(a.SaleDate), PayTypeID "
 

@@ -25,10 +25,10 @@ Public Class GenReportsSaleTests
         Return New POSMySQL.POSControl.CDBUtil().List(sql, cnn)
     End Function
 
-    Private Shared Function SaleReport(ByVal ShopID As Integer, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal ReportByTime As Boolean = False) As String
+    Private Shared Function SaleReport(ByVal ShopID As Integer, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal ReportByTime As Boolean = False, Optional ByVal GroupByParam As Integer = 0) As String
         Dim payTypes As DataTable = Nothing, graph As New DataSet
         Dim output As String = "", grandTotal As Double, vat As Double
-        Dim html As String = New GenReports().SaleReports(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, 0,
+        Dim html As String = New GenReports().SaleReports(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, GroupByParam,
                                                           StartDate, EndDate, "", "", "", "", ShopID, 0, 0, True, ExpandReceipt, False, Db.LangPath, cnn)
         Return Cells(html)
     End Function
@@ -76,6 +76,19 @@ Public Class GenReportsSaleTests
                 "|Total|3|280.00|")
         Assert.DoesNotContain("|12:00 - 13:00|", html)
         Assert.DoesNotContain("|8:00 - 9:00|", html)
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsByWeekdayCountsThePaymentsOfPaidBillsOnly()
+        TwoDaysTwoShops()
+        ' A voided bill of shop 1 on Friday 2024-03-01.
+        Shop.Bill(6, 1, "2024-03-01", 2, 1, 30, 1)
+        Db.Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=6")
+        Dim html As String = SaleReport(1, ReportByTime:=True, GroupByParam:=1)
+        HasRows(html, "|Friday|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|",
+                "|Saturday|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|",
+                "|Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|",
+                "|Voided Bills|1|30.00|")
     End Sub
 
     <Fact>
