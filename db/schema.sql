@@ -189,6 +189,7 @@ CREATE TABLE OrderTransaction (
   MemberPriceGroupID int DEFAULT 0,
   StaffPriceGroupID int DEFAULT 0,
   CloseTime datetime,
+  StaffDiscountID int DEFAULT 0,
   PRIMARY KEY (TransactionID, ComputerID)
 );
 
@@ -214,6 +215,9 @@ CREATE TABLE OrderDetail (
   SubmitOrderDateTime datetime,
   VoidStaffID int DEFAULT 0,
   OrderComputerID int DEFAULT 0,
+  OtherProductGroupID int DEFAULT 0,
+  StaffID int DEFAULT 0,
+  SubRoomID int DEFAULT 0,
   PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
 );
 
@@ -279,7 +283,8 @@ CREATE TABLE PayByVoucher (
   OriginalAmount decimal(18,4) DEFAULT 0,
   UsedAmount decimal(18,4) DEFAULT 0,
   ReuseCoupon int DEFAULT 0,
-  CouponVoucherNo varchar(255)
+  CouponVoucherNo varchar(255),
+  ReferenceNo varchar(255)
 );
 
 CREATE TABLE OrderPromotionDiscountDetail (
@@ -701,7 +706,8 @@ CREATE TABLE DummyTran (
   VoucherDiscount decimal(18,4) DEFAULT 0,
   OtherPercentDiscount decimal(18,4) DEFAULT 0,
   EachProductOtherDiscount decimal(18,4) DEFAULT 0,
-  PricePromotionDiscount decimal(18,4) DEFAULT 0
+  PricePromotionDiscount decimal(18,4) DEFAULT 0,
+  NoCustomer int DEFAULT 1
 );
 
 CREATE TABLE DummyTranPayment (
@@ -928,7 +934,10 @@ CREATE TABLE PickTransactionDetail (
 CREATE TABLE SessionEndDayDetail (
   SessionDate date NOT NULL,
   ProductLevelID int NOT NULL,
-  EndDayStaffID int DEFAULT 0
+  EndDayStaffID int DEFAULT 0,
+  IsEndDay int DEFAULT 0,
+  TotalPayPrice decimal(18,4) DEFAULT 0,
+  TotalReceipt int DEFAULT 0
 );
 
 CREATE TABLE CashOutOrderTransaction (
@@ -1117,4 +1126,23 @@ CREATE TABLE PromotionLevels (
 CREATE TABLE TELRETRO_PaymentInfo (
   TransactionID int NOT NULL,
   ComputerID int NOT NULL
+);
+
+CREATE TABLE ShopType (
+  ShopTypeID int NOT NULL PRIMARY KEY,
+  ShopTypeCode varchar(50),
+  ShopTypeName varchar(255),
+  ShopTypeOrdering int DEFAULT 0
+);
+
+CREATE TABLE Summary_SaleSummaryFromOrderDetail (
+  ShopID int,
+  SaleDate date,
+  TransactionStatusID int DEFAULT 2,
+  TotalAmount decimal(18,4) DEFAULT 0,
+  TotalRetailPrice decimal(18,4) DEFAULT 0,
+  SalePrice decimal(18,4) DEFAULT 0,
+  TotalDiscount decimal(18,4) DEFAULT 0,
+  TotalPay decimal(18,4) DEFAULT 0,
+  TotalReceipt int DEFAULT 0
 );

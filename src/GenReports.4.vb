@@ -329,7 +329,7 @@ Partial Public Class GenReports
                 CriteriaColPayment = " AND IF(SmartcardType <> 0,b.SmartcardType,b.PayTypeID)=c.TypeID "
             End If
 
-            data_PaymentList = "select CONCAT(pl.ProductLevelCode,':',pl.ProductLevelName) AS SaleDate,a.ShopID,pl.ProductLevelCode,pl.ProductLevelName,pl.ProductLevelOrder,  c.TypeID As PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay, SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, c.IsSale, c.IsVAT, c.IsOtherReceipt from ordertransaction a, paydetail b, paytype c, ProductLevel pl where a.transactionid=b.transactionid and a.computerid=b.computerid AND a.TransactionStatusID = 2 " & CriteriaColPayment & whereSQL & " group by c.TypeID,c.PayType,IsSale,c.IsVAT, c.IsOtherReceipt, a.ShopID,pl.ProductLevelCode,pl.ProductLevelName,pl.ProductLevelOrder  order by ProductLevelOrder, ShopID, PayTypeID"
+            DocumentPayList = "select CONCAT(pl.ProductLevelCode,':',pl.ProductLevelName) AS SaleDate,a.ShopID,pl.ProductLevelCode,pl.ProductLevelName,pl.ProductLevelOrder,  c.TypeID As PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay, SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, c.IsSale, c.IsVAT, c.IsOtherReceipt from ordertransaction a, paydetail b, paytype c, ProductLevel pl where a.transactionid=b.transactionid and a.computerid=b.computerid AND a.ShopID=pl.ProductLevelID AND a.TransactionStatusID = 2 " & CriteriaColPayment & whereSQL & " group by c.TypeID,c.PayType,IsSale,c.IsVAT, c.IsOtherReceipt, a.ShopID,pl.ProductLevelCode,pl.ProductLevelName,pl.ProductLevelOrder  order by ProductLevelOrder, ShopID, PayTypeID"
         ElseIf DisplayReceipt = True Then
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType" & UniqueNumber, objCnn)
             objDB.sqlExecute("create table DummyDocType" & UniqueNumber & " (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
@@ -377,7 +377,7 @@ Partial Public Class GenReports
                 Else
                     CriteriaColPayment = " AND IF(SmartcardType <> 0,b.SmartcardType,b.PayTypeID)=c.TypeID "
                 End If
-                DocumentPayList = "select DAYNAME(a.SaleDate) AS SaleDate, c.TypeID As PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,  SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, c.IsSale, c.IsVAT, c.IsOtherReceipt from ordertransaction a, paydetail" & ShopIn & " b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid " & _
+                DocumentPayList = "select DAYNAME(a.SaleDate) AS SaleDate, c.TypeID As PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,  SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, c.IsSale, c.IsVAT, c.IsOtherReceipt from ordertransaction a, paydetail" & ShopIn & " b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid AND a.TransactionStatusID = 2 " & _
                 CriteriaColPayment & whereSQL & " group by c.TypeID,c.PayType,IsSale,IsVAT,c.IsOtherReceipt,WEEKDAY(a.SaleDate) " & _
                 "order by WEEKDAY(a.SaleDate), PayTypeID "
 
