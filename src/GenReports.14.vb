@@ -60,7 +60,7 @@ Partial Public Class GenReports
         End If
 
         If SessionID > 0 Then
-            CriteriaSQL = CriteriaSQL & " AND SessionID=" & SessionID.ToString
+            CriteriaSQL = CriteriaSQL & " AND ss.SessionID=" & SessionID.ToString
         End If
 
         OrderSQL = CriteriaSQL

@@ -126,6 +126,9 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Total Payment 280.00 ", text)
         Assert.Contains(" Diff Sale and Payment 0.00 ", text)
         Assert.DoesNotContain("120.00", text)   ' shop 2
+        text = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 2, cnn))
+        Assert.Contains(" 1) P1 Fried Rice 3 0.00 150.00 V ", text)   ' session 2 only
+        Assert.DoesNotContain("Green Tea", text)
     End Sub
 
     <Fact>
