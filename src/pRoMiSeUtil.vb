@@ -13,9 +13,9 @@ Namespace Global.pRoMiSeUtil
             Return Replace(Replace(Text, "\", "\\"), "'", "''")
         End Function
 
-        ' A day as an SQL date literal.
+        ' A day as an SQL date literal, as MyDateTime.FormatDate writes it.
         Public Shared Function FormatDateForMySQL(ByVal DateValue As Date) As String
-            Return "'" & DateValue.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "'"
+            Return New POSMySQL.GlobalFunctions.MyDateTime().FormatDate(DateValue.Day, DateValue.Month, DateValue.Year)
         End Function
     End Class
 
