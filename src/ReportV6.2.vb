@@ -352,7 +352,7 @@ Partial Public Class ReportV6
             '******** 07 Nov 2017
             strSQL = "CREATE VIEW Summary_PromotionDiscountSummary AS " & _
                     "Select a.ShopID,a.SaleDate,c.PriceGroupID As PromotionID,b.ProductID,p.ProductCode,p.ProductName, " & _
-                        " SUM(b.Amount)/ COUNT(DISTINCT c.TransactionID, c.ComputerID, c.OrderDetailID, c.PriceGroupID) As Amount, " & _
+                        " SUM(b.Amount) As Amount, " & _
                         " b.RetailPrice As PricePerUnit,SUM(DiscountPrice) As Discount, " & _
                         " SUM(IF(e.TotalCoupon is NULL,0,e.TotalCoupon))/ Count(*) As TotalCoupon, b.ProductSetType " & _
                     "From ordertransaction a inner join orderdetail b ON a.transactionid=b.transactionid and a.computerid=b.computerid " & _

@@ -21,16 +21,20 @@ Public Class ReportV6OtherTests
         Return cnn
     End Function
 
+    ' Bill 5 (shop 1, day 1) adds 3 Fried Rice, 15 off by promotion 1: 2 + 3 on one day.
     <Fact>
     Public Sub PromotionDiscountOfOnePromotionTakesItsSubPromotions()
         Dim cnn = Promotions()
+        Shop.Bill(5, 1, "2024-03-01", 1, 3, 50, 1)
+        Db.Exec("INSERT INTO OrderPromotionDiscountDetail (OrderDetailID, TransactionID, ComputerID, PriceGroupID, DiscountPrice, PriceAfterDiscount) VALUES (1,5,1,1,15,135)")
         Dim summary As DataTable = Nothing, levels As DataTable = Nothing, data As DataTable = Nothing
         Assert.Equal("Success", New ReportV6().PromotionDiscountReport(summary, 1, levels, data, "'2024-03-01'", "'2024-03-03'", "1", 1, 1, cnn))
         Assert.Equal(2, data.Rows.Count)
-        Assert.Equal(1, Rows(data, "PromotionName='Happy Hour' AND ProductName='Fried Rice' AND Amount=2 AND TotalPrice=100 AND Discount=10 AND ShopName='Shop One'"))
+        Assert.Equal(1, Rows(data, "PromotionName='Happy Hour' AND ProductName='Fried Rice' AND Amount=5 AND TotalPrice=250 AND Discount=25 AND ShopName='Shop One'"))
         Assert.Equal(1, Rows(data, "PromotionName='Happy Drink' AND ProductName='Green Tea' AND Amount=1 AND TotalPrice=30 AND Discount=5"))
         Assert.Equal(2, summary.Rows.Count)
-        Assert.Equal(15.0, CDbl(summary.Compute("SUM(Discount)", "")))
+        Assert.Equal(1, Rows(summary, "PromotionName='Happy Hour' AND Amount=5 AND TotalPrice=250"))
+        Assert.Equal(30.0, CDbl(summary.Compute("SUM(Discount)", "")))
     End Sub
 
     ' Per product group; shop 0 means every shop.
