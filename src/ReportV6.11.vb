@@ -20,7 +20,7 @@ Partial Public Class ReportV6
         Else
             strPromo = CStr(PromotionID)
         End If
-        Return PromotionDiscountReport_SelectGroupOfPromoID(SummaryPromotion, ReportType, dtTable, PromotionData, StartDate, EndDate, ShopID, LangID, strPromo, objCnn)
+        Return PromotionDiscountReport_SelectGroupOfPromoID(SummaryPromotion, ReportType, dtTable, PromotionData, StartDate, EndDate, ShopID, filterSaleModeID, LangID, strPromo, objCnn)
 
     End Function
 

@@ -37,6 +37,16 @@ Public Class ReportV6OtherTests
         Assert.Equal(30.0, CDbl(summary.Compute("SUM(Discount)", "")))
     End Sub
 
+    ' Report type 90 of sale mode 2, where bill 2 (Happy Drink) was sold, lists its promotion only.
+    <Fact>
+    Public Sub PromotionDiscountOfOneSaleModeTakesItsPromotionsOnly()
+        Dim cnn = Promotions()
+        Db.Exec("UPDATE OrderTransaction SET SaleMode=2 WHERE TransactionID=2")
+        Dim summary As DataTable = Nothing, levels As DataTable = Nothing, data As DataTable = Nothing
+        Assert.Equal("Success", New ReportV6().PromotionDiscountReport(summary, 90, levels, data, "'2024-03-01'", "'2024-03-03'", "1", "2", 1, 0, cnn))
+        Assert.Equal({"Happy Drink 5 1"}, data.Rows.Cast(Of DataRow).Select(Function(r) $"{r("PromotionName")} {CDbl(r("TotalDiscount"))} {r("TotalBill")}"))
+    End Sub
+
     ' Per product group; shop 0 means every shop.
     <Fact>
     Public Sub PromotionDiscountOfShopZeroTakesEveryShop()
