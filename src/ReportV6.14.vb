@@ -213,9 +213,9 @@ Partial Public Class ReportV6
                 If Not IsDBNull(dtTable.Rows(i)("CloseSessionDateTime")) Then
                     SessionText += " " + LangData.Rows(31)(LangCol) + " " + CDate(dtTable.Rows(i)("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, CultInfo) + " - " + CDate(dtTable.Rows(i)("CloseSessionDateTime")).ToString(FormatObject.TimeFormat, CultInfo)
                 ElseIf IsDate(dtTable.Rows(i)("OpenSessionDateTime")) Then
-                    SessionText += " " + LangData.Rows(30)(LangCol) + " " + CDate(dtTable.Rows(i)("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, CultInfo) + " - " + " "
+                    SessionText += " " + LangData.Rows(31)(LangCol) + " " + CDate(dtTable.Rows(i)("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, CultInfo) + " - " + " "
                 Else
-                    SessionText += " " + LangData.Rows(30)(LangCol) + " -"
+                    SessionText += " " + LangData.Rows(31)(LangCol) + " -"
                 End If
                 strSQL.Append("<tr bgColor=""white"">")
                 strSQL.Append("<td colspan=""" + ColSpan.ToString + """ align=""left"" class=""smallText"">" + dtTable.Rows(i)("OpenStaff") + SessionText + "</td>")

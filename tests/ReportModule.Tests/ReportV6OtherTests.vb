@@ -139,13 +139,15 @@ Public Class ReportV6OtherTests
     End Sub
 
     ' Columns: name, bills, customers, Drink, Food, amount, discount, net, service, total, before
-    ' VAT, VAT, per customer, per bill, Cash, Credit Card, Visa, paid, difference.
+    ' VAT, VAT, per customer, per bill, Cash, Credit Card, Visa, paid, difference. Session 2 is
+    ' still open.
     <Fact>
     Public Sub SaleByGroupPerBillHasGroupsPaymentsAndSessionSubTotals()
         Dim dt As DataTable = Nothing
-        Dim html As String = ByGroup(1, "1", dt)
+        Dim html As String = ByGroup(1, "1", dt, Mapping:="UPDATE Session SET CloseSessionDateTime=NULL WHERE SessionID=2")
         Assert.Equal(4, dt.Rows.Count)
         Assert.Contains(">Ann Lee (Closed By Ann Lee) Reg. No. REG-1 Time 08:00 - 22:00<", html)
+        Assert.Contains(">Ann Lee (Closed By Ann Lee) Reg. No. REG-1 Time 08:00 -  <", html)
         HasRows(html, "R2403/000007 (Void)|1|1|-|40.00|40.00|0.00|40.00|0.00|40.00|40.00|0.00|40.00|40.00|40.00|-||40.00|-",
                 "R2403/000001|1|1|-|100.00|100.00|0.00|100.00|0.00|100.00|100.00|0.00|100.00|100.00|100.00|-||100.00|-",
                 "R2403/000002|1|1|30.00|-|30.00|0.00|30.00|0.00|30.00|30.00|0.00|30.00|30.00|-|30.00|30.00|30.00|-",
