@@ -311,6 +311,11 @@ Partial Public Class ReportV6
                             ShopCode = ReceiptNumber
                         End If
 
+                    ElseIf ViewOption = 3 Then
+                        TempDate = New Date(CInt(dtTable.Rows(i)("SaleYear")), CInt(dtTable.Rows(i)("SaleMonth")), 1)
+                        FromDate = DateTimeUtil.FormatDate(1, Month(TempDate), Year(TempDate))
+                        ToDate = DateTimeUtil.FormatDate(1, Month(TempDate.AddMonths(1)), Year(TempDate.AddMonths(1)))
+                        ShopCode = TempDate.ToString("MM/yyyy", InvariantCult)
                     Else
                         FromDate = DateTimeUtil.FormatDate(Day(dtTable.Rows(i)("SaleDate")), Month(dtTable.Rows(i)("SaleDate")), CDate(dtTable.Rows(i)("SaleDate")).ToString("yyyy", InvariantCult))
                         TempDate = New Date(CInt(CDate(dtTable.Rows(i)("SaleDate")).ToString("yyyy", InvariantCult)), Month(dtTable.Rows(i)("SaleDate")), Day(dtTable.Rows(i)("SaleDate")), 0, 0, 0)

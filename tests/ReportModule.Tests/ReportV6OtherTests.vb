@@ -98,7 +98,7 @@ Public Class ReportV6OtherTests
 
     ' Sale by group as report_sale_bygroup.aspx shows it: the rows, then their HTML. Bill 3 is in
     ' a second session, bill 7 (40 cash, shop 1, day 2) was voided; the card paid is a Visa.
-    Private Shared Function ByGroup(ByVal ViewOption As Integer, ByVal ShopID As String, ByRef dtTable As DataTable, Optional ByVal ZoneID As Integer = -1, Optional ByVal Mapping As String = "SELECT 1", Optional ByVal Render As Boolean = True) As String
+    Private Shared Function ByGroup(ByVal ViewOption As Integer, ByVal ShopID As String, ByRef dtTable As DataTable, Optional ByVal ZoneID As Integer = -1, Optional ByVal Mapping As String = "SELECT 1") As String
         Dim cnn = Db.Fresh()
         Shop.TwoDaysTwoShops()
         Shop.Bill(7, 1, "2024-03-02", 1, 1, 40, 1)
@@ -118,7 +118,6 @@ Public Class ReportV6OtherTests
         Else
             dtTable = report.SaleReportByGroupZone(columns, payList, payData, ccList, ccData, voids, incomeType, income, ViewOption, 1, "'2024-03-01'", "'2024-03-03'", ShopID, ZoneID, 1, cnn)
         End If
-        If Not Render Then Return ""
         Dim saleModes As New DataTable
         Call New MySql.Data.MySqlClient.MySqlDataAdapter("select * from SaleMode", cnn).Fill(saleModes)
         Return report.GenSaleReportByGroup(20, "#eee", "#ccc", ShopID, ViewOption, "'2024-03-01'", "'2024-03-03'", columns, dtTable, payList, payData, ccList, ccData,
@@ -189,8 +188,9 @@ Public Class ReportV6OtherTests
         HasRows(html, "02/03/2024|1|1|-|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-||150.00|-|1|40.00",
                 "01/03/2024|1|1|30.00|-|30.00|0.00|30.00|0.00|30.00|30.00|0.00|30.00|30.00|-|30.00|30.00|30.00|-|&nbsp;|&nbsp;",
                 "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-|1|40.00")
-        ByGroup(3, "1", dt, 1, Render:=False)
+        html = ByGroup(3, "1", dt, 1)
         Assert.Equal("032024:Z=1 Garden 5 250", String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("ZoneName")} {CDbl(r("Amount"))} {CDbl(r("RetailPrice"))}")))
+        HasRows(html, "03/2024|2|2|-|250.00|250.00|0.00|250.00|0.00|250.00|250.00|0.00|125.00|125.00|250.00|-||250.00|-|1|40.00")
     End Sub
 
     ' Lunch Set bills: day 1 one Fried Rice (40) and one Green Tea (20) in each shop, day 2 two of
