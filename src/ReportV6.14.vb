@@ -213,9 +213,9 @@ Partial Public Class ReportV6
                 If Not IsDBNull(dtTable.Rows(i)("CloseSessionDateTime")) Then
                     SessionText += " " + LangData.Rows(31)(LangCol) + " " + CDate(dtTable.Rows(i)("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, CultInfo) + " - " + CDate(dtTable.Rows(i)("CloseSessionDateTime")).ToString(FormatObject.TimeFormat, CultInfo)
                 ElseIf IsDate(dtTable.Rows(i)("OpenSessionDateTime")) Then
-                    SessionText += " " + LangData.Rows(30)(LangCol) + " " + CDate(dtTable.Rows(i)("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, CultInfo) + " - " + " "
+                    SessionText += " " + LangData.Rows(31)(LangCol) + " " + CDate(dtTable.Rows(i)("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, CultInfo) + " - " + " "
                 Else
-                    SessionText += " " + LangData.Rows(30)(LangCol) + " -"
+                    SessionText += " " + LangData.Rows(31)(LangCol) + " -"
                 End If
                 strSQL.Append("<tr bgColor=""white"">")
                 strSQL.Append("<td colspan=""" + ColSpan.ToString + """ align=""left"" class=""smallText"">" + dtTable.Rows(i)("OpenStaff") + SessionText + "</td>")
@@ -311,6 +311,11 @@ Partial Public Class ReportV6
                             ShopCode = ReceiptNumber
                         End If
 
+                    ElseIf ViewOption = 3 Then
+                        TempDate = New Date(CInt(dtTable.Rows(i)("SaleYear")), CInt(dtTable.Rows(i)("SaleMonth")), 1)
+                        FromDate = DateTimeUtil.FormatDate(1, Month(TempDate), Year(TempDate))
+                        ToDate = DateTimeUtil.FormatDate(1, Month(TempDate.AddMonths(1)), Year(TempDate.AddMonths(1)))
+                        ShopCode = TempDate.ToString("MM/yyyy", InvariantCult)
                     Else
                         FromDate = DateTimeUtil.FormatDate(Day(dtTable.Rows(i)("SaleDate")), Month(dtTable.Rows(i)("SaleDate")), CDate(dtTable.Rows(i)("SaleDate")).ToString("yyyy", InvariantCult))
                         TempDate = New Date(CInt(CDate(dtTable.Rows(i)("SaleDate")).ToString("yyyy", InvariantCult)), Month(dtTable.Rows(i)("SaleDate")), Day(dtTable.Rows(i)("SaleDate")), 0, 0, 0)

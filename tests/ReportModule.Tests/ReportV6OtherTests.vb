@@ -21,16 +21,30 @@ Public Class ReportV6OtherTests
         Return cnn
     End Function
 
+    ' Bill 5 (shop 1, day 1) adds 3 Fried Rice, 15 off by promotion 1: 2 + 3 on one day.
     <Fact>
     Public Sub PromotionDiscountOfOnePromotionTakesItsSubPromotions()
         Dim cnn = Promotions()
+        Shop.Bill(5, 1, "2024-03-01", 1, 3, 50, 1)
+        Db.Exec("INSERT INTO OrderPromotionDiscountDetail (OrderDetailID, TransactionID, ComputerID, PriceGroupID, DiscountPrice, PriceAfterDiscount) VALUES (1,5,1,1,15,135)")
         Dim summary As DataTable = Nothing, levels As DataTable = Nothing, data As DataTable = Nothing
         Assert.Equal("Success", New ReportV6().PromotionDiscountReport(summary, 1, levels, data, "'2024-03-01'", "'2024-03-03'", "1", 1, 1, cnn))
         Assert.Equal(2, data.Rows.Count)
-        Assert.Equal(1, Rows(data, "PromotionName='Happy Hour' AND ProductName='Fried Rice' AND Amount=2 AND TotalPrice=100 AND Discount=10 AND ShopName='Shop One'"))
+        Assert.Equal(1, Rows(data, "PromotionName='Happy Hour' AND ProductName='Fried Rice' AND Amount=5 AND TotalPrice=250 AND Discount=25 AND ShopName='Shop One'"))
         Assert.Equal(1, Rows(data, "PromotionName='Happy Drink' AND ProductName='Green Tea' AND Amount=1 AND TotalPrice=30 AND Discount=5"))
         Assert.Equal(2, summary.Rows.Count)
-        Assert.Equal(15.0, CDbl(summary.Compute("SUM(Discount)", "")))
+        Assert.Equal(1, Rows(summary, "PromotionName='Happy Hour' AND Amount=5 AND TotalPrice=250"))
+        Assert.Equal(30.0, CDbl(summary.Compute("SUM(Discount)", "")))
+    End Sub
+
+    ' Report type 90 of sale mode 2, where bill 2 (Happy Drink) was sold, lists its promotion only.
+    <Fact>
+    Public Sub PromotionDiscountOfOneSaleModeTakesItsPromotionsOnly()
+        Dim cnn = Promotions()
+        Db.Exec("UPDATE OrderTransaction SET SaleMode=2 WHERE TransactionID=2")
+        Dim summary As DataTable = Nothing, levels As DataTable = Nothing, data As DataTable = Nothing
+        Assert.Equal("Success", New ReportV6().PromotionDiscountReport(summary, 90, levels, data, "'2024-03-01'", "'2024-03-03'", "1", "2", 1, 0, cnn))
+        Assert.Equal({"Happy Drink 5 1"}, data.Rows.Cast(Of DataRow).Select(Function(r) $"{r("PromotionName")} {CDbl(r("TotalDiscount"))} {r("TotalBill")}"))
     End Sub
 
     ' Per product group; shop 0 means every shop.
@@ -84,7 +98,7 @@ Public Class ReportV6OtherTests
 
     ' Sale by group as report_sale_bygroup.aspx shows it: the rows, then their HTML. Bill 3 is in
     ' a second session, bill 7 (40 cash, shop 1, day 2) was voided; the card paid is a Visa.
-    Private Shared Function ByGroup(ByVal ViewOption As Integer, ByVal ShopID As String, ByRef dtTable As DataTable, Optional ByVal ZoneID As Integer = -1, Optional ByVal Mapping As String = "SELECT 1", Optional ByVal Render As Boolean = True) As String
+    Private Shared Function ByGroup(ByVal ViewOption As Integer, ByVal ShopID As String, ByRef dtTable As DataTable, Optional ByVal ZoneID As Integer = -1, Optional ByVal Mapping As String = "SELECT 1") As String
         Dim cnn = Db.Fresh()
         Shop.TwoDaysTwoShops()
         Shop.Bill(7, 1, "2024-03-02", 1, 1, 40, 1)
@@ -104,7 +118,6 @@ Public Class ReportV6OtherTests
         Else
             dtTable = report.SaleReportByGroupZone(columns, payList, payData, ccList, ccData, voids, incomeType, income, ViewOption, 1, "'2024-03-01'", "'2024-03-03'", ShopID, ZoneID, 1, cnn)
         End If
-        If Not Render Then Return ""
         Dim saleModes As New DataTable
         Call New MySql.Data.MySqlClient.MySqlDataAdapter("select * from SaleMode", cnn).Fill(saleModes)
         Return report.GenSaleReportByGroup(20, "#eee", "#ccc", ShopID, ViewOption, "'2024-03-01'", "'2024-03-03'", columns, dtTable, payList, payData, ccList, ccData,
@@ -125,13 +138,15 @@ Public Class ReportV6OtherTests
     End Sub
 
     ' Columns: name, bills, customers, Drink, Food, amount, discount, net, service, total, before
-    ' VAT, VAT, per customer, per bill, Cash, Credit Card, Visa, paid, difference.
+    ' VAT, VAT, per customer, per bill, Cash, Credit Card, Visa, paid, difference. Session 2 is
+    ' still open.
     <Fact>
     Public Sub SaleByGroupPerBillHasGroupsPaymentsAndSessionSubTotals()
         Dim dt As DataTable = Nothing
-        Dim html As String = ByGroup(1, "1", dt)
+        Dim html As String = ByGroup(1, "1", dt, Mapping:="UPDATE Session SET CloseSessionDateTime=NULL WHERE SessionID=2")
         Assert.Equal(4, dt.Rows.Count)
         Assert.Contains(">Ann Lee (Closed By Ann Lee) Reg. No. REG-1 Time 08:00 - 22:00<", html)
+        Assert.Contains(">Ann Lee (Closed By Ann Lee) Reg. No. REG-1 Time 08:00 -  <", html)
         HasRows(html, "R2403/000007 (Void)|1|1|-|40.00|40.00|0.00|40.00|0.00|40.00|40.00|0.00|40.00|40.00|40.00|-||40.00|-",
                 "R2403/000001|1|1|-|100.00|100.00|0.00|100.00|0.00|100.00|100.00|0.00|100.00|100.00|100.00|-||100.00|-",
                 "R2403/000002|1|1|30.00|-|30.00|0.00|30.00|0.00|30.00|30.00|0.00|30.00|30.00|-|30.00|30.00|30.00|-",
@@ -173,8 +188,9 @@ Public Class ReportV6OtherTests
         HasRows(html, "02/03/2024|1|1|-|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-||150.00|-|1|40.00",
                 "01/03/2024|1|1|30.00|-|30.00|0.00|30.00|0.00|30.00|30.00|0.00|30.00|30.00|-|30.00|30.00|30.00|-|&nbsp;|&nbsp;",
                 "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-|1|40.00")
-        ByGroup(3, "1", dt, 1, Render:=False)
+        html = ByGroup(3, "1", dt, 1)
         Assert.Equal("032024:Z=1 Garden 5 250", String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("ZoneName")} {CDbl(r("Amount"))} {CDbl(r("RetailPrice"))}")))
+        HasRows(html, "03/2024|2|2|-|250.00|250.00|0.00|250.00|0.00|250.00|250.00|0.00|125.00|125.00|250.00|-||250.00|-|1|40.00")
     End Sub
 
     ' Lunch Set bills: day 1 one Fried Rice (40) and one Green Tea (20) in each shop, day 2 two of
