@@ -65,7 +65,8 @@ Partial Public Class GenReports
                  " left outer join pcomponentgroup b on z.productid=b.productid" & _
                  " left outer join productcomponent c on b.pgroupid=c.pgroupid and b.productid=c.productid" & _
                  " where b.EndDate is NULL and c.materialid is not NULL" & _
-                 " AND a.TransactionStatusID=2 AND (a.SaleDate >= " & sqlString & " AND a.SaleDate < " & stringSQL & ")"
+                 " AND a.TransactionStatusID=2 AND (a.SaleDate >= " & sqlString & " AND a.SaleDate < " & stringSQL & ")" & _
+                 " AND a.ShopID=" & ShopID.ToString
 
         ' One row per sold link line of a flexible product and each current recipe material. The
         ' WHERE on EndDate and materialid drops lines with no current component group or material.
@@ -81,7 +82,7 @@ Partial Public Class GenReports
         objDB.sqlExecute("insert into DummyFlexibleProducts " & strSQL, objCnn)
 
         ' Grouping by SessionID keeps each session's sums apart.
-        strSQL = "select ProductID,MaterialID,SUM(MaterialAmount) AS MaterialAmount,UnitSmallID,SessionID from DummyFlexibleProducts group by ProductID,MaterialID,UnitSmallID,SessionID"
+        strSQL = "select ProductID,MaterialID,SUM(MaterialAmount) AS MaterialAmount,UnitSmallID,SessionID from DummyFlexibleProducts where SessionID='" & SessionID & "' group by ProductID,MaterialID,UnitSmallID,SessionID"
         objDB.sqlExecute(" create table if not exists DummyFlexibleProducts_1" & _
                          " (ProductID int, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int," & _
                          " SessionID varchar(30))", objCnn)
@@ -94,6 +95,7 @@ Partial Public Class GenReports
                  " from ordertransaction a, OrderDetail b" & _
                  " where a.computerid=b.computerid and a.transactionid=b.transactionid" & _
                  " AND ProductSetType IN (6,7) AND a.TransactionStatusID=2 " & _
+                 " AND a.ShopID=" & ShopID.ToString & _
                  " AND (a.SaleDate >= " & sqlString & " AND a.SaleDate < " & stringSQL & ") Group By b.ProductID"
 
         objDB.sqlExecute(" create table if not exists DummyFlexibleProducts_2" & _
@@ -300,7 +302,7 @@ Partial Public Class GenReports
         ' This collapses all four use sources into one row per product and material.
         strSQL = "select ProductID, MaterialID, sum(TotalAmount) AS TotalAmount, sum(TotalUse) AS TotalUse," & _
                   " sum(TotalNotUse) AS TotalNotUse, SessionID" & _
-                  " from DummyMaterialUse1_Costing_Temp group by ProductID,MaterialID,SessionID"
+                  " from DummyMaterialUse1_Costing_Temp where SessionID='" & SessionID & "' group by ProductID,MaterialID,SessionID"
 
         objDB.sqlExecute("create table if not exists DummyMaterialUse_Costing_Temp" & _
                          " (ProductID int, MaterialID int, TotalAmount decimal(18,4), TotalUse decimal(18,4)," & _

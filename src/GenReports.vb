@@ -57,7 +57,7 @@ Partial Public Class GenReports
         " AND b.ProductSetType IN (0,3,5,-2,-4)" & _
         " AND a.TransactionStatusID=2 " & WhereCls & _
          " GROUP BY e.MaterialCode,e.MaterialName, f.UnitSmallName " & ExtCol & " HAVING TotalAmount>0 " & _
-         "UNION " & _
+         "UNION ALL " & _
          "SELECT g.MaterialCode, g.MaterialName,SUM(b.Amount*d.MaterialAmount*e.MaterialAmount) As totalAmount, h.UnitSmallName " & ExtCol & _
         " from ordertransaction a, orderdetail b, pcomponentgroup c, productcomponent d, productcomponent e, products f, materials g, unitsmall h" & _
         " where a.transactionid=b.transactionid AND a.computerid=b.computerid" & _

@@ -69,10 +69,16 @@ Public Class GenReportsCostingTests
     <Fact>
     Public Sub MaterialReportsSumsRecipeUseByMonthAndByDay()
         Dim cnn = Sales()
+        ' Bill 5: 5 of Rice Set (a fixed set of 1 Fried Rice), as much Rice as the 5 Fried Rice.
+        Exec("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductSet) VALUES (3,1,'P3','Rice Set',1)",
+             "INSERT INTO PComponentGroup (PGroupID, ProductID, StartDate) VALUES (1,3,'2024-01-01')",
+             "INSERT INTO ProductComponent (PGroupID, ProductID, MaterialID, MaterialAmount, UnitSmallID) VALUES (1,3,1,1,1)")
+        Shop.Bill(5, 1, "2024-03-03", 3, 5, 60, 1)
+        Exec("UPDATE OrderDetail SET ProductSetType=1 WHERE TransactionID=5")
         Dim report As New GenReports
         Dim month As DataTable = report.MaterialReports(True, False, False, False, 3, 2024, "", "", 1, cnn)
         Assert.Equal({"M1", "M2"}, month.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MaterialCode"))))
-        Near(10, Row(month, "MaterialCode", "M1")("TotalAmount"))      ' 5 Fried Rice x 2
+        Near(20, Row(month, "MaterialCode", "M1")("TotalAmount"))      ' 5 Fried Rice x 2 + 5 Rice Set x 1 x 2
         Near(0.5, Row(month, "MaterialCode", "M2")("TotalAmount"))
         Assert.Equal("kg", CStr(Row(month, "MaterialCode", "M1")("UnitSmallName")))
 
@@ -85,7 +91,7 @@ Public Class GenReportsCostingTests
 
         ' A range without dates takes every day.
         Dim any As DataTable = report.MaterialReports(False, True, False, False, 0, 0, "", "", 1, cnn)
-        Near(10, Row(any, "MaterialCode", "M1")("TotalAmount"))
+        Near(20, Row(any, "MaterialCode", "M1")("TotalAmount"))
     End Sub
 
     <Fact>
@@ -131,6 +137,7 @@ Public Class GenReportsCostingTests
         Dim cnn = Sales()
         Dim report As New GenReports
         Dim cost As DataTable = report.ProductCost(1, 3, 2024, "S1", cnn)
+        report.ProductCost(2, 3, 2024, "S2", cnn)   ' another session leaves S1's rows as they are
         Assert.Equal(2, cost.Rows.Count)
         Dim rice As DataRow = Row(cost, "ProductName", "Fried Rice")
         Near(5, rice("totalUse"))
@@ -158,13 +165,15 @@ Public Class GenReportsCostingTests
     <Fact>
     Public Sub ProductFlexibleUnitCostSharesTheChosenItemsOverUnitsSold()
         Dim cnn = Sales()
-        ' Bill 5: 2 of Combo (flexible), its choice Fried Rice and Green Tea.
+        ' Bill 5: 2 of Combo (flexible), its choice Fried Rice and Green Tea. Bill 6, shop 2's:
+        ' 1 Combo of Fried Rice, left out of shop 1's figures.
         Exec("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductSet) VALUES (3,1,'P3','Combo',6)",
-             "INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, ReceiptID) VALUES (5,1,1,'2024-03-03',5)",
-             "INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, ProductSetType) VALUES (1,5,1,3,2,6)",
-             "INSERT INTO OrderSpaProductSetLinkDetail (OrderDetailID, TransactionID, ComputerID, OrderLinkID, ProductID) VALUES (2,5,1,1,1),(3,5,1,1,2)")
+             "INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, ReceiptID) VALUES (5,1,1,'2024-03-03',5),(6,1,2,'2024-03-03',6)",
+             "INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, ProductSetType) VALUES (1,5,1,3,2,6),(1,6,1,3,1,6)",
+             "INSERT INTO OrderSpaProductSetLinkDetail (OrderDetailID, TransactionID, ComputerID, OrderLinkID, ProductID) VALUES (2,5,1,1,1),(3,5,1,1,2),(2,6,1,1,1)")
         Dim report As New GenReports
         report.ProductCost(1, 3, 2024, "S1", cnn)
+        report.ProductCost(2, 3, 2024, "S2", cnn)
         Dim flexible As DataTable = report.ProductFlexibleUnitCost(1, 3, 3, 2024, "S1", cnn)
         Assert.Equal(2, flexible.Rows.Count)
         Dim rice As DataRow = Row(flexible, "MaterialName", "Rice")
