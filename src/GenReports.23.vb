@@ -109,8 +109,8 @@ Partial Public Class GenReports
                 " Order By a.ShopID, a.SaleDate, a.CloseComputerID, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID "
             Else
                 strSQL = "select e.ShopID, e.ShopCode, e.ShopName, CAST(Concat(e.ShopID, ':', a.CloseComputerID) AS CHAR) as LinkRef, a.CloseComputerID AS ComputerID," &
-"t.RegistrationNumber,MinID AS ReceiptID,MinMonth AS ReceiptMonth,MinYear AS ReceiptYear," &
-"MaxID AS MaxReceiptID,MaxMonth AS MaxReceiptMonth,MaxYear AS MaxReceiptYear,DocumentTypeHeader, SUM(a.TransactionVatable) AS TransactionVatable,SUM(a.TransactionVAT) AS TransactionVAT" & _
+"t.RegistrationNumber,MIN(MinID) AS ReceiptID,MIN(MinMonth) AS ReceiptMonth,MIN(MinYear) AS ReceiptYear," &
+"MAX(MaxID) AS MaxReceiptID,MAX(MaxMonth) AS MaxReceiptMonth,MAX(MaxYear) AS MaxReceiptYear,DocumentTypeHeader, SUM(a.TransactionVatable) AS TransactionVatable,SUM(a.TransactionVAT) AS TransactionVAT" & _
                              " from ordertransaction" & tblName & " a" & _
                              " inner join DummyMinMaxTran e ON " & _
                 " a.SaleDate=e.SaleDate AND a.CloseComputerID=e.ComputerID AND a.ShopID = e.ShopID" & _
@@ -161,8 +161,8 @@ Partial Public Class GenReports
                 zCriteria2 & _
                 " Order By a.ShopID, a.SaleDate, a.CloseComputerID, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID "
             Else
-                strSQL = "select e.ShopID, e.Shopcode, e.ShopName, a.SaleDate, e.ShopID as LinkRef, MinID AS ReceiptID,MinMonth AS ReceiptMonth," & _
-                            " MinYear AS ReceiptYear,MaxID AS MaxReceiptID,MaxMonth AS MaxReceiptMonth, MaxYear AS MaxReceiptYear,DocumentTypeHeader," & _
+                strSQL = "select e.ShopID, e.Shopcode, e.ShopName, a.SaleDate, e.ShopID as LinkRef, MIN(MinID) AS ReceiptID,MIN(MinMonth) AS ReceiptMonth," & _
+                            " MIN(MinYear) AS ReceiptYear,MAX(MaxID) AS MaxReceiptID,MAX(MaxMonth) AS MaxReceiptMonth, MAX(MaxYear) AS MaxReceiptYear,DocumentTypeHeader," & _
                             "SUM(a.TransactionVatable) AS TransactionVatable,SUM(a.TransactionVAT) AS TransactionVAT, " & _
                             "'' AS RegistrationNumber" & _
                             " from ordertransaction" & tblName & " a" & _

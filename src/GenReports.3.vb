@@ -5,6 +5,7 @@ Partial Public Class GenReports
 
     Public Function GetPackageHistory(ByVal MemberGroupID As String, ByVal MemberCode As String, ByVal MemberFirstName As String, ByVal MemberLastName As String, ByVal ShopList As String, ByVal OrderBy As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As DataTable
         Dim strExtQry As String = ""
+        Dim strShopQry As String = ""
         Dim ShopListTemp As String
         Dim dtTemp As DataTable
         Dim UsePosterity As New BackOfficeClass.Configuration.CPreferences
@@ -26,6 +27,7 @@ Partial Public Class GenReports
         If OrderBy = 1 Then strOrderBy = " Order By h.MemberFirstName, h.MemberLastName, a.PackageFirstName, a.PackageLastName, c.ProductName"
         If Trim(ShopList) <> "" Then
             strExtQry = strExtQry & " AND a.ProductLevelID IN (" & ShopList & ")"
+            strShopQry = " AND ProductLevelID IN (" & ShopList & ")"
         End If
         'Member Code
         If Trim(MemberCode) <> "" Then
@@ -50,7 +52,7 @@ Partial Public Class GenReports
         Dim strCriteria As String
         strCriteria = "select PackageID,ProductLevelID,count(*) AS TotalChangeRecord, sum(HistoryStatus/-2) AS TotalDelRecord " & _
                                 "from packagehistoryrecord " & _
-                                "where ProductLevelID IN (" & ShopList & ") group by PackageID,ProductLevelID"
+                                "where 0=0" & strShopQry & " group by PackageID,ProductLevelID"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyChangePackage", objCnn)
         objDB.sqlExecute("create table DummyChangePackage (PackageID int, ProductLevelID int, TotalChangeRecord int, TotalDelRecord int)", objCnn)
         objDB.sqlExecute("insert into DummyChangePackage " + strCriteria, objCnn)

@@ -54,18 +54,18 @@ Partial Public Class GenReports
         strFoodID = ""
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscount", objCnn)
-        objDB.sqlExecute("create table DummyPromotionDiscount (OrderStatusID int, OrderDetailID int, TransactionID int, ComputerID int, MemberDiscount decimal(18,4),StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),VoucherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4),SalePrice decimal(18,4),TotalRetailPrice decimal(18,4),TotalPrice decimal(18,4),Amount decimal(18,4), MemberPriceGroupID int,StaffPriceGroupID int,PromotionPriceID int, PromotionNPriceID int, ProductID int, ProductName varchar(255), ProductName1 varchar(255), ProductCode varchar(255) )", objCnn)
+        objDB.sqlExecute("create table DummyPromotionDiscount (OrderStatusID int, OrderDetailID int, TransactionID int, ComputerID int, MemberDiscount decimal(18,4),StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),VoucherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4),SalePrice decimal(18,4),TotalRetailPrice decimal(18,4),TotalPrice decimal(18,4),Amount decimal(18,4), MemberPriceGroupID int,StaffPriceGroupID int,PromotionPriceID int, PromotionNPriceID int, ProductID int, ProductName varchar(255), ProductName1 varchar(255), ProductCode varchar(255), ShopID int )", objCnn)
 
-        sSQL1 = "select d.OrderStatusID,b.OrderDetailID,b.TransactionID,b.ComputerID,b.MemberDiscount,b.StaffDiscount,b.CouponDiscount,b.OtherPercentDiscount,b.EachProductOtherDiscount,b.VoucherDiscount,b.PricePromotionDiscount,b.SalePrice,b.TotalRetailPrice,b.TotalPrice,d.Amount,a.MemberPriceGroupID,a.StaffPriceGroupID,d.PromotionPriceID,d.PromotionNPriceID,p.ProductID,p.ProductName,p.ProductName1,p.ProductCode "
+        sSQL1 = "select d.OrderStatusID,b.OrderDetailID,b.TransactionID,b.ComputerID,b.MemberDiscount,b.StaffDiscount,b.CouponDiscount,b.OtherPercentDiscount,b.EachProductOtherDiscount,b.VoucherDiscount,b.PricePromotionDiscount,b.SalePrice,b.TotalRetailPrice,b.TotalPrice,d.Amount,a.MemberPriceGroupID,a.StaffPriceGroupID,d.PromotionPriceID,d.PromotionNPriceID,p.ProductID,p.ProductName,p.ProductName1,p.ProductCode,a.ShopID "
         sSQL1 = sSQL1 & "from ordertransaction a, orderdiscountdetail b, products p, orderdetail d where a.transactionid=b.transactionid AND a.ComputerID=b.ComputerID AND b.FoodID=p.ProductID AND b.TransactionID=d.TransactionID AND b.OrderDetailID=d.OrderDetailID AND b.ComputerID=d.ComputerID AND a.TransactionStatusID=2 AND a.ReceiptID>0 "
         sSQL1 = sSQL1 & " AND (b.MemberDiscount<>0 OR b.StaffDiscount<>0 OR b.CouponDiscount<>0 OR b.OtherPercentDiscount<>0 OR b.EachProductOtherDiscount<>0 OR b.VoucherDiscount<>0 OR b.PricePromotionDiscount<>0 OR (d.PromotionNpriceID>0 AND d.OrderStatusID=5) OR (d.PromotionPriceID > 0 AND (b.TotalRetailPrice-b.TotalPrice) > 0))" & strCond
         objDB.sqlExecute("insert into DummyPromotionDiscount " & sSQL1, objCnn)
 
-        sSQL1 = "select count(*),OrderStatusID,OrderDetailID,TransactionID,ComputerID,MemberDiscount,StaffDiscount,CouponDiscount,OtherPercentDiscount,EachProductOtherDiscount,VoucherDiscount,PricePromotionDiscount,SalePrice,TotalRetailPrice,TotalPrice,Amount,MemberPriceGroupID,StaffPriceGroupID,PromotionPriceID,PromotionNPriceID,ProductID,ProductName,ProductName1,ProductCode from DummyPromotionDiscount group by OrderDetailID,TransactionID,ComputerID"
+        sSQL1 = "select count(*),OrderStatusID,OrderDetailID,TransactionID,ComputerID,MemberDiscount,StaffDiscount,CouponDiscount,OtherPercentDiscount,EachProductOtherDiscount,VoucherDiscount,PricePromotionDiscount,SalePrice,TotalRetailPrice,TotalPrice,Amount,MemberPriceGroupID,StaffPriceGroupID,PromotionPriceID,PromotionNPriceID,ProductID,ProductName,ProductName1,ProductCode,ShopID from DummyPromotionDiscount group by OrderDetailID,TransactionID,ComputerID"
         dtTable = objDB.List(sSQL1, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscountSummary", objCnn)
-        objDB.sqlExecute("create table DummyPromotionDiscountSummary (PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4) )", objCnn)
+        objDB.sqlExecute("create table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4) )", objCnn)
 
         StaffPriceGID = "8"
         DummyValue = 0
@@ -78,12 +78,12 @@ Partial Public Class GenReports
             ProductCodeDiscount = 0
 
             If dtTable.Rows(j)("MemberPriceGroupID") <> 0 Then
-                objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("MemberPriceGroupID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("MemberDiscount").ToString & ")", objCnn)
+                objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("ShopID").ToString & "," & dtTable.Rows(j)("MemberPriceGroupID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("MemberDiscount").ToString & ")", objCnn)
                 ProductCodeDiscount = ProductCodeDiscount + dtTable.Rows(j)("MemberDiscount")
             End If
 
             If dtTable.Rows(j)("StaffPriceGroupID") <> 0 Then
-                objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("StaffPriceGroupID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("StaffDiscount").ToString & ")", objCnn)
+                objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("ShopID").ToString & "," & dtTable.Rows(j)("StaffPriceGroupID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("StaffDiscount").ToString & ")", objCnn)
                 ProductCodeDiscount = ProductCodeDiscount + dtTable.Rows(j)("StaffDiscount")
             End If
 
@@ -92,7 +92,7 @@ Partial Public Class GenReports
                 sSQL1 = "select * from PayByVoucher where TransactionID=" & dtTable.Rows(j)("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(j)("ComputerID").ToString & " AND TypeID=4"
                 VoucherData = objDB.List(sSQL1, objCnn)
                 If VoucherData.Rows.Count > 0 Then
-                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & VoucherData.Rows(0)("PriceGroupID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("CouponDiscount").ToString & ")", objCnn)
+                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("ShopID").ToString & "," & VoucherData.Rows(0)("PriceGroupID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("CouponDiscount").ToString & ")", objCnn)
                     ProductCodeDiscount = ProductCodeDiscount + dtTable.Rows(j)("CouponDiscount")
                 End If
 
@@ -103,23 +103,23 @@ Partial Public Class GenReports
                 sSQL1 = "select * from PayByVoucher where TransactionID=" & dtTable.Rows(j)("TransactionID").ToString & " AND ComputerID=" & dtTable.Rows(j)("ComputerID").ToString & " AND TypeID=5"
                 VoucherData = objDB.List(sSQL1, objCnn)
                 If VoucherData.Rows.Count > 0 Then
-                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & VoucherData.Rows(0)("PriceGroupID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("VoucherDiscount").ToString & ")", objCnn)
+                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("ShopID").ToString & "," & VoucherData.Rows(0)("PriceGroupID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("VoucherDiscount").ToString & ")", objCnn)
                     ProductCodeDiscount = ProductCodeDiscount + dtTable.Rows(j)("VoucherDiscount")
                 End If
 
             End If
 
             If dtTable.Rows(j)("PromotionPriceID") <> 0 Then
-                objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("PromotionPriceID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & (dtTable.Rows(j)("TotalRetailPrice") - dtTable.Rows(j)("TotalPrice")).ToString & ")", objCnn)
+                objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("ShopID").ToString & "," & dtTable.Rows(j)("PromotionPriceID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & (dtTable.Rows(j)("TotalRetailPrice") - dtTable.Rows(j)("TotalPrice")).ToString & ")", objCnn)
                 ProductCodeDiscount = ProductCodeDiscount + (dtTable.Rows(j)("TotalRetailPrice") - dtTable.Rows(j)("TotalPrice"))
             End If
 
             If dtTable.Rows(j)("PromotionNPriceID") <> 0 Then
                 If dtTable.Rows(j)("PricePromotionDiscount") <> 0 Then
-                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("PromotionNPriceID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("PricePromotionDiscount").ToString & ")", objCnn)
+                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("ShopID").ToString & "," & dtTable.Rows(j)("PromotionNPriceID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & dtTable.Rows(j)("PricePromotionDiscount").ToString & ")", objCnn)
                     ProductCodeDiscount = ProductCodeDiscount + dtTable.Rows(j)("PricePromotionDiscount")
                 ElseIf dtTable.Rows(j)("OrderStatusID") = 5 Then
-                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("PromotionNPriceID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & (dtTable.Rows(j)("TotalRetailPrice") - dtTable.Rows(j)("TotalPrice")).ToString & ")", objCnn)
+                    objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("ShopID").ToString & "," & dtTable.Rows(j)("PromotionNPriceID").ToString & "," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & (dtTable.Rows(j)("TotalRetailPrice") - dtTable.Rows(j)("TotalPrice")).ToString & ")", objCnn)
                     ProductCodeDiscount = ProductCodeDiscount + (dtTable.Rows(j)("TotalRetailPrice") - dtTable.Rows(j)("TotalPrice"))
                 End If
             End If
@@ -138,7 +138,7 @@ Partial Public Class GenReports
             End If
 
             If OtherDiscount <> 0 Then
-                objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(0," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & OtherDiscount.ToString & ")", objCnn)
+                objDB.sqlExecute("insert into DummyPromotionDiscountSummary values(" & dtTable.Rows(j)("ShopID").ToString & ",0," & dtTable.Rows(j)("ProductID").ToString & ",'" & Replace(dtTable.Rows(j)("ProductCode"), "'", "''").ToString & "','" & Replace(dtTable.Rows(j)(strProductName), "'", "''").ToString & "'," & dtTable.Rows(j)("Amount").ToString & "," & PricePerUnit.ToString & "," & OtherDiscount.ToString & ")", objCnn)
             End If
 
         Next j

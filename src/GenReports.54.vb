@@ -102,7 +102,7 @@ Partial Public Class GenReports
 
 
             ShopImportCode = "select a.SaleDate,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear, " & _
-                "MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction" & ShopCode & " a, PickTransactionDetail pt WHERE a.TransactionID=pt.TransactionID AND a.ComputerID=pt.ComputerID and a.ReceiptID > 0 AND a.DocType IN (8) " & Condition & " group by a.SaleDate Order By a.SaleDate"
+                "MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction" & ShopCode & " a " & JoinPick & " WHERE a.ReceiptID > 0 AND a.DocType IN (8) " & Condition & " group by a.SaleDate Order By a.SaleDate"
             objDB.sqlExecute("insert into DummyMinMaxTran " & ShopImportCode, objCnn)
 
             ShopImportCode = "select a.SaleDate,MinID AS ReceiptID,MinMonth AS ReceiptMonth,MinYear AS ReceiptYear," & _

@@ -126,17 +126,19 @@ Public Class GenReportsBillTests
              "INSERT INTO OrderFullTaxInvoiceLink (TransactionID, ComputerID, FullTaxInvoiceID, FullTaxInvoiceComputerID, FullTaxStatus) VALUES (4,1,1,1,2)")
         Dim voids As DataTable = Nothing
         Dim dt = New GenReports().SaleVATReports("'2024-03-01'", Finish, 0, 1, 0, 1, True, True, voids, cnn)
-        Columns(dt, "ShopName:Shop One|Shop Two", "TransactionVatable:250.0000|50.0000")
+        Columns(dt, "ShopName:Shop One|Shop Two", "TransactionVatable:250.0000|50.0000", "ReceiptID:1|5", "MaxReceiptID:3|5")
         Assert.Equal("2", Texts(voids, "ReceiptID"))
         Assert.Equal("R", CStr(voids.Rows(0)("DocumentTypeHeader")))
     End Sub
 
+    ' A shop that does not pick its receipts (no property 30) gives every day and every bill's
+    ' receipt number, whatever bills were picked.
     <Fact>
     Public Sub SaleVATOfPickedBillsByDay()
         Dim cnn = Db.Fresh()
         Shop.TwoDaysTwoShops()
         Exec("UPDATE OrderTransaction SET TransactionVATable=ReceiptPayPrice, TransactionVAT=ReceiptPayPrice/10",
-             "INSERT INTO PickTransactionDetail (TransactionID, ComputerID, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1,1,11,3,2024),(2,1,12,3,2024),(3,1,13,3,2024),(4,1,14,3,2024)")
+             "INSERT INTO PickTransactionDetail (TransactionID, ComputerID, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1,1,11,3,2024),(4,1,14,3,2024)")
         Dim dt = New GenReports().SaleVATReports_A(Start, Finish, 1, 1, 0, cnn)
         Columns(dt, "TransactionVatable:130.0000|150.0000", "TransactionVAT:13.0000|15.0000", "ReceiptID:1|3", "MaxReceiptID:2|3")
     End Sub
@@ -154,6 +156,8 @@ Public Class GenReportsBillTests
         Dim report As New GenReports
         Columns(report.SaleVATReports(Start, Finish, 1, 1, 0, cnn), "LinkRef:1:1:1:3:2024|1:1:2:3:2024", "RegistrationNumber:REG-1|REG-1", "TransactionVatable:130.0000|150.0000")
         Columns(report.SaleVATReports_A(Start, Finish, 1, 1, 0, cnn), "ReceiptID:11|13", "MaxReceiptID:12|13", "RegistrationNumber:REG-1|REG-1", "TransactionVatable:130.0000|150.0000")
+        ' Every shop: each shop's computer with its receipts of the whole period.
+        Columns(report.SaleVATReports(Start, Finish, 0, 1, 0, 1, False, cnn), "LinkRef:1:1|2:1", "ReceiptID:1|4", "MaxReceiptID:3|4")
     End Sub
 
     <Fact>

@@ -160,6 +160,12 @@ Public Class GenReportsMemberTests
         Dim cnn = Packages()
         Dim dt As DataTable = g.GetPackageHistory("-1", "", "", "", "1", 0, cnn)
         Assert.Equal({"Fried Rice|2|1|4|1|100", "Green Tea|1|0|3|1|30"}, Rows(dt, "ProductName", "TotalChangeRecord", "TotalDelRecord", "TotalNum", "TotalUsed", "SalePrice"))
+        ' No shop list: every shop's packages, with package 3 of shop 2 (John, Green Tea, bill 4 for 120).
+        Exec("INSERT INTO PackageDetail (PackageID, ProductLevelID, ProductCode, ExpireDate, TransactionID, ComputerID, OrderDetailID, MemberID, PackageFirstName, PackageLastName) VALUES (3,2,'P2','2024-12-31',4,1,1,1,'John','Smith')",
+             "INSERT INTO PackageHistory (PackageHistoryID, PackageID, ProductLevelID, PackageStatus, CommissionPrice) VALUES (8,3,2,0,30)",
+             "INSERT INTO PackageHistoryRecord (PackageID, ProductLevelID, HistoryStatus) VALUES (3,2,0)")
+        dt = g.GetPackageHistory("-1", "", "", "", "", 0, cnn)
+        Assert.Equal({"Fried Rice|John Smith|2|1|4|1|100", "Green Tea|John Smith|1|0|1|0|120", "Green Tea|Mary Jones|1|0|3|1|30"}, Rows(dt, "ProductName", "MemberFullName", "TotalChangeRecord", "TotalDelRecord", "TotalNum", "TotalUsed", "SalePrice"))
     End Sub
 
     <Fact>
@@ -355,6 +361,14 @@ Public Class GenReportsMemberTests
         Assert.Equal({"Other Discount (Manual)|Fried Rice|3|150|15", "Member 10%|Fried Rice|2|100|10", "Happy Hour|Green Tea|1|30|5"}, Rows(data, "PromotionName", "ProductName", "Amount", "TotalPrice", "Discount"))
         g.PromotionDiscountReport(0, dt, data, March, April, 1, 1, 0, cnn)
         Assert.Equal({"Food|Other Discount (Manual)|15", "Food|Member 10%|10", "Drink|Happy Hour|5"}, Rows(data, "ProductGroupName", "PromotionName", "Discount"))
+        ' Type 99, every shop: the items given free, by shop. Bill 7 (shop 1) 1 Fried Rice and bill
+        ' 8 (shop 2) 1 Green Tea, both free by promotion 12.
+        Shop.Bill(7, 1, "2024-03-02", 1, 1, 50, 1)
+        Shop.Bill(8, 2, "2024-03-02", 2, 1, 30, 1)
+        Exec("UPDATE OrderDetail SET PromotionPriceID=12 WHERE TransactionID IN (7,8)",
+             "UPDATE OrderDiscountDetail SET FoodID=IF(TransactionID=7,1,2), TotalPrice=0, SalePrice=0 WHERE TransactionID IN (7,8)")
+        g.PromotionDiscountReport(99, dt, data, March, April, 0, 1, 0, cnn)
+        Assert.Equal({"Shop One|Happy Hour|Fried Rice|1|50|50", "Shop Two|Happy Hour|Green Tea|1|30|30"}, Rows(data, "ShopName", "PromotionName", "ProductName", "Amount", "TotalPrice", "Discount"))
     End Sub
 
     <Fact>
