@@ -101,8 +101,13 @@ Partial Public Class GenReports
             objDB.sqlExecute("create table DummyMinMaxTran (SaleDate date, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
 
 
-            ShopImportCode = "select a.SaleDate,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear, " & _
-                "MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction" & ShopCode & " a " & JoinPick & " WHERE a.ReceiptID > 0 AND a.DocType IN (8) " & Condition & " group by a.SaleDate Order By a.SaleDate"
+            If GroupType = 2 Then
+                ShopImportCode = "select a.SaleDate,MIN(pt.ReceiptID) AS ReceiptID,MIN(pt.ReceiptMonth) AS ReceiptMonth,MIN(pt.ReceiptYear) AS ReceiptYear, " & _
+                "MAX(pt.ReceiptID) AS MaxReceiptID,MAX(pt.ReceiptMonth) AS MaxReceiptMonth,MAX(pt.ReceiptYear) AS MaxReceiptYear From OrderTransaction" & ShopCode & " a, PickTransactionDetail pt WHERE a.TransactionID=pt.TransactionID AND a.ComputerID=pt.ComputerID and a.ReceiptID > 0 AND a.DocType IN (8) " & Condition & " group by a.SaleDate Order By a.SaleDate"
+            Else
+                ShopImportCode = "select a.SaleDate,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear, " & _
+                "MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction" & ShopCode & " a WHERE a.ReceiptID > 0 AND a.DocType IN (8) " & Condition & " group by a.SaleDate Order By a.SaleDate"
+            End If
             objDB.sqlExecute("insert into DummyMinMaxTran " & ShopImportCode, objCnn)
 
             ShopImportCode = "select a.SaleDate,MinID AS ReceiptID,MinMonth AS ReceiptMonth,MinYear AS ReceiptYear," & _

@@ -141,6 +141,9 @@ Public Class GenReportsBillTests
              "INSERT INTO PickTransactionDetail (TransactionID, ComputerID, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1,1,11,3,2024),(4,1,14,3,2024)")
         Dim dt = New GenReports().SaleVATReports_A(Start, Finish, 1, 1, 0, cnn)
         Columns(dt, "TransactionVatable:130.0000|150.0000", "TransactionVAT:13.0000|15.0000", "ReceiptID:1|3", "MaxReceiptID:2|3")
+        ' A shop that picks its receipts (property 30) shows its picked bills with their picked numbers.
+        Exec("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,30,1,2)")
+        Columns(New GenReports().SaleVATReports_A(Start, Finish, 1, 1, 0, cnn), "TransactionVatable:100.0000", "ReceiptID:11", "MaxReceiptID:11")
     End Sub
 
     ' With front system type 1 both VAT reports go by day and computer, with its registration; a
