@@ -163,9 +163,9 @@ Partial Public Class GenReports
             dtTable = objDB.List(strQuery, objCnn)
             PaymentResult = objDB.List(strSQL_body2, objCnn)
 
-            strPayDateCondition = " AND a.SessionID=" & dtSession.Rows(i).Item("SessionID").ToString & " AND a.CloseComputerID=" & dtSession.Rows(i).Item("ComputerID").ToString
+            Dim strSessionPayCondition As String = " AND a.SessionID=" & dtSession.Rows(i).Item("SessionID").ToString & " AND a.CloseComputerID=" & dtSession.Rows(i).Item("ComputerID").ToString
 
-            strQuery = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & strConnCopy & " a left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 " & strPayDateCondition & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
+            strQuery = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & strConnCopy & " a left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 " & strSessionPayCondition & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
 
             dtSaleByPayType = objDB.List(strQuery, objCnn)
             strBodyOutput &= "<p>" & strQuery
@@ -175,6 +175,7 @@ Partial Public Class GenReports
             total_cash_in_drawer += dtSession.Rows(i).Item("CloseSessionAmount")
             strOutputSessions &= strRowsOutPut
         Next
+        dtSaleByPayType = objDB.List("select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & strConnCopy & " a left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 " & strPayDateCondition & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType", objCnn)
 
         strRowsOutPut = "<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
         strRowsOutPut &= "<tr><td class=""text"">Total Cash for All Sessions</td>"

@@ -127,7 +127,7 @@ Partial Public Class GenReports
         Dim sqlStr As String = "Select Sum(PaymentAmount) as VoidQRPaymentAmount " _
                                 & "From EDC_PaymentInfo Where IsManualVoid = 1 AND " _
                                 & "VoidSessionID = " & sessionID & " AND  VoidSessionComputerID = " & sessionComputerID _
-                                & "  UNION " _
+                                & "  UNION ALL " _
                                 & "Select SUM(pd.Amount) as VoidQRPaymentAmount " _
                                 & "From OrderTransaction ot, PayDetail pd " _
                                 & "Where ot.TransactionID = pd.TransactionID AND ot.ComputerID = pd.ComputerID AND  " _
@@ -161,7 +161,7 @@ Partial Public Class GenReports
                                         & " AND " _
                                         & "       s.SessionID = e.VoidSessionID AND s.ComputerID = e.VoidSessionComputerID AND e.IsManualVoid = 1 " _
                                     & "   Group By s.SessionID, s.ComputerID, s.SessionDate " _
-                                & "   UNION " _
+                                & "   UNION ALL " _
                                 & "   Select  s.SessionID, s.ComputerID, s.SessionDate, " _
                                     & "Sum(pd.Amount) as VoidQRPaymentAmount " _
                                 & "   From Session s, OrderTransaction ot, PayDetail pd " _

@@ -32,10 +32,10 @@ Public Class GenReportsSessionTests
              "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,23,1,1),(1,23,2,1)")
     End Sub
 
-    ' Voided QR payments: by hand 15 in session 1 and 5 in session 2 (99 not by hand), and a voided
-    ' bill 5 of session 1 paid 25 by QR.
+    ' Voided QR payments: by hand 25 in session 1 and 5 in session 2 (99 not by hand), and a voided
+    ' bill 5 of session 1 paid 25 by QR, as much as the void by hand.
     Private Sub ManualVoids()
-        Exec("INSERT INTO EDC_PaymentInfo (PaymentAmount, IsManualVoid, VoidSessionID, VoidSessionComputerID) VALUES (15,1,1,1),(99,0,1,1),(5,1,2,1)")
+        Exec("INSERT INTO EDC_PaymentInfo (PaymentAmount, IsManualVoid, VoidSessionID, VoidSessionComputerID) VALUES (25,1,1,1),(99,0,1,1),(5,1,2,1)")
         Shop.Bill(5, 1, "2024-03-01", 1, 1, 25, 2)
         Exec("UPDATE OrderTransaction SET TransactionStatusID=8 WHERE TransactionID=5",
              "UPDATE PayDetail SET SmartCardID=13, CreditCardType=2 WHERE TransactionID=5")
@@ -50,6 +50,7 @@ Public Class GenReportsSessionTests
     <Fact>
     Public Sub SessionReportsShowEachSessionOfTheShopWithItsCash()
         Dim cnn = Sessions()
+        Exec("INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount, SessionID, CloseComputerID) VALUES (1,1,1,'2024-03-01',1,40,1,1),(2,1,1,'2024-03-02',1,60,2,1)")
         Dim products As DataTable = Nothing, payments As DataTable = Nothing
         Dim html As String = New GenReports().SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn)
         Dim text As String = Rows(html)
@@ -61,6 +62,8 @@ Public Class GenReportsSessionTests
         Assert.Contains(" 1) P1 Fried Rice 3 0.00 150.00 V ", text)
         Assert.Contains(" Cash Diff (10.00) ", text)
         Assert.Contains(" Total Cash for All Sessions 1,250.00 ", text)
+        Assert.Contains(" Credit Money: Paid By Cash 100.00 ", text)   ' 40 + 60
+        Assert.Contains(" Total Amount 1,350.00 ", text)
         Assert.DoesNotContain("120.00", text)   ' shop 2
         ' Shop 0 is every shop.
         text = Rows(New GenReports().SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 0, 0, 0, cnn))
@@ -87,10 +90,10 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Cash Only 100.00 ", text)
         Assert.Contains(" Cash In 200.00 ", text)
         Assert.Contains(" Cash Out -50.00 ", text)
-        Assert.Contains(" Manual Void From QR -40.00 ", text)
-        Assert.Contains(" Total Cash For this Session 710.00 ", text)   ' 100 + 500 + 200 - 50 - 40
-        Assert.Contains(" Cash Diff (100.00) ", text)   ' counted 610
-        Assert.Equal(710, cash)
+        Assert.Contains(" Manual Void From QR -50.00 ", text)
+        Assert.Contains(" Total Cash For this Session 700.00 ", text)   ' 100 + 500 + 200 - 50 - 50
+        Assert.Contains(" Cash Diff (90.00) ", text)   ' counted 610
+        Assert.Equal(700, cash)
     End Sub
 
     <Fact>
@@ -200,9 +203,9 @@ Public Class GenReportsSessionTests
         Dim cnn = Sessions()
         ManualVoids()
         Dim report As New GenReports
-        Assert.Equal(40D, report.Session_GetManualVoidQRPayment(cnn, 1, 1))
+        Assert.Equal(50D, report.Session_GetManualVoidQRPayment(cnn, 1, 1))
         Dim detail As DataTable = report.Session_GetManualVoidQRPaymentDetail(cnn, Range1, Range2, 1)
-        Assert.Equal({"1 1 40.0000", "2 1 5.0000"}, detail.Rows.Cast(Of DataRow).Select(Function(r) $"{r("SessionID")} {r("ComputerID")} {r("VoidQRPaymentAmount")}"))
+        Assert.Equal({"1 1 50.0000", "2 1 5.0000"}, detail.Rows.Cast(Of DataRow).Select(Function(r) $"{r("SessionID")} {r("ComputerID")} {r("VoidQRPaymentAmount")}"))
     End Sub
 
     <Fact>
