@@ -205,6 +205,13 @@ Partial Public Class GenReports
 
         sqlStr = " AND a.ShopID=" & ShopID.ToString & " AND a.SaleDate>=" & StartDate & " AND a.SaleDate<" & EndDate
 
+        ' Receipts are picked only when setting 1/30 is 2, 3 or 4, as SessionReportsB reads them.
+        Dim PickJoinSQL As String = ""
+        Dim cPickData As DataTable = priv.PropertyValue(1, 30, ShopID, objCnn)
+        If cPickData.Rows.Count > 0 AndAlso (cPickData.Rows(0)("PropertyValue") = 2 OrElse cPickData.Rows(0)("PropertyValue") = 3 OrElse cPickData.Rows(0)("PropertyValue") = 4) Then
+            PickJoinSQL = " inner join PickTransactionDetail pk ON a.TransactionID=pk.TransactionID AND a.ComputerID=pk.ComputerID "
+        End If
+
         outputString += "<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
 
         If (dtTable.Rows.Count > 0) Then
@@ -427,7 +434,7 @@ Partial Public Class GenReports
         End If
 
         ' Step 2 get service charge
-        dtTransPickDetail = objDB.List("select SUM(IF(a.TransactionVAT = 0,a.ServiceCharge+a.ServiceChargeVAT,a.ServiceCharge)) AS ServiceCharge, SUM(IF(a.TransactionVAT=0,0,a.ServiceChargeVAT)) AS ServiceChargeVAT, SUM(TransactionVAT) As TotalVAT from  ordertransaction a, PickTransactionDetail b WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND a.TransactionStatusID=2 AND a.ReceiptID > 0 AND a.ShopID=" & ShopID.ToString &
+        dtTransPickDetail = objDB.List("select SUM(IF(a.TransactionVAT = 0,a.ServiceCharge+a.ServiceChargeVAT,a.ServiceCharge)) AS ServiceCharge, SUM(IF(a.TransactionVAT=0,0,a.ServiceChargeVAT)) AS ServiceChargeVAT, SUM(TransactionVAT) As TotalVAT from  ordertransaction a" & PickJoinSQL & " WHERE a.TransactionStatusID=2 AND a.ReceiptID > 0 AND a.ShopID=" & ShopID.ToString &
             " AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate, objCnn)
         Dim TransTotalVAT As Double
 
@@ -516,7 +523,7 @@ Partial Public Class GenReports
 
 
         'Get Transaction Summary
-        paymentStr = "select ShopID,b.PayTypeID,IF(d.PayTypeCode is NULL,c.PayTypeCode,d.PayTypeCode) As PayTypeCode,IF(d.PayType is NULL, c.PayType, d.PayType) As PayTypeName,count(distinct a.TransactionID,a.ComputerID) As TotalBill,SUM(b.Amount) As TotalPay from  ordertransaction a inner join PickTransactionDetail pk ON a.TransactionID=pk.TransactionID AND a.ComputerID=pk.ComputerID left outer join paydetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID left outer join PayType c ON b.PayTypeID=c.TypeID left outer join PayType d ON b.SmartCardType=d.TypeID where a.ReceiptID>0 AND a.TransactionStatusID=2 AND a.DocType IN (4,8) " & sqlStr & " group by ShopID,b.PayTypeID,c.PayTypeCode,c.PayType,d.PayType,d.PayTypeCode order by c.PayTypeOrdering,d.PayTypeOrdering"
+        paymentStr = "select ShopID,b.PayTypeID,IF(d.PayTypeCode is NULL,c.PayTypeCode,d.PayTypeCode) As PayTypeCode,IF(d.PayType is NULL, c.PayType, d.PayType) As PayTypeName,count(distinct a.TransactionID,a.ComputerID) As TotalBill,SUM(b.Amount) As TotalPay from  ordertransaction a" & PickJoinSQL & " left outer join paydetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID left outer join PayType c ON b.PayTypeID=c.TypeID left outer join PayType d ON b.SmartCardType=d.TypeID where a.ReceiptID>0 AND a.TransactionStatusID=2 AND a.DocType IN (4,8) " & sqlStr & " group by ShopID,b.PayTypeID,c.PayTypeCode,c.PayType,d.PayType,d.PayTypeCode order by c.PayTypeOrdering,d.PayTypeOrdering"
 
         dtTransPayment = objDB.List(paymentStr, objCnn)
         Dim totalBill As Double
@@ -561,7 +568,7 @@ Partial Public Class GenReports
         Dim showOtherPayment As Boolean = False
         Dim propCollection As DataTable
 
-        propCollection = priv.PropertyValue(1, 23, 2, objCnn)
+        propCollection = priv.PropertyValue(1, 23, ShopID, objCnn)
         If propCollection.Rows.Count > 0 Then
             If propCollection.Rows(0)("PropertyValue") = 1 Then
                 showOtherPayment = True

@@ -254,7 +254,7 @@ Partial Public Class GenReports
 
         Dim showWO As Boolean
         showWO = False
-        dtPropertyInfo = getProp.PropertyValue(1, 23, 2, objCnn)
+        dtPropertyInfo = getProp.PropertyValue(1, 23, ShopID, objCnn)
         If dtPropertyInfo.Rows.Count > 0 AndAlso dtPropertyInfo.Rows(0)("PropertyValue") = 1 Then
             showWO = True
         End If

@@ -23,13 +23,14 @@ Public Class GenReportsSessionTests
     End Function
 
     ' Cash in 200 and out 50 in session 1, out 20 in session 3, and session 4 (computer 2, shop 1,
-    ' 2024-03-02, Bob) with no bill but a cash in of 80; cash rows are shown (program settings 1/23).
+    ' 2024-03-02, Bob) with no bill but a cash in of 80; cash rows are shown for shop 1 only (program
+    ' setting 1/23, key the shop).
     Private Sub CashInOut()
         Exec("INSERT INTO Session (SessionID, ComputerID, ProductLevelID, SessionDate, OpenStaffID, CloseStaffID, OpenSessionDateTime, CloseSessionDateTime, OpenSessionAmount, CloseSessionAmount) VALUES (4,2,1,'2024-03-02',2,2,'2024-03-02 12:00:00','2024-03-02 13:00:00',0,80)",
              "INSERT INTO CashOutOrderTransaction (TransactionID, ComputerID, ShopID, SessionID, CashOutDate, CashMovement, TotalCashOutPrice, CashOutStaffID) VALUES " &
              "(1,1,1,1,'2024-03-01',1,200,1),(2,1,1,1,'2024-03-01',-1,50,1),(3,2,2,3,'2024-03-01',-1,20,2),(4,2,1,4,'2024-03-02',1,80,2)",
              "INSERT INTO CashOutOrderDetail (TransactionID, ComputerID, CashOutType, CashOutPrice) VALUES (1,1,1,200),(2,1,2,50),(3,2,2,20),(4,2,1,80)",
-             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,23,1,1),(1,23,2,1)")
+             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,23,1,1)")
     End Sub
 
     ' Voided QR payments: by hand 25 in session 1 and 5 in session 2 (99 not by hand), and a voided
@@ -116,17 +117,19 @@ Public Class GenReportsSessionTests
     <Fact>
     Public Sub SessionReportsBShowsTheEndOfDayOfTheShop()
         Dim cnn = Sessions()
-        Exec("INSERT INTO PickTransactionDetail (TransactionID, ComputerID) VALUES (1,1),(2,1),(3,1),(4,1)",
+        ' Shop 1 does not pick its receipt numbers; bill 1 adds a service charge of 10, paid cash.
+        Exec("UPDATE OrderTransaction SET ServiceCharge=10 WHERE TransactionID=1", "UPDATE PayDetail SET Amount=110 WHERE TransactionID=1",
              "INSERT INTO SessionEndDayDetail (SessionDate, ProductLevelID, EndDayStaffID) VALUES ('2024-03-01',1,2),('2024-03-02',1,2)")
         Dim products As DataTable = Nothing, payments As DataTable = Nothing
         Dim text As String = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn))
         Assert.Contains(" Front 1 End Day By: Bob Kim ", text)
         Assert.Contains(" 1) P1 Fried Rice 5 0.00 250.00 V ", text)
         Assert.Contains(" 1) P2 Green Tea 1 0.00 30.00 V ", text)
-        Assert.Contains(" Total Sale (Include VAT) 280.00 ", text)
-        Assert.Contains(" Cash 250.00 ", text)
+        Assert.Contains(" Service Charge 10.00 ", text)
+        Assert.Contains(" Total Sale (Include VAT) 290.00 ", text)
+        Assert.Contains(" Cash 260.00 ", text)
         Assert.Contains(" Credit Card 30.00 ", text)
-        Assert.Contains(" Total Payment 280.00 ", text)
+        Assert.Contains(" Total Payment 290.00 ", text)
         Assert.Contains(" Diff Sale and Payment 0.00 ", text)
         Assert.DoesNotContain("120.00", text)   ' shop 2
         text = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 2, cnn))
@@ -138,7 +141,8 @@ Public Class GenReportsSessionTests
     Public Sub SessionEndDayReportByProductAddsTheCashInOutOfTheShop()
         Dim cnn = Sessions()
         CashInOut()
-        Exec("INSERT INTO PickTransactionDetail (TransactionID, ComputerID) VALUES (1,1),(2,1),(3,1)")
+        Exec("INSERT INTO PickTransactionDetail (TransactionID, ComputerID) VALUES (1,1),(2,1),(3,1)",
+             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,30,1,2)")   ' shop 1 picks
         Dim report As New GenReports, products As DataTable = Nothing, payments As DataTable = Nothing
         report.SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn)
         Dim html As String = "", total As Double
