@@ -223,10 +223,14 @@ Partial Public Class GenReports
             outputString += "<td></td></tr>"
         End If
         outputString += "</table>"
+        Dim StaffSQL As String = ""
+        If StaffID > 0 Then
+            StaffSQL = " AND ss.OpenStaffID=" & StaffID.ToString
+        End If
         dtSession = objDB.List("select SUM(IF(a.TransactionVAT = 0,a.ServiceCharge+a.ServiceChargeVAT,a.ServiceCharge)) AS ServiceCharge, " & _
             "SUM(IF(a.TransactionVAT=0,0,a.ServiceChargeVAT)) AS ServiceChargeVAT from  ordertransaction a, Session ss WHERE " & _
             "TransactionStatusID=2 AND ReceiptID > 0 AND a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID AND (ss.SessionDate >= " & _
-            StartDate & " AND ss.SessionDate < " & EndDate & ") AND ss.OpenStaffID=" & StaffID.ToString & " AND a.ShopID=" & ShopID.ToString, objCnn)
+            StartDate & " AND ss.SessionDate < " & EndDate & ")" & StaffSQL & " AND a.ShopID=" & ShopID.ToString, objCnn)
         If Not IsDBNull(dtSession.Rows(0)("ServiceCharge")) Then
             TotalReceiptServiceCharge = dtSession.Rows(0)("ServiceCharge") + dtSession.Rows(0)("ServiceChargeVAT")
             ServiceChargeVAT += dtSession.Rows(0)("ServiceChargeVAT")
@@ -276,9 +280,9 @@ Partial Public Class GenReports
 
             CheckCash = 0.0
             sql = ""
-            dtCash = objDB.List("select OpenStaffID,SUM(OpenSessionAmount) AS OpenSessionAmount, SUM(CloseSessionAmount) AS CloseSessionAmount from Session " & _
-                "where (SessionDate >= " & StartDate & " AND SessionDate < " & EndDate & ") AND OpenStaffID=" & StaffID.ToString & _
-                " AND ProductLevelID=" & ShopID.ToString & " group by OpenStaffID", objCnn)
+            dtCash = objDB.List("select OpenStaffID,SUM(OpenSessionAmount) AS OpenSessionAmount, SUM(CloseSessionAmount) AS CloseSessionAmount from Session ss " & _
+                "where (SessionDate >= " & StartDate & " AND SessionDate < " & EndDate & ")" & StaffSQL & _
+                " AND ProductLevelID=" & ShopID.ToString, objCnn)
             If dtTable.Rows.Count > 0 Then
                 outputString += "<tr>"
                 outputString += "<td colspan=""4"" class=""smalltext"" align=""right"">Cash Only</td>"
@@ -292,14 +296,14 @@ Partial Public Class GenReports
                 If showWO = True Then
                     sql = "select ss.OpenStaffID,a.CashMovement,SUM(a.CashMovement*a.TotalCashOutPrice) AS TotalAmount from CashOutOrderTransaction a, Session ss " & _
                         "where a.SessionID=ss.SessionID AND a.ComputerID=ss.ComputerID AND a.CashMovement=1 AND a.TransactionStatusID=2  AND " & _
-                        "(ss.SessionDate >= " & StartDate & " AND ss.SessionDate < " & EndDate & ") AND ss.OpenStaffID=" & StaffID.ToString & _
-                        " AND a.ShopID=" & ShopID.ToString & " group by ss.OpenStaffID,a.CashMovement"
+                        "(ss.SessionDate >= " & StartDate & " AND ss.SessionDate < " & EndDate & ")" & StaffSQL & _
+                        " AND a.ShopID=" & ShopID.ToString & " group by a.CashMovement"
                     dtCash2 = objDB.List(sql, objCnn)
 
                     sql = "select ss.OpenStaffID,a.CashMovement,a.CashMovement,SUM(a.CashMovement*a.TotalCashOutPrice) AS TotalAmount from CashOutOrderTransaction a, Session ss " & _
                         "where a.SessionID=ss.SessionID AND a.ComputerID=ss.ComputerID AND a.CashMovement=-1 AND a.TransactionStatusID=2  AND " & _
-                        "(ss.SessionDate >= " & StartDate & " AND ss.SessionDate < " & EndDate & ") AND ss.OpenStaffID=" & StaffID.ToString & _
-                        " AND a.ShopID=" & ShopID.ToString & " group by ss.OpenStaffID,a.CashMovement"
+                        "(ss.SessionDate >= " & StartDate & " AND ss.SessionDate < " & EndDate & ")" & StaffSQL & _
+                        " AND a.ShopID=" & ShopID.ToString & " group by a.CashMovement"
                     dtCash3 = objDB.List(sql, objCnn)
 
                     If dtCash2.Rows.Count > 0 Then

@@ -184,6 +184,13 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Total Cash For this Session 1,400.00 ", text)   ' 250 + 1000 + 200 - 50
         Assert.Contains(" Cash Diff (150.00) ", text)
         Assert.Equal(1400, cash)
+        ' Staff 0 is every staff of the shop: Bob's session 4 too, and a service charge of 10 on bill 3.
+        Exec("UPDATE OrderTransaction SET ServiceCharge=10 WHERE TransactionID=3")
+        text = Rows(report.SessionStaffReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn))
+        Assert.Contains(" 6 280.00 0.00 10.00 290.00 ", text)   ' Total Summary
+        Assert.Contains(" Cash In 280.00 ", text)   ' 200 + 80
+        Assert.Contains(" Total Cash For this Session 1,480.00 ", text)   ' 250 + 1000 + 280 - 50
+        Assert.Contains(" Cash Count 1,330.00 ", text)   ' 610 + 640 + 80
     End Sub
 
     <Fact>
