@@ -110,7 +110,7 @@ Partial Public Class GenReports
 
             If StartDate <> "" And EndDate <> "" Then
                 SQLAdd1 &= " AND (c.SessionDate >= " & StartDate & " AND c.SessionDate < " & EndDate & ")"
-
+                SQLAdd1 &= " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
             End If
 
             If ShopID > 0 Then
@@ -125,10 +125,10 @@ Partial Public Class GenReports
 
             If UsedSmartCardInAllPayType = 0 Then
                 MetaTable = "select count(*),d.PayType,d.IsSale,d.TypeID As PayTypeID from ordertransaction a inner join paydetail b ON a.transactionid=b.transactionid and a.computerid=b.computerid " & _
-                            " inner join paytype d ON b.PayTypeID=d.TypeID inner join session c ON a.CloseComputerID=c.computerid and a.sessionid=c.sessionid where a.TransactionStatusID=2 AND a.ReceiptID>0 " & SQLAdd1 + " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ") group by d.PayType,d.IsSale,d.TypeID "
+                            " inner join paytype d ON b.PayTypeID=d.TypeID inner join session c ON a.CloseComputerID=c.computerid and a.sessionid=c.sessionid where a.TransactionStatusID=2 AND a.ReceiptID>0 " & SQLAdd1 + " group by d.PayType,d.IsSale,d.TypeID "
             Else
                 MetaTable = "select count(*),d.PayType,d.IsSale,d.TypeID As PayTypeID from ordertransaction a inner join paydetail b ON a.transactionid=b.transactionid and a.computerid=b.computerid " & _
-                    " inner join paytype d ON IF(SmartcardType > 0,b.SmartcardType,b.PayTypeID)=d.TypeID inner join session c ON a.CloseComputerID=c.computerid and a.sessionid=c.sessionid where a.TransactionStatusID=2 AND a.ReceiptID>0 " & SQLAdd1 & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ") group by d.PayType,d.IsSale,d.TypeID "
+                    " inner join paytype d ON IF(SmartcardType > 0,b.SmartcardType,b.PayTypeID)=d.TypeID inner join session c ON a.CloseComputerID=c.computerid and a.sessionid=c.sessionid where a.TransactionStatusID=2 AND a.ReceiptID>0 " & SQLAdd1 & " group by d.PayType,d.IsSale,d.TypeID "
             End If
 
             Return objDB.List(MetaTable, objCnn)
@@ -143,6 +143,7 @@ Partial Public Class GenReports
         Dim CashMovementSql As String
         Dim PaySql As String
         Dim PaySmartCardNull As String = ""
+        Dim SaleDateSql As String = ""
         Dim DepositSql As String
         Dim TempTable As DataTable
         Dim SQLStr As String
@@ -152,6 +153,7 @@ Partial Public Class GenReports
         If StartDate <> "" And EndDate <> "" Then
             SQLAdd1 &= " AND (c.SessionDate >= " & StartDate & " AND c.SessionDate < " & EndDate & ")"
             PaySmartCardNull &= " AND (SessionDate >= " & StartDate & " AND SessionDate < " & EndDate & ")"
+            SaleDateSql = " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
 
 
@@ -177,7 +179,7 @@ Partial Public Class GenReports
             " from OrderTransaction a INNER JOIN PayDetail b ON a.transactionid=b.transactionid and a.computerid=b.computerid " & _
             " inner join Session c ON a.CloseComputerID=c.computerid and a.sessionid=c.sessionid " & _
             " inner join paytype d ON " & EqualStr & " " & _
-            " where a.TransactionStatusID=2 AND a.ReceiptID>0 " & SQLAdd1 & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")" & _
+            " where a.TransactionStatusID=2 AND a.ReceiptID>0 " & SQLAdd1 & SaleDateSql & _
             " group by a.sessionid,a.CloseComputerID,d.PayType,d.IsSale,d.TypeID, d.ConvertPayTypeTo "
 
             Dim CashOutTypeInDeposit As String = 6

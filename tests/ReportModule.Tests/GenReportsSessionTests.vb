@@ -248,10 +248,12 @@ Public Class GenReportsSessionTests
     Public Sub SessionReportSummaryReadsTheOrderTablesWithoutASummaryTable()
         Dim cnn = SessionsWithDeposit()
         Dim report As New GenReports
-        Dim payTypes As DataTable = report.SessionReport_PayType(Range1, Range2, "1", cnn)
-        Assert.Equal({"Cash 3", "Credit Card 1"}, payTypes.Rows.Cast(Of DataRow).Select(Function(r) $"{r("PayType")} {r(0)}"))
-        Assert.Equal({"1/1 Ann Lee Cash 100.0000 150.0000 ", "1/1 Ann Lee Credit Card 30.0000 150.0000 ", "2/1 Ann Lee Cash 210.0000  60.0000", "4/2 Bob Kim   80.0000 "},
-                     Summary(report.SessionReportSummary(Range1, Range2, 1, cnn)))
+        For Each range As String() In {New String() {Range1, Range2}, New String() {"", ""}}   ' no dates: every session
+            Dim payTypes As DataTable = report.SessionReport_PayType(range(0), range(1), "1", cnn)
+            Assert.Equal({"Cash 3", "Credit Card 1"}, payTypes.Rows.Cast(Of DataRow).Select(Function(r) $"{r("PayType")} {r(0)}"))
+            Assert.Equal({"1/1 Ann Lee Cash 100.0000 150.0000 ", "1/1 Ann Lee Credit Card 30.0000 150.0000 ", "2/1 Ann Lee Cash 210.0000  60.0000", "4/2 Bob Kim   80.0000 "},
+                         Summary(report.SessionReportSummary(range(0), range(1), 1, cnn)))
+        Next
     End Sub
 
     <Fact>
