@@ -970,6 +970,11 @@ CREATE TABLE StaffWorkingSession (
   EndTime datetime
 );
 
+CREATE TABLE StaffExtData (
+  StaffID int NOT NULL,
+  AccountID int
+);
+
 CREATE TABLE ProductGroupMapping (
   ProductGroupCode varchar(100),
   NewProductGroupCode varchar(100),

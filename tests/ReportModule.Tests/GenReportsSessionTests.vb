@@ -292,6 +292,13 @@ Public Class GenReportsSessionTests
         Dim export As DataTable = Nothing
         report.ClockInOutExport(export, Range1, Range2, 1, 0, "", cnn)
         Assert.Equal({"ST1 2024-03-01 09:00 18:00", "ST1 2024-03-02 09:30 17:30"}, export.Rows.Cast(Of DataRow).Select(Function(r) $"{r("StaffCode")} {CDate(r("SessionDate")):yyyy-MM-dd} {CDate(r("ClockInTime")):HH:mm} {CDate(r("ClockOutTime")):HH:mm}"))
+        ' Account 7 holds Bob only.
+        Exec("INSERT INTO StaffExtData (StaffID, AccountID) VALUES (1,8),(2,7)")
+        result = New DataSet
+        report.ClockInOutReport(result, Range1, Range2, 0, 7, "", 1, cnn)
+        Assert.Equal({"S2|Shop Two|ST2|Bob Kim|01 March 2024|08:00:00|-"}, result.Tables("DataOutput").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Skip(1))))
+        report.ClockInOutExport(export, Range1, Range2, 0, 7, "", cnn)
+        Assert.Equal({"ST2"}, export.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("StaffCode"))))
     End Sub
 
     <Fact>
