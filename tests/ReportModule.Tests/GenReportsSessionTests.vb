@@ -23,19 +23,20 @@ Public Class GenReportsSessionTests
     End Function
 
     ' Cash in 200 and out 50 in session 1, out 20 in session 3, and session 4 (computer 2, shop 1,
-    ' 2024-03-02, Bob) with no bill but a cash in of 80; cash rows are shown (program settings 1/23).
+    ' 2024-03-02, Bob) with no bill but a cash in of 80; cash rows are shown for shop 1 only (program
+    ' setting 1/23, key the shop).
     Private Sub CashInOut()
         Exec("INSERT INTO Session (SessionID, ComputerID, ProductLevelID, SessionDate, OpenStaffID, CloseStaffID, OpenSessionDateTime, CloseSessionDateTime, OpenSessionAmount, CloseSessionAmount) VALUES (4,2,1,'2024-03-02',2,2,'2024-03-02 12:00:00','2024-03-02 13:00:00',0,80)",
              "INSERT INTO CashOutOrderTransaction (TransactionID, ComputerID, ShopID, SessionID, CashOutDate, CashMovement, TotalCashOutPrice, CashOutStaffID) VALUES " &
              "(1,1,1,1,'2024-03-01',1,200,1),(2,1,1,1,'2024-03-01',-1,50,1),(3,2,2,3,'2024-03-01',-1,20,2),(4,2,1,4,'2024-03-02',1,80,2)",
              "INSERT INTO CashOutOrderDetail (TransactionID, ComputerID, CashOutType, CashOutPrice) VALUES (1,1,1,200),(2,1,2,50),(3,2,2,20),(4,2,1,80)",
-             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,23,1,1),(1,23,2,1)")
+             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,23,1,1)")
     End Sub
 
-    ' Voided QR payments: by hand 15 in session 1 and 5 in session 2 (99 not by hand), and a voided
-    ' bill 5 of session 1 paid 25 by QR.
+    ' Voided QR payments: by hand 25 in session 1 and 5 in session 2 (99 not by hand), and a voided
+    ' bill 5 of session 1 paid 25 by QR, as much as the void by hand.
     Private Sub ManualVoids()
-        Exec("INSERT INTO EDC_PaymentInfo (PaymentAmount, IsManualVoid, VoidSessionID, VoidSessionComputerID) VALUES (15,1,1,1),(99,0,1,1),(5,1,2,1)")
+        Exec("INSERT INTO EDC_PaymentInfo (PaymentAmount, IsManualVoid, VoidSessionID, VoidSessionComputerID) VALUES (25,1,1,1),(99,0,1,1),(5,1,2,1)")
         Shop.Bill(5, 1, "2024-03-01", 1, 1, 25, 2)
         Exec("UPDATE OrderTransaction SET TransactionStatusID=8 WHERE TransactionID=5",
              "UPDATE PayDetail SET SmartCardID=13, CreditCardType=2 WHERE TransactionID=5")
@@ -50,6 +51,7 @@ Public Class GenReportsSessionTests
     <Fact>
     Public Sub SessionReportsShowEachSessionOfTheShopWithItsCash()
         Dim cnn = Sessions()
+        Exec("INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount, SessionID, CloseComputerID) VALUES (1,1,1,'2024-03-01',1,40,1,1),(2,1,1,'2024-03-02',1,60,2,1)")
         Dim products As DataTable = Nothing, payments As DataTable = Nothing
         Dim html As String = New GenReports().SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn)
         Dim text As String = Rows(html)
@@ -61,6 +63,8 @@ Public Class GenReportsSessionTests
         Assert.Contains(" 1) P1 Fried Rice 3 0.00 150.00 V ", text)
         Assert.Contains(" Cash Diff (10.00) ", text)
         Assert.Contains(" Total Cash for All Sessions 1,250.00 ", text)
+        Assert.Contains(" Credit Money: Paid By Cash 100.00 ", text)   ' 40 + 60
+        Assert.Contains(" Total Amount 1,350.00 ", text)
         Assert.DoesNotContain("120.00", text)   ' shop 2
         ' Shop 0 is every shop.
         text = Rows(New GenReports().SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 0, 0, 0, cnn))
@@ -87,10 +91,10 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Cash Only 100.00 ", text)
         Assert.Contains(" Cash In 200.00 ", text)
         Assert.Contains(" Cash Out -50.00 ", text)
-        Assert.Contains(" Manual Void From QR -40.00 ", text)
-        Assert.Contains(" Total Cash For this Session 710.00 ", text)   ' 100 + 500 + 200 - 50 - 40
-        Assert.Contains(" Cash Diff (100.00) ", text)   ' counted 610
-        Assert.Equal(710, cash)
+        Assert.Contains(" Manual Void From QR -50.00 ", text)
+        Assert.Contains(" Total Cash For this Session 700.00 ", text)   ' 100 + 500 + 200 - 50 - 50
+        Assert.Contains(" Cash Diff (90.00) ", text)   ' counted 610
+        Assert.Equal(700, cash)
     End Sub
 
     <Fact>
@@ -113,17 +117,19 @@ Public Class GenReportsSessionTests
     <Fact>
     Public Sub SessionReportsBShowsTheEndOfDayOfTheShop()
         Dim cnn = Sessions()
-        Exec("INSERT INTO PickTransactionDetail (TransactionID, ComputerID) VALUES (1,1),(2,1),(3,1),(4,1)",
+        ' Shop 1 does not pick its receipt numbers; bill 1 adds a service charge of 10, paid cash.
+        Exec("UPDATE OrderTransaction SET ServiceCharge=10 WHERE TransactionID=1", "UPDATE PayDetail SET Amount=110 WHERE TransactionID=1",
              "INSERT INTO SessionEndDayDetail (SessionDate, ProductLevelID, EndDayStaffID) VALUES ('2024-03-01',1,2),('2024-03-02',1,2)")
         Dim products As DataTable = Nothing, payments As DataTable = Nothing
         Dim text As String = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn))
         Assert.Contains(" Front 1 End Day By: Bob Kim ", text)
         Assert.Contains(" 1) P1 Fried Rice 5 0.00 250.00 V ", text)
         Assert.Contains(" 1) P2 Green Tea 1 0.00 30.00 V ", text)
-        Assert.Contains(" Total Sale (Include VAT) 280.00 ", text)
-        Assert.Contains(" Cash 250.00 ", text)
+        Assert.Contains(" Service Charge 10.00 ", text)
+        Assert.Contains(" Total Sale (Include VAT) 290.00 ", text)
+        Assert.Contains(" Cash 260.00 ", text)
         Assert.Contains(" Credit Card 30.00 ", text)
-        Assert.Contains(" Total Payment 280.00 ", text)
+        Assert.Contains(" Total Payment 290.00 ", text)
         Assert.Contains(" Diff Sale and Payment 0.00 ", text)
         Assert.DoesNotContain("120.00", text)   ' shop 2
         text = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 2, cnn))
@@ -135,7 +141,8 @@ Public Class GenReportsSessionTests
     Public Sub SessionEndDayReportByProductAddsTheCashInOutOfTheShop()
         Dim cnn = Sessions()
         CashInOut()
-        Exec("INSERT INTO PickTransactionDetail (TransactionID, ComputerID) VALUES (1,1),(2,1),(3,1)")
+        Exec("INSERT INTO PickTransactionDetail (TransactionID, ComputerID) VALUES (1,1),(2,1),(3,1)",
+             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,30,1,2)")   ' shop 1 picks
         Dim report As New GenReports, products As DataTable = Nothing, payments As DataTable = Nothing
         report.SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn)
         Dim html As String = "", total As Double
@@ -177,6 +184,13 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Total Cash For this Session 1,400.00 ", text)   ' 250 + 1000 + 200 - 50
         Assert.Contains(" Cash Diff (150.00) ", text)
         Assert.Equal(1400, cash)
+        ' Staff 0 is every staff of the shop: Bob's session 4 too, and a service charge of 10 on bill 3.
+        Exec("UPDATE OrderTransaction SET ServiceCharge=10 WHERE TransactionID=3")
+        text = Rows(report.SessionStaffReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn))
+        Assert.Contains(" 6 280.00 0.00 10.00 290.00 ", text)   ' Total Summary
+        Assert.Contains(" Cash In 280.00 ", text)   ' 200 + 80
+        Assert.Contains(" Total Cash For this Session 1,480.00 ", text)   ' 250 + 1000 + 280 - 50
+        Assert.Contains(" Cash Count 1,330.00 ", text)   ' 610 + 640 + 80
     End Sub
 
     <Fact>
@@ -200,9 +214,9 @@ Public Class GenReportsSessionTests
         Dim cnn = Sessions()
         ManualVoids()
         Dim report As New GenReports
-        Assert.Equal(40D, report.Session_GetManualVoidQRPayment(cnn, 1, 1))
+        Assert.Equal(50D, report.Session_GetManualVoidQRPayment(cnn, 1, 1))
         Dim detail As DataTable = report.Session_GetManualVoidQRPaymentDetail(cnn, Range1, Range2, 1)
-        Assert.Equal({"1 1 40.0000", "2 1 5.0000"}, detail.Rows.Cast(Of DataRow).Select(Function(r) $"{r("SessionID")} {r("ComputerID")} {r("VoidQRPaymentAmount")}"))
+        Assert.Equal({"1 1 50.0000", "2 1 5.0000"}, detail.Rows.Cast(Of DataRow).Select(Function(r) $"{r("SessionID")} {r("ComputerID")} {r("VoidQRPaymentAmount")}"))
     End Sub
 
     <Fact>
@@ -234,10 +248,12 @@ Public Class GenReportsSessionTests
     Public Sub SessionReportSummaryReadsTheOrderTablesWithoutASummaryTable()
         Dim cnn = SessionsWithDeposit()
         Dim report As New GenReports
-        Dim payTypes As DataTable = report.SessionReport_PayType(Range1, Range2, "1", cnn)
-        Assert.Equal({"Cash 3", "Credit Card 1"}, payTypes.Rows.Cast(Of DataRow).Select(Function(r) $"{r("PayType")} {r(0)}"))
-        Assert.Equal({"1/1 Ann Lee Cash 100.0000 150.0000 ", "1/1 Ann Lee Credit Card 30.0000 150.0000 ", "2/1 Ann Lee Cash 210.0000  60.0000", "4/2 Bob Kim   80.0000 "},
-                     Summary(report.SessionReportSummary(Range1, Range2, 1, cnn)))
+        For Each range As String() In {New String() {Range1, Range2}, New String() {"", ""}}   ' no dates: every session
+            Dim payTypes As DataTable = report.SessionReport_PayType(range(0), range(1), "1", cnn)
+            Assert.Equal({"Cash 3", "Credit Card 1"}, payTypes.Rows.Cast(Of DataRow).Select(Function(r) $"{r("PayType")} {r(0)}"))
+            Assert.Equal({"1/1 Ann Lee Cash 100.0000 150.0000 ", "1/1 Ann Lee Credit Card 30.0000 150.0000 ", "2/1 Ann Lee Cash 210.0000  60.0000", "4/2 Bob Kim   80.0000 "},
+                         Summary(report.SessionReportSummary(range(0), range(1), 1, cnn)))
+        Next
     End Sub
 
     <Fact>
@@ -276,6 +292,13 @@ Public Class GenReportsSessionTests
         Dim export As DataTable = Nothing
         report.ClockInOutExport(export, Range1, Range2, 1, 0, "", cnn)
         Assert.Equal({"ST1 2024-03-01 09:00 18:00", "ST1 2024-03-02 09:30 17:30"}, export.Rows.Cast(Of DataRow).Select(Function(r) $"{r("StaffCode")} {CDate(r("SessionDate")):yyyy-MM-dd} {CDate(r("ClockInTime")):HH:mm} {CDate(r("ClockOutTime")):HH:mm}"))
+        ' Account 7 holds Bob only.
+        Exec("INSERT INTO StaffExtData (StaffID, AccountID) VALUES (1,8),(2,7)")
+        result = New DataSet
+        report.ClockInOutReport(result, Range1, Range2, 0, 7, "", 1, cnn)
+        Assert.Equal({"S2|Shop Two|ST2|Bob Kim|01 March 2024|08:00:00|-"}, result.Tables("DataOutput").Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Skip(1))))
+        report.ClockInOutExport(export, Range1, Range2, 0, 7, "", cnn)
+        Assert.Equal({"ST2"}, export.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("StaffCode"))))
     End Sub
 
     <Fact>
