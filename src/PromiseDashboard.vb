@@ -101,7 +101,7 @@ Public Class PromiseDashBoard
             Dim filter As String = ""
             Dim filter2 As String = ""
             KPITab = objDB.List("select a.QueueStatusID,b.QueueStatus ,count(*) As TotalQueue from QueueCustomerFront a, QueueCustomerStatus b where a.QueueStatusID=b.QueueStatusID AND a.ShopID=" & ShopID.ToString & " AND a.QueueDate = " & SaleDate & " group by a.QueueStatusID,b.QueueStatus  order by a.QueueStatusID", objCnn)
-            DataTab = objDB.List("select MAX(MINUTE(TIMEDIFF(CheckInDateTime,InsertDateTime))) As MaxWaitQueue, SUM(MINUTE(TIMEDIFF(CheckInDateTime,InsertDateTime)))/COUNT(*) As AvgQueueTime from QueueCustomerFront where QueueStatusID=2 AND ShopID=" & ShopID.ToString & " AND QueueDate = " & SaleDate, objCnn)
+            DataTab = objDB.List("select MAX(HOUR(TIMEDIFF(CheckInDateTime,InsertDateTime))*60 + MINUTE(TIMEDIFF(CheckInDateTime,InsertDateTime))) As MaxWaitQueue, SUM(HOUR(TIMEDIFF(CheckInDateTime,InsertDateTime))*60 + MINUTE(TIMEDIFF(CheckInDateTime,InsertDateTime)))/COUNT(*) As AvgQueueTime from QueueCustomerFront where QueueStatusID=2 AND ShopID=" & ShopID.ToString & " AND QueueDate = " & SaleDate, objCnn)
             KPITab.TableName = "QueueData"
             ResultData.Tables.Add(KPITab)
             DataTab.TableName = "QueueStat"
@@ -199,7 +199,7 @@ Public Class PromiseDashBoard
                 "AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID " & _
                 "AND a.TransactionStatusID=2 AND a.DocType IN (4,8) AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.ShopID=" & ShopID.ToString & " AND a.SaleDate = " & SaleDate & _
                 " group by a.ShopID " & _
-                "UNION " & _
+                "UNION ALL " & _
                 "select a.ShopID,SUM(c.CalculatePrice) As TotalSale from OrderTransactionFront a, OrderDetailFront b, orderdetailpricecalculatetemp c " & _
                 "where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderID AND b.ProductSetType NOT IN (-1,-3,14,16) " & _
                 "AND b.OrderStatusID IN (1,2,5) AND a.ShopID=" & ShopID.ToString & " AND a.SaleDate = " & SaleDate & " group by a.ShopID", objCnn)
@@ -312,7 +312,7 @@ Public Class PromiseDashBoard
             If Not IsDBNull(OpenHourTab.Rows(0).Item("OpenHour")) Then
                 MinHour = OpenHourTab.Rows(0).Item("OpenHour")
             End If
-            LastHour = KPITab.Compute("Max(Hourly)", Nothing)
+            If KPITab.Rows.Count > 0 Then LastHour = KPITab.Compute("Max(Hourly)", Nothing)
             DataTab = New DataTable
             DataTab.Columns.Add("Description", System.Type.GetType("System.String"))
             For i = MinHour To LastHour
@@ -469,7 +469,7 @@ Public Class PromiseDashBoard
         Dim TotalData As Double
 
         PeriodName = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
-        DataPeriod = objDB.List("SELECT DAY(LAST_DAY(" & StartDate & ")) As NoDay", objCnn)
+        DataPeriod = objDB.List("SELECT DAY(LAST_DAY('" & SelYear.ToString & "-" & SelMonth.ToString & "-01')) As NoDay", objCnn)
         NoDayInMonth = DataPeriod.Rows(0).Item("NoDay")
         DummyTable = "DummyNoDay_" & PeriodName
         objDB.sqlExecute("create table " & DummyTable & " (DayData tinyint,MonthData tinyint, YearData smallint)", objCnn)

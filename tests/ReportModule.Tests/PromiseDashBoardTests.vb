@@ -46,12 +46,12 @@ Public Class PromiseDashBoardTests
     Public Sub QueueCountsPerStatusAndWaitOfCheckedIn()
         Dim cnn = Db.Fresh()
         Exec("INSERT INTO QueueCustomerStatus VALUES (1,'Waiting'),(2,'Checked In')",
-             "INSERT INTO QueueCustomerFront (QueueID, ShopID, QueueDate, QueueStatusID, InsertDateTime, CheckInDateTime) VALUES (1,1,'2024-03-01',2,'2024-03-01 10:00:00','2024-03-01 10:10:00'),(2,1,'2024-03-01',2,'2024-03-01 10:05:00','2024-03-01 10:25:00'),(3,1,'2024-03-01',1,'2024-03-01 10:30:00',NULL)")
+             "INSERT INTO QueueCustomerFront (QueueID, ShopID, QueueDate, QueueStatusID, InsertDateTime, CheckInDateTime) VALUES (1,1,'2024-03-01',2,'2024-03-01 10:00:00','2024-03-01 11:15:00'),(2,1,'2024-03-01',2,'2024-03-01 10:05:00','2024-03-01 10:25:00'),(3,1,'2024-03-01',1,'2024-03-01 10:30:00',NULL)")
         Dim text As String = "", data As New DataSet
         Assert.True(board.QueueReport(text, data, 0, 1, Day, cnn), text)
         Assert.Equal({"Waiting:1", "Checked In:2"}, data.Tables("QueueData").AsEnumerable().Select(Function(r) r("QueueStatus") & ":" & r("TotalQueue")).ToArray())
-        Assert.Equal(20, CInt(data.Tables("QueueStat").Rows(0)("MaxWaitQueue")))
-        Assert.Equal(15D, CDec(data.Tables("QueueStat").Rows(0)("AvgQueueTime")))
+        Assert.Equal(75, CInt(data.Tables("QueueStat").Rows(0)("MaxWaitQueue")))   ' 75 and 20 minutes
+        Assert.Equal(47.5D, CDec(data.Tables("QueueStat").Rows(0)("AvgQueueTime")))
     End Sub
 
     <Fact>
@@ -74,13 +74,16 @@ Public Class PromiseDashBoardTests
         Dim cnn = Db.Fresh() : Shop.Seed()
         Shop.Bill(1, 1, "2024-03-01", 1, 2, 50, 1)
         Shop.Bill(2, 1, "2024-03-02", 2, 1, 30, 1)
-        Exec("INSERT INTO ProductTargetShop VALUES (1,'2024-03-01',3100)")
+        Exec("INSERT INTO ProductTargetShop VALUES (1,'2024-03-01',3100)",
+             "INSERT INTO OrderTransactionFront (TransactionID, ComputerID, ShopID, SaleDate) VALUES (9,1,1,'2024-03-02')",
+             "INSERT INTO OrderDetailFront (OrderDetailID, TransactionID, ComputerID, ProductID, Amount) VALUES (1,9,1,2,1)",
+             "INSERT INTO OrderDetailPriceCalculateTemp (OrderID, TransactionID, ComputerID, CalculatePrice) VALUES (1,9,1,30)")
         Dim text As String = "", data As New DataSet
         Assert.True(board.TargetReport(text, data, 0, 1, "'2024-03-02'", cnn), text)
         Dim row As DataRow = data.Tables("TargetData").Rows(0)
         Assert.Equal(200D, Math.Round(CDec(row("TodayTarget")), 2))   ' 3100 / 31 days * 2
-        Assert.Equal(130D, CDec(row("TodaySale")))
-        Assert.Equal(-70D, Math.Round(CDec(row("Variance")), 2))
+        Assert.Equal(160D, CDec(row("TodaySale")))   ' 100 + 30 paid + 30 open, the day's two equal totals
+        Assert.Equal(-40D, Math.Round(CDec(row("Variance")), 2))
     End Sub
 
     <Fact>
@@ -108,6 +111,10 @@ Public Class PromiseDashBoardTests
         Assert.Equal({"Food", 0.0, 150.0, 0.0}, {hours.Rows(0)("Description"), hours.Rows(0)("Col9"), hours.Rows(0)("Col10"), hours.Rows(0)("Col11")})
         Assert.Equal(30.0, hours.Rows(1)("Col11"))
         Assert.Equal({9, 11}, {data.Tables("Hourly").Rows(0)("MinHour"), data.Tables("Hourly").Rows(0)("MaxHour")})
+        Dim none As New DataSet
+        Assert.True(board.HourlyReport(text, none, 0, 1, "'2024-04-01'", "'2024-04-02'", cnn), text)
+        Assert.Equal(0, none.Tables("HourlyData").Rows.Count)
+        Assert.Equal(9, none.Tables("Hourly").Rows(0)("MinHour"))
     End Sub
 
     <Fact>
@@ -147,5 +154,10 @@ Public Class PromiseDashBoardTests
         Assert.Equal(31, days.Rows.Count)
         Assert.Equal({2L, 130D}, {days.Rows(0)("TotalBill"), days.Rows(0)("TotalPay")})
         Assert.Equal({"Cash:250", "Credit Card:30"}, data.Tables("PaymentData").AsEnumerable().Select(Function(r) r("PayTypeName") & ":" & CDec(r("TotalPay")).ToString("0")).ToArray())
+        Dim noStart As New DataSet
+        Assert.Equal("Success", board.MonthlyFinancialReport(text, noStart, "", "'2024-03-31'", 1, 2, 2024, 1, cnn))
+        days = noStart.Tables("MonthlySaleData")
+        Assert.Equal(29, days.Rows.Count)   ' February 2024, without figures
+        Assert.True(IsDBNull(days.Rows(0)("TotalBill")))
     End Sub
 End Class
