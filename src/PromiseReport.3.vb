@@ -98,9 +98,10 @@ Partial Public Class PromiseReport
         ' single-quoted JavaScript string.
         Dim StartDateParam As String = EncodeDateParam(StartDate)
         Dim EndDateParam As String = EncodeDateParam(EndDate)
-        ' ShopID is an Integer, so only digits enter this query. ProductLevel must return a row
-        ' for the shop.
+        ' ShopID is an Integer, so only digits enter this query. Without a row for the shop (every
+        ' shop, ShopID 0) the first open shop's row is taken, as SaleReportByProductDataTable does.
         CurFormat = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString, objCnn)
+        If CurFormat.Rows.Count = 0 Then CurFormat = objDB.List("select * from ProductLevel where IsShop=1 AND Deleted=0", objCnn)
         DefaultCurrentVat = "V"
         ' "E" switches every row and the summary to the alternative VAT layout: ProductVAT,
         ' TotalSaleIncludeVAT, and Vatable shown net of VAT.
@@ -365,7 +366,7 @@ Partial Public Class PromiseReport
             End If
             row("TotalPrice") = CType(dtTable.Rows(rowcount).Item("RetailPrice"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
             row("Discount") = CType(TotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("SubTotal") = CType(dtTable.Rows(rowcount).Item("RetailPrice") - TotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            If ShopID > 0 Then row("SubTotal") = CType(dtTable.Rows(rowcount).Item("RetailPrice") - TotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
             If DefaultCurrentVat = "V" Then
                 row("ServiceCharge") = CType(dtTable.Rows(rowcount).Item("ServiceCharge") + dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
                 row("TotalSale") = CType(TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
@@ -513,7 +514,7 @@ Partial Public Class PromiseReport
         End If
         row("TotalPrice") = CType(sumRetailPrice, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
         row("Discount") = CType(sumDiscount, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-        row("SubTotal") = CType(sumRetailPrice - sumDiscount, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+        If ShopID > 0 Then row("SubTotal") = CType(sumRetailPrice - sumDiscount, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
         If DefaultCurrentVat = "V" Then
             row("ServiceCharge") = CType(sumServiceCharge, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
             row("TotalSale") = CType(sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)

@@ -17,10 +17,10 @@ Public Class PromiseReportTests
         bill(4, 2, "2024-03-01", 2, 1, 30, 1, "Cash")
     End Sub
 
-    Private Function Sale(ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, Optional ByRef summary As DataSet = Nothing, Optional ByVal ShopID As Integer = 1) As DataSet
+    Private Function Sale(ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, Optional ByRef summary As DataSet = Nothing, Optional ByVal ShopID As Integer = 1, Optional ByVal StartDate As String = "'2024-03-01'", Optional ByVal EndDate As String = "'2024-03-03'") As DataSet
         Dim cnn = Db.Fresh() : Copies()
         Dim result As New DataSet, graph As New DataSet
-        report.SaleReports(result, summary, graph, 0, ViewOption, ReportByBill, ReportByProduct, ReportByTime, 0, False, ShopID, "'2024-03-01'", "'2024-03-03'", 2024, "", "", "", "", 0, 0, 1, cnn)
+        report.SaleReports(result, summary, graph, 0, ViewOption, ReportByBill, ReportByProduct, ReportByTime, 0, False, ShopID, StartDate, EndDate, 2024, "", "", "", "", 0, 0, 1, cnn)
         Return result
     End Function
 
@@ -35,6 +35,7 @@ Public Class PromiseReportTests
         Assert.Equal({"01/03/2024", "02/03/2024", "Summary"}, Column(data, "Header"))
         Assert.Equal({"130.00", "150.00", "280.00"}, Column(data, "TotalSale"))
         Assert.Equal({"100.00", "150.00", "250.00"}, Column(data, "PayType_1"))
+        Assert.Equal({"130.00", "150.00", "280.00"}, Column(Sale(1, True, False, False, Nothing, 1, "", ""), "TotalSale"))   ' no dates: every day
         Dim payments As DataTable = summary.Tables("PaymentSummary")
         Assert.Equal("Cash 250.00", CStr(payments.Rows(0)("Col1") & " " & payments.Rows(0)("Col2")))
         Assert.Equal("Total Payment 280.00", CStr(payments.Rows(2)("Col1") & " " & payments.Rows(2)("Col2")))
@@ -68,9 +69,13 @@ Public Class PromiseReportTests
     End Sub
 
     <Fact>
-    Public Sub SaleByProductOfAllShopsAddsEveryShop()
+    Public Sub SaleOfAllShopsAddsEveryShop()
         Dim data As DataSet = Sale(0, False, True, False, Nothing, 0)
         Assert.Equal("310.00", data.Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())
+        Assert.Equal({"160.00", "150.00", "310.00"}, Column(Sale(1, True, False, False, Nothing, 0), "TotalSale"))
+        Assert.Equal({"100.00", "30.00", "150.00", "30.00", "310.00"}, Column(Sale(0, True, False, False, Nothing, 0), "TotalSale"))
+        Assert.Equal({"11 - 12", "12 - 13", "13 - 14", "14 - 15", "Summary"}, Column(Sale(0, False, False, True, Nothing, 0), "Header"))
+        Assert.Equal({"310.00", "310.00"}, Column(Sale(4, True, False, False, Nothing, 0), "TotalSale"))
     End Sub
 
     <Fact>
