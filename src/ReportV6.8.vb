@@ -486,6 +486,9 @@ Partial Public Class ReportV6
             Dim Cols1 As Double
             Dim Cols2 As Double
             RcpBy = ""
+            If StartDate <> "" And EndDate <> "" Then
+                RcpBy = RcpBy & " AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") "
+            End If
             If ShopID <> "0" Then
                 RcpBy = RcpBy & " AND ShopID IN (" & ShopID & ") "
             End If
@@ -517,7 +520,7 @@ Partial Public Class ReportV6
             End If
 
             StrSQL = "select SUM(TotalBill) AS TotalBill, SUM(TotalCustomer) AS TotalCustomer from " & _
-              TableName & " where  (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") " & RcpBy & AddInfo & ReceiptStatus1
+              TableName & " where 0=0 " & RcpBy & AddInfo & ReceiptStatus1
 
             Dim rstStatic1 As DataTable = objDB.List(StrSQL, objCnn)
 
@@ -525,13 +528,13 @@ Partial Public Class ReportV6
              "where b.transactionid is null AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") AND ReceiptID>0 AND  ShopID IN (" & ShopID & ") " & ReceiptStatus1 & AddInfo
 
             StrSQL = "select SUM(TotalBill) AS VoidBill, SUM(SalePrice+ServiceCharge+ServiceChargeVAT+OtherIncome+OtherIncomeVAT+TransactionExcludeVAT) As TotalVoid from " & _
-            TableName & " where (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") " & RcpBy & AddInfo & ReceiptStatus2
+            TableName & " where 0=0 " & RcpBy & AddInfo & ReceiptStatus2
 
             Dim RstStatic4 As DataTable = objDB.List(StrSQL, objCnn)
 
 
             StrSQL = "select SUM(a.ReceiptTotalAmount) AS TotalQty from " & _
-             TableName & " a where (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") " & RcpBy & AddInfo & ReceiptStatus1
+             TableName & " a where 0=0 " & RcpBy & AddInfo & ReceiptStatus1
 
             Dim rstStatic5 As DataTable = objDB.List(StrSQL, objCnn)
 

@@ -16,15 +16,16 @@ Public Class ReportV6SaleTests
         Call New ReportV6().CheckConfigReport(1, cnn)
     End Sub
 
-    ' The report as a page asks for it, from 2024-03-01 up to 2024-03-03, as table rows whose
+    ' The report as a page asks for it, from 2024-03-01 up to 2024-03-03 by default, as table rows whose
     ' cells are joined by "|", one row a line.
     Private Function Sale(ByVal ShopID As String, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False,
                           Optional ByVal ReportByTime As Boolean = False, Optional ByVal GroupByParam As Integer = 0, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal BySaleMode As Boolean = False,
-                          Optional ByVal SaleModeID As String = "", Optional ByVal TransactionID As Integer = 0, Optional ByVal StaffRoleID As Integer = 1, Optional ByVal ReceiptType As Integer = 1) As String
+                          Optional ByVal SaleModeID As String = "", Optional ByVal TransactionID As Integer = 0, Optional ByVal StaffRoleID As Integer = 1, Optional ByVal ReceiptType As Integer = 1,
+                          Optional ByVal StartDate As String = "'2024-03-01'", Optional ByVal EndDate As String = "'2024-03-03'") As String
         Dim income As DataTable = Nothing, payTypes As DataTable = Nothing, graph As New DataSet, additional As New DataSet
         Dim output As String = "", grandTotal As Double, vat As Double
         Dim html As String = New ReportV6().SaleReports(income, payTypes, additional, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, ReceiptType, SaleModeID, GroupByParam,
-                                             "'2024-03-01'", "'2024-03-03'", "", "", "", "", ShopID, TransactionID, If(TransactionID > 0, 1, 0), True, ExpandReceipt, False, Db.LangPath, BySaleMode, StaffRoleID, cnn)
+                                             StartDate, EndDate, "", "", "", "", ShopID, TransactionID, If(TransactionID > 0, 1, 0), True, ExpandReceipt, False, Db.LangPath, BySaleMode, StaffRoleID, cnn)
         Return Rows(html)
     End Function
 
@@ -76,6 +77,9 @@ Public Class ReportV6SaleTests
         Assert.DoesNotContain("120.00", html)   ' shop 2
         Assert.Equal(html, Sale("1", ReceiptType:=9))   ' an unknown receipt type means sale receipts
         HasRows(html, "Cash|250.00|89.29%|", "Credit Card|30.00|10.71%|")
+
+        Shop.Bill(5, 1, "2024-04-01", 2, 2, 30, 1)
+        HasRows(Sale("1", StartDate:="", EndDate:=""), "01/04/2024|1|60.00|", "Total|4|340.00|", "Used Bills|4|340.00|")   ' no dates: every day
     End Sub
 
     <Fact>
@@ -130,6 +134,7 @@ Public Class ReportV6SaleTests
         Dim list As String = Sale("1", ViewOption:=0, TransactionID:=2)
         HasRows(list, "R2403/000002|30.00|", "Total|30.00|")
         Assert.DoesNotContain("R2403/000001", list)
+        HasRows(Sale("1", ViewOption:=0, TransactionID:=2, StartDate:="", EndDate:=""), "R2403/000002|30.00|")
 
         Dim detail As String = ""
         detail = Rows(New ReportV6().BillDetailReport(detail, "#eee", "#ccc", False, 1, "", "", "1", 3, 1, Db.LangPath, New DataTable, New DataTable, "", 1, cnn))
