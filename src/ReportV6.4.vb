@@ -629,7 +629,7 @@ Partial Public Class ReportV6
                     CLangInfo = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(999, 2, -1, LangPath)
                     CurrentLangPackage = "lang" & LangID.ToString
                     FindErrorOn = "Generate Output In BillDetailReport"
-                    Return BillDetailReport(strVATTotal, GrayBGColor, AdminBGColor, True, LangID, StartDate, EndDate, strProductLevelID, ReportByBillFilterOnlySaleModeID, 0, 0, ReceiptSaleNonSaleType, LangPath, CLangInfo, TLangInfo, "", StaffRoleID, objCnn)
+                    Return BillDetailReport(strVATTotal, GrayBGColor, AdminBGColor, True, LangID, StartDate, EndDate, strProductLevelID, ReportByBillFilterOnlySaleModeID, TransactionID, ComputerID, ReceiptSaleNonSaleType, LangPath, CLangInfo, TLangInfo, "", StaffRoleID, objCnn)
                 End If
             End If
 

@@ -135,6 +135,9 @@ Public Class ReportV6SaleTests
         HasRows(list, "R2403/000002|30.00|", "Total|30.00|")
         Assert.DoesNotContain("R2403/000001", list)
         HasRows(Sale("1", ViewOption:=0, TransactionID:=2, StartDate:="", EndDate:=""), "R2403/000002|30.00|")
+        Dim expanded As String = Sale("1", ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True, TransactionID:=2)
+        Assert.Contains("Receipt No. R2403/000002", expanded)
+        Assert.DoesNotContain("R2403/000001", expanded)
 
         Dim detail As String = ""
         detail = Rows(New ReportV6().BillDetailReport(detail, "#eee", "#ccc", False, 1, "", "", "1", 3, 1, Db.LangPath, New DataTable, New DataTable, "", 1, cnn))
