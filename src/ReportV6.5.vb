@@ -35,7 +35,7 @@ Partial Public Class ReportV6
     Public Function SaleReportByDate(ByRef GraphData As DataSet, GrayBGColor As String, AdminBGColor As String, ShopID As Integer, ViewOption As Integer, receiptSaleNonSaleType As Integer, StartDate As String, EndDate As String, dtTable As DataTable, PaymentResult As DataTable, PayByCreditMoney As DataTable, PayTypeList As DataTable, PayTypeData As DataTable, PromotionData As DataTable, ChkIncome As Boolean, IncomeData As DataTable, IncomeType As DataTable, filterSaleModeID As String, dsAdditionalData As DataSet, displaygraph As Boolean, DisplayReceipt As Boolean, LangID As Integer, LangPath As String, objCnn As MySqlConnection) As String
         ' The full builder takes the shop as text, so the integer ShopID is converted with CStr.
         ' The empty string array is the default for selected items.
-        Return SaleReportByDate(GraphData, New String() {}, GrayBGColor, AdminBGColor, CStr(ShopID), ViewOption, receiptSaleNonSaleType, StartDate, EndDate, dtTable, PaymentResult, PayByCreditMoney, PayTypeList, PayTypeData, PromotionData, ChkIncome, IncomeData, IncomeType, "", dsAdditionalData, displaygraph, DisplayReceipt, LangID, LangPath, objCnn)
+        Return SaleReportByDate(GraphData, New String() {}, GrayBGColor, AdminBGColor, CStr(ShopID), ViewOption, receiptSaleNonSaleType, StartDate, EndDate, dtTable, PaymentResult, PayByCreditMoney, PayTypeList, PayTypeData, PromotionData, ChkIncome, IncomeData, IncomeType, filterSaleModeID, dsAdditionalData, displaygraph, DisplayReceipt, LangID, LangPath, objCnn)
     End Function
 #End Region
 

@@ -190,6 +190,12 @@ Public Class ReportV6SaleTests
         Assert.Contains("R2403/000001", bills)
         Assert.Contains("R2403/000003", bills)
         Assert.DoesNotContain("R2403/000002", bills)
+
+        ' The by-date builder's overload that takes the filter, given the dine-in days.
+        Dim days As DataTable = New CDBUtil().List("select *, TotalRetailPrice As RetailPrice from Summary_TranSaleModeReport where ShopID=1 AND SaleMode=1 AND TransactionStatusID=2 order by SaleDate", cnn)
+        Dim none As New DataTable
+        HasRows(Rows(New ReportV6().SaleReportByDate(New DataSet, "#eee", "#ccc", 1, 1, 1, "'2024-03-01'", "'2024-03-03'", days, none, none, none, none, none, False, none, none, "1", New DataSet, False, False, 1, Db.LangPath, cnn)),
+                "Total|2|250.00|", "Avg Per Customer|2|", "Used Bills|2|250.00|")
     End Sub
 
     <Theory>
