@@ -10,7 +10,7 @@ Partial Public Class ReportV6
 #Region "Order Transaction"
 
 
-    Function SaleReportByProduct(ByVal receiptSaleNonSaleType As Integer, ByVal BySaleMode As Boolean, ByVal forCompanyType As Integer, ByVal isAddSalePriceVATColumn As Boolean, ByVal isDisplayProductGroupAndDeptColumn As Boolean, ByVal saleModeData As DataTable, ByVal PromotionData As DataTable, ByRef GraphData As DataSet, ByRef ResultString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As String, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PaymentResult As DataTable, ByVal PayByCreditMoney As DataTable, ByVal dsAdditionalData As DataSet, ByVal LangID As Integer, ByVal LangPath As String, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As String
+    Function SaleReportByProduct(ByVal receiptSaleNonSaleType As Integer, ByVal BySaleMode As Boolean, ByVal forCompanyType As Integer, ByVal isAddSalePriceVATColumn As Boolean, ByVal isDisplayProductGroupAndDeptColumn As Boolean, ByVal saleModeData As DataTable, ByVal PromotionData As DataTable, ByRef GraphData As DataSet, ByRef ResultString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As String, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PaymentResult As DataTable, ByVal PayByCreditMoney As DataTable, ByVal filterSaleModeID As String, ByVal dsAdditionalData As DataSet, ByVal LangID As Integer, ByVal LangPath As String, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As String
         Dim strHTML As String
         Dim mCulture As System.Globalization.CultureInfo
         Dim c As Integer
@@ -1014,7 +1014,7 @@ Partial Public Class ReportV6
             AllPrice(1) += totalDiscount
 
             If dtTable.Rows.Count > 0 Then
-                strHTML = SaleReportSummaryNew(receiptSaleNonSaleType, "", PromotionData, sumNonVatVatTransactionTotal, sumAllPrice, sumOpenPaymentTotal, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, sumOpenTotal, totalNetSale, totalNetProfit, PaymentResult, PayByCreditMoney, dsAdditionalData, AllPrice, True, False, LangID, LangPath, objCnn)
+                strHTML = SaleReportSummaryNew(receiptSaleNonSaleType, filterSaleModeID, PromotionData, sumNonVatVatTransactionTotal, sumAllPrice, sumOpenPaymentTotal, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, sumOpenTotal, totalNetSale, totalNetProfit, PaymentResult, PayByCreditMoney, dsAdditionalData, AllPrice, True, False, LangID, LangPath, objCnn)
                 returntext = returntext.Append(strHTML)
             End If
         Else

@@ -573,7 +573,14 @@ Partial Public Class ReportV6
                         PayTypeGroupSQL = "OriginalPayTypeID, OriginalPayTypeName"
                     End If
 
-                    PaymentSQL = "Select " & PayTypeNameSQL & ",SUM(TotalPay) AS TotalPay,SUM(TotalPayDiscount) AS TotalPayDiscount, Sum(TotalVAT) AS TotalVAT,  IsSale, IsVAT, IsOtherReceipt From Summary_PaymentReport a where 0=0 " & DummyPayTypeGroupCriteria & strNotInRevenue & " Group by " & PayTypeGroupSQL & ",IsSale,IsVAT,IsOtherReceipt Order by PayTypeID,PayTypeName,IsSale DESC"
+                    SummaryTableName = ""
+                    AllShopSaleModeCriteria = ""
+                    If ReportByBillFilterOnlySaleModeID <> "" Then
+                        SummaryTableName = "BySaleMode"
+                        AllShopSaleModeCriteria = " AND a.SaleMode IN (" & ReportByBillFilterOnlySaleModeID & ") "
+                    End If
+
+                    PaymentSQL = "Select " & PayTypeNameSQL & ",SUM(TotalPay) AS TotalPay,SUM(TotalPayDiscount) AS TotalPayDiscount, Sum(TotalVAT) AS TotalVAT,  IsSale, IsVAT, IsOtherReceipt From Summary_PaymentReport" & SummaryTableName & " a where 0=0 " & DummyPayTypeGroupCriteria & strNotInRevenue & AllShopSaleModeCriteria & " Group by " & PayTypeGroupSQL & ",IsSale,IsVAT,IsOtherReceipt Order by PayTypeID,PayTypeName,IsSale DESC"
                     DTList1 = objDB.List(PaymentSQL, objCnn)
 
                     dtDebug = dtDebug & "<BR>Payment:" & DateTimeUtil.CurrentDateTime
@@ -582,7 +589,7 @@ Partial Public Class ReportV6
                     grandTotal = 0
 
                     FindErrorOn = "Get Promotion For ReportByProduct"
-                    SQL = "select PromotionID,PromotionName,SUM(TotalDiscount) As TotalDiscount,SUM(PriceAfterDiscount) As PriceAfterDiscount from Summary_PromotionReport a where 0=0 " & DummyPayTypeGroupCriteria & FilterDocTypeCriteria & " group by PromotionID,PromotionName Order by SUM(TotalDiscount) DESC"
+                    SQL = "select PromotionID,PromotionName,SUM(TotalDiscount) As TotalDiscount,SUM(PriceAfterDiscount) As PriceAfterDiscount from Summary_PromotionReport" & SummaryTableName & " a where 0=0 " & DummyPayTypeGroupCriteria & FilterDocTypeCriteria & AllShopSaleModeCriteria & " group by PromotionID,PromotionName Order by SUM(TotalDiscount) DESC"
 
                     DTList2 = objDB.List(SQL, objCnn)
 
@@ -614,7 +621,7 @@ Partial Public Class ReportV6
                         makeGraphByShowOnly = False
                     End If
 
-                    SaleReportByProduct(ReceiptSaleNonSaleType, BySaleMode, intReportForCompany, showDefaultSaleFieldSetting, makeGraphByShowOnly, DtList6, DTList2, GraphData, outputString, grandTotal, VATTotal, ShowSummary, GrayBGColor, AdminBGColor, strProductLevelID, ViewOption, StartDate, EndDate, DataB, DTList1, RDataB, dsAdditoinalData, LangID, LangPath, objCnn)
+                    SaleReportByProduct(ReceiptSaleNonSaleType, BySaleMode, intReportForCompany, showDefaultSaleFieldSetting, makeGraphByShowOnly, DtList6, DTList2, GraphData, outputString, grandTotal, VATTotal, ShowSummary, GrayBGColor, AdminBGColor, strProductLevelID, ViewOption, StartDate, EndDate, DataB, DTList1, RDataB, ReportByBillFilterOnlySaleModeID, dsAdditoinalData, LangID, LangPath, objCnn)
 
                     dtDebug = dtDebug & "<BR>" & DateTimeUtil.CurrentDateTime
 

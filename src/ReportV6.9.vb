@@ -17,9 +17,9 @@ Partial Public Class ReportV6
     ''' and VATTotal are ByRef, so whatever the full routine assigns to them reaches the caller.
     ''' </summary>
     Public Function SaleReportByProduct(ByVal BySaleMode As Boolean, ByVal forCompanyType As Integer, ByVal saleModeData As DataTable, ByVal PromotionData As DataTable, ByRef GraphData As DataSet, ByRef ResultString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As String, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PaymentResult As DataTable, ByVal PayByCreditMoney As DataTable, ByVal LangID As Integer, ByVal LangPath As String, ByVal objCnn As MySqlConnection) As String
-        ' The leading 1, the two False flags and the new DataSet are fixed here, so callers
-        ' needing other values must call the full overload directly.
-        Return SaleReportByProduct(1, BySaleMode, forCompanyType, False, False, saleModeData, PromotionData, GraphData, ResultString, grandTotal, VATTotal, ShowSummary, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, dtTable, PaymentResult, PayByCreditMoney, New DataSet, LangID, LangPath, objCnn)
+        ' The leading 1, the two False flags, the empty sale-mode filter and the new DataSet are
+        ' fixed here, so callers needing other values must call the full overload directly.
+        Return SaleReportByProduct(1, BySaleMode, forCompanyType, False, False, saleModeData, PromotionData, GraphData, ResultString, grandTotal, VATTotal, ShowSummary, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, dtTable, PaymentResult, PayByCreditMoney, "", New DataSet, LangID, LangPath, objCnn)
     End Function
 
 

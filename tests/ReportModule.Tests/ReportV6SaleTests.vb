@@ -196,6 +196,13 @@ Public Class ReportV6SaleTests
         Dim none As New DataTable
         HasRows(Rows(New ReportV6().SaleReportByDate(New DataSet, "#eee", "#ccc", 1, 1, 1, "'2024-03-01'", "'2024-03-03'", days, none, none, none, none, none, False, none, none, "1", New DataSet, False, False, 1, Db.LangPath, cnn)),
                 "Total|2|250.00|", "Avg Per Customer|2|", "Used Bills|2|250.00|")
+
+        ' By product, and Greyhound's by product, filtered to take away: only bill 2's payment, discount and count.
+        For Each byProduct As String In {Sale("1", ReportByProduct:=True, SaleModeID:="2"),
+                                         Rows(New ReportV6().GH_SaleReportByProduct(Nothing, New DataSet, New DataSet, New String() {}, "", True, "#eee", "#ccc", 1, 1, 1, "2", "'2024-03-01'", "'2024-03-03'", "1", True, False, Db.LangPath, False, 1, cnn))}
+            HasRows(byProduct, "Total|1|100.00%|30.00|", "Credit Card|30.00|100.00%|", "Happy Hour|5.00|", "Used Bills|1|30.00|")
+            Assert.DoesNotContain("Cash", byProduct)
+        Next
     End Sub
 
     <Theory>
