@@ -236,6 +236,8 @@ Public Class ReportV6SaleTests
         Assert.Equal("Cash,Credit Card", Names(fromSummary, "PayTypeName"))
         Assert.Equal("Cash", Names(report.GetSalePayTypeFromSummaryPaymentReport("2", "'2024-03-01'", "'2024-03-03'", 1, cnn), "PayTypeName"))
         Assert.Empty(report.GetSalePayTypeFromSummaryPaymentReport("1", "", "", 1, cnn).Rows)
+        Db.Exec("DROP VIEW IF EXISTS Summary_PaymentReportBySaleMode")   ' as on a new database, where no filtered report has run
+        Assert.Equal("Credit Card", Names(report.GetSalePayTypeFromSummaryPaymentReport("1", "'2024-03-01'", "'2024-03-03'", 1, False, "2", cnn), "PayTypeName"))   ' sale mode 2 only
 
         Db.Exec("CREATE TABLE PaymentCopy AS SELECT * FROM Summary_PaymentReport", "DROP VIEW Summary_PaymentReport", "RENAME TABLE PaymentCopy TO Summary_PaymentReport")
         Try   ' pre-generated summary data in a table instead of the view
