@@ -16,15 +16,16 @@ Public Class ReportV6SaleTests
         Call New ReportV6().CheckConfigReport(1, cnn)
     End Sub
 
-    ' The report as a page asks for it, from 2024-03-01 up to 2024-03-03, as table rows whose
+    ' The report as a page asks for it, from 2024-03-01 up to 2024-03-03 by default, as table rows whose
     ' cells are joined by "|", one row a line.
     Private Function Sale(ByVal ShopID As String, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False,
                           Optional ByVal ReportByTime As Boolean = False, Optional ByVal GroupByParam As Integer = 0, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal BySaleMode As Boolean = False,
-                          Optional ByVal SaleModeID As String = "", Optional ByVal TransactionID As Integer = 0, Optional ByVal StaffRoleID As Integer = 1, Optional ByVal ReceiptType As Integer = 1) As String
+                          Optional ByVal SaleModeID As String = "", Optional ByVal TransactionID As Integer = 0, Optional ByVal StaffRoleID As Integer = 1, Optional ByVal ReceiptType As Integer = 1,
+                          Optional ByVal StartDate As String = "'2024-03-01'", Optional ByVal EndDate As String = "'2024-03-03'") As String
         Dim income As DataTable = Nothing, payTypes As DataTable = Nothing, graph As New DataSet, additional As New DataSet
         Dim output As String = "", grandTotal As Double, vat As Double
         Dim html As String = New ReportV6().SaleReports(income, payTypes, additional, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, ReceiptType, SaleModeID, GroupByParam,
-                                             "'2024-03-01'", "'2024-03-03'", "", "", "", "", ShopID, TransactionID, If(TransactionID > 0, 1, 0), True, ExpandReceipt, False, Db.LangPath, BySaleMode, StaffRoleID, cnn)
+                                             StartDate, EndDate, "", "", "", "", ShopID, TransactionID, If(TransactionID > 0, 1, 0), True, ExpandReceipt, False, Db.LangPath, BySaleMode, StaffRoleID, cnn)
         Return Rows(html)
     End Function
 
@@ -76,6 +77,9 @@ Public Class ReportV6SaleTests
         Assert.DoesNotContain("120.00", html)   ' shop 2
         Assert.Equal(html, Sale("1", ReceiptType:=9))   ' an unknown receipt type means sale receipts
         HasRows(html, "Cash|250.00|89.29%|", "Credit Card|30.00|10.71%|")
+
+        Shop.Bill(5, 1, "2024-04-01", 2, 2, 30, 1)
+        HasRows(Sale("1", StartDate:="", EndDate:=""), "01/04/2024|1|60.00|", "Total|4|340.00|", "Used Bills|4|340.00|")   ' no dates: every day
     End Sub
 
     <Fact>
@@ -130,6 +134,10 @@ Public Class ReportV6SaleTests
         Dim list As String = Sale("1", ViewOption:=0, TransactionID:=2)
         HasRows(list, "R2403/000002|30.00|", "Total|30.00|")
         Assert.DoesNotContain("R2403/000001", list)
+        HasRows(Sale("1", ViewOption:=0, TransactionID:=2, StartDate:="", EndDate:=""), "R2403/000002|30.00|")
+        Dim expanded As String = Sale("1", ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True, TransactionID:=2)
+        Assert.Contains("Receipt No. R2403/000002", expanded)
+        Assert.DoesNotContain("R2403/000001", expanded)
 
         Dim detail As String = ""
         detail = Rows(New ReportV6().BillDetailReport(detail, "#eee", "#ccc", False, 1, "", "", "1", 3, 1, Db.LangPath, New DataTable, New DataTable, "", 1, cnn))
@@ -182,6 +190,19 @@ Public Class ReportV6SaleTests
         Assert.Contains("R2403/000001", bills)
         Assert.Contains("R2403/000003", bills)
         Assert.DoesNotContain("R2403/000002", bills)
+
+        ' The by-date builder's overload that takes the filter, given the dine-in days.
+        Dim days As DataTable = New CDBUtil().List("select *, TotalRetailPrice As RetailPrice from Summary_TranSaleModeReport where ShopID=1 AND SaleMode=1 AND TransactionStatusID=2 order by SaleDate", cnn)
+        Dim none As New DataTable
+        HasRows(Rows(New ReportV6().SaleReportByDate(New DataSet, "#eee", "#ccc", 1, 1, 1, "'2024-03-01'", "'2024-03-03'", days, none, none, none, none, none, False, none, none, "1", New DataSet, False, False, 1, Db.LangPath, cnn)),
+                "Total|2|250.00|", "Avg Per Customer|2|", "Used Bills|2|250.00|")
+
+        ' By product, and Greyhound's by product, filtered to take away: only bill 2's payment, discount and count.
+        For Each byProduct As String In {Sale("1", ReportByProduct:=True, SaleModeID:="2"),
+                                         Rows(New ReportV6().GH_SaleReportByProduct(Nothing, New DataSet, New DataSet, New String() {}, "", True, "#eee", "#ccc", 1, 1, 1, "2", "'2024-03-01'", "'2024-03-03'", "1", True, False, Db.LangPath, False, 1, cnn))}
+            HasRows(byProduct, "Total|1|100.00%|30.00|", "Credit Card|30.00|100.00%|", "Happy Hour|5.00|", "Used Bills|1|30.00|")
+            Assert.DoesNotContain("Cash", byProduct)
+        Next
     End Sub
 
     <Theory>
@@ -215,6 +236,8 @@ Public Class ReportV6SaleTests
         Assert.Equal("Cash,Credit Card", Names(fromSummary, "PayTypeName"))
         Assert.Equal("Cash", Names(report.GetSalePayTypeFromSummaryPaymentReport("2", "'2024-03-01'", "'2024-03-03'", 1, cnn), "PayTypeName"))
         Assert.Empty(report.GetSalePayTypeFromSummaryPaymentReport("1", "", "", 1, cnn).Rows)
+        Db.Exec("DROP VIEW IF EXISTS Summary_PaymentReportBySaleMode")   ' as on a new database, where no filtered report has run
+        Assert.Equal("Credit Card", Names(report.GetSalePayTypeFromSummaryPaymentReport("1", "'2024-03-01'", "'2024-03-03'", 1, False, "2", cnn), "PayTypeName"))   ' sale mode 2 only
 
         Db.Exec("CREATE TABLE PaymentCopy AS SELECT * FROM Summary_PaymentReport", "DROP VIEW Summary_PaymentReport", "RENAME TABLE PaymentCopy TO Summary_PaymentReport")
         Try   ' pre-generated summary data in a table instead of the view
