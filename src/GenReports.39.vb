@@ -212,7 +212,7 @@ Partial Public Class GenReports
         Dim ex As Exception
 
         Try
-            myDS = objDB.List("select a.* from ProductNotInRevenueType a, ProductType b where a.NotInRevenueID=b.NotInRevenue order by a.NotInRevenueID", objCnn)
+            myDS = objDB.List("select distinct a.* from ProductNotInRevenueType a, ProductType b where a.NotInRevenueID=b.NotInRevenue order by a.NotInRevenueID", objCnn)
         Catch ex
             myDS = objDB.List("select * from bankname where 0=1", objCnn)
         End Try

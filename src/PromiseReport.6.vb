@@ -103,7 +103,7 @@ Partial Public Class PromiseReport
         Dim dt As DataTable
 
         Try
-            dt = objDB.List("select a.* from ProductNotInRevenueType a, ProductType b where a.NotInRevenueID=b.NotInRevenue order by a.NotInRevenueID", objCnn)
+            dt = objDB.List("select distinct a.* from ProductNotInRevenueType a, ProductType b where a.NotInRevenueID=b.NotInRevenue order by a.NotInRevenueID", objCnn)
         Catch ex As Exception
             dt = objDB.List("select * from bankname where 0=1", objCnn)
         End Try

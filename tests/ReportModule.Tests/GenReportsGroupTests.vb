@@ -348,7 +348,7 @@ Public Class GenReportsGroupTests
         Assert.Equal(120D, CDec(output.Rows(0)("TotalSale")))
 
         Db.Exec("INSERT INTO ProductNotInRevenueType (NotInRevenueID, NotInRevenueName) VALUES (1,'Deposit'),(2,'Gift Card')",
-                "INSERT INTO ProductType (ProductTypeID, NotInRevenue) VALUES (14,2),(16,1)")
+                "INSERT INTO ProductType (ProductTypeID, NotInRevenue) VALUES (14,2),(15,2),(16,1)")   ' two types of Gift Card, listed once
         Dim types As DataTable = report.NotInRevenueType(cnn)
         Assert.Equal(2, types.Rows.Count)
         Assert.Equal("Gift Card", CStr(types.Rows(1)("NotInRevenueName")))

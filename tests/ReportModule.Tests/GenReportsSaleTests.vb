@@ -212,6 +212,25 @@ Public Class GenReportsSaleTests
     End Sub
 
     <Fact>
+    Public Sub SaleReportsByDateShowTheSalesNotInRevenue()
+        TwoDaysTwoShops()
+        ' A shop that keeps sales out of revenue: bill 2 (30, 2024-03-01) sells a deposit, a type
+        ' not in revenue, and bill 3 (2024-03-02) uses a service package worth 40.
+        Db.Exec("UPDATE Property SET EnableNotInRevenue=1",
+                "INSERT INTO ProductNotInRevenueType (NotInRevenueID, NotInRevenueName) VALUES (1,'Deposit')",
+                "INSERT INTO ProductType (ProductTypeID, ProductTypeName, NotInRevenue) VALUES (20,'Deposit item',1)",
+                "UPDATE OrderDetail SET ProductSetType=20 WHERE TransactionID=2",
+                "INSERT INTO PackageHistory (TransactionID, ComputerID, OrderDetailID, CommissionPrice, PackageHistoryID, PackageID, ProductLevelID, PackageStatus) VALUES (3,1,1,40,1,1,1,1)")
+        ' After each day's bills and payments: the deposit in brackets, the used package, and the
+        ' revenue, payments less deposits plus packages: 130 - 30 = 100 and 150 + 40 = 190.
+        For Each html As String In {SaleReport(1), SaleReportA(False)}
+            HasRows(html, "|01/03/2024|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|(30.00)|-|100.00|",
+                    "|02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|-|40.00|190.00|",
+                    "|Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|(30.00)|40.00|290.00|")
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SaleReportsByTimeKeepsTheBillsOpenedInTheHours()
         TwoDaysTwoShops()
         ' A bill of shop 1 opened at 15:15, after the hours asked for.

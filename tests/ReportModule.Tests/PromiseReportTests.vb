@@ -99,7 +99,7 @@ Public Class PromiseReportTests
     <Fact>
     Public Sub NotInRevenueTypesAreThoseProductTypesUseOrNoneWithoutTheTable()
         Dim cnn = Db.Fresh()
-        Exec("INSERT INTO ProductNotInRevenueType VALUES (1,'Deposit'),(2,'Gift'),(3,'Unused')", "INSERT INTO ProductType (ProductTypeID, ProductTypeName, NotInRevenue) VALUES (20,'Deposit item',1),(21,'Gift item',2)")
+        Exec("INSERT INTO ProductNotInRevenueType VALUES (1,'Deposit'),(2,'Gift'),(3,'Unused')", "INSERT INTO ProductType (ProductTypeID, ProductTypeName, NotInRevenue) VALUES (20,'Deposit item',1),(21,'Gift item',2),(22,'Gift box',2)")
         Assert.Equal({"Deposit", "Gift"}, report.NotInRevenueType(cnn).AsEnumerable().Select(Function(r) CStr(r("NotInRevenueName"))).ToArray())
         Exec("RENAME TABLE ProductType TO ProductTypeAway")
         Try
