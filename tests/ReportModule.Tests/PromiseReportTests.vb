@@ -17,8 +17,9 @@ Public Class PromiseReportTests
         bill(4, 2, "2024-03-01", 2, 1, 30, 1, "Cash")
     End Sub
 
-    Private Function Sale(ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, Optional ByRef summary As DataSet = Nothing, Optional ByVal ShopID As Integer = 1) As DataSet
+    Private Function Sale(ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, Optional ByRef summary As DataSet = Nothing, Optional ByVal ShopID As Integer = 1, Optional ByVal more As Action = Nothing) As DataSet
         Dim cnn = Db.Fresh() : Copies()
+        If more IsNot Nothing Then more()
         Dim result As New DataSet, graph As New DataSet
         report.SaleReports(result, summary, graph, 0, ViewOption, ReportByBill, ReportByProduct, ReportByTime, 0, False, ShopID, "'2024-03-01'", "'2024-03-03'", 2024, "", "", "", "", 0, 0, 1, cnn)
         Return result
@@ -38,6 +39,31 @@ Public Class PromiseReportTests
         Dim payments As DataTable = summary.Tables("PaymentSummary")
         Assert.Equal("Cash 250.00", CStr(payments.Rows(0)("Col1") & " " & payments.Rows(0)("Col2")))
         Assert.Equal("Total Payment 280.00", CStr(payments.Rows(2)("Col1") & " " & payments.Rows(2)("Col2")))
+    End Sub
+
+    ' A shop that keeps sales out of revenue: bill 2 (30, 2024-03-01) sells a deposit, a type not
+    ' in revenue, and bill 3 (2024-03-02) uses a service package worth 40, in the order tables
+    ' the not-in-revenue work tables are made from.
+    Private Shared Sub NotInRevenueSales()
+        Exec("UPDATE Property SET EnableNotInRevenue=1", "INSERT INTO ProductNotInRevenueType VALUES (1,'Deposit')", "INSERT INTO ProductType (ProductTypeID, ProductTypeName, NotInRevenue) VALUES (20,'Deposit item',1)")
+        Shop.Bill(2, 1, "2024-03-01", 2, 1, 30, 2)
+        Shop.Bill(3, 1, "2024-03-02", 1, 3, 50, 1)
+        Exec("UPDATE OrderDetail SET ProductSetType=20 WHERE TransactionID=2",
+             "INSERT INTO PackageHistory (TransactionID, ComputerID, OrderDetailID, CommissionPrice, PackageHistoryID, PackageID, ProductLevelID, PackageStatus) VALUES (3,1,1,40,1,1,1,1)")
+    End Sub
+
+    <Fact>
+    Public Sub SaleByDateAndByBillShowTheSalesNotInRevenue()
+        ' Revenue is payments less deposits plus used packages: 130 - 30 = 100 and 150 + 40 = 190.
+        Dim byDate As DataSet = Sale(1, True, False, False, Nothing, 1, AddressOf NotInRevenueSales)
+        Assert.Equal({"(30.00)", "-"}, Column(byDate, "NotInRevenue_1").Take(2))
+        Assert.Equal({"-", "40.00"}, Column(byDate, "Package").Take(2))
+        Assert.Equal({"100.00", "190.00", "290.00"}, Column(byDate, "TotalRevenue1"))
+        ' By bill: bill 1 100, bill 2 30 - 30 = 0, bill 3 150 + 40 = 190.
+        Dim byBill As DataSet = Sale(0, True, False, False, Nothing, 1, AddressOf NotInRevenueSales)
+        Assert.Equal({"-", "(30.00)", "-"}, Column(byBill, "NotInRevenue_1").Take(3))
+        Assert.Equal({"-", "-", "40.00"}, Column(byBill, "Package").Take(3))
+        Assert.Equal({"100.00", "0.00", "190.00", "290.00"}, Column(byBill, "TotalRevenue1"))
     End Sub
 
     <Fact>
