@@ -972,9 +972,29 @@ Partial Public Class ReportV6
                         SummaryTableName = "Summary_TranSaleModeReport"
                     End If
 
+                    Dim NotInRevenueField As String = "", NotInRevenueJoin As String = ""
+                    If CheckType = True Then
+                        objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue" & stamp, objCnn)
+                        objDB.sqlExecute("create table DummyProductRevenue" & stamp & " (SaleDate date, TotalNotInRevenue1 decimal(18,4))", objCnn)
+                        objDB.sqlExecute("insert into DummyProductRevenue" & stamp & " select a.SaleDate,SUM(c.SalePrice) AS TotalNotInRevenue1 FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=1 " & DocTypeCriteria & " group by a.SaleDate", objCnn)
+                        objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue1" & stamp, objCnn)
+                        objDB.sqlExecute("create table DummyProductRevenue1" & stamp & " (SaleDate date, TotalNotInRevenue2 decimal(18,4))", objCnn)
+                        objDB.sqlExecute("insert into DummyProductRevenue1" & stamp & " select a.SaleDate,SUM(c.SalePrice) AS TotalNotInRevenue2 FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=2 " & DocTypeCriteria & " group by a.SaleDate", objCnn)
+                        objDB.sqlExecute("DROP TABLE IF EXISTS DummyUsedPackage" & stamp, objCnn)
+                        objDB.sqlExecute("create table DummyUsedPackage" & stamp & " (SaleDate date, TotalUsedPackage decimal(18,4))", objCnn)
+                        Dim CommissionField As String = "c.CommissionPrice"
+                        If objDB.List("select * from ProductLevel where ProductLevelID IN (" & strProductLevelID & ") AND DisplayReceiptVATableType=1", objCnn).Rows.Count > 0 Then
+                            CommissionField = "c.CommissionPrice+c.CommissionPriceVAT"
+                        End If
+                        objDB.sqlExecute("insert into DummyUsedPackage" & stamp & " select a.SaleDate,SUM(" & CommissionField & ") AS TotalUsedPackage FROM OrderTransaction a, OrderDetail b, PackageHistory c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND c.PackageStatus=1 " & DocTypeCriteria & " group by a.SaleDate", objCnn)
+                        ' One row a day in each work table, so its columns join each day's sale rows unsummed.
+                        NotInRevenueField = ",r.TotalNotInRevenue1,r1.TotalNotInRevenue2,up.TotalUsedPackage"
+                        NotInRevenueJoin = " left outer join DummyProductRevenue" & stamp & " r ON a.SaleDate=r.SaleDate left outer join DummyProductRevenue1" & stamp & " r1 ON a.SaleDate=r1.SaleDate left outer join DummyUsedPackage" & stamp & " up ON a.SaleDate=up.SaleDate "
+                    End If
+
                     SQL = "select a.SaleDate,SUM(a.TotalBill) As TotalBill,SUM(a.TotalCustomer) As TotalCustomer,SUM(a.TransactionVATable) AS TransactionVATable,SUM(a.TransactionVAT) AS TransactionVAT, " & _
                           "SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT,SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT, SUM(a.TransactionExemptVAT) as TransactionExemptVAT, SUM(a.ReceiptTotalAmount) AS ReceiptTotalAmount,SUM(a.TotalDiscount) AS TotalDiscount, " & _
-                          "SUM(a.SalePrice) AS SalePrice,SUM(a.TotalRetailPrice) As RetailPrice" & IncomeTypeSQL & " FROM " & SummaryTableName & " a where 0=0 " & FilterDocTypeCriteria & DocTypeCriteria & " group by a.SaleDate Order By a.SaleDate"
+                          "SUM(a.SalePrice) AS SalePrice,SUM(a.TotalRetailPrice) As RetailPrice" & IncomeTypeSQL & NotInRevenueField & " FROM " & SummaryTableName & " a" & NotInRevenueJoin & " where 0=0 " & FilterDocTypeCriteria & DocTypeCriteria & " group by a.SaleDate Order By a.SaleDate"
 
                     If CheckReportOriginalPayType = False Then
                         PayTypeNameSQL = "PayTypeID, PayTypeName"
@@ -1088,6 +1108,7 @@ Partial Public Class ReportV6
 
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyHourly" & stamp, objCnn)
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType" & stamp, objCnn)
+            objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue" & stamp & ",DummyProductRevenue1" & stamp & ",DummyUsedPackage" & stamp, objCnn)
 
             Return returnOutput
 

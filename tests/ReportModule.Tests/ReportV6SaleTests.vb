@@ -79,6 +79,21 @@ Public Class ReportV6SaleTests
     End Sub
 
     <Fact>
+    Public Sub ByDateShowsTheSalesNotInRevenue()
+        ' Bill 2 (30, 2024-03-01) sells a deposit, a type not in revenue; bill 3 (2024-03-02) uses
+        ' a service package worth 40.
+        Setup("UPDATE Property SET EnableNotInRevenue=1", "INSERT INTO ProductNotInRevenueType (NotInRevenueID, NotInRevenueName) VALUES (1,'Deposit')",
+              "INSERT INTO ProductType (ProductTypeID, ProductTypeName, NotInRevenue) VALUES (20,'Deposit item',1)", "UPDATE OrderDetail SET ProductSetType=20 WHERE TransactionID=2",
+              "INSERT INTO PackageHistory (TransactionID, ComputerID, OrderDetailID, CommissionPrice, PackageHistoryID, PackageID, ProductLevelID, PackageStatus) VALUES (3,1,1,40,1,1,1,1)")
+        ' After each day: the deposit in brackets, the used package, and the revenue, payments less
+        ' deposits plus packages: 130 - 30 = 100, 150 + 40 = 190.
+        HasRows(Sale("1"), "01/03/2024|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|(30.00)|-|100.00|",
+                "02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|-|40.00|190.00|", "Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|(30.00)|40.00|290.00|")
+        ' Two shops sell on 2024-03-01: the deposit is counted once, 250 - 30 = 220.
+        HasRows(Sale("1, 2"), "01/03/2024|3|250.00|0.00|250.00|0.00|250.00|250.00|0.00|220.00|30.00|250.00|-|83.33|(30.00)|-|220.00|", "Total|4|400.00|0.00|400.00|0.00|400.00|400.00|0.00|370.00|30.00|400.00|-|100.00|(30.00)|40.00|410.00|")
+    End Sub
+
+    <Fact>
     Public Sub ByDateListsTheBillsOrTheMonths()
         Setup()
         Dim bills As String = Sale("1", ViewOption:=0)
