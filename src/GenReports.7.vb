@@ -427,10 +427,7 @@ Partial Public Class GenReports
 
             Dim tmpVATOfServiceCharge As Double
             tmpVATOfServiceCharge = 0
-            If ShopID = 0 Then
-                ShopID = 1
-            End If
-            dt1 = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString, objCnn)
+            dt1 = objDB.List("select * from ProductLevel where ProductLevelID=" & If(ShopID = 0, 1, ShopID).ToString, objCnn)
             VATName = "V"
             If dt1.Rows.Count > 0 Then
                 If dt1.Rows(0).Item("DisplayReceiptVATableType") = 2 Then

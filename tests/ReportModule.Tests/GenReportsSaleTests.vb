@@ -94,10 +94,21 @@ Public Class GenReportsSaleTests
     <Fact>
     Public Sub SaleReportsOfShopZeroHasEveryShopAndItsPayments()
         TwoDaysTwoShops()
+        ' A voided bill of shop 2.
+        Shop.Bill(6, 2, "2024-03-01", 2, 1, 30, 1)
+        Db.Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=6")
         Dim html As String = SaleReport(0, ReportByBill:=True)
         HasRows(html, "|S1:Shop One|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|",
                 "|S2:Shop Two|1|120.00|0.00|120.00|0.00|120.00|120.00|0.00|120.00|-|120.00|-|",
-                "|Total|4|400.00|0.00|400.00|0.00|400.00|400.00|0.00|370.00|30.00|400.00|-|")
+                "|Total|4|400.00|0.00|400.00|0.00|400.00|400.00|0.00|370.00|30.00|400.00|-|",
+                "|Avg Per Bill|4|400.00|100.00|",
+                "|Avg Items Per Bill|4|10|2.50|",
+                "|Used Bills|4|400.00|",
+                "|Voided Bills|1|30.00|")
+        ' By product: the statistics of both shops too, not shop 1's.
+        HasRows(SaleReport(0, ReportByProduct:=True), "|Total|10|100.00%|400.00|100.00%|0.00|400.00|100.00%|",
+                "|Avg Per Bill|4|400.00|100.00|",
+                "|Used Bills|4|400.00|")
     End Sub
 
     <Fact>
