@@ -326,10 +326,13 @@ Partial Public Class GenReports
             If ShopID > 0 Then
                 strFilter &= " AND a.ShopID IN (" & ShopID.ToString & ")"
             End If
-            Dim arBillList As DataTable = objDB.List("select count(*) AS TotalBill, SUM(NoCustomer) AS TotalCustomer from OrderTransaction a where (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0" & strFilter & timeString, objCnn)
-            Dim arMinusBillList As DataTable = objDB.List("select count(*) AS MinusBill, SUM(NoCustomer) AS MinusCustomer from OrderTransaction a left outer join orderdetail b on a.transactionid=b.transactionid and a.computerid=b.computerid where b.transactionid is null AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") AND TransactionStatusID=2 AND  DocType IN (4,8) AND ReceiptID>0" & strFilter & timeString, objCnn)
-            Dim arVoidBillList As DataTable = objDB.List("select count(*) AS VoidBill from OrderTransaction a where (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") AND TransactionStatusID<>2 AND ReceiptID>0 AND DocType IN (4,8)" & strFilter & timeString, objCnn)
-            Dim arCustomerQtyTotalNew As DataTable = objDB.List("select SUM(b.Amount) AS TotalQty from OrderTransaction a, OrderDetail b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") AND  TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND b.OrderStatusID<>3" & strFilter & timeString, objCnn)
+            If StartDate <> "" And EndDate <> "" Then
+                strFilter &= " AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ")"
+            End If
+            Dim arBillList As DataTable = objDB.List("select count(*) AS TotalBill, SUM(NoCustomer) AS TotalCustomer from OrderTransaction a where TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0" & strFilter & timeString, objCnn)
+            Dim arMinusBillList As DataTable = objDB.List("select count(*) AS MinusBill, SUM(NoCustomer) AS MinusCustomer from OrderTransaction a left outer join orderdetail b on a.transactionid=b.transactionid and a.computerid=b.computerid where b.transactionid is null AND TransactionStatusID=2 AND  DocType IN (4,8) AND ReceiptID>0" & strFilter & timeString, objCnn)
+            Dim arVoidBillList As DataTable = objDB.List("select count(*) AS VoidBill from OrderTransaction a where TransactionStatusID<>2 AND ReceiptID>0 AND DocType IN (4,8)" & strFilter & timeString, objCnn)
+            Dim arCustomerQtyTotalNew As DataTable = objDB.List("select SUM(b.Amount) AS TotalQty from OrderTransaction a, OrderDetail b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND  TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND b.OrderStatusID<>3" & strFilter & timeString, objCnn)
             Dim divisorBill As Double = 1
             Dim divisorCustomer As Double = 1
 
@@ -416,7 +419,7 @@ Partial Public Class GenReports
                     finalSummaryText += "<td align=""left"" class=""smallText"">" + arLanguage.Rows(58)(strLangCode) + "</td>"
                     finalSummaryText += "<td align=""right"" class=""smallText"">" & CDbl(arVoidBillList.Rows(0).Item("VoidBill")).ToString(FormatObject.QtyFormat, myCultureInfo) & " </td>"
                     If grandTotalVoid = 0 And arVoidBillList.Rows(0).Item("VoidBill") > 0 Then
-                        Dim TransactionVoid As DataTable = objDB.List("select SUM(ReceiptSalePrice) As TransactionPrice from ordertransaction a where  a.receiptid>0 and a.transactionstatusid<>2 AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ")" & strFilter, objCnn)
+                        Dim TransactionVoid As DataTable = objDB.List("select SUM(ReceiptSalePrice) As TransactionPrice from ordertransaction a where  a.receiptid>0 and a.transactionstatusid<>2" & strFilter, objCnn)
                         For i = 0 To TransactionVoid.Rows.Count - 1
                             grandTotalVoid += TransactionVoid.Rows(i).Item("TransactionPrice")
                         Next

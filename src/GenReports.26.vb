@@ -378,6 +378,9 @@ Partial Public Class GenReports
             If ShopID > 0 Then
                 strVoid &= " AND ShopID=" & ShopID.ToString
             End If
+            If StartDate <> "" And EndDate <> "" Then
+                strVoid &= " AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ")"
+            End If
             If StartTime <> "" Then
                 strVoid &= " AND ( TIME_TO_SEC(OpenTime) >= TIME_TO_SEC('" & MySqlHelper.EscapeString(StartTime) & "') )"
             End If
@@ -385,16 +388,14 @@ Partial Public Class GenReports
                 strVoid &= " AND ( TIME_TO_SEC(OpenTime) <= TIME_TO_SEC('" & MySqlHelper.EscapeString(EndTime) & "') )"
             End If
 
-            StatResult = objDB.List("select count(*) AS TotalBill, SUM(NoCustomer) AS TotalCustomer, TransactionStatusID from OrderTransaction where (SaleDate >= " & _
-            StartDate & " and SaleDate < " & EndDate & ") AND DocType IN (4,8) AND ReceiptID>0 " & _
+            StatResult = objDB.List("select count(*) AS TotalBill, SUM(NoCustomer) AS TotalCustomer, TransactionStatusID from OrderTransaction where DocType IN (4,8) AND ReceiptID>0 " & _
             strVoid & " GROUP BY TransactionStatusID", objCnn)
 
             StatResult2 = New DataTable
 
             ShowStat = New DataTable
 
-            StatResult2 = objDB.List("select SUM(Amount) AS TotalQty from DummyTran where (SaleDate >= " & _
-            StartDate & " and SaleDate < " & EndDate & ") AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND OrderStatusID<>3 " & _
+            StatResult2 = objDB.List("select SUM(Amount) AS TotalQty from DummyTran where TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND OrderStatusID<>3 " & _
             strVoid, objCnn)
 
             VoidCustomer = 0
@@ -484,8 +485,7 @@ Partial Public Class GenReports
                     html &= "<td align=""right"" class=""smallText"">" & VoidBill.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
                     If grandTotalVoid = 0 And VoidBill > 0 Then
                         Dim dtVoid As DataTable
-                        dtVoid = objDB.List("select SUM(SalePrice) AS TransactionPrice from DummyTran a where a.receiptid>0 and a.transactionstatusid<>2 AND (SaleDate >= " & _
-                        StartDate & " and SaleDate < " & EndDate & ") " & strVoid, objCnn)
+                        dtVoid = objDB.List("select SUM(SalePrice) AS TransactionPrice from DummyTran a where a.receiptid>0 and a.transactionstatusid<>2 " & strVoid, objCnn)
 
                         If Not IsDBNull(dtVoid.Rows(0)("TransactionPrice")) Then
                             grandTotalVoid = dtVoid.Rows(0)("TransactionPrice")

@@ -425,6 +425,10 @@ Partial Public Class GenReports
             If ShopID > 0 Then
                 TransShop = " AND a.ShopID = " & ShopID.ToString
             End If
+            Dim TransDate As String = ""
+            If StartDate <> "" And EndDate <> "" Then
+                TransDate = " AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate
+            End If
             Dim VATServiceCharge As Double = 0
             If ShopID = 0 Then
                 ShopID = 1
@@ -446,7 +450,7 @@ Partial Public Class GenReports
             End If
 
             dtService = objDB.List("select SUM(IF(a.TransactionVAT = 0,a.ServiceCharge+a.ServiceChargeVAT,a.ServiceCharge)) AS ServiceCharge, SUM(IF(a.TransactionVAT=0,0,a.ServiceChargeVAT)) AS ServiceChargeVAT " & _
-                                     "from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & TransShop, objCnn)
+                                     "from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0" & TransDate & TransShop, objCnn)
             If Not IsDBNull(dtService.Rows(0)("ServiceCharge")) Then
                 ServiceCharge = dtService.Rows(0)("ServiceCharge") + dtService.Rows(0)("ServiceChargeVAT")
                 VATServiceCharge = dtService.Rows(0)("ServiceChargeVAT")

@@ -424,6 +424,10 @@ Partial Public Class GenReports
             If ShopID > 0 Then
                 ShopQuery = " AND a.ShopID = " & ShopID.ToString
             End If
+            Dim DateQuery As String = ""
+            If StartDate <> "" And EndDate <> "" Then
+                DateQuery = " AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate
+            End If
 
             Dim tmpVATOfServiceCharge As Double
             tmpVATOfServiceCharge = 0
@@ -450,7 +454,7 @@ Partial Public Class GenReports
             End If
 
             dt = objDB.List("select SUM(a.ServiceCharge) AS ServiceCharge, SUM(a.ServiceChargeVAT) AS ServiceChargeVAT " & strExemptVAT & _
-                            "from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & ShopQuery & timeString, objCnn)
+                            "from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0" & DateQuery & ShopQuery & timeString, objCnn)
 
             If Not IsDBNull(dt.Rows(0).Item("ServiceCharge")) Then
                 SubTotalServiceCharge = dt.Rows(0).Item("ServiceCharge") + dt.Rows(0).Item("ServiceChargeVAT")
@@ -491,7 +495,7 @@ Partial Public Class GenReports
 
                 Dim dt10 As DataTable
                 dt10 = objDB.List("select SUM(a.TransactionExcludeVAT) AS TotalVAT " & _
-                                                "from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & ShopQuery & timeString, objCnn)
+                                                "from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0" & DateQuery & ShopQuery & timeString, objCnn)
                 strBuilder = strBuilder.Append("<tr bgColor=""" & GrayBGColor & """>")
                 strBuilder = strBuilder.Append("<td colspan=""9"" align=""right"" class=""" + strAdminCssClass + """>" + dtLang.Rows(94)(LangField) + "</td>")
                 If Not IsDBNull(dt10.Rows(0).Item("TotalVAT")) Then

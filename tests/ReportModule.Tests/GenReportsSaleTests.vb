@@ -25,11 +25,11 @@ Public Class GenReportsSaleTests
         Return New POSMySQL.POSControl.CDBUtil().List(sql, cnn)
     End Function
 
-    Private Shared Function SaleReport(ByVal ShopID As Integer, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal ReportByTime As Boolean = False, Optional ByVal GroupByParam As Integer = 0) As String
+    Private Shared Function SaleReport(ByVal ShopID As Integer, Optional ByVal ViewOption As Integer = 1, Optional ByVal ReportByBill As Boolean = False, Optional ByVal ReportByProduct As Boolean = False, Optional ByVal ExpandReceipt As Boolean = False, Optional ByVal ReportByTime As Boolean = False, Optional ByVal GroupByParam As Integer = 0, Optional ByVal FromDate As String = StartDate, Optional ByVal ToDate As String = EndDate) As String
         Dim payTypes As DataTable = Nothing, graph As New DataSet
         Dim output As String = "", grandTotal As Double, vat As Double
         Dim html As String = New GenReports().SaleReports(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, ReportByBill, ReportByProduct, ReportByTime, GroupByParam,
-                                                          StartDate, EndDate, "", "", "", "", ShopID, 0, 0, True, ExpandReceipt, False, Db.LangPath, cnn)
+                                                          FromDate, ToDate, "", "", "", "", ShopID, 0, 0, True, ExpandReceipt, False, Db.LangPath, cnn)
         Return Cells(html)
     End Function
 
@@ -198,6 +198,25 @@ Public Class GenReportsSaleTests
                 "|Shop Two|Cash|-|120.00|",
                 "|Total Payment|400.00|",
                 "|Avg Per Bill|4.00|400.00|100.00|")
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsWithoutDatesCoverEveryDay()
+        TwoDaysTwoShops()
+        ' A bill of shop 1 in February, outside the dates the other tests ask for: "" dates take every day.
+        Shop.Bill(5, 1, "2024-02-15", 2, 2, 30, 1)
+        FillDummyTran()
+        ' By date and by product, with SaleReportSummaryNew's statistics of shop 1's four bills.
+        HasRows(SaleReport(1, FromDate:="", ToDate:=""), "|15/02/2024|1|60.00|", "|Total|4|340.00|",
+                "|Avg Per Bill|4|340.00|85.00|", "|Used Bills|4|340.00|")
+        HasRows(SaleReport(1, ReportByProduct:=True, FromDate:="", ToDate:=""), "|P2|Green Tea|30.00|3|37.50%|90.00|26.47%|",
+                "|Grand Total|340.00|", "|Used Bills|4|340.00|")
+        ' SaleReportsAll with SaleReportSummary, and SaleReportsByTime by product.
+        Dim payTypes As DataTable = Nothing, graph As New DataSet, output As String = "", grandTotal As Double, vat As Double
+        HasRows(Cells(New GenReports().SaleReportsAll(payTypes, output, grandTotal, graph, True, "#eee", "#ccc", 1, 1, True, False, False, 0, "", "", 0, 0, 0, True, False, False, cnn)),
+                "|Summary|5|460.00|", "|Avg Items Per Bill|5|12.00|2.40|", "|Used Bills|5|460.00|")
+        HasRows(Cells(New GenReports().SaleReportsByTime(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, True, True, 0, "", "", "", "", "", "", 1, 0, 0, True, False, False, cnn)),
+                "|P2|Green Tea|30.00|3|37.50%|90.00|26.47%|", "|8|340.00|0.00|0.00|340.00|")
     End Sub
 
     Private Shared Function SaleReportA(ByVal ReportByProduct As Boolean) As String
