@@ -32,9 +32,13 @@ Public Class GenReportsGroupTests
         Assert.Equal("ProductName", report.ProductNameForReport(2, cnn))
     End Sub
 
+    ' Credit money paid on 2024-03-01 by shop 1 (40) and shop 2 (20), and by shop 1 after the range (70).
+    Private Const CreditMoney As String = "INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount) VALUES (1,1,1,'2024-03-01',1,40),(2,1,2,'2024-03-01',1,20),(3,1,1,'2024-03-05',1,70)"
+
     <Fact>
     Public Sub SaleReportByDeptRendersDepartmentsAndGroups()
         Dim cnn = Open()
+        Db.Exec(CreditMoney)
         Dim report As New GenReports
         Dim output As String = "", total As Double, vat As Double, pay As DataTable = Nothing, credit As DataTable = Nothing
         Dim dept As DataTable = report.SaleReportByDept(False, output, total, vat, New DataSet, pay, credit, StartDate, EndDate, 1, 0, 0, 1, Db.LangPath, cnn)
@@ -48,6 +52,12 @@ Public Class GenReportsGroupTests
         Assert.Contains(Cell("Total Food", "5", "83.33%", "250.00"), html)
         Assert.Contains(Cell("Grand Total", "6", "100.00%", "280.00"), html)
         Assert.Equal(2, graph.Tables("Data").Rows.Count)
+        ' The payments of the report's bills split over the groups, and the range's credit money.
+        Dim summary As String = report.SalePaymentSummary(graph.Tables("ParentTable"), "#eee", "#ccc", 1, 0, StartDate, EndDate, pay, False, 1, cnn)
+        Assert.Contains(Cell("223.21"), summary)   ' cash 250 / 280 of the 250 of Food
+        Assert.Contains(Cell("3.21"), summary)     ' card 30 / 280 of the 30 of Drink
+        Assert.Contains(">Summary</td>" & "<td class=""smallText"" align=""right"">250.00</td><td class=""smallText"" align=""right"">250.00</td>", summary)
+        Assert.Equal(40D, CDec(credit.Rows.Cast(Of DataRow).Single()("TotalPay")))
 
         ' Shop 0 is every shop, and ShowGroup gives one row per group under "All Groups".
         dept = report.SaleReportByDept(True, output, total, vat, New DataSet, pay, credit, StartDate, EndDate, 0, 0, 0, 1, Db.LangPath, cnn)
@@ -62,7 +72,7 @@ Public Class GenReportsGroupTests
     <Fact>
     Public Sub SaleReportBySaleModeSplitsTheSaleModes()
         Dim cnn = Open()
-        Db.Exec("UPDATE OrderDetail SET SaleMode=2 WHERE TransactionID IN (2,4)")
+        Db.Exec("UPDATE OrderDetail SET SaleMode=2 WHERE TransactionID IN (2,4)", CreditMoney)
         Dim report As New GenReports
         Dim output As String = "", total As Double, vat As Double, pay As DataTable = Nothing, credit As DataTable = Nothing
         Dim modes As DataTable = report.SaleReportBySaleMode(output, total, vat, New DataSet, pay, credit, StartDate, EndDate, 1, 0, 0, cnn)
@@ -72,11 +82,15 @@ Public Class GenReportsGroupTests
         Assert.Equal(250D, CDec(modes.Rows(0)("SalePrice")))
         Assert.Equal("Sale Mode:Take Away", CStr(modes.Rows(1)("ProductGroupName")))
         Assert.Equal(30D, CDec(modes.Rows(1)("SalePrice")))
+        Assert.Equal({250D, 30D}, pay.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TotalPay"))))
+        Assert.Equal(40D, CDec(credit.Rows.Cast(Of DataRow).Single()("TotalPay")))
 
         ' Shop 0: every shop the staff role may see.
         modes = report.SaleReportBySaleMode(output, total, vat, New DataSet, pay, credit, StartDate, EndDate, 0, 0, 0, 1, cnn)
         Assert.Equal(150D, CDec(modes.Rows(1)("SalePrice")))
         Assert.Equal(5D, CDec(modes.Rows(1)("Amount")))
+        Assert.Equal({370D, 30D}, pay.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TotalPay"))))
+        Assert.Equal(60D, CDec(credit.Rows.Cast(Of DataRow).Single()("TotalPay")))
     End Sub
 
     ' SaleReportByGroup then GenSaleReportByGroup, as the page does. Bill 2 is paid by Visa.
