@@ -227,6 +227,8 @@ Public Class GenReportsGroupTests
         Dim graph As New DataSet, html As String = "", total As Double, vat As Double
         Dim report As New GenReports
         report.GenOutputSaleByDept(graph, False, html, total, vat, True, "#eee", "#ccc", rows, payments, Nothing, 1, StartDate, EndDate, 1, Db.LangPath, cnn)
+        ' A header row for each group, the unmapped one first.
+        Assert.InRange(html.IndexOf("bgColor=""#ccc"">No Mapping</td></tr>"), 0, html.IndexOf("bgColor=""#ccc"">Kitchen</td></tr>"))
         Dim groups As DataTable = graph.Tables("ParentTable")
         Assert.Equal(2, groups.Rows.Count)
         Dim summary As String = report.SalePaymentSummary(groups, "#eee", "#ccc", 1, 0, StartDate, EndDate, payments, False, 1, cnn)
