@@ -95,6 +95,7 @@ Partial Public Class GenReports
         End If
 
         Dim totalSalePrice As Double = 0
+        grandTotal = 0
         grandTotalQty = 0
 
         returnData = objDB.List("select PID As ProductID, PCode As ProductCode, PName As ProductName, TotalQty, TotalSale from DummyOutput ", objCnn)

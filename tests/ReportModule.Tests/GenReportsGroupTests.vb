@@ -292,7 +292,7 @@ Public Class GenReportsGroupTests
     Public Sub TopSaleReportsOfOneShop()
         Dim cnn = Unsold()
         Dim report As New GenReports
-        Dim rows As DataTable = Nothing, qty As Double, total As Double
+        Dim rows As DataTable = Nothing, qty As Double, total As Double = 1000   ' left from before: the report starts from 0
         report.TopSaleReports(rows, qty, total, New DataSet, 2, StartDate, EndDate, "", "", 1, "0", "0", 1, False, 1, "", 1, cnn)
         Assert.Equal(1, rows.Rows.Count)
         Assert.Equal("Fried Rice", CStr(rows.Rows(0)("ProductName")))
