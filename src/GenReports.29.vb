@@ -329,8 +329,8 @@ Partial Public Class GenReports
                       " group by pg.ProductGroupCode,pg.ProductGroupName,g1.GroupOrdering" &
                       " order by g1.GroupOrdering"
         End If
-        PayByCreditMoney = CreditMoneyByPayType("", PayStmt, objCnn)
-        PaymentResult = PaymentByPayType("", strParam & outputString2, objCnn)
+        PayByCreditMoney = objDB.List("select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & PayStmt & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType", objCnn)
+        PaymentResult = objDB.List("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt from ordertransaction a, paydetail b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID " & strParam & outputString2 & " group by b.PayTypeID,c.PayType,IsSale, IsVAT order by b.PayTypeID,c.PayType,IsSale DESC", objCnn)
         Q2str = objDB.List(sqlStmt, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & pCurrentDateTH, objCnn)

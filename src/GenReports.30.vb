@@ -146,8 +146,8 @@ Partial Public Class GenReports
                         " WHERE a.TransactionStatusID=2 AND b.OrderStatusID IN (1,2,5) AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) " & WhereCondition & _
                         " group by pg.ProductGroupCode,pg.ProductGroupName,g1.GroupOrdering,b.SaleMode,sm.SaleModeName order by b.SaleMode,g1.GroupOrdering"
 
-        PayByCreditMoney = CreditMoneyByPayType("", TmpWhere, objCnn)
-        PaymentResult = PaymentByPayType("", "and a.TransactionStatusID=2 " & WhereCondition, objCnn)
+        PayByCreditMoney = objDB.List("select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & TmpWhere & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType", objCnn)
+        PaymentResult = objDB.List("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt from ordertransaction a, paydetail b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID and a.TransactionStatusID=2 " & WhereCondition & " group by b.PayTypeID,c.PayType,IsSale, IsVAT order by b.PayTypeID,c.PayType,IsSale DESC", objCnn)
         rstRecord1 = objDB.List(execString, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & nowT, objCnn)

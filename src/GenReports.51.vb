@@ -294,27 +294,6 @@ Partial Public Class GenReports
 
 #End Region
 
-    ' The credit-money payments that Criteria picks, per pay type, from the tables named with
-    ' TableSuffix (a shop's copy tables, or "").
-    Private Function CreditMoneyByPayType(ByVal TableSuffix As String, ByVal Criteria As String, ByVal objCnn As MySqlConnection) As DataTable
-        Return objDB.List("select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" _
-                & TableSuffix _
-                & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & Criteria _
-                & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType", objCnn)
-    End Function
-
-    ' The payments of the bills that Criteria picks, per pay type, from the tables named with
-    ' TableSuffix.
-    Private Function PaymentByPayType(ByVal TableSuffix As String, ByVal Criteria As String, ByVal objCnn As MySqlConnection) As DataTable
-        Return objDB.List("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt" & _
-                     " from ordertransaction" _
-                     & TableSuffix _
-                     & " a, paydetail" _
-                     & TableSuffix _
-                     & " b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID " & Criteria & _
-                     " group by b.PayTypeID,c.PayType,IsSale, IsVAT order by b.PayTypeID,c.PayType,IsSale DESC", objCnn)
-    End Function
-
     Public Function SaleReportByNewGroup(ByVal NewGroupTypeID As Integer, ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByRef GraphData As DataSet, ByRef PaymentResult As DataTable, ByRef PayByCreditMoney As DataTable, _
                                         ByVal StartDate As String, ByVal EndDate As String, _
                                         ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal objCnn As MySqlConnection) As DataTable
@@ -372,7 +351,12 @@ Partial Public Class GenReports
 
         ByFieldStr = " a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
 
-        PayByCreditMoney = CreditMoneyByPayType(ShopCodeStr, WhereClassPrePay, objCnn)
+        Dim PaySql As String
+        PaySql = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" _
+                & ShopCodeStr _
+                & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & WhereClassPrePay _
+                & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
+        PayByCreditMoney = objDB.List(PaySql, objCnn)
 
         Dim DummyTableSql As String
         DummyTableSql = "select a.TransactionID,a.ComputerID,b.VATType,NoCustomer,SUM(c.SalePrice) AS TotalExcludePrice " & _
@@ -435,7 +419,18 @@ Partial Public Class GenReports
                      "  GROUP BY pg.ProductNewGroupID,p.ProductCode,pg.ProductNewGroupCode, p.ProductName,pg.ProductNewGroupName ORDER BY pg.ProductNewGroupOrdering,p.ProductCode"
 
 
-        PaymentResult = PaymentByPayType(ShopCodeStr, "and a.TransactionStatusID=2 " & WhereClassNoLanguage, objCnn)
+        Dim PaymentSql As String
+
+        PaymentSql = "select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt" & _
+                     " from ordertransaction" _
+                     & ShopCodeStr _
+                     & " a, paydetail" _
+                     & ShopCodeStr _
+                     & " b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID and a.TransactionStatusID=2 " & WhereClassNoLanguage & _
+                     " group by b.PayTypeID,c.PayType,IsSale, IsVAT order by b.PayTypeID,c.PayType,IsSale DESC"
+
+
+        PaymentResult = objDB.List(PaymentSql, objCnn)
 
         Dim Data As DataTable
         Data = objDB.List(ReportSql, objCnn)
