@@ -258,6 +258,9 @@ Public Class GenReportsSaleTests
                     "|02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|-|40.00|190.00|",
                     "|Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|(30.00)|40.00|290.00|")
         Next
+        ' By hour over the shop's hours: every bill was opened between 10:00 and 11:00.
+        Db.Exec("UPDATE ProductLevel SET OpenHour='2024-01-01 09:00:00', CloseHour='2024-01-01 11:00:00' WHERE ProductLevelID=1")
+        HasRows(SaleReport(1, ReportByTime:=True), "|10:00 - 11:00|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|(30.00)|40.00|290.00|")
     End Sub
 
     <Fact>
