@@ -109,7 +109,7 @@ Partial Public Class PromiseReport
             DefaultCurrentVat = "E"
         End If
         ShopIsDepartmentStore = False
-        If CurFormat.Rows(0).Item("ShopType") = 1 Then
+        If CurFormat.Rows(0).Item("ShopType") = 1 And ShopID > 0 Then
             ShopIsDepartmentStore = True 'Department store 
         End If
         'Get report option

@@ -400,6 +400,7 @@ Partial Public Class PromiseReport
                 If ShopID > 0 Then
                     strCondition = " AND a.ShopID = " + CDbl(ShopID).ToString(CultureInfo.InvariantCulture)
                 End If
+                If StartDate <> "" And EndDate <> "" Then strCondition = strCondition & " AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate
                 Dim dblServiceChargeVAT As Double = 0.0
 
                 If ShopID = 0 Then
@@ -422,7 +423,7 @@ Partial Public Class PromiseReport
 
 
 
-                Dim dtVat As DataTable = objDB.List("select SUM(a.ServiceCharge) AS ServiceCharge, SUM(a.ServiceChargeVAT) AS ServiceChargeVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & strCondition, objCnn)
+                Dim dtVat As DataTable = objDB.List("select SUM(a.ServiceCharge) AS ServiceCharge, SUM(a.ServiceChargeVAT) AS ServiceChargeVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0" & strCondition, objCnn)
 
                 If Not IsDBNull(dtVat.Rows(0)("ServiceCharge")) Then
                     dblServiceCharge = dtVat.Rows(0)("ServiceCharge") + dtVat.Rows(0)("ServiceChargeVAT")
@@ -449,7 +450,7 @@ Partial Public Class PromiseReport
                         dr("Total") = dblTotalRealPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
                         dtTableOut.Rows.Add(dr)
                     Else
-                        Dim dtVat1 As DataTable = objDB.List("select SUM(a.TransactionExcludeVAT) AS TotalVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & strCondition, objCnn)
+                        Dim dtVat1 As DataTable = objDB.List("select SUM(a.TransactionExcludeVAT) AS TotalVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0" & strCondition, objCnn)
                         dr = dtTableOut.NewRow
                         dr("Property") = "Detail"
                         dr("ColSpan") = 9

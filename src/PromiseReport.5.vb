@@ -476,16 +476,22 @@ Partial Public Class PromiseReport
             'Query Bill
             Dim DateWhere As String = "1=1"
             If StartDate <> "" And EndDate <> "" Then DateWhere = "(SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ")"
-            BillStat = objDB.List("select count(*) AS TotalBill, SUM(NoCustomer) AS TotalCustomer from OrderTransaction where " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND ShopID IN (" & ShopID.ToString & ")", objCnn)
+            Dim ShopWhere As String = ""
+            Dim ShopWhereA As String = ""
+            If ShopID > 0 Then
+                ShopWhere = " AND ShopID IN (" & ShopID.ToString & ")"
+                ShopWhereA = " AND a.ShopID IN (" & ShopID.ToString & ")"
+            End If
+            BillStat = objDB.List("select count(*) AS TotalBill, SUM(NoCustomer) AS TotalCustomer from OrderTransaction where " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0" & ShopWhere, objCnn)
 
             'cal minus
-            CustomerStat = objDB.List("select count(*) AS MinusBill, SUM(NoCustomer) AS MinusCustomer from OrderTransaction a left outer join orderdetail b on a.transactionid=b.transactionid and a.computerid=b.computerid where b.transactionid is null AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND ShopID IN (" & ShopID.ToString & ")", objCnn)
+            CustomerStat = objDB.List("select count(*) AS MinusBill, SUM(NoCustomer) AS MinusCustomer from OrderTransaction a left outer join orderdetail b on a.transactionid=b.transactionid and a.computerid=b.computerid where b.transactionid is null AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0" & ShopWhere, objCnn)
 
             'count voided bill
-            PromotionCountTable = objDB.List("select count(*) AS VoidBill from OrderTransaction where " & DateWhere & " AND TransactionStatusID<>2 AND ReceiptID>0 AND DocType IN (4,8) AND ShopID IN (" & ShopID.ToString & ")", objCnn)
+            PromotionCountTable = objDB.List("select count(*) AS VoidBill from OrderTransaction where " & DateWhere & " AND TransactionStatusID<>2 AND ReceiptID>0 AND DocType IN (4,8)" & ShopWhere, objCnn)
 
             'count qty per bill
-            PromotionMixMatch = objDB.List("select SUM(b.Amount) AS TotalQty from OrderTransaction a, OrderDetail b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND b.OrderStatusID<>3 AND a.ShopID IN (" & ShopID.ToString & ")", objCnn)
+            PromotionMixMatch = objDB.List("select SUM(b.Amount) AS TotalQty from OrderTransaction a, OrderDetail b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND b.OrderStatusID<>3" & ShopWhereA, objCnn)
 
             TotalBill = 1
             TotalCustomer = 1
@@ -588,7 +594,7 @@ Partial Public Class PromiseReport
                         Dim sqlQuery As String = ""
                         Dim voidRecord As DataTable
 
-                        sqlQuery = "select a.transactionid,a.computerid,(a.TransactionExcludeVAT+ServiceCharge+ServiceChargeVAT+Sum(SalePrice)) AS TransactionPrice from ordertransaction a, orderdiscountdetail b where a.transactionid=b.transactionid and a.computerid=b.computerid and a.receiptid>0 and a.transactionstatusid<>2 AND " & DateWhere & " AND a.ShopID IN (" & ShopID.ToString & ") group by a.transactionid,a.computerid,a.TransactionExcludeVAT,ServiceCharge,ServiceChargeVAT"
+                        sqlQuery = "select a.transactionid,a.computerid,(a.TransactionExcludeVAT+ServiceCharge+ServiceChargeVAT+Sum(SalePrice)) AS TransactionPrice from ordertransaction a, orderdiscountdetail b where a.transactionid=b.transactionid and a.computerid=b.computerid and a.receiptid>0 and a.transactionstatusid<>2 AND " & DateWhere & ShopWhereA & " group by a.transactionid,a.computerid,a.TransactionExcludeVAT,ServiceCharge,ServiceChargeVAT"
                         voidRecord = objDB.List(sqlQuery, objCnn)
                         For LoopIndex = 0 To voidRecord.Rows.Count - 1
                             grandTotalVoid = grandTotalVoid + voidRecord.Rows(LoopIndex).Item("TransactionPrice")

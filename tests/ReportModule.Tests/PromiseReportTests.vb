@@ -73,6 +73,7 @@ Public Class PromiseReportTests
         Dim rows = data.Tables("DataOutput").AsEnumerable().Where(Function(r) CStr(r("Property")) = "Detail").ToArray()
         Assert.Equal({"Fried Rice:5:250.00", "Green Tea:1:30.00"}, rows.Select(Function(r) r("ProductName") & ":" & r("Qty") & ":" & r("Total")).ToArray())
         Assert.Equal("280.00", data.Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())
+        Assert.Equal("280.00", Sale(0, False, True, False, Nothing, 1, "", "").Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())   ' no dates: every day
     End Sub
 
     <Fact>
@@ -99,7 +100,18 @@ Public Class PromiseReportTests
         Dim data As DataSet = Sale(0, False, True, False, Nothing, 0)
         Assert.Equal("310.00", data.Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())
         Assert.Equal({"160.00", "150.00", "310.00"}, Column(Sale(1, True, False, False, Nothing, 0), "TotalSale"))
-        Assert.Equal({"100.00", "30.00", "150.00", "30.00", "310.00"}, Column(Sale(0, True, False, False, Nothing, 0), "TotalSale"))
+        ' Receipts of every shop, the first a restaurant; the summary counts the order rows of both
+        ' shops: bills 1 to 3 of shop 1 and 4 of shop 2 used (one customer each), bill 5 voided.
+        Dim summary As DataSet = Nothing
+        Dim restaurant = Sub()
+                             Exec("UPDATE ProductLevel SET ShopType=1")
+                             For id = 1 To 5 : Shop.Bill(id, If(id < 4, 1, 2), "2024-03-01", 1, 1, 10, 1) : Next
+                             Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=5")
+                         End Sub
+        Dim receipts As DataSet = Sale(0, True, False, False, summary, 0, more:=restaurant)
+        Assert.Equal({"100.00", "30.00", "150.00", "30.00", "310.00"}, Column(receipts, "TotalSale"))
+        Assert.Equal({"Used Bills:4", "Voided Bills:1"}, summary.Tables("BillSummary").AsEnumerable().Take(2).Select(Function(r) r("Col1") & ":" & r("Col2")).ToArray())
+        Assert.Equal("4", CStr(summary.Tables("StatSummary").Rows(0)("Col2")))   ' customers
         Assert.Equal({"11 - 12", "12 - 13", "13 - 14", "14 - 15", "Summary"}, Column(Sale(0, False, False, True, Nothing, 0), "Header"))
         Assert.Equal({"310.00", "310.00"}, Column(Sale(4, True, False, False, Nothing, 0), "TotalSale"))
     End Sub
