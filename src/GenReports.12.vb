@@ -48,8 +48,6 @@ Partial Public Class GenReports
             strPayDateCondition = " AND 0=1"
         End If
         strProductNameSQL = "p." & ProductNameForReport(LangID, objCnn) & " As ProductName"
-        ' Credit money per pay type: each session's in its section ({0} its session), the range's in the totals.
-        Dim strCreditMoneySQL As String = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & strConnCopy & " a left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 {0} group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
 
         If StaffID > 0 Then
             strSQL &= " AND ss.OpenStaffID=" & StaffID.ToString
@@ -167,7 +165,7 @@ Partial Public Class GenReports
 
             Dim strSessionPayCondition As String = " AND a.SessionID=" & dtSession.Rows(i).Item("SessionID").ToString & " AND a.CloseComputerID=" & dtSession.Rows(i).Item("ComputerID").ToString
 
-            strQuery = String.Format(strCreditMoneySQL, strSessionPayCondition)
+            strQuery = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & strConnCopy & " a left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 " & strSessionPayCondition & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
 
             dtSaleByPayType = objDB.List(strQuery, objCnn)
             strBodyOutput &= "<p>" & strQuery
@@ -177,7 +175,7 @@ Partial Public Class GenReports
             total_cash_in_drawer += dtSession.Rows(i).Item("CloseSessionAmount")
             strOutputSessions &= strRowsOutPut
         Next
-        dtSaleByPayType = objDB.List(String.Format(strCreditMoneySQL, strPayDateCondition), objCnn)
+        dtSaleByPayType = objDB.List("select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & strConnCopy & " a inner join Session" & strConnCopy & " ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 " & strSQL & strGroupBy & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType", objCnn)
 
         strRowsOutPut = "<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
         strRowsOutPut &= "<tr><td class=""text"">Total Cash for All Sessions</td>"

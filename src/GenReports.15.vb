@@ -577,7 +577,7 @@ Partial Public Class GenReports
 
         If showOtherPayment Then
             ' show other
-            paymentStr = "select SUM(a.CashMovement*a.TotalCashOutPrice) AS TotalAmount from CashOutOrderTransaction a where a.TransactionStatusID=2 AND ShopID=" & ShopID.ToString &
+            paymentStr = "select IFNULL(SUM(a.CashMovement*a.TotalCashOutPrice),0) AS TotalAmount from CashOutOrderTransaction a where a.TransactionStatusID=2 AND ShopID=" & ShopID.ToString &
                               " AND CashOutDate >= " & StartDate & " AND CashOutDate < " & EndDate
             dtCashInOut = objDB.List(paymentStr, objCnn)
 

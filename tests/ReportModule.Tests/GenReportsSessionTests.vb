@@ -51,7 +51,7 @@ Public Class GenReportsSessionTests
     <Fact>
     Public Sub SessionReportsShowEachSessionOfTheShopWithItsCash()
         Dim cnn = Sessions()
-        Exec("INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount, SessionID, CloseComputerID) VALUES (1,1,1,'2024-03-01',1,40,1,1),(2,1,1,'2024-03-02',1,60,2,1)")
+        Exec("INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount, SessionID, CloseComputerID) VALUES (1,1,1,'2024-03-01',1,40,1,1),(2,1,1,'2024-03-02',1,60,2,1),(4,2,2,'2024-03-01',1,25,3,2)")   ' 25 in shop 2
         Dim products As DataTable = Nothing, payments As DataTable = Nothing
         Dim html As String = New GenReports().SessionReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn)
         Dim text As String = Rows(html)
@@ -119,7 +119,8 @@ Public Class GenReportsSessionTests
         Dim cnn = Sessions()
         ' Shop 1 does not pick its receipt numbers; bill 1 adds a service charge of 10, paid cash.
         Exec("UPDATE OrderTransaction SET ServiceCharge=10 WHERE TransactionID=1", "UPDATE PayDetail SET Amount=110 WHERE TransactionID=1",
-             "INSERT INTO SessionEndDayDetail (SessionDate, ProductLevelID, EndDayStaffID) VALUES ('2024-03-01',1,2),('2024-03-02',1,2)")
+             "INSERT INTO SessionEndDayDetail (SessionDate, ProductLevelID, EndDayStaffID) VALUES ('2024-03-01',1,2),('2024-03-02',1,2)",
+             "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,23,1,1)")   ' cash in/out shown, none made
         Dim products As DataTable = Nothing, payments As DataTable = Nothing
         Dim text As String = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn))
         Assert.Contains(" Front 1 End Day By: Bob Kim ", text)
@@ -131,6 +132,7 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Credit Card 30.00 ", text)
         Assert.Contains(" Total Payment 290.00 ", text)
         Assert.Contains(" Diff Sale and Payment 0.00 ", text)
+        Assert.Contains(" Total Cash In/Out 0.00 ", text)
         Assert.DoesNotContain("120.00", text)   ' shop 2
         text = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 2, cnn))
         Assert.Contains(" 1) P1 Fried Rice 3 0.00 150.00 V ", text)   ' session 2 only
