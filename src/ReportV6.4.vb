@@ -598,7 +598,7 @@ Partial Public Class ReportV6
                                 "CashOutOrderTransaction ot, CashOutOrderDetail od " & _
                                 "where a.TransactionID = ot.ReferenceTransactionID AND a.ComputerID = ot.ReferenceComputerID AND " & _
                                 " ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
-                                " od.CashOutType = " & CStr(6) & CashOutDetailCriteria & _
+                                " od.CashOutType = " & CStr(6) & CashOutDetailCriteria & AllShopSaleModeCriteria & _
                                 " Group By ot.ShopID "
 
                         FindErrorOn = "Create CashInOut Data For ReportByBill All Shop (For Lanlavel) "
@@ -648,6 +648,10 @@ Partial Public Class ReportV6
             If CheckTable = True Then
                 IncomeTypeSQL = ",SUM(a.OtherIncome) As OtherIncome,SUM(a.OtherIncomeVAT) As OtherIncomeVAT"
             End If
+            Dim NotInRevenueField As String = "", NotInRevenueJoin As String = "", NotInRevenueKey As String = ""
+            If CheckType = True Then
+                NotInRevenueField = ",r.TotalNotInRevenue1,r1.TotalNotInRevenue2,up.TotalUsedPackage"
+            End If
             If distinctDoctype = False And ReportByBill = True Then
                 FindErrorOn = "Create Script For ReportByBill(AllShop)"
                 If ReportByBillFilterOnlySaleModeID = "" Then
@@ -655,12 +659,16 @@ Partial Public Class ReportV6
                 Else
                     SummaryTableName = "Summary_TranSaleModeReport"
                 End If
+                If CheckType = True Then
+                    NotInRevenueKey = "a.ShopID"
+                    NotInRevenueJoin = " left outer join DummyProductRevenue" & stamp & " r ON a.ShopID=r.SaleDate left outer join DummyProductRevenue1" & stamp & " r1 ON a.ShopID=r1.SaleDate left outer join DummyUsedPackage" & stamp & " up ON a.ShopID=up.SaleDate "
+                End If
                 SQL = "select CONCAT(a.ShopCode,':',a.ShopName) AS SaleDate,a.ShopID,a.ShopCode,a.ShopName,a.ShopOrdering," & _
                       "SUM(a.TotalBill) As TotalBill,SUM(a.TotalCustomer) As TotalCustomer,SUM(a.TransactionVATable) AS TransactionVATable,SUM(a.TransactionVAT) AS TransactionVAT," & _
                       "SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT,SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT," & _
                       "SUM(a.ReceiptTotalAmount) AS ReceiptTotalAmount,SUM(a.TotalDiscount) AS TotalDiscount, SUM(a.SalePrice) AS SalePrice," & _
-                      "SUM(a.TotalRetailPrice) As RetailPrice, Sum(a.TransactionExemptVAT) as TransactionExemptVAT " & IncomeTypeSQL & _
-                      " FROM " & SummaryTableName & " a where 0=0 " & FilterDocTypeCriteria & DocTypeCriteria & " group by a.ShopID,a.ShopCode,a.ShopName,a.ShopOrdering Order By a.ShopOrdering,a.ShopID"
+                      "SUM(a.TotalRetailPrice) As RetailPrice, Sum(a.TransactionExemptVAT) as TransactionExemptVAT " & IncomeTypeSQL & NotInRevenueField & _
+                      " FROM " & SummaryTableName & " a" & NotInRevenueJoin & " where 0=0 " & FilterDocTypeCriteria & DocTypeCriteria & " group by a.ShopID,a.ShopCode,a.ShopName,a.ShopOrdering Order By a.ShopOrdering,a.ShopID"
 
                 If CheckReportOriginalPayType = False Then
                     PayTypeNameSQL = "PayTypeID, PayTypeName"
@@ -745,19 +753,23 @@ Partial Public Class ReportV6
                     paidStaffTrackingField = ""
                     paidStaffTrackingTable = ""
                 End If
+                If CheckType = True Then
+                    NotInRevenueKey = "CONCAT(a.TransactionID,':',a.ComputerID)"
+                    NotInRevenueJoin = " left outer join DummyProductRevenue" & stamp & " r ON CONCAT(a.TransactionID,':',a.ComputerID)=r.SaleDate left outer join DummyProductRevenue1" & stamp & " r1 ON CONCAT(a.TransactionID,':',a.ComputerID)=r1.SaleDate left outer join DummyUsedPackage" & stamp & " up ON CONCAT(a.TransactionID,':',a.ComputerID)=up.SaleDate "
+                End If
 
                 SQL = "select CONCAT('T=',a.TransactionID,':C=',a.ComputerID) AS SaleDate,a.TransactionID,a.ComputerID,a.TransactionStatusID,a.ShopID, " & _
                         " a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,a.DocType, " & _
                         " dt.DocumentTypeHeader,ft.ReceiptID AS FReceiptID,ft.ReceiptMonth AS FReceiptMonth,ft.ReceiptYear AS FReceiptYear,dt1.DocumentTypeHeader AS DocTypeHeader, " & _
                         " a.TransactionVATable AS TransactionVATable,1 AS TotalBill,a.NoCustomer AS TotalCustomer,a.TransactionVAT AS TransactionVAT,a.TransactionExcludeVAT AS TransactionExcludeVAT, " & _
                         " a.ServiceCharge AS ServiceCharge,a.ServiceChargeVAT AS ServiceChargeVAT,a.ReceiptTotalAmount AS Amount,a.TransactionName,a.QueueName," & _
-                        retailPriceField & " AS RetailPrice, " & salePriceField & " AS SalePrice,a.ReceiptDiscount As TotalDiscount,a.TableID,t.TableNumber,t.TableName" & RebateDetail & IncomeTypeSQL & paidStaffTrackingField & " FROM OrderTransaction a left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND " & _
+                        retailPriceField & " AS RetailPrice, " & salePriceField & " AS SalePrice,a.ReceiptDiscount As TotalDiscount,a.TableID,t.TableNumber,t.TableName" & RebateDetail & IncomeTypeSQL & paidStaffTrackingField & NotInRevenueField & " FROM OrderTransaction a left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND " & _
                         "(a.CloseComputerID=dt.ComputerID OR a.ShopID=dt.ShopID) " & _
                         " left outer join OrderFullTaxInvoiceLink ftl ON a.TransactionID=ftl.TransactionID AND a.ComputerID=ftl.ComputerID AND ftl.FullTaxStatus=2 " & _
                         " left outer join OrderTransactionFullTaxInvoice ft ON ftl.FullTaxInvoiceID=ft.FullTaxInvoiceID AND ftl.FullTaxInvoiceComputerID=ft.FullTaxInvoiceComputerID " & _
                         " AND ft.FullTaxStatus=2 left outer join DummyDocType" & stamp & " dt1 ON ft.DocType=dt1.DocumentTypeID AND " & _
                         "ft.CloseComputerID=dt1.ComputerID " & _
-                        " left outer join TableNo t ON a.TableID=t.TableID  " & paidStaffTrackingTable & " where a.ReceiptID > 0 AND dt.LangID=" & LangID.ToString & DocTypeCriteria & " Order By a.CloseComputerID,a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID "
+                        " left outer join TableNo t ON a.TableID=t.TableID  " & paidStaffTrackingTable & NotInRevenueJoin & " where a.ReceiptID > 0 AND dt.LangID=" & LangID.ToString & DocTypeCriteria & " Order By a.CloseComputerID,a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID "
 
                 If CheckReportOriginalPayType = False Then
                     SearchJoinCriteria = " AND b.PayTypeID=c.TypeID "
@@ -831,6 +843,10 @@ Partial Public Class ReportV6
                     If CheckTable = True Then
                         HourlyIncomeTypeSQL = ",IF(bb.OtherIncome is NULL,0,bb.OtherIncome) As OtherIncome,IF(bb.OtherIncomeVAT is NULL,0,bb.OtherIncomeVAT) As OtherIncomeVAT"
                     End If
+                    If CheckType = True Then
+                        NotInRevenueKey = "HOUR(" & PaidTimeFieldName & ")"
+                        NotInRevenueJoin = " left outer join DummyProductRevenue" & stamp & " r ON Hourly=r.SaleDate left outer join DummyProductRevenue1" & stamp & " r1 ON Hourly=r1.SaleDate left outer join DummyUsedPackage" & stamp & " up ON Hourly=up.SaleDate "
+                    End If
 
                     If CheckSummaryReport = True Then
                         If CheckPaidTime = True Then
@@ -839,10 +855,10 @@ Partial Public Class ReportV6
                             SQLErr = "Summary_HourlyReport"
                         End If
 
-                        SQL = "select bb.Hourly AS SaleDate,IF(bb.TransactionVATable is NULL,0,bb.TransactionVATable) As TransactionVATable,IF(bb.TotalBill is NULL,0,bb.TotalBill) As TotalBill,IF(bb.TotalCustomer is NULL,0,bb.TotalCustomer) As TotalCustomer,IF(bb.TransactionVAT is NULL,0,bb.TransactionVAT) As TransactionVAT,IF(bb.TransactionExcludeVAT is NULL,0,bb.TransactionExcludeVAT) As TransactionExcludeVAT,IF(bb.ServiceCharge is NULL,0,bb.ServiceCharge) As ServiceCharge,IF(bb.ServiceChargeVAT is NULL,0,bb.ServiceChargeVAT) As ServiceChargeVAT,IF(bb.TransactionExemptVAT is NULL,0,bb.TransactionExemptVAT) As TransactionExemptVAT, IF(bb.ReceiptTotalAmount is NULL,0,bb.ReceiptTotalAmount) As Amount,IF(bb.TotalRetailPrice is NULL,0,bb.TotalRetailPrice) As RetailPrice,IF(bb.SalePrice is NULL,0,bb.SalePrice) As SalePrice,IF(bb.TotalDiscount is NULL,0,bb.TotalDiscount) As TotalDiscount" & HourlyIncomeTypeSQL & _
+                        SQL = "select bb.Hourly AS SaleDate,IF(bb.TransactionVATable is NULL,0,bb.TransactionVATable) As TransactionVATable,IF(bb.TotalBill is NULL,0,bb.TotalBill) As TotalBill,IF(bb.TotalCustomer is NULL,0,bb.TotalCustomer) As TotalCustomer,IF(bb.TransactionVAT is NULL,0,bb.TransactionVAT) As TransactionVAT,IF(bb.TransactionExcludeVAT is NULL,0,bb.TransactionExcludeVAT) As TransactionExcludeVAT,IF(bb.ServiceCharge is NULL,0,bb.ServiceCharge) As ServiceCharge,IF(bb.ServiceChargeVAT is NULL,0,bb.ServiceChargeVAT) As ServiceChargeVAT,IF(bb.TransactionExemptVAT is NULL,0,bb.TransactionExemptVAT) As TransactionExemptVAT, IF(bb.ReceiptTotalAmount is NULL,0,bb.ReceiptTotalAmount) As Amount,IF(bb.TotalRetailPrice is NULL,0,bb.TotalRetailPrice) As RetailPrice,IF(bb.SalePrice is NULL,0,bb.SalePrice) As SalePrice,IF(bb.TotalDiscount is NULL,0,bb.TotalDiscount) As TotalDiscount" & HourlyIncomeTypeSQL & NotInRevenueField & _
                               " from (select Hourly,SUM(a.TransactionVATable) AS TransactionVATable,SUM(TotalBill) AS TotalBill, SUM(TotalCustomer) AS TotalCustomer,SUM(a.TransactionVAT) AS TransactionVAT,SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT, SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT, Sum(a.TransactionExemptVAT) as TransactionExemptVAT, " & _
                               " SUM(ReceiptTotalAmount) AS ReceiptTotalAmount,SUM(TotalRetailPrice) AS TotalRetailPrice, " & _
-                              " SUM(SalePrice) AS SalePrice,SUM(TotalDiscount) As TotalDiscount" & IncomeTypeSQL & " FROM " & SQLErr & " a where 0=0 " & DocTypeCriteria & " group by Hourly) bb Order By bb.Hourly"
+                              " SUM(SalePrice) AS SalePrice,SUM(TotalDiscount) As TotalDiscount" & IncomeTypeSQL & " FROM " & SQLErr & " a where 0=0 " & DocTypeCriteria & " group by Hourly) bb" & NotInRevenueJoin & " Order By bb.Hourly"
                     Else
 
                         SQLErr = "select HOUR(OpenHour) As OpenHour,HOUR(CloseHour) As CloseHour from productlevel where ProductLevelID IN (" & strProductLevelID & ") "
@@ -896,12 +912,12 @@ Partial Public Class ReportV6
                               "IF(bb.ServiceCharge is NULL,0,bb.ServiceCharge) As ServiceCharge,IF(bb.ServiceChargeVAT is NULL,0,bb.ServiceChargeVAT) As ServiceChargeVAT, " & _
                               "IF(bb.TransactionExemptVAT is NULL,0,bb.TransactionExemptVAT) As TransactionExemptVAT,IF(bb.ReceiptTotalAmount is NULL,0,bb.ReceiptTotalAmount) As Amount, " & _
                               "IF(bb.TotalRetailPrice is NULL,0,bb.TotalRetailPrice) As RetailPrice,IF(bb.SalePrice is NULL,0,bb.SalePrice) As SalePrice," & _
-                              "IF(bb.TotalDiscount is NULL,0,bb.TotalDiscount) As TotalDiscount" & HourlyIncomeTypeSQL & " from DummyHourly" & stamp & " aa left outer join (select Hourly As OpenHour," & _
+                              "IF(bb.TotalDiscount is NULL,0,bb.TotalDiscount) As TotalDiscount" & HourlyIncomeTypeSQL & NotInRevenueField & " from DummyHourly" & stamp & " aa left outer join (select Hourly As OpenHour," & _
                               "SUM(a.TransactionVATable) AS TransactionVATable,SUM(TotalBill) AS TotalBill,SUM(TotalCustomer) AS TotalCustomer,SUM(a.TransactionVAT) AS TransactionVAT, " & _
                               " SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT,SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT, " & _
                               "SUM(a.TransactionExemptVAT) as TransactionExemptVAT, SUM(ReceiptTotalAmount) AS ReceiptTotalAmount, " & _
                               " SUM(TotalRetailPrice) AS TotalRetailPrice, SUM(SalePrice) AS SalePrice,SUM(TotalDiscount) As TotalDiscount" & IncomeTypeSQL & " FROM " & SQLErr & _
-                              " a where 0=0 " & DocTypeCriteria & " group by Hourly) bb ON aa.Hourly=bb.OpenHour Order By aa.ID"
+                              " a where 0=0 " & DocTypeCriteria & " group by Hourly) bb ON aa.Hourly=bb.OpenHour" & NotInRevenueJoin & " Order By aa.ID"
                     End If
 
                     If CheckReportOriginalPayType = False Then
@@ -932,9 +948,13 @@ Partial Public Class ReportV6
                     Else
                         SummaryTableName = "Summary_TranSaleModeReport"
                     End If
+                    If CheckType = True Then
+                        NotInRevenueKey = "MONTH(a.SaleDate)"
+                        NotInRevenueJoin = " left outer join DummyProductRevenue" & stamp & " r ON MONTH(a.SaleDate)=r.SaleDate left outer join DummyProductRevenue1" & stamp & " r1 ON MONTH(a.SaleDate)=r1.SaleDate left outer join DummyUsedPackage" & stamp & " up ON MONTH(a.SaleDate)=up.SaleDate "
+                    End If
                     SQL = "select DATE_FORMAT(a.SaleDate,'%M') AS SaleDate,SUM(a.TotalBill) As TotalBill,SUM(a.TotalCustomer) As TotalCustomer,SUM(a.TransactionVATable) AS TransactionVATable,SUM(a.TransactionVAT) AS TransactionVAT, " & _
                           "SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT,SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT, SUM(a.TransactionExemptVAT) as TransactionExemptVAT, SUM(a.ReceiptTotalAmount) AS ReceiptTotalAmount,SUM(a.TotalDiscount) AS TotalDiscount, " & _
-                          "SUM(a.SalePrice) AS SalePrice,SUM(a.TotalRetailPrice) As RetailPrice" & IncomeTypeSQL & " FROM " & SummaryTableName & " a where 0=0 " & FilterDocTypeCriteria & DocTypeCriteria & " group by MONTH(a.SaleDate) Order By  MONTH(a.SaleDate)"
+                          "SUM(a.SalePrice) AS SalePrice,SUM(a.TotalRetailPrice) As RetailPrice" & IncomeTypeSQL & NotInRevenueField & " FROM " & SummaryTableName & " a" & NotInRevenueJoin & " where 0=0 " & FilterDocTypeCriteria & DocTypeCriteria & " group by MONTH(a.SaleDate) Order By  MONTH(a.SaleDate)"
 
                     If CheckReportOriginalPayType = False Then
                         PayTypeNameSQL = "PayTypeID, PayTypeName"
@@ -979,23 +999,8 @@ Partial Public Class ReportV6
                         SummaryTableName = "Summary_TranSaleModeReport"
                     End If
 
-                    Dim NotInRevenueField As String = "", NotInRevenueJoin As String = ""
                     If CheckType = True Then
-                        objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue" & stamp, objCnn)
-                        objDB.sqlExecute("create table DummyProductRevenue" & stamp & " (SaleDate date, TotalNotInRevenue1 decimal(18,4))", objCnn)
-                        objDB.sqlExecute("insert into DummyProductRevenue" & stamp & " select a.SaleDate,SUM(c.SalePrice) AS TotalNotInRevenue1 FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=1 " & DocTypeCriteria & " group by a.SaleDate", objCnn)
-                        objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue1" & stamp, objCnn)
-                        objDB.sqlExecute("create table DummyProductRevenue1" & stamp & " (SaleDate date, TotalNotInRevenue2 decimal(18,4))", objCnn)
-                        objDB.sqlExecute("insert into DummyProductRevenue1" & stamp & " select a.SaleDate,SUM(c.SalePrice) AS TotalNotInRevenue2 FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=2 " & DocTypeCriteria & " group by a.SaleDate", objCnn)
-                        objDB.sqlExecute("DROP TABLE IF EXISTS DummyUsedPackage" & stamp, objCnn)
-                        objDB.sqlExecute("create table DummyUsedPackage" & stamp & " (SaleDate date, TotalUsedPackage decimal(18,4))", objCnn)
-                        Dim CommissionField As String = "c.CommissionPrice"
-                        If objDB.List("select * from ProductLevel where ProductLevelID IN (" & strProductLevelID & ") AND DisplayReceiptVATableType=1", objCnn).Rows.Count > 0 Then
-                            CommissionField = "c.CommissionPrice+c.CommissionPriceVAT"
-                        End If
-                        objDB.sqlExecute("insert into DummyUsedPackage" & stamp & " select a.SaleDate,SUM(" & CommissionField & ") AS TotalUsedPackage FROM OrderTransaction a, OrderDetail b, PackageHistory c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND c.PackageStatus=1 " & DocTypeCriteria & " group by a.SaleDate", objCnn)
-                        ' One row a day in each work table, so its columns join each day's sale rows unsummed.
-                        NotInRevenueField = ",r.TotalNotInRevenue1,r1.TotalNotInRevenue2,up.TotalUsedPackage"
+                        NotInRevenueKey = "a.SaleDate"
                         NotInRevenueJoin = " left outer join DummyProductRevenue" & stamp & " r ON a.SaleDate=r.SaleDate left outer join DummyProductRevenue1" & stamp & " r1 ON a.SaleDate=r1.SaleDate left outer join DummyUsedPackage" & stamp & " up ON a.SaleDate=up.SaleDate "
                     End If
 
@@ -1040,6 +1045,20 @@ Partial Public Class ReportV6
                         End If
                     End If
                 End If
+            End If
+
+            If NotInRevenueKey <> "" Then
+                ' One row a key (the day, month, bill, hour or shop of a row of the view) in each work table, so its columns join the view's rows unsummed.
+                objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue" & stamp, objCnn)
+                objDB.sqlExecute("create table DummyProductRevenue" & stamp & " select " & NotInRevenueKey & " AS SaleDate,SUM(c.SalePrice) AS TotalNotInRevenue1 FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=1 " & DocTypeCriteria & " group by " & NotInRevenueKey, objCnn)
+                objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue1" & stamp, objCnn)
+                objDB.sqlExecute("create table DummyProductRevenue1" & stamp & " select " & NotInRevenueKey & " AS SaleDate,SUM(c.SalePrice) AS TotalNotInRevenue2 FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=2 " & DocTypeCriteria & " group by " & NotInRevenueKey, objCnn)
+                objDB.sqlExecute("DROP TABLE IF EXISTS DummyUsedPackage" & stamp, objCnn)
+                Dim CommissionField As String = "c.CommissionPrice"
+                If objDB.List("select * from ProductLevel where ProductLevelID IN (" & strProductLevelID & ") AND DisplayReceiptVATableType=1", objCnn).Rows.Count > 0 Then
+                    CommissionField = "c.CommissionPrice+c.CommissionPriceVAT"
+                End If
+                objDB.sqlExecute("create table DummyUsedPackage" & stamp & " select " & NotInRevenueKey & " AS SaleDate,SUM(" & CommissionField & ") AS TotalUsedPackage FROM OrderTransaction a, OrderDetail b, PackageHistory c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND c.PackageStatus=1 " & DocTypeCriteria & " group by " & NotInRevenueKey, objCnn)
             End If
 
             FindErrorOn = "Create Payment Data For ReportByBill/Time"

@@ -95,6 +95,13 @@ Public Class ReportV6SaleTests
                 "02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|-|40.00|190.00|", "Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|(30.00)|40.00|290.00|")
         ' Two shops sell on 2024-03-01: the deposit is counted once, 250 - 30 = 220.
         HasRows(Sale("1, 2"), "01/03/2024|3|250.00|0.00|250.00|0.00|250.00|250.00|0.00|220.00|30.00|250.00|-|83.33|(30.00)|-|220.00|", "Total|4|400.00|0.00|400.00|0.00|400.00|400.00|0.00|370.00|30.00|400.00|-|100.00|(30.00)|40.00|410.00|")
+        ' The same per month, bill, hour and shop: March and the hour of 10:00 280 - 30 + 40 = 290, bill 2
+        ' 30 - 30 = 0, bill 3 150 + 40 = 190, shop 2 120 with neither.
+        Dim all As String = "|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|(30.00)|40.00|290.00|"
+        HasRows(Sale("1", ViewOption:=4), "March" & all)
+        HasRows(Sale("1", ReportByTime:=True, GroupByParam:=2), "10:00 - 11:00" & all)
+        HasRows(Sale("1", ViewOption:=0), "R2403/000002|30.00|0.00|30.00|0.00|30.00|30.00|0.00|-|30.00|30.00|-|30.00|(30.00)|-|0.00|", "R2403/000003|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|-|40.00|190.00|")
+        HasRows(Sale("1, 2", ReportByBill:=True), "S1:Shop One" & all, "S2:Shop Two|1|120.00|0.00|120.00|0.00|120.00|120.00|0.00|120.00|-|120.00|-|120.00|-|-|120.00|")
     End Sub
 
     <Fact>
@@ -195,7 +202,10 @@ Public Class ReportV6SaleTests
     <Fact>
     Public Sub FilteredToOneSaleModeLeavesTheOtherModesOut()
         Setup(TakeAway, "INSERT INTO PromotionPriceGroup (PriceGroupID, PromotionPriceName) VALUES (1,'Happy Hour')",
-              "INSERT INTO OrderPromotionDiscountDetail (OrderDetailID, TransactionID, ComputerID, PriceGroupID, DiscountPrice, PriceAfterDiscount) VALUES (1,1,1,1,10,90),(1,2,1,1,5,25)")
+              "INSERT INTO OrderPromotionDiscountDetail (OrderDetailID, TransactionID, ComputerID, PriceGroupID, DiscountPrice, PriceAfterDiscount) VALUES (1,1,1,1,10,90),(1,2,1,1,5,25)",
+              "INSERT INTO EDC_TypeName (EDCTypeID, EDCTypeName, Deleted) VALUES (22,'QR void',0)",   ' 15 cash refunded on dine-in bill 1
+              "INSERT INTO CashOutOrderTransaction (TransactionID, ComputerID, ShopID, CashOutDate, CashMovement, ReferenceTransactionID, ReferenceComputerID) VALUES (1,1,1,'2024-03-01',-1,1,1)",
+              "INSERT INTO CashOutOrderDetail (TransactionID, ComputerID, CashOutType, CashOutPrice) VALUES (1,1,6,15)")
         HasRows(Sale("1"), "Happy Hour|15.00|")
         Dim byDate As String = Sale("1", SaleModeID:="1")
         HasRows(byDate, "Happy Hour|10.00|4.00%|", "01/03/2024|1|100.00|", "Total|2|250.00|", "Cash|250.00|100.00%|")
@@ -212,11 +222,11 @@ Public Class ReportV6SaleTests
         HasRows(Rows(New ReportV6().SaleReportByDate(New DataSet, "#eee", "#ccc", 1, 1, 1, "'2024-03-01'", "'2024-03-03'", days, none, none, none, none, none, False, none, none, "1", New DataSet, False, False, 1, Db.LangPath, cnn)),
                 "Total|2|250.00|", "Avg Per Customer|2|", "Used Bills|2|250.00|")
 
-        ' By product, and Greyhound's by product, filtered to take away: only bill 2's payment, discount and count.
+        ' By product, and Greyhound's by product, filtered to take away: only bill 2's payment, discount, count and refund.
         For Each byProduct As String In {Sale("1", ReportByProduct:=True, SaleModeID:="2"),
                                          Rows(New ReportV6().GH_SaleReportByProduct(Nothing, New DataSet, New DataSet, New String() {}, "", True, "#eee", "#ccc", 1, 1, 1, "2", "'2024-03-01'", "'2024-03-03'", "1", True, False, Db.LangPath, False, 1, cnn))}
-            HasRows(byProduct, "Total|1|100.00%|30.00|", "Credit Card|30.00|100.00%|", "Happy Hour|5.00|", "Used Bills|1|30.00|")
-            Assert.DoesNotContain("Cash", byProduct)
+            HasRows(byProduct, "Total|1|100.00%|30.00|", "Credit Card|30.00|100.00%|", "Happy Hour|5.00|", "Used Bills|1|30.00|", "Cash Refund (Void QR)|0.00|")
+            Assert.DoesNotContain("250.00", byProduct)
         Next
     End Sub
 
