@@ -21,7 +21,6 @@ Partial Public Class GenReports
 
         Dim totalSalesByPayType As Double
         Dim strConnCopy As String
-        Dim strPayDateCondition As String
         Dim strProductNameSQL As String
         Dim strRoundColumns As String
         Dim strPayTypeJoinCondition As String
@@ -43,9 +42,6 @@ Partial Public Class GenReports
 
         If StartDate <> "" And EndDate <> "" Then
             strSQL &= " AND (ss.SessionDate >= " & StartDate & " AND ss.SessionDate < " & EndDate & ")"
-            strPayDateCondition = " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-        Else
-            strPayDateCondition = " AND 0=1"
         End If
         strProductNameSQL = "p." & ProductNameForReport(LangID, objCnn) & " As ProductName"
 
