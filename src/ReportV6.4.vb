@@ -806,11 +806,15 @@ Partial Public Class ReportV6
                 FindErrorOn = "Create Script For ReportByTime"
 
                 If GroupByParam = 1 Then
+                    If CheckType = True Then
+                        NotInRevenueKey = "WEEKDAY(a.SaleDate)"
+                        NotInRevenueJoin = " left outer join DummyProductRevenue" & stamp & " r ON WEEKDAY(a.SaleDate)=r.SaleDate left outer join DummyProductRevenue1" & stamp & " r1 ON WEEKDAY(a.SaleDate)=r1.SaleDate left outer join DummyUsedPackage" & stamp & " up ON WEEKDAY(a.SaleDate)=up.SaleDate "
+                    End If
 
                     SQL = "select DAYNAME(a.SaleDate) AS SaleDate,SUM(a.TotalBill) As TotalBill,SUM(a.TotalCustomer) As TotalCustomer,SUM(a.TransactionVATable) AS TransactionVATable,SUM(a.TransactionVAT) AS TransactionVAT,SUM(a.TransactionExcludeVAT) " & _
                           "AS TransactionExcludeVAT,SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT, Sum(a.TransactionExemptVAT) as TransactionExemptVAT, SUM(a.ReceiptTotalAmount) AS ReceiptTotalAmount," & _
-                          "SUM(a.TotalDiscount) AS TotalDiscount, SUM(a.SalePrice) AS SalePrice,SUM(a.TotalRetailPrice) As RetailPrice" & IncomeTypeSQL & _
-                          " FROM Summary_TranReport a where 0=0 " & FilterDocTypeCriteria & DocTypeCriteria & " group by WEEKDAY(a.SaleDate) Order By WEEKDAY(a.SaleDate)"
+                          "SUM(a.TotalDiscount) AS TotalDiscount, SUM(a.SalePrice) AS SalePrice,SUM(a.TotalRetailPrice) As RetailPrice" & IncomeTypeSQL & NotInRevenueField & _
+                          " FROM Summary_TranReport a" & NotInRevenueJoin & " where 0=0 " & FilterDocTypeCriteria & DocTypeCriteria & " group by WEEKDAY(a.SaleDate) Order By WEEKDAY(a.SaleDate)"
 
                     If CheckReportOriginalPayType = False Then
                         PayTypeNameSQL = "PayTypeID, PayTypeName"
@@ -1048,7 +1052,7 @@ Partial Public Class ReportV6
             End If
 
             If NotInRevenueKey <> "" Then
-                ' One row a key (the day, month, bill, hour or shop of a row of the view) in each work table, so its columns join the view's rows unsummed.
+                ' One row a key (the day, weekday, month, bill, hour or shop of a row of the view) in each work table, so its columns join the view's rows unsummed.
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue" & stamp, objCnn)
                 objDB.sqlExecute("create table DummyProductRevenue" & stamp & " select " & NotInRevenueKey & " AS SaleDate,SUM(c.SalePrice) AS TotalNotInRevenue1 FROM OrderTransaction a, OrderDetail b, OrderDiscountDetail c, ProductType pt where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.ProductSetType=pt.ProductTypeID AND a.ReceiptID > 0 AND a.TransactionStatusID=2 AND pt.NotInRevenue=1 " & DocTypeCriteria & " group by " & NotInRevenueKey, objCnn)
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue1" & stamp, objCnn)

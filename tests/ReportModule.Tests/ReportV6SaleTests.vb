@@ -95,8 +95,11 @@ Public Class ReportV6SaleTests
                 "02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|-|40.00|190.00|", "Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|(30.00)|40.00|290.00|")
         ' Two shops sell on 2024-03-01: the deposit is counted once, 250 - 30 = 220.
         HasRows(Sale("1, 2"), "01/03/2024|3|250.00|0.00|250.00|0.00|250.00|250.00|0.00|220.00|30.00|250.00|-|83.33|(30.00)|-|220.00|", "Total|4|400.00|0.00|400.00|0.00|400.00|400.00|0.00|370.00|30.00|400.00|-|100.00|(30.00)|40.00|410.00|")
-        ' The same per month, bill, hour and shop: March and the hour of 10:00 280 - 30 + 40 = 290, bill 2
-        ' 30 - 30 = 0, bill 3 150 + 40 = 190, shop 2 120 with neither.
+        ' The same per weekday, month, bill, hour and shop: Friday 100 and Saturday 190 as their days, March
+        ' and the hour of 10:00 280 - 30 + 40 = 290, bill 2 30 - 30 = 0, bill 3 150 + 40 = 190, shop 2 120
+        ' with neither.
+        HasRows(Sale("1", ReportByTime:=True, GroupByParam:=1), "Friday|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|(30.00)|-|100.00|",
+                "Saturday|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|-|40.00|190.00|")
         Dim all As String = "|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|(30.00)|40.00|290.00|"
         HasRows(Sale("1", ViewOption:=4), "March" & all)
         HasRows(Sale("1", ReportByTime:=True, GroupByParam:=2), "10:00 - 11:00" & all)
