@@ -103,9 +103,9 @@ Partial Public Class PromiseReport
         CurFormat = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString, objCnn)
         If CurFormat.Rows.Count = 0 Then CurFormat = objDB.List("select * from ProductLevel where IsShop=1 AND Deleted=0", objCnn)
         DefaultCurrentVat = "V"
-        ' "E" switches every row and the summary to the alternative VAT layout: ProductVAT,
+        ' For one shop, "E" switches every row and the summary to the alternative VAT layout: ProductVAT,
         ' TotalSaleIncludeVAT, and Vatable shown net of VAT.
-        If CurFormat.Rows(0).Item("DisplayReceiptVATableType") = 2 Then
+        If CurFormat.Rows(0).Item("DisplayReceiptVATableType") = 2 And ShopID > 0 Then
             DefaultCurrentVat = "E"
         End If
         ShopIsDepartmentStore = False

@@ -99,12 +99,16 @@ Public Class PromiseReportTests
     Public Sub SaleOfAllShopsAddsEveryShop()
         Dim data As DataSet = Sale(0, False, True, False, Nothing, 0)
         Assert.Equal("310.00", data.Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())
-        Assert.Equal({"160.00", "150.00", "310.00"}, Column(Sale(1, True, False, False, Nothing, 0), "TotalSale"))
+        ' Shop 1, the first shop, shows VAT-included receipts: its own view has those columns, the
+        ' every-shop views keep their layout.
+        Dim vatIncluded = Sub() Exec("UPDATE ProductLevel SET DisplayReceiptVATableType=2 WHERE ProductLevelID=1")
+        Assert.True(Sale(1, True, False, False, Nothing, 1, more:=vatIncluded).Tables("DataOutput").Columns.Contains("ProductVAT"))
+        Assert.Equal({"160.00", "150.00", "310.00"}, Column(Sale(1, True, False, False, Nothing, 0, more:=vatIncluded), "TotalSale"))
         ' Receipts of every shop, the first a restaurant; the summary counts the order rows of both
         ' shops: bills 1 to 3 of shop 1 and 4 of shop 2 used (one customer each), bill 5 voided.
         Dim summary As DataSet = Nothing
         Dim restaurant = Sub()
-                             Exec("UPDATE ProductLevel SET ShopType=1")
+                             Exec("UPDATE ProductLevel SET ShopType=1") : vatIncluded()
                              For id = 1 To 5 : Shop.Bill(id, If(id < 4, 1, 2), "2024-03-01", 1, 1, 10, 1) : Next
                              Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=5")
                          End Sub
