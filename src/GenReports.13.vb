@@ -198,7 +198,7 @@ Partial Public Class GenReports
                 End If
             End If
 
-            Dim TotalDiscAmount As Double
+            Dim TotalDiscAmount As Double = 0
             If Not IsDBNull(dtTable.Rows(index)("Amount")) Then
                 outputString += "<td align=""right"" class=""" & strSQLsm & """>" & CDbl(dtTable.Rows(index)("Amount")).ToString(FormatObject.QtyFormat, _cultureInfo) & "</td>"
                 ' Amount is the quantity. A null Amount shows "-" and adds nothing to either
