@@ -77,6 +77,11 @@ Partial Public Class GenReports
             ConditionStr = ConditionStr & " AND ss.OpenStaffID=" & StaffID.ToString
         End If
 
+        SessionStr = ""
+        If SessionID > 0 Then
+            SessionStr = " AND ss.SessionID=@p0"
+        End If
+
 
         TmpStr = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
 
@@ -95,8 +100,8 @@ Partial Public Class GenReports
                                 " AND a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID AND a.ReceiptID > 0" & _
                                 " AND b.ProductSetType NOT IN (-1,-3,14,16) " & ConditionStr & _
                                 " GROUP BY a.TransactionID,a.ComputerID,b.VATType,NoCustomer"
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
-        objDB.sqlExecute("create table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReport", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
         objDB.sqlExecute("insert into DummySaleReport " & QuerySale, objCnn)
 
 
@@ -122,11 +127,11 @@ Partial Public Class GenReports
         End If
         s = "Select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay, c.IsSale, c.IsVAT, c.IsOtherReceipt From ordertransaction" & SessionIDStr & " a, paydetail" & SessionIDStr & " b, paytype c, session" & SessionIDStr & " ss Where a.transactionid=b.transactionid and a.computerid=b.computerid AND  a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID and a.TransactionStatusID=2 " & PayTypeSQLStr & ConditionStr & " Group by b.PayTypeID,c.PayType,c.IsSale, c.IsVAT, c.IsOtherReceipt Order by b.PayTypeID,c.PayType,IsSale DESC"
 
-        dtTable = objDB.List(sqlStr, objCnn)
+        dtTable = objDB.List(sqlStr, objCnn, SessionID)
         PaymentResult = objDB.List(s, objCnn)
 
         'credit money
-        sqlStr = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & SessionIDStr & " a inner join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 " & ConditionStr & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
+        sqlStr = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & SessionIDStr & " a inner join Session" & SessionIDStr & " ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 " & ConditionStr & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
         rsTmp = objDB.List(sqlStr, objCnn)
         SessionReportStaffByProduct(ShowStr, SubTotalPay, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, dtTable, PaymentResult, rsTmp, True, StaffID, LangID, objCnn)
         GrandTotal = GrandTotal + SubTotalPay

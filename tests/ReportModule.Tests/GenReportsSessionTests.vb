@@ -170,6 +170,9 @@ Public Class GenReportsSessionTests
         Assert.Contains(" Credit Money: Paid By Cash 40.00 ", text)
         Assert.Contains(" Total Amount 1,290.00 ", text)
         Assert.DoesNotContain("120.00", text)   ' Bob's session in shop 2
+        ' Session 1 only: bill 1's 2 Fried Rice.
+        text = Rows(New GenReports().SessionStaffReports(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 1, 1, cnn))
+        Assert.Contains(" 1) P1 Fried Rice 2 0.00 100.00 V ", text)
     End Sub
 
     <Fact>
