@@ -124,8 +124,8 @@ Partial Public Class GenReports
                 outputString += "<td align=""right"" class=""" & SubtotalStyle & """>-</td>"
             End If
 
+            PriceAfterDiscount = 0.0
             If dtTable.Rows(i)("TransactionStatusID") = 2 Then
-                PriceAfterDiscount = 0.0
 
                 If Not IsDBNull(dtTable.Rows(i)("MemberDiscount")) Then
                     PriceAfterDiscount += dtTable.Rows(i)("MemberDiscount")
@@ -340,8 +340,6 @@ Partial Public Class GenReports
 
                 grandTotal += dtCash.Rows(0)("OpenSessionAmount") + CheckCash
             End If
-        Else
-            outputString += "</table>"
         End If
 
         outputString += "</table><br>"
