@@ -69,7 +69,7 @@ Partial Public Class GenReports
             "left outer join materials d on b.ProductID=d.MaterialID " & _
             "left outer join MaterialDept e ON d.MaterialDeptID=e.MaterialDeptID " & _
             "left outer join MaterialGroup f ON e.MaterialGroupID=f.MaterialGroupID " & _
-            "left outer join DummyMaterialCost g ON b.ProductID=g.MaterialID " & _
+            "left outer join (select MaterialID, sum(TotalPrice) as TotalPrice, sum(TotalAmount) as TotalAmount from DummyMaterialCost group by MaterialID) g ON b.ProductID=g.MaterialID " & _
             "left outer join UnitSmall h on b.ProductUnit=h.UnitSmallID " & _
             "where c.langid=1 and c.calculatenetuse=1 and a.documentstatus=2 and (a.documentdate >= " & StartDateStr & " and " & _
             "a.DocumentDate < " & EndDateStr & ") and a.productlevelid=" & ShopID.ToString & " group by b.ProductID, b.ProductUnit"

@@ -107,6 +107,12 @@ Public Class GenReportsCostingTests
         Near(85, rice("SubTotalUse"))
         Near(10, rice("SubTotalDiff"))         ' 2 wasted
         Near(36, Row(data, "MaterialName", "Tea Leaf")("SubTotalUse"))   ' 3 x 72 / 6
+        ' Rice also received in a second unit, a sack of 20 for 120.
+        Exec("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, UnitID, ProductAmount, UnitSmallAmount, ProductNetPrice) VALUES (3,2,1,1,2,2,1,20,120)")
+        Call New GenReports().MaterialCost(data, 1, 3, 2024, cnn)
+        rice = Row(data, "MaterialName", "Rice")
+        Near(17, rice("TotalUse"))
+        Near(5.4, rice("PricePerUnit"))        ' 270 / 50
     End Sub
 
     <Fact>
