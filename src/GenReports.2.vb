@@ -340,8 +340,8 @@ Partial Public Class GenReports
 
         Dim sql As String
         sql = "select PackageID,ProductLevelID,Round(SUM(CommissionPrice)) AS TotalSum FROM PackageHistory GROUP BY PackageID,ProductLevelID"
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPackage", objCnn)
-        objDB.sqlExecute("create table DummyPackage (PackageID int, ProductLevelID int, TotalSum decimal(18,4))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPackage", objCnn)
+        objDB.sqlExecute("create temporary table DummyPackage (PackageID int, ProductLevelID int, TotalSum decimal(18,4))", objCnn)
         objDB.sqlExecute("insert into DummyPackage " & sql, objCnn)
 
         Dim dt As DataTable
@@ -359,7 +359,7 @@ Partial Public Class GenReports
             "WHERE a.Deleted=0 And c.Deleted=0 AND h.Deleted=0 AND (PackageStatus>=0 Or PackageStatus is NULL) " & tmpSQL & _
             " GROUP BY a.ProductCode,c.ProductName,a.PackageID,a.ProductLevelID,a.ExpireDate,a.TransactionID,a.ComputerID,ot.ReceiptID,ot.ReceiptMonth,ot.ReceiptYear,DocumentTypeHeader " & strGroupBy
         dt = objDB.List(sql, objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPackage", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPackage", objCnn)
         Return dt
     End Function
 End Class
