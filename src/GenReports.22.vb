@@ -178,19 +178,19 @@ Partial Public Class GenReports
                     & " AND a.TransactionStatusID=2 " & strCond _
                     & " group by MONTH(a.SaleDate),ud.UDDID,uo.OptionID,uo.OptionName,m.MemberID"
 
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummyMemberStat1", objCnn)
-            objDB.sqlExecute("create table DummyMemberStat1 (MonthValue int, UDDID int, OptionID int, OptionName varchar(200), MemberID Integer, Count Integer)", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyMemberStat1", objCnn)
+            objDB.sqlExecute("create temporary table DummyMemberStat1 (MonthValue int, UDDID int, OptionID int, OptionName varchar(200), MemberID Integer, Count Integer)", objCnn)
             objDB.sqlExecute("insert into DummyMemberStat1 " & sqlStr, objCnn)
 
             sqlStr = "select MonthValue,UDDID,OptionID,OptionName,count(*) AS TotalNum From DummyMemberStat1 Group By MonthValue,UDDID,OptionID,OptionName"
         End If
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyMemberStat", objCnn)
-        objDB.sqlExecute("create table DummyMemberStat (MonthValue int, UDDID int, OptionID int, OptionName varchar(200), TotalNum Integer)", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyMemberStat", objCnn)
+        objDB.sqlExecute("create temporary table DummyMemberStat (MonthValue int, UDDID int, OptionID int, OptionName varchar(200), TotalNum Integer)", objCnn)
         objDB.sqlExecute("insert into DummyMemberStat " & sqlStr, objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyOption", objCnn)
-        objDB.sqlExecute("create table DummyOption (Month int, OptionID int, OptionName varchar(200))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyOption", objCnn)
+        objDB.sqlExecute("create temporary table DummyOption (Month int, OptionID int, OptionName varchar(200))", objCnn)
         For i = 1 To 12
             objDB.sqlExecute("insert into DummyOption select " & i.ToString & ",OptionID,OptionName from UserDefineOption WHERE UDDID=" & UDDID.ToString, objCnn)
         Next i
@@ -201,9 +201,9 @@ Partial Public Class GenReports
                 & " Order by a.OptionName,a.Month"
         rs = objDB.List(sqlStr, objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyMemberStat", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyMemberStat1", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyOption", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyMemberStat", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyMemberStat1", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyOption", objCnn)
         Return rs
 
     End Function
