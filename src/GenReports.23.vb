@@ -72,9 +72,9 @@ Partial Public Class GenReports
 
 
         'Create Dummy Table
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyMinMaxTran", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyMinMaxTran", objCnn)
         If dtPref.Rows(0)("FrontSystemType") = 1 Then
-            objDB.sqlExecute("create table DummyMinMaxTran (ShopID int, ShopCode varchar(100), ShopName varchar(200), SaleDate date,ComputerID int, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
+            objDB.sqlExecute("create temporary table DummyMinMaxTran (ShopID int, ShopCode varchar(100), ShopName varchar(200), SaleDate date,ComputerID int, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
             strSQL = "select a.ShopID, pl.ProductLevelCode as ShopCode, pl.ProductLevelName as ShopName, " & _
                             " a.SaleDate,a.CloseComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth, MIN(a.ReceiptYear) AS ReceiptYear," & _
                             "MAX(a.ReceiptID) AS MaxReceiptID, " & _
@@ -101,9 +101,9 @@ Partial Public Class GenReports
                 strSQLPlusVoid = "Select a.ShopID, a.SaleDate, Day(a.SaleDate) as SaleDay, Month(a.SaleDate) as SaleMonth, Year(a.SaleDate) as SaleYear, " & _
                 "CAST(Concat(a.ShopID, ':', a.CloseComputerID, ':', Day(a.SaleDate), ':', Month(a.SaleDate), ':', Year(a.SaleDate)) AS CHAR) as LinkRef, " & _
                 " a.CloseComputerID, dt.DocumentTypeHeader, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID" & _
-                " From OrderTransaction a" & _
+                " From OrderTransaction" & tblName & " a" & _
                 " LEFT OUTER JOIN DocumentType dt ON " & _
-                " a.DocType = dt.DocumentTypeID AND dt.ShopID = 0 AND a.CloseComputerID = dt.ComputerID AND dt.LangID = 1" & _
+                " a.DocType = dt.DocumentTypeID AND dt.ShopID = 0 AND a.CloseComputerID = dt.ComputerID AND dt.LangID = @p0" & _
                 " Where a.TransactionStatusID IN (" & zInClause & ") " & _
                 zCriteria2 & _
                 " Order By a.ShopID, a.SaleDate, a.CloseComputerID, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID "
@@ -120,16 +120,16 @@ Partial Public Class GenReports
                 " group by e.ShopID, e.ShopCode, e.ShopName, a.CloseComputerID,t.RegistrationNumber Order By e.ShopID, e.ShopName, a.CloseComputerID, t.RegistrationNumber "
 
                 strSQLPlusVoid = "Select a.ShopID, CAST(Concat(a.ShopID, ':', a.CloseComputerID) AS CHAR) as LinkRef, a.CloseComputerID, dt.DocumentTypeHeader, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID" & _
-                " From OrderTransaction a" & _
+                " From OrderTransaction" & tblName & " a" & _
                 " LEFT OUTER JOIN DocumentType dt ON " & _
-                " a.DocType = dt.DocumentTypeID AND dt.ShopID = 0 AND a.CloseComputerID = dt.ComputerID AND dt.LangID = 1" & _
+                " a.DocType = dt.DocumentTypeID AND dt.ShopID = 0 AND a.CloseComputerID = dt.ComputerID AND dt.LangID = @p0" & _
                 " Where a.TransactionStatusID IN (" & zInClause & ") " & _
                 zCriteria2 & _
                 " Order By a.ShopID, a.CloseComputerID, a.SaleDate, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID "
             End If
 
         Else
-            objDB.sqlExecute("create table DummyMinMaxTran (ShopID int, ShopCode varchar(100), ShopName varchar(200),  SaleDate date, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
+            objDB.sqlExecute("create temporary table DummyMinMaxTran (ShopID int, ShopCode varchar(100), ShopName varchar(200),  SaleDate date, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
             strSQL = "select a.ShopID, pl.ProductLevelCode as Shopcode, pl.ProductLevelName as ShopName, " & _
                             " a.SaleDate,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear," & _
                             " MAX(a.ReceiptID) AS MaxReceiptID," & _
@@ -154,9 +154,9 @@ Partial Public Class GenReports
                 strSQLPlusVoid = "Select a.ShopID, a.SaleDate, Day(a.SaleDate) as SaleDay, Month(a.SaleDate) as SaleMonth, Year(a.SaleDate) as SaleYear, " & _
                 "CAST(Concat(a.ShopID, ':', Day(a.SaleDate), ':', Month(a.SaleDate), ':', Year(a.SaleDate)) AS CHAR) as LinkRef, " & _
                 " dt.DocumentTypeHeader, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID" & _
-                " From OrderTransaction a" & _
+                " From OrderTransaction" & tblName & " a" & _
                 " LEFT OUTER JOIN DocumentType dt ON " & _
-                " a.DocType = dt.DocumentTypeID AND dt.ShopID = 0 AND dt.ComputerID = 1 AND dt.LangID = 1" & _
+                " a.DocType = dt.DocumentTypeID AND dt.ShopID = 0 AND dt.ComputerID = 1 AND dt.LangID = @p0" & _
                 " Where a.TransactionStatusID IN (" & zInClause & ") " & _
                 zCriteria2 & _
                 " Order By a.ShopID, a.SaleDate, a.CloseComputerID, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID "
@@ -172,9 +172,9 @@ Partial Public Class GenReports
                             " group by e.ShopID, e.ShopCode, e.ShopName  Order By e.ShopID, e.ShopCode, e.ShopName "
 
                 strSQLPlusVoid = "Select a.ShopID, a.ShopID as LinkRef, dt.DocumentTypeHeader, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID" & _
-                " From OrderTransaction a" & _
+                " From OrderTransaction" & tblName & " a" & _
                 " LEFT OUTER JOIN DocumentType dt ON " & _
-                " a.DocType = dt.DocumentTypeID AND dt.ShopID = 0 AND dt.ComputerID = 1 AND dt.LangID = 1" & _
+                " a.DocType = dt.DocumentTypeID AND dt.ShopID = 0 AND dt.ComputerID = 1 AND dt.LangID = @p0" & _
                 " Where a.TransactionStatusID IN (" & zInClause & ") " & _
                 zCriteria2 & _
                 " Order By a.ShopID, a.SaleDate, a.ReceiptYear, a.ReceiptMonth, a.ReceiptID "
@@ -186,7 +186,7 @@ Partial Public Class GenReports
             strSQLPlusVoid = ""
         End If
         If strSQLPlusVoid <> "" Then
-            dtVoidReceipt = objDB.List(strSQLPlusVoid, objCnn)
+            dtVoidReceipt = objDB.List(strSQLPlusVoid, objCnn, LangID)
         Else
             dtVoidReceipt = New DataTable
         End If

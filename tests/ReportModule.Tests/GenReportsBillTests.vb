@@ -129,6 +129,9 @@ Public Class GenReportsBillTests
         Columns(dt, "ShopName:Shop One|Shop Two", "TransactionVatable:250.0000|50.0000", "ReceiptID:1|5", "MaxReceiptID:3|5")
         Assert.Equal("2", Texts(voids, "ReceiptID"))
         Assert.Equal("R", CStr(voids.Rows(0)("DocumentTypeHeader")))
+        Exec("INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader) VALUES (8,0,1,2,'Receipt','RE')")
+        Call New GenReports().SaleVATReports("'2024-03-01'", Finish, 0, 2, 0, 1, True, True, voids, cnn)
+        Assert.Equal("RE", CStr(voids.Rows(0)("DocumentTypeHeader")))
     End Sub
 
     ' A shop that does not pick its receipts (no property 30) gives every day and every bill's
