@@ -28,7 +28,7 @@ Partial Public Class GenReports
         prpList = objPro.PropertyInfo(1, objCnn)
         Dim sWhereString As String = ""
 
-        Dim storeValue() As String = {}
+        Dim storeValue() As String = {ShopID.ToString}
 
         Dim tmpStr1 As String = ""
         Dim tmpStr2 As String = ""
@@ -74,7 +74,7 @@ Partial Public Class GenReports
                 strZero = strZero & "0"
             Next
             tmpSQL = strZero & storeValue(y).ToString
-            WhereString = WhereString & " AND a.ShopID IN (" & storeValue(y).ToString & ")"
+            WhereString = WhereString & " AND ShopID IN (" & storeValue(y).ToString & ")"
             tmpStr1 = tmpStr1 & " AND ShopID IN (" & storeValue(y).ToString & ")"
         End If
 

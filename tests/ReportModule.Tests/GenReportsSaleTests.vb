@@ -177,6 +177,10 @@ Public Class GenReportsSaleTests
                 "|Cash|370.00|92.50%|",
                 "|Avg Items Per Bill|4|10.00|2.50|",
                 "|Used Bills|4|400.00|")
+        ' Shop 1 with its data in copy tables.
+        Db.Exec("UPDATE Property SET ImportDataToCopyTable=1", "CREATE TABLE PayByCreditMoney0001 LIKE PayByCreditMoney")
+        HasRows(Cells(New GenReports().SaleReportsAll(payTypes, output, grandTotal, New DataSet, True, "#eee", "#ccc", 1, 1, True, False, False, 0, StartDate, EndDate, 1, 0, 0, True, False, False, cnn)),
+                "|Shop One|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|")
     End Sub
 
     <Fact>
