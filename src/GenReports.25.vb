@@ -164,7 +164,9 @@ Partial Public Class GenReports
 
             If dtBillDocumentV.Rows.Count > 0 Then
 
-                NumVoidDoc = CStr(dtBillDocumentV.Rows(0)("DocumentTypeHeader"))
+                If IsDBNull(dtBillDocumentV.Rows(0)("DocumentTypeHeader")) = False Then
+                    NumVoidDoc = CStr(dtBillDocumentV.Rows(0)("DocumentTypeHeader"))
+                End If
 
             End If
 
