@@ -72,7 +72,11 @@ Partial Public Class GenReports
                 rowcount = "3"
             End If
         Else
-            rowcount = "4"
+            If ShowDisc = True Then
+                rowcount = "7"
+            Else
+                rowcount = "4"
+            End If
         End If
 
         html &= "<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
@@ -287,7 +291,7 @@ Partial Public Class GenReports
 
         html &= "</table>"
 
-        FinalSaleAmount = grandTotalAfterVAT
+        FinalSaleAmount = grandTotalAfterVAT + If(TotalPayDiscount2 > 0, TotalPayDiscount2, 0)
 
         TotalNoPayDiscount = grandTotalAfterVAT
 
@@ -438,7 +442,7 @@ Partial Public Class GenReports
 
                     html &= "<td align=""left"" class=""smallText"">Avg Per Bill</td>"
                     html &= "<td align=""right"" class=""smallText"">" & VoidCustomer.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
-                    html &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
+                    html &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, cultureNew) & " </td>"
                     html &= "<td align=""right"" class=""smallText"">" & _
                     (grandTotalAfterVAT / VoidCustomer).ToString(FormatObject.CurrencyFormat, cultureNew) & "</td>"
                     html &= "</tr>"
@@ -501,11 +505,10 @@ Partial Public Class GenReports
                     html &= "<td align=""right"" class=""smallText"">" & (grandTotalAfterVAT + grandTotalVoid).ToString(FormatObject.CurrencyFormat, cultureNew) & " </td>"
                     html &= "</tr>"
                 End If
+                html &= "</table>"
+
+                html &= "</td>" 'VoidTable End
             End If
-
-            html &= "</table>"
-
-            html &= "</td>" 'VoidTable End
             html &= "</tr></table>"
         End If
 

@@ -144,7 +144,7 @@ Public Class GenReportsSaleTests
         TwoDaysTwoShops()
         Db.Exec("UPDATE PayType SET IsSale=0 WHERE TypeID=2",
                 "INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount) VALUES (1,1,1,'2024-03-01',1,40)")
-        Dim payments As DataTable = Query("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(b.PaymentVAT) AS TotalVAT,c.IsSale,c.IsVAT,c.IsOtherReceipt from OrderTransaction a, PayDetail b, PayType c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND a.ShopID=1 group by b.PayTypeID,c.PayType,c.IsSale,c.IsVAT,c.IsOtherReceipt order by b.PayTypeID")
+        Dim payments As DataTable = Query("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(b.PaymentVAT) AS TotalVAT,0 AS TotalPayDiscount,c.IsSale,c.IsVAT,c.IsOtherReceipt from OrderTransaction a, PayDetail b, PayType c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND a.ShopID=1 group by b.PayTypeID,c.PayType,c.IsSale,c.IsVAT,c.IsOtherReceipt order by b.PayTypeID")
         Dim credit As DataTable = Query("select sum(a.PayAmount) AS TotalPay, sum(a.PaymentVAT) AS TotalVAT, a.PayTypeID, b.PayType AS PayTypeName from PayByCreditMoney a left outer join PayType b ON a.PayTypeID=b.TypeID group by a.PayTypeID, b.PayType")
         Dim final As Double
         Dim html As String = Cells(New GenReports().SaleReportSummary(final, "#eee", "#ccc", 1, 1, StartDate, EndDate, 0, 280, payments, credit, New Double(7) {}, 5, False, 1, cnn))
@@ -155,6 +155,11 @@ Public Class GenReportsSaleTests
                 "|Credit Money: Paid By Cash|40.00|",
                 "|Total Payment (include credit money)|290.00|")
         Assert.Equal(290, final)
+        ' The form with statistics gives the sale and the credit money too, and on days without
+        ' bills no statistics table, so the outer table closes once.
+        html = New GenReports().SaleReportSummary(final, "#eee", "#ccc", 1, 1, "'2024-04-01'", "'2024-04-02'", 0, 280, 0, payments, credit, New Double(7) {}, True, False, "", "", 1, cnn)
+        Assert.Equal(320, final)
+        Assert.EndsWith("<br><table><tr></tr></table>", html)
     End Sub
 
     ' DummyTran and DummyTranPayment hold one row a bill line and one a payment, as the back
