@@ -214,8 +214,8 @@ Partial Public Class GenReports
                 outputString = outputString & "<td align=""right"" class=""" & ftTag & """>" & CInt(0).ToString(FormatObject.CurrencyFormat, formatHelper) & "</td>"
             End If
             'Region  Discount
+            trDiscount = 0
             If dtTable.Rows(forLoopCnt).Item("TransactionStatusID") = 2 Then
-                trDiscount = 0
 
                 If Not IsDBNull(dtTable.Rows(forLoopCnt).Item("MemberDiscount")) Then
                     trDiscount += dtTable.Rows(forLoopCnt).Item("MemberDiscount")

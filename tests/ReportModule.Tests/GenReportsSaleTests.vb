@@ -191,9 +191,10 @@ Public Class GenReportsSaleTests
     <Fact>
     Public Sub SaleReportAllByProductSumsTheProductsOfAllShops()
         TwoDaysTwoShops()
-        Dim products As DataTable = Query("select a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName,SUM(b.Amount) AS Amount,SUM(c.TotalRetailPrice) AS TotalRetailPrice,SUM(c.TotalPrice) AS TotalPrice,SUM(c.SalePrice) AS SalePriceBeforeVAT,0 AS ProductVAT,0 AS ProductExcludeVAT,0 AS CompensateOtherDiscount,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount,SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount,SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" &
+        Dim sql As String = "select a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName,SUM(b.Amount) AS Amount,SUM(c.TotalRetailPrice) AS TotalRetailPrice,SUM(c.TotalPrice) AS TotalPrice,SUM(c.SalePrice) AS SalePriceBeforeVAT,0 AS ProductVAT,0 AS ProductExcludeVAT,0 AS CompensateOtherDiscount,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount,SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount,SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" &
             " from OrderTransaction a, OrderDetail b, OrderDiscountDetail c, Products p, ProductDept pd, ProductGroup pg where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.ProductID=p.ProductID AND p.ProductDeptID=pd.ProductDeptID AND pd.ProductGroupID=pg.ProductGroupID" &
-            " group by a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName order by pg.ProductGroupCode,pd.ProductDeptCode")
+            " group by a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName order by pg.ProductGroupCode,pd.ProductDeptCode,a.TransactionStatusID"
+        Dim products As DataTable = Query(sql)
         Dim payments As DataTable = Query("select a.ShopID,pl.ProductLevelName AS ShopName,b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(b.PaymentVAT) AS TotalVAT,c.IsSale,c.IsVAT from OrderTransaction a, PayDetail b, PayType c, ProductLevel pl where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND a.ShopID=pl.ProductLevelID group by a.ShopID,pl.ProductLevelName,b.PayTypeID,c.PayType,c.IsSale,c.IsVAT order by a.ShopID,b.PayTypeID")
         Dim output As String = "", grandTotal As Double
         Call New GenReports().SaleReportAllByProduct(output, grandTotal, True, "#eee", "#ccc", "0", 1, StartDate, EndDate, products, payments, New DataTable, "OrderTransaction", 1, cnn)
@@ -207,6 +208,11 @@ Public Class GenReportsSaleTests
                 "|Shop Two|Cash|-|120.00|",
                 "|Total Payment|400.00|",
                 "|Avg Per Bill|4.00|400.00|100.00|")
+        ' A voided Green Tea right after the discounted ones shows no discount of its own.
+        Shop.Bill(6, 1, "2024-03-01", 2, 1, 30, 1)
+        Db.Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=6", "UPDATE OrderDiscountDetail SET MemberDiscount=10 WHERE TransactionID=4")
+        Call New GenReports().SaleReportAllByProduct(output, grandTotal, True, "#eee", "#ccc", "0", 1, StartDate, EndDate, Query(sql), payments, New DataTable, "OrderTransaction", 1, cnn)
+        HasRows(Cells(output), "|P2|Green Tea|5|150.00|0.00|10.00|150.00|0.00|150.00|V|", "|P2|Green Tea|1|30.00|0.00|0.00|30.00|0.00|30.00|V|")
     End Sub
 
     <Fact>
