@@ -292,13 +292,13 @@ Partial Public Class GenReports
                     TableStr &= "</tr>"
                 End If
 
-                If Not IsDBNull(tblCalcStatistics.Rows(0)("TotalCustomer")) Then
+                If Not IsDBNull(tblCalcStatistics.Rows(0)("TotalCustomer")) AndAlso CDbl(tblCalcStatistics.Rows(0)("TotalCustomer")) <> 0 Then
                     TableStr &= "<tr>"
                     TableStr &= "<td align=""left"" class=""smallText"">Avg Per Customer</td>"
                     TableStr &= "<td align=""right"" class=""smallText"">" & CDbl(tblCalcStatistics.Rows(0)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, Ci) & " </td>"
                     TableStr &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, Ci) & " </td>"
-                    ' A customer sum of 0 that is not NULL still reaches this division and gives
-                    ' Infinity or NaN.
+                    ' A customer sum of 0 skips this row, so the division never has a zero
+                    ' divisor.
                     TableStr &= "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT / tblCalcStatistics.Rows(0)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, Ci) & "</td>"
                     TableStr &= "</tr>"
                 End If

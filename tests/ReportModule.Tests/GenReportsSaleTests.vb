@@ -208,11 +208,13 @@ Public Class GenReportsSaleTests
                 "|Shop Two|Cash|-|120.00|",
                 "|Total Payment|400.00|",
                 "|Avg Per Bill|4.00|400.00|100.00|")
-        ' A voided Green Tea right after the discounted ones shows no discount of its own.
+        ' A voided Green Tea right after the discounted ones shows no discount of its own, and bills
+        ' that count no customers give no average per customer.
         Shop.Bill(6, 1, "2024-03-01", 2, 1, 30, 1)
-        Db.Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=6", "UPDATE OrderDiscountDetail SET MemberDiscount=10 WHERE TransactionID=4")
+        Db.Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=6", "UPDATE OrderDiscountDetail SET MemberDiscount=10 WHERE TransactionID=4", "UPDATE OrderTransaction SET NoCustomer=0")
         Call New GenReports().SaleReportAllByProduct(output, grandTotal, True, "#eee", "#ccc", "0", 1, StartDate, EndDate, Query(sql), payments, New DataTable, "OrderTransaction", 1, cnn)
         HasRows(Cells(output), "|P2|Green Tea|5|150.00|0.00|10.00|150.00|0.00|150.00|V|", "|P2|Green Tea|1|30.00|0.00|0.00|30.00|0.00|30.00|V|")
+        Assert.DoesNotContain("Avg Per Customer", output)
     End Sub
 
     <Fact>
