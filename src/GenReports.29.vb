@@ -75,26 +75,28 @@ Partial Public Class GenReports
         " group by d.Ordering,d.DocumentTypeGroupID,d.GroupHeader, " &
                 "ProductID ,CalculateStandardProfitLoss order by d.Ordering )"
         txt += "<br>" & DateTimeUtil.CurrentDateTime()
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard", objCnn)
-        objDB.sqlExecute("create table DummyStockCard (Ordering int, DocumentTypeGroupID int, GroupHeader varchar(50), MaterialID int, NetSmallAmount decimal(18,4),TotalAmount decimal(18,4), ProductNetPrice decimal(18,4), CalculateStandardProfitLoss int)", objCnn)
-        objDB.sqlExecute("insert into DummyStockCard " & sqlStmt, objCnn)
-        objDB.sqlExecute("ALTER TABLE dummystockcard ADD INDEX OrderingIndex (Ordering,MaterialID);", objCnn)
-        objDB.sqlExecute("ALTER TABLE dummystockcard ADD INDEX GroupMaterialIndex (DocumentTypeGroupID,MaterialID);", objCnn)
+        Dim tStockCard As String = "DummyStockCard_" & objCnn.ServerThread.ToString
+        Dim tStdCost As String = "DummyMaterialStandardCost_For_Stock_" & objCnn.ServerThread.ToString
+        objDB.sqlExecute("DROP TABLE IF EXISTS " & tStockCard, objCnn)
+        objDB.sqlExecute("create table " & tStockCard & " (Ordering int, DocumentTypeGroupID int, GroupHeader varchar(50), MaterialID int, NetSmallAmount decimal(18,4),TotalAmount decimal(18,4), ProductNetPrice decimal(18,4), CalculateStandardProfitLoss int)", objCnn)
+        objDB.sqlExecute("insert into " & tStockCard & " " & sqlStmt, objCnn)
+        objDB.sqlExecute("ALTER TABLE " & tStockCard & " ADD INDEX OrderingIndex (Ordering,MaterialID);", objCnn)
+        objDB.sqlExecute("ALTER TABLE " & tStockCard & " ADD INDEX GroupMaterialIndex (DocumentTypeGroupID,MaterialID);", objCnn)
         txt += "<br>" & DateTimeUtil.CurrentDateTime()
-        CostInfo.MaterialStdCost("DummyMaterialStandardCost_For_Stock", SelMonth, SelYear, ShopID, objCnn)
+        CostInfo.MaterialStdCost(tStdCost, SelMonth, SelYear, ShopID, objCnn)
         txt += "<br>" & DateTimeUtil.CurrentDateTime()
 
         groupData = objDB.List("select * from DocumentTypeGroup where Ordering > 0 order by Ordering", objCnn)
         Rstr = "u.UnitSmallName,a.UnitSmallID,a.MaterialID,a.MaterialName,a.MaterialCode,std.TotalPrice,std.TotalAmount,std.BeginningPricePerUnit,std.RecTotalPrice,std.RecTotalAmount,b.CalculateStandardProfitLoss AS CalculateStandardProfitLoss0,b.NetSmallAmount AS NetSmallAmount0,b.TotalAmount AS TotalAmount0,b.ProductNetPrice AS ProductNetPrice0"
         LPart = " left outer join UnitSmall u ON a.UnitSmallID=u.UnitSmallID" &
-                " left outer join DummyMaterialStandardCost_For_Stock std ON a.MaterialID=std.MaterialID" &
-                " left outer join DummyStockCard b on a.MaterialID=b.MaterialID AND b.Ordering=0 "
+                " left outer join " & tStdCost & " std ON a.MaterialID=std.MaterialID" &
+                " left outer join " & tStockCard & " b on a.MaterialID=b.MaterialID AND b.Ordering=0 "
         For e = 0 To groupData.Rows.Count - 1
             Rstr += ",b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & ".CalculateStandardProfitLoss AS CalculateStandardProfitLoss" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString &
             ",b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & ".NetSmallAmount As NetSmallAmount" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString &
             ",b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & ".TotalAmount AS TotalAmount" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString &
             ",b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & ".ProductNetPrice AS ProductNetPrice" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString
-            LPart += " left outer join DummyStockCard b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & " on a.MaterialID=b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & ".MaterialID AND b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & ".DocumentTypeGroupID=" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString
+            LPart += " left outer join " & tStockCard & " b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & " on a.MaterialID=b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & ".MaterialID AND b" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString & ".DocumentTypeGroupID=" & groupData.Rows(e).Item("DocumentTypeGroupID").ToString
         Next
         GroupDataL = objDB.List("select * from DocumentTypeGroup where Ordering < 0 order by Ordering", objCnn)
         For e = 0 To GroupDataL.Rows.Count - 1
@@ -102,15 +104,15 @@ Partial Public Class GenReports
             ",b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & ".NetSmallAmount As NetSmallAmount" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString &
                     ",b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & ".TotalAmount AS TotalAmount" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString &
                     ",b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & ".ProductNetPrice AS ProductNetPrice" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString
-            LPart += " left outer join DummyStockCard b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & " on a.MaterialID=b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & ".MaterialID AND b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & ".DocumentTypeGroupID=" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString
+            LPart += " left outer join " & tStockCard & " b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & " on a.MaterialID=b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & ".MaterialID AND b" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString & ".DocumentTypeGroupID=" & GroupDataL.Rows(e).Item("DocumentTypeGroupID").ToString
         Next
 
         sqlStmt = "select " & Rstr & " from Materials a left outer join MaterialDept md ON a.MaterialDeptID=md.MaterialDeptID left outer join MaterialGroup mg ON md.MaterialGroupID=mg.MaterialGroupID " & LPart & " where a.deleted=0 " & Param & " order by " & OrderParam
         GetData = objDB.List(sqlStmt, objCnn)
         txt += "<br>" & DateTimeUtil.CurrentDateTime()
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialStandardCost_For_Stock", objCnn)
-
+        objDB.sqlExecute("DROP TABLE IF EXISTS " & tStockCard, objCnn)
+        objDB.sqlExecute("DROP TABLE IF EXISTS " & tStdCost, objCnn)
+        Return txt
     End Function
 
     Public Function DelProductReports(ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, TransactionID As Integer, ComputerID As Integer, ByVal LangID As Integer, ByVal objCnn As MySqlConnection) As DataTable
