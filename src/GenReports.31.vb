@@ -95,7 +95,7 @@ Partial Public Class GenReports
         CSSclass = "smallText"
         rowCount = 1
 
-        Dim GrandTotalAmount As Integer
+        Dim GrandTotalAmount As Double
         Dim TotalSalePrice As Double
         Dim TotalSalePriceNoVAT As Double = 0.0
         GrandTotalAmount = 0
@@ -144,10 +144,16 @@ Partial Public Class GenReports
             End If
 
             If isAddSalePriceVATColumn = True Then
-                TotalRetailPriceBeforeVAT += dtTable.Rows(i).Item("TotalRetailPriceBeforeVAT")
-                TotalRetailPriceVAT += dtTable.Rows(i).Item("TotalRetailPriceVAT")
+                If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPriceBeforeVAT")) Then
+                    TotalRetailPriceBeforeVAT += dtTable.Rows(i).Item("TotalRetailPriceBeforeVAT")
+                End If
+                If Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPriceVAT")) Then
+                    TotalRetailPriceVAT += dtTable.Rows(i).Item("TotalRetailPriceVAT")
+                End If
             End If
-            GrandTotalAmount += dtTable.Rows(i).Item("Amount")
+            If Not IsDBNull(dtTable.Rows(i).Item("Amount")) Then
+                GrandTotalAmount += dtTable.Rows(i).Item("Amount")
+            End If
         Next
 
         Dim GroupRetailPriceBeforeVAT As Decimal = 0, GroupRetailPriceVAT As Decimal = 0, GroupNetSale As Decimal = 0
@@ -296,12 +302,12 @@ Partial Public Class GenReports
                 TotalMemberSale += dtTable.Rows(i).Item("TotalRetailPrice")
                 TotalGroupSale += dtTable.Rows(i).Item("TotalRetailPrice")
             Else
-                outputString = outputString & "<td align=""right"" class=""" & CSSclass & """>" & (0.0).ToString(FormatObject.CurrencyFormat, cultureInfo) & "</td>"
-
                 If isAddSalePriceVATColumn = True Then
-                    outputString = outputString & "<td align=""right"" class=""" & CSSclass & """>" & (0.0).ToString(FormatObject.PercentFormat, cultureInfo) & "</td>"
-                    outputString = outputString & "<td align=""right"" class=""" & CSSclass & """>" & (0.0).ToString(FormatObject.PercentFormat, cultureInfo) & "</td>"
+                    outputString = outputString & "<td align=""right"" class=""" & CSSclass & """>" & (0.0).ToString(FormatObject.CurrencyFormat, cultureInfo) & "</td>"
+                    outputString = outputString & "<td align=""right"" class=""" & CSSclass & """>" & (0.0).ToString(FormatObject.CurrencyFormat, cultureInfo) & "</td>"
                 End If
+
+                outputString = outputString & "<td align=""right"" class=""" & CSSclass & """>" & (0.0).ToString(FormatObject.CurrencyFormat, cultureInfo) & "</td>"
 
                 outputString = outputString & "<td align=""right"" class=""" & CSSclass & """>" & (0.0).ToString(FormatObject.PercentFormat, cultureInfo) & "</td>"
             End If
@@ -389,7 +395,7 @@ Partial Public Class GenReports
             If ShowGrop Then
                 dr2 = GraphTable.NewRow()
 
-                If Not IsDBNull(dtTable.Rows(i).Item("ProductGroupName")) Then
+                If Not IsDBNull(dtTable.Rows(i).Item("ProductDeptName")) Then
                     dr2("Description") = dtTable.Rows(i).Item("ProductDeptName")
                 Else
                     dr2("Description") = "-"

@@ -67,6 +67,12 @@ Public Class GenReportsGroupTests
         html = ""
         report.GenOutputSaleByDept(New DataSet, True, html, total, vat, True, "#eee", "#ccc", dept, pay, credit, 0, StartDate, EndDate, 1, Db.LangPath, cnn)
         Assert.Contains(Cell("400.00"), html)
+        ' Weighed goods: 1.5 Green Tea in bill 2, so shop 1 sells 6.5 and the 5 Rice are 76.92%.
+        Db.Exec("UPDATE OrderDetail SET Amount=1.5 WHERE TransactionID=2")
+        dept = report.SaleReportByDept(False, output, total, vat, New DataSet, pay, credit, StartDate, EndDate, 1, 0, 0, 1, Db.LangPath, cnn)
+        html = ""
+        report.GenOutputSaleByDept(New DataSet, False, html, total, vat, True, "#eee", "#ccc", dept, pay, credit, 1, StartDate, EndDate, 1, Db.LangPath, cnn)
+        Assert.Contains(Cell("Total Food", "5", "76.92%"), html)
     End Sub
 
     <Fact>
