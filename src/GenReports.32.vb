@@ -230,7 +230,7 @@ Partial Public Class GenReports
             SqlCmd = "select count(*),c.TypeID As PayTypeID,c.PayType AS PayTypeName," & _
                      "c.PrepaidDiscountPercent,c.IsVAT,  c.IsSale,c.IsOtherReceipt " & GroupByPayTypeID & _
                      " From Summary_PaymentReport a, PayType c Where " & PayTypeIDJoinCondition & CalValueCondition & _
-                     " group by a.PayTypeID,c.PayType,c.IsVAT,c.IsSale,c.IsOtherReceipt order by c.TypeID"
+                     " group by c.TypeID,c.PayType,c.IsVAT,c.IsSale,c.IsOtherReceipt order by c.TypeID"
 
             GetSalePayType = DBUtil.List(SqlCmd, objCnn)
         Else
