@@ -201,13 +201,13 @@ Partial Public Class GenReports
             " LEFT OUTER JOIN staffs os ON ss.OpenStaffID = os.StaffID " & _
             " LEFT OUTER JOIN staffs cs ON ss.CloseStaffID = cs.StaffID" & _
             " LEFT OUTER JOIN ComputerName t ON a.CloseComputerID = t.ComputerID " & _
-            "Where 0=0 " & _
+            "Where 0=0 " & If(PromotionID > 0, " AND a.PromotionID = @p0 ", "") & _
             "Group By a.PromotionID, pg.ProductGroupID, pg.ProductGroupName, b.PromotionPriceName, a.SessionID," & _
             "a.CloseComputerID, ss.OpenStaffID, " & _
             " ss.CloseStaffID, ss.OpenSessionDateTime, ss.CloseSessionDateTime," & _
             " t.RegistrationNumber" & _
             " Order By a.SessionID, a.CloseComputerID, pg.ProductGroupID, a.PromotionID, ProductGroupName "
-        PromotionData = objDB.List(strSQL, objCnn)
+        PromotionData = objDB.List(strSQL, objCnn, PromotionID)
 
         dtTable = New DataTable
 

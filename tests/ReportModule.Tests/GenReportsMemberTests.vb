@@ -393,5 +393,10 @@ Public Class GenReportsMemberTests
         Assert.Equal(If(Old, 3, 0), dt.Rows.Count)
         Assert.Equal({"1:1|Food|Member 10%|100|10", "1:1|Drink|Happy Hour|30|5", "2:1|Food|Other Discount (Manual)|150|15"}, Rows(data, "SessionKey", "ProductGroupName", "PromotionName", "TotalPrice", "Discount"))
         Assert.Equal({"Ann Lee|REG-01"}, Rows(data, "OpenStaffName", "RegistrationNumber").Distinct())
+        ' One promotion asked for: Happy Hour alone.
+        If Not Old Then
+            g.PromotionDiscountByStaffReport(0, dt, data, March, April, 1, 1, 12, cnn)
+            Assert.Equal({"1:1|Drink|Happy Hour|30|5"}, Rows(data, "SessionKey", "ProductGroupName", "PromotionName", "TotalPrice", "Discount"))
+        End If
     End Sub
 End Class
