@@ -228,7 +228,7 @@ Partial Public Class GenReports
                     ' only its open time, followed by a dash.
                     CloseStaffDisplay += " " + LangTable.Rows(31).Item(strLangID) + " " + CDate(dtTable.Rows(i).Item("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, objFormatNumber) + " - " + CDate(dtTable.Rows(i).Item("CloseSessionDateTime")).ToString(FormatObject.TimeFormat, objFormatNumber)
                 ElseIf IsDate(dtTable.Rows(i).Item("OpenSessionDateTime")) Then
-                    CloseStaffDisplay += " " + LangTable.Rows(30).Item(strLangID) + " " + CDate(dtTable.Rows(i).Item("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, objFormatNumber) + " - " + " "
+                    CloseStaffDisplay += " " + LangTable.Rows(31).Item(strLangID) + " " + CDate(dtTable.Rows(i).Item("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, objFormatNumber) + " - " + " "
                 Else
                     CloseStaffDisplay += " " + LangTable.Rows(30).Item(strLangID) + " -"
                 End If
@@ -713,8 +713,8 @@ Partial Public Class GenReports
 
         ' The averages per customer and per bill use the net total of status 2 transactions over
         ' the whole report.
-        DocTypeList = DocTypeList.Append("<td align=""right"" class=""smallText"">" & (TotalTotalAmount / TotalCusAll).ToString(FormatObject.NumericFormat, objFormatNumber) & "</td>")
-        DocTypeList = DocTypeList.Append("<td align=""right"" class=""smallText"">" & (TotalTotalAmount / TotalBillAll).ToString(FormatObject.NumericFormat, objFormatNumber) & "</td>")
+        DocTypeList = DocTypeList.Append("<td align=""right"" class=""smallText"">" & If(TotalCusAll <> 0, (TotalTotalAmount / TotalCusAll).ToString(FormatObject.NumericFormat, objFormatNumber), "-") & "</td>")
+        DocTypeList = DocTypeList.Append("<td align=""right"" class=""smallText"">" & If(TotalBillAll <> 0, (TotalTotalAmount / TotalBillAll).ToString(FormatObject.NumericFormat, objFormatNumber), "-") & "</td>")
 
 
         ' The totals row walks PayTypeList in the same order as the bill rows, so the columns line

@@ -127,6 +127,11 @@ Public Class GenReportsGroupTests
         Assert.Contains(Cell("280.00"), html)
         Assert.Contains(Cell("93.33"), html)   ' 280 / 3 bills
         Assert.DoesNotContain("120.00", html)
+
+        ' A session still open whose bills are all voided: no bill counted, so no average.
+        html = ByGroup(1, 1, cards, Nothing, "UPDATE Session SET CloseSessionDateTime=NULL; UPDATE OrderTransaction SET TransactionStatusID=8")
+        Assert.Contains("Ann Lee (Closed By Ann Lee) Reg. No. POS-1 Time 08:00 - ", html)
+        Assert.DoesNotContain("NaN", html)
     End Sub
 
     <Fact>
