@@ -20,7 +20,7 @@ Partial Public Class GenReports
 
         OutputString = OutputString.Append("<tr bgColor=" & Chr(34) & "#ebebeb" & Chr(34) & ">")
         OutputString = OutputString.Append(("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">") + LangData2.Rows(34).Item(LangText) + "</td>")
-        If SubTotalBill > 0 Then OutputString = OutputString.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & CDbl(SubTotalBill).ToString(FormatObject.QtyFormat, ci) & "</td>")
+        OutputString = OutputString.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & CDbl(SubTotalBill).ToString(FormatObject.QtyFormat, ci) & "</td>")
         OutputString = OutputString.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & CDbl(SubTotalCustomer).ToString(FormatObject.QtyFormat, ci) & "</td>")
 
         For i = 0 To ColumnData.Rows.Count - 1
@@ -53,8 +53,8 @@ Partial Public Class GenReports
             SumSubSale = SubTotalSale
         End If
 
-        OutputString = OutputString.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & CDbl(SubTotalSale / SubTotalCustomer).ToString(FormatObject.NumericFormat, ci) & "</td>")
-        OutputString = OutputString.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & CDbl(SubTotalSale / SubTotalBill).ToString(FormatObject.NumericFormat, ci) & "</td>")
+        OutputString = OutputString.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & If(SubTotalCustomer <> 0, CDbl(SubTotalSale / SubTotalCustomer).ToString(FormatObject.NumericFormat, ci), "-") & "</td>")
+        OutputString = OutputString.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & If(SubTotalBill <> 0, CDbl(SubTotalSale / SubTotalBill).ToString(FormatObject.NumericFormat, ci), "-") & "</td>")
 
         For i = 0 To PayTypeList.Rows.Count - 1
             If SumSubPaymentDiscount(i) > 0 Then
@@ -345,7 +345,7 @@ Partial Public Class GenReports
         " left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID" &
         " where a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND" &
         " a.TransactionStatusID=2 " & SearchString & " GROUP BY pg.ProductGroupID,pg.ProductGroupName,tz.ZoneID,tz.ZoneName" &
-        " UNION select 0 AS ProductGroupID,'-' AS ProductGroupName,-1 AS ProductGroupOrdering,tz.ZoneID,tz.ZoneName, SUM(c.SalePrice) AS SalePrice" &
+        " UNION select 0 AS ProductGroupID,'-' AS ProductGroupName,-1 AS ProductGroupOrdering,IF(tz.ZoneID is NULL,0,tz.ZoneID) As ZoneID,IF(tz.ZoneName is NULL,'',tz.ZoneName) As ZoneName, SUM(c.SalePrice) AS SalePrice" &
         " from OrderTransaction a inner join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID" &
         " inner join OrderDiscountDetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID" &
         " left outer join TableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID" &

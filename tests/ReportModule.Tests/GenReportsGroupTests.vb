@@ -132,6 +132,7 @@ Public Class GenReportsGroupTests
         html = ByGroup(1, 1, cards, Nothing, "UPDATE Session SET CloseSessionDateTime=NULL; UPDATE OrderTransaction SET TransactionStatusID=8")
         Assert.Contains("Ann Lee (Closed By Ann Lee) Reg. No. POS-1 Time 08:00 - ", html)
         Assert.DoesNotContain("NaN", html)
+        Assert.Contains(Cell("Sub Total", "0", "0", "-"), html)
     End Sub
 
     <Fact>
@@ -158,11 +159,11 @@ Public Class GenReportsGroupTests
 
     ' Bills 1 and 3 at table T1 in the Garden, bill 2 at T2 in the Hall. Runs the report by zone
     ' (no table names) or by table, then its output, as the page does.
-    Private Shared Function ByPlace(ByVal FromTable As String, ByVal ToTable As String, ByRef header As String, ByRef places As DataTable) As String
+    Private Shared Function ByPlace(ByVal FromTable As String, ByVal ToTable As String, ByRef header As String, ByRef places As DataTable, Optional ByVal more As String = "SELECT 1") As String
         Dim cnn = Open()
         Db.Exec("INSERT INTO TableZone (ZoneID, ZoneName) VALUES (1,'Garden'),(2,'Hall')",
                 "INSERT INTO TableNo (TableID, TableNumber, TableName, ZoneID) VALUES (1,'1','T1',1),(2,'2','T2',2)",
-                "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)")
+                "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)", more)
         Dim report As New GenReports
         Dim output As String = "", groups As DataTable = Nothing
         header = ""
@@ -188,6 +189,13 @@ Public Class GenReportsGroupTests
         Assert.Contains(Cell("30.00"), output)
         Assert.Contains(">Summary</td>", output)
         Assert.Contains(Cell("280.00"), output)
+
+        ' Bill 1 at no table, with an item of 10 that is no product: one row for no zone.
+        output = ByPlace(Nothing, Nothing, header, zones, "UPDATE OrderTransaction SET TableID=0 WHERE TransactionID=1; " &
+                         "INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, OtherFoodName, Amount) VALUES (2,1,1,0,'Extra',1); " &
+                         "INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, SalePrice) VALUES (2,1,1,10)")
+        Assert.Equal(3, zones.Rows.Count)
+        Assert.Contains(Cell("290.00"), output)
     End Sub
 
     <Fact>
