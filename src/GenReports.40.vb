@@ -131,8 +131,8 @@ Partial Public Class GenReports
                         "WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) " & sqlChk &
                         " GROUP BY a.TransactionID,a.ComputerID,b.VATType,NoCustomer"
 
-            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
-            objDB.sqlExecute("create table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
+            objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReport", objCnn)
+            objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
             objDB.sqlExecute("insert into DummySaleReport " & sqlCmd, objCnn)
 
             If ReportByProduct = True Then
