@@ -84,7 +84,7 @@ Partial Public Class GenReports
 
         Dim dblGrandTotal As Double = 0
         Dim dblGrandPrice As Double = 0
-        Dim numReceipt As Integer = 0
+        Dim numReceipt As Double = 0
 
         For k = 0 To dtTable.Rows.Count - 1
             If dtTable.Rows(k)("TransactionStatusID") = 2 Then
@@ -218,7 +218,11 @@ Partial Public Class GenReports
                     SumSaleAmountExVat = dtTable.Rows(k)("TotalRetailPrice") + dtTable.Rows(k)("ProductExcludeVAT")
                 End If
 
-                SumSaleAmountIncVat = SumSaleAmountExVat / SalesQty
+                If SalesQty <> 0 Then
+                    SumSaleAmountIncVat = SumSaleAmountExVat / SalesQty
+                Else
+                    SumSaleAmountIncVat = 0
+                End If
 
                 StringBuilder = StringBuilder.Append("<td align=""right"" class=""" & sCls & """>" & SumSaleAmountIncVat.ToString(FormatObject.CurrencyFormat, CultureString) & "</td>")
 
@@ -266,8 +270,8 @@ Partial Public Class GenReports
 
 
             ' Calculate total discount
+            DiscountTranOnItem = 0
             If dtTable.Rows(k)("TransactionStatusID") = 2 Then
-                DiscountTranOnItem = 0
                 If Not IsDBNull(dtTable.Rows(k)("MemberDiscount")) Then
                     DiscountTranOnItem += dtTable.Rows(k)("MemberDiscount")
                     ColorType(2) += dtTable.Rows(k)("MemberDiscount")

@@ -294,6 +294,11 @@ Public Class GenReportsSaleTests
                 "|Summary for Drink group|1|16.67%|30.00|10.71%|",
                 "|6|280.00|0.00|0.00|280.00|")
         Assert.Equal(280, grandTotal)
+
+        ' Weighed goods: half a Green Tea is 0.5 of 5.5 in all.
+        Db.Exec("UPDATE OrderDetail SET Amount=0.5 WHERE TransactionID=2")
+        html = Cells(New GenReports().SaleReportsByTime(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, True, True, 0, StartDate, EndDate, "10", "00", "11", "00", 1, 0, 0, True, False, False, cnn))
+        HasRows(html, "|Summary for Drink group|1|9.09%|30.00|10.71%|")
     End Sub
 
     <Fact>
