@@ -46,9 +46,9 @@ Partial Public Class GenReports
                 endNonNumberText = endNonNumberText & endTableName(i)
             Next
             tmpString = Mid(startTableName, Len(startNonNumberText) + 1)
-            startTableNumber = CInt(tmpString)
+            If Not Integer.TryParse(tmpString, startTableNumber) Then Return "'" & MySqlHelper.EscapeString(Trim(startTableName)) & "', '" & MySqlHelper.EscapeString(Trim(endTableName)) & "'"
             tmpString = Mid(endTableName, Len(endNonNumberText) + 1)
-            endTableNumber = CInt(tmpString)
+            If Not Integer.TryParse(tmpString, endTableNumber) Then Return "'" & MySqlHelper.EscapeString(Trim(startTableName)) & "', '" & MySqlHelper.EscapeString(Trim(endTableName)) & "'"
             If startTableNumber > endTableNumber Then
                 i = startTableNumber
                 startTableNumber = endTableNumber
@@ -116,20 +116,21 @@ Partial Public Class GenReports
                 End If
             End If
         End If
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyTableNo", objCnn)
-        objDB.sqlExecute("create table DummyTableNo (TableID int, TableNo int, TableName varchar(200), ZoneID int, TableOrdering int NOT NULL Default '0', PRIMARY KEY  (`TableID`))", objCnn)
+        Dim DummyTableName As String = TableNameString & "_TableNo"
+        objDB.sqlExecute("DROP TABLE IF EXISTS " & DummyTableName, objCnn)
+        objDB.sqlExecute("create table " & DummyTableName & " (TableID int, TableNo int, TableName varchar(200), ZoneID int, TableOrdering int NOT NULL Default '0', PRIMARY KEY  (`TableID`))", objCnn)
         LeftOnlySQLString = "SELECT TableID,CAST(TableNumber AS UNSIGNED INTEGER) AS TableNo,TableName,ZoneID,TableNumber FROM TableNo"
-        objDB.sqlExecute("insert into DummyTableNo " & LeftOnlySQLString, objCnn)
+        objDB.sqlExecute("insert into " & DummyTableName & " " & LeftOnlySQLString, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS " & TableNameString, objCnn)
         objDB.sqlExecute("create table " & TableNameString & " (ProductGroupID int, ProductGroupName varchar(200), ProductGroupOrdering int, TableID int, TableNo int NOT NULL Default '0', TableName varchar(200), TableOrdering int, ZoneID int, ZoneName varchar(200), SalePrice decimal(18,4))", objCnn)
-        fieldSQL = "select pg.ProductGroupID,pg.ProductGroupName,pg.ProductGroupOrdering,If(tb.TableID is NULL,0,tb.TableID) AS TableID, If (tb.TableNo is NULL,0,tb.TableNo) as TableNo,If (tb.TableName IS NULL,'',tb.TableName) as TableName ,tb.TableOrdering,tz.ZoneID,tz.ZoneName,  SUM(c.SalePrice) AS SalePrice from OrderTransaction a inner join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID  inner join OrderDiscountDetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID  inner join products p ON b.ProductID=p.ProductID inner join productdept pd ON p.ProductDeptID=pd.ProductDeptID  inner join productgroup pg ON pd.ProductGroupID=pg.ProductGroupID  left outer join DummyTableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID Where a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.TransactionStatusID=2 "
+        fieldSQL = "select pg.ProductGroupID,pg.ProductGroupName,pg.ProductGroupOrdering,If(tb.TableID is NULL,0,tb.TableID) AS TableID, If (tb.TableNo is NULL,0,tb.TableNo) as TableNo,If (tb.TableName IS NULL,'',tb.TableName) as TableName ,tb.TableOrdering,tz.ZoneID,tz.ZoneName,  SUM(c.SalePrice) AS SalePrice from OrderTransaction a inner join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID  inner join OrderDiscountDetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID  inner join products p ON b.ProductID=p.ProductID inner join productdept pd ON p.ProductDeptID=pd.ProductDeptID  inner join productgroup pg ON pd.ProductGroupID=pg.ProductGroupID  left outer join " & DummyTableName & " tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID Where a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.TransactionStatusID=2 "
         SQLString = fieldSQL & ExtraCriteria & " GROUP BY pg.ProductGroupID,pg.ProductGroupName,tz.ZoneID,tz.ZoneName,tb.TableID,tb.TableNo,tb.TableName,tb.TableOrdering "
-        SQLString = SQLString & " UNION select 0 AS ProductGroupID,'-' AS ProductGroupName,-1 AS ProductGroupOrdering,If(tb.TableID is NULL,0,tb.TableID) AS TableID,  IF (tb.TableNo IS NULL,0,tb.TableNo) as TableNo, IF (tb.TableName IS NULL, '', tb.TableName) as TableName,  tb.TableOrdering,tz.ZoneID,tz.ZoneName, SUM(c.SalePrice) AS SalePrice from OrderTransaction a inner join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID  inner join OrderDiscountDetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID  left outer join DummyTableNo tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID Where a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.TransactionStatusID=2 AND b.ProductID=0 "
+        SQLString = SQLString & " UNION select 0 AS ProductGroupID,'-' AS ProductGroupName,-1 AS ProductGroupOrdering,If(tb.TableID is NULL,0,tb.TableID) AS TableID,  IF (tb.TableNo IS NULL,0,tb.TableNo) as TableNo, IF (tb.TableName IS NULL, '', tb.TableName) as TableName,  tb.TableOrdering,tz.ZoneID,tz.ZoneName, SUM(c.SalePrice) AS SalePrice from OrderTransaction a inner join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID  inner join OrderDiscountDetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID  left outer join " & DummyTableName & " tb ON a.TableID=tb.TableID left outer join TableZone tz ON tb.ZoneID=tz.ZoneID Where a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.TransactionStatusID=2 AND b.ProductID=0 "
         SQLString = SQLString & ExtraCriteria & " GROUP BY tz.ZoneID,tz.ZoneName,tb.TableID,tb.TableNo,tb.TableName,tb.TableOrdering"
         objDB.sqlExecute("insert into " & TableNameString & " " & SQLString, objCnn)
         GroupTable = objDB.List("select ProductGroupID,ProductGroupName,count(*) from " & TableNameString & " group by ProductGroupID,ProductGroupName order by ProductGroupOrdering", objCnn)
         ZoneTable = objDB.List("select TableID,TableNo,TableName,TableOrdering,ZoneID,ZoneName,count(*) from " & TableNameString & " group by TableID,TableNo,TableName,TableOrdering,ZoneID,ZoneName order by TableOrdering", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyTableNo", objCnn)
+        objDB.sqlExecute("DROP TABLE IF EXISTS " & DummyTableName, objCnn)
     End Function
 
     Public Function GenOutputSaleByTable(ByRef outputString As String, ByRef TableHeaderString As String, ByVal TableNameString As String, ByVal ZoneTable As DataTable, ByVal GroupTable As DataTable, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal objCnn As MySqlConnection) As DataTable
@@ -349,6 +350,7 @@ Partial Public Class GenReports
         Catch ex As Exception
             ProcessName = "StockCardAllReport Failed : " & ProcessName & " : " & ex.ToString
             POSUtilSQL.InsertErrorDetail(objDB, objCnn, ProcessName)
+            objDB.sqlExecute("SET AUTOCOMMIT=1", objCnn)
             Throw ex
         End Try
 

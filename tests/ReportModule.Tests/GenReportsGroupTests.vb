@@ -213,6 +213,11 @@ Public Class GenReportsGroupTests
         Assert.Equal(2, tables.Rows.Count)
         Assert.Contains(">T2</td><td class=""smallText"" align=""left"">Hall</td>", output)
         Assert.Contains(Cell("280.00"), output)
+
+        ' A name without a number: the two tables named.
+        output = ByPlace("T2", "Bar", header, tables)
+        Assert.Equal(1, tables.Rows.Count)
+        Assert.Contains(">T2</td><td class=""smallText"" align=""left"">Hall</td>", output)
     End Sub
 
     ' Rice maps to the new group Kitchen; Tea has no mapping of type 1.
