@@ -34,7 +34,7 @@ Partial Public Class GenReports
         Dim strPaySQL As String
         dtShop = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString, objCnn)
         VatEditType = "V"
-        If dtShop.Rows(0).Item("DisplayReceiptVATableType") = 2 Then
+        If dtShop.Rows.Count > 0 AndAlso dtShop.Rows(0).Item("DisplayReceiptVATableType") = 2 Then
             VatEditType = "E"
         End If
 
@@ -43,7 +43,7 @@ Partial Public Class GenReports
 
         '********** ProductGroup **********
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleGroupSummary", objCnn)
-        objDB.sqlExecute("create table DummySaleGroupSummary (TransactionID int, ComputerID int, TransactionStatusID int, SaleDate datetime,ProductGroupID int,ProductGroupName varchar(200),ProductGroupOrdering int,Amount decimal(18,4),Price decimal(18,4), TotalRetailPrice decimal(18,4), RetailPrice decimal(18,4),VATAmount decimal(18,4),SalePrice decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),VoucherDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleGroupSummary (TransactionID int, ComputerID int, TransactionStatusID int, SaleDate datetime,ProductGroupID int,ProductGroupName varchar(200),ProductGroupOrdering int,Amount decimal(18,4),Price decimal(18,4), TotalRetailPrice decimal(18,4), RetailPrice decimal(18,4),VATAmount decimal(18,4),SalePrice decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),VoucherDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummySaleGroupSummary ADD PRIMARY KEY (TransactionID,ComputerID,ProductGroupID)", objCnn)
         If VatEditType = "E" Then
             strSQL = "select a.TransactionID,a.ComputerID,a.TransactionStatusID,a.SaleDate," & _
@@ -87,16 +87,16 @@ Partial Public Class GenReports
         ColumnData = objDB.List(strSQL, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType", objCnn)
-        objDB.sqlExecute("create table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
+        objDB.sqlExecute("create temporary table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
         objDB.sqlExecute("insert into DummyDocType select DocumentTypeID,ComputerID,DocumentTypeHeader from DocumentType where DocumentTypeID=11 AND langid=1", objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleGroupSummaryByDate", objCnn)
-        objDB.sqlExecute("create table DummySaleGroupSummaryByDate (SaleDate datetime,ProductGroupID int,ProductGroupName varchar(200),ProductGroupOrdering int,Amount decimal(18,4),Price decimal(18,4), TotalRetailPrice decimal(18,4), RetailPrice decimal(18,4),VATAmount decimal(18,4),SalePrice decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),VoucherDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleGroupSummaryByDate (SaleDate datetime,ProductGroupID int,ProductGroupName varchar(200),ProductGroupOrdering int,Amount decimal(18,4),Price decimal(18,4), TotalRetailPrice decimal(18,4), RetailPrice decimal(18,4),VATAmount decimal(18,4),SalePrice decimal(18,4), MemberDiscount decimal(18,4), StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),VoucherDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4))", objCnn)
         strSQL = "select SaleDate,ProductGroupID,ProductGroupName,ProductGroupOrdering,SUM(Amount),SUM(Price),SUM(TotalRetailPrice),SUM(RetailPrice),SUM(VATAmount),SUM(SalePrice),SUM(MemberDiscount),SUM(StaffDiscount),SUM(CouponDiscount),SUM(VoucherDiscount),SUM(OtherPercentDiscount),SUM(EachProductOtherDiscount),SUM(PricePromotionDiscount) from DummySaleGroupSummary where TransactionStatusID=2 group by SaleDate,ProductGroupID,ProductGroupName,ProductGroupOrdering"
         objDB.sqlExecute("insert into DummySaleGroupSummaryByDate " & strSQL, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyOrderTransactionByDate", objCnn)
-        objDB.sqlExecute("create table DummyOrderTransactionByDate (SaleDate datetime,NoCustomer int,TransactionVATable decimal(18,4),TransactionVAT decimal(18,4),TransactionExcludeVAT decimal(18,4), ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummyOrderTransactionByDate (SaleDate datetime,NoCustomer int,TransactionVATable decimal(18,4),TransactionVAT decimal(18,4),TransactionExcludeVAT decimal(18,4), ServiceCharge decimal(18,4), ServiceChargeVAT decimal(18,4))", objCnn)
         strSQL = "select SaleDate,SUM(NoCustomer),SUM(TransactionVATable),SUM(TransactionVAT),SUM(TransactionExcludeVAT),SUM(Round(ServiceCharge,2)),SUM(ServiceChargeVAT) from OrderTransaction a where TransactionStatusID=2 AND ReceiptID>0 " & strWhere & " group by SaleDate"
         objDB.sqlExecute("insert into DummyOrderTransactionByDate " & strSQL, objCnn)
 
