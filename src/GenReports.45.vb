@@ -374,7 +374,7 @@ Partial Public Class GenReports
                     TempRow("VAT") = CDbl(dtTable.Rows(intTransactionIndex)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
                     TempRow("GrossSale") = CDbl(dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") + dtTable.Rows(intTransactionIndex)("ServiceChargeVAT") - dblTempDiscount).ToString(FormatObject.CurrencyFormat, objCultureInfo)
 
-                    TempRow("AvgHead") = CDbl((dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") + dtTable.Rows(intTransactionIndex)("ServiceChargeVAT") - dblTempDiscount) / dtTable.Rows(intTransactionIndex)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
+                    TempRow("AvgHead") = If(CDbl(dtTable.Rows(intTransactionIndex)("TotalCustomer")) = 0, "-", CDbl((dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") + dtTable.Rows(intTransactionIndex)("ServiceChargeVAT") - dblTempDiscount) / dtTable.Rows(intTransactionIndex)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objCultureInfo))
 
                     dblTotalGrossAmount = dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") + dtTable.Rows(intTransactionIndex)("ServiceChargeVAT") - dblTempDiscount
                 Else
@@ -395,7 +395,7 @@ Partial Public Class GenReports
                     TempRow("VATable") = CDbl(dtTable.Rows(intTransactionIndex)("TransactionVATable") - dtTable.Rows(intTransactionIndex)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
                     TempRow("VAT") = CDbl(dtTable.Rows(intTransactionIndex)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
                     TempRow("GrossSale") = CDbl(dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") - dblTempDiscount + dtTable.Rows(intTransactionIndex)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
-                    TempRow("AvgHead") = CDbl((dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") - dblTempDiscount) / dtTable.Rows(intTransactionIndex)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
+                    TempRow("AvgHead") = If(CDbl(dtTable.Rows(intTransactionIndex)("TotalCustomer")) = 0, "-", CDbl((dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") - dblTempDiscount) / dtTable.Rows(intTransactionIndex)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objCultureInfo))
                     dblTotalGrossAmount = dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") - dblTempDiscount + dtTable.Rows(intTransactionIndex)("TransactionVAT")
 
                 End If

@@ -279,6 +279,12 @@ Public Class GenReportsGroupTests
         Assert.Equal("150.00", CStr(days.Rows(1)("GroupCode_G1")))
         Assert.Equal("-", CStr(days.Rows(1)("GroupCode_G2")))
         Assert.Equal(2, result.Tables("GroupData").Rows.Count)
+
+        ' A day whose only bill has no customers has no average per head.
+        Db.Exec("UPDATE OrderTransaction SET NoCustomer=0 WHERE TransactionID=3")
+        result = New DataSet
+        Call New GenReports().MelvilorSaleByGroup(result, columns, StartDate, EndDate, 1, 1, cnn)
+        Assert.Equal("-", CStr(result.Tables("DataOutput").Rows(1)("AvgHead")))
     End Sub
 
     <Fact>
