@@ -259,7 +259,7 @@ Partial Public Class GenReports
             drNew("OrderStaffCode") = dtTable.Rows(i)("OrderStaffCode")
             drNew("OrderStaffName") = dtTable.Rows(i)("OrderStaff")
             drNew("ProductCode") = dtTable.Rows(i)("ProductCode")
-            drNew("ProductName") = dtTable.Rows(i)("ProductName")
+            drNew("ProductName") = strOrderNumber
             drNew("ProductQty") = CDbl(dtTable.Rows(i)("Amount")).ToString(FormatObject.QtyFormat, CultureInfo)
             drNew("PricePerUnit") = PerUnitPrice.ToString(FormatObject.CurrencyFormat, CultureInfo)
             drNew("TotalRetailPrice") = TotalPrice.ToString(FormatObject.CurrencyFormat, CultureInfo)

@@ -237,6 +237,10 @@ Public Class GenReportsBillTests
         Dim dt = report.CreateSearchOrderNumberReportDataTable(raw, 1, cnn)
         Columns(dt, "ProductName:Fried Rice|Green Tea", "OrderNumber:#A/5|#A/5", "PricePerUnit:50.00|30.00", "DiscountPrice:0.00|5.00", "SalePrice:100.00|25.00", "OrderStaffCode:ST1|ST1")
         Assert.Equal(4, report.SearchOrderNumberReport("", Start, Finish, 1, "", "", 1, cnn).Rows.Count)
+
+        ' A line of a set type below 0 has ** after its name.
+        Exec("UPDATE OrderDetail SET ProductSetType=-4 WHERE TransactionID=1 AND OrderDetailID=2")
+        Columns(report.CreateSearchOrderNumberReportDataTable(report.SearchOrderNumberReport("", Start, Finish, 1, "A", "5", 1, cnn), 1, cnn), "ProductName:Fried Rice|Green Tea**")
     End Sub
 
     ' On 2024-03-01 bill 1 moves from table 1 to table 3 and moves one Fried Rice (of two, 50 each)
