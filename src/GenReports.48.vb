@@ -544,7 +544,7 @@ Partial Public Class GenReports
                     & " ot2.TransactionStatusID as ToTransactionStatusID, ot2.SaleDate as ToSaleDate, ff.FrontFunctionCode, " _
                     & " mt.HistoryNote, ot1.PaidTime, ot1.CloseTime, ot2.PaidTime, ot2.CloseTime, ot1.PayTypeName, ot2.PayTypeName From MoveOrderTemp" & posComID & " mt, MoveTransactionDetailTemp" & posComID & " ot1, " _
                     & " TableNo t1, TableNo t2, MoveTransactionDetailTemp" & posComID & " ot2, FrontFunctionDescription ff Where mt.TransactionID = ot1.TransactionID AND mt.ComputerID = ot1.ComputerID AND " _
-                    & " t1.TableID = mt.TableID AND t2.TableID = mt.ToTableID AND mt.TableID <> 0 AND mt.TableID <> 0 AND " _
+                    & " t1.TableID = mt.TableID AND t2.TableID = mt.ToTableID AND mt.TableID <> 0 AND mt.ToTableID <> 0 AND " _
                     & " mt.ToTransactionID = ot2.TransactionID AND mt.ToComputerID = ot2.ComputerID AND " _
                     & " ff.FrontFunctionID = mt.FrontFunctionID Group By " _
                     & " mt.TransactionID, mt.ComputerID, t1.TableName, mt.ToTransactionID, mt.ToComputerID, " _
@@ -580,7 +580,7 @@ Partial Public Class GenReports
                     & " ot2.TransactionStatusID as ToTransactionStatusID, ot2.SaleDate as ToSaleDate, ff.FrontFunctionCode, " _
                     & " mt.HistoryNote, ot1.PaidTime, ot1.CloseTime, ot2.PaidTime, ot2.CloseTime, ot1.PayTypeName, ot2.PayTypeName From MoveOrderTemp" & posComID & " mt, MoveTransactionDetailTemp" & posComID & " ot1, " _
                     & " MoveTransactionDetailTemp" & posComID & " ot2, FrontFunctionDescription ff Where mt.TransactionID = ot1.TransactionID AND mt.ComputerID = ot1.ComputerID AND " _
-                    & " mt.TableID = 0 AND mt.TableID = 0 AND mt.ToTransactionID = ot2.TransactionID AND " _
+                    & " (mt.TableID = 0 OR mt.ToTableID = 0) AND mt.ToTransactionID = ot2.TransactionID AND " _
                     & " mt.ToComputerID = ot2.ComputerID AND ff.FrontFunctionID = mt.FrontFunctionID Order By mt.MoveDateTime, mt.HistoryID "
                 DBUtil.sqlExecute(cmdText, objCnn)
 

@@ -272,6 +272,12 @@ Public Class GenReportsBillTests
         Columns(dt, "ProductName:01 March 2024|-|Fried Rice|02 March 2024|Fried Rice", "TotalMoveAmountPrice:||50.00||50.00", "AfterMoveAmount:||1||2", "DiffMinute:||13:30||10")
         Assert.Contains(">#R/2</a>", dt.Rows(2)("MoveToReference").ToString())
         Assert.Equal("Move order", CStr(dt.Rows(2)("OperationDesp")))
+
+        ' One Fried Rice of bill 3 at T1 moved to bill 5, at no table.
+        Shop.Bill(5, 1, "2024-03-02", 2, 1, 30, 1)
+        Exec("INSERT INTO HistoryOfMoveOrderDetail (HistoryID, TransactionID, ComputerID, OrderDetailID, TableID, ProductID, OrderAmount, ToTransactionID, ToComputerID, ToTableID, MoveAmount, MoveStaffID, MoveDateTime, MoveComputerID, FrontFunctionID, ProductPrice, OrderDateTime, ToTransactionOriginalAmount) VALUES " &
+             "(2,3,1,1,1,1,3,5,1,0,1,1,'2024-03-02 10:40:00',1,10,50,'2024-03-02 10:20:00',0)")
+        Columns(report.CreateHistoryOfOrderReport(cnn, 1, Start, Finish, 1, 7, True, True, True, 1), "FrontFunctionID:8|10|1|10", "ToTransactionID:1|2|0|5")
     End Sub
 
     <Fact>
