@@ -229,7 +229,7 @@ Partial Public Class GenReports
                             move_amt_org_str = Format(move_amt_org, FormatObject.QtyFormat)
                     End Select
 
-                    _sumqty = _sumqty + dtHistRawData.Rows(i).Item("MoveAmount")
+                    _sumqty = _sumqty + If(CInt(dtHistRawData.Rows(i).Item("FrontFunctionID")) = 2, dtHistRawData.Rows(i).Item("OrderAmount"), dtHistRawData.Rows(i).Item("MoveAmount"))
                     _sumqty2 = _sumqty2 + move_amt_org
 
                     If dtHistRawData.Rows(i).Item("ProductPrice") <> 0 Then

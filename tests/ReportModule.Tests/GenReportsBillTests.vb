@@ -301,6 +301,11 @@ Public Class GenReportsBillTests
         Assert.Equal("01 March 2024||Fried Rice|รวมจำนวน|02 March 2024|Fried Rice|รวมจำนวน|รวมจำนวนทั้งหมด", labels)
         Columns(dt, "MoveAmount:|0|1|1||1|1|2", "TotalMoveAmountPrice:||50.00|50.00||50.00|50.00|100.00", "TotalAfterMoveAmountPrice:||50.00|50.00||100.00|100.00|150.00")
         Assert.Equal("Cash pay", CStr(dt.Rows(2)("FromPayTypeName")))
+        ' Function 2 shows the order amount, 3, first, and the day's sum adds that amount.
+        Exec("INSERT INTO FrontFunctionDescription (FrontFunctionID, FrontFunctionCode, Description, DisplayInReport) VALUES (2,'CHG','Change order',1)",
+             "UPDATE HistoryOfChangeDetailSubmitOrder SET FrontFunctionID=2 WHERE HistoryID=1")
+        raw = report.CreateHistoryOfOrderReport(cnn, 1, Start, Finish, 1, 7, True, True, True, 1, display, types)
+        Columns(report.CreateHistoryOrderReportDataTable(raw, display, types, 1, 1, cnn), "MoveAmount:|0|1|1||3|3|4")
     End Sub
 
     <Fact>
