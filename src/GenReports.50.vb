@@ -170,11 +170,11 @@ Partial Public Class GenReports
         Dim strResult As String = ""
         strDateTime = DateTimeUtil.CurrentDateTime
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscountSummary", objCnn)
-        objDB.sqlExecute("create table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4),TotalCoupon int, ProductSetType int)", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPromotionDiscountSummary", objCnn)
+        objDB.sqlExecute("create temporary table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4),TotalCoupon int, ProductSetType int)", objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionCoupon", objCnn)
-        objDB.sqlExecute("create table DummyPromotionCoupon (TransactionID int, ComputerID int, PriceGroupID int, TotalCoupon int)", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPromotionCoupon", objCnn)
+        objDB.sqlExecute("create temporary table DummyPromotionCoupon (TransactionID int, ComputerID int, PriceGroupID int, TotalCoupon int)", objCnn)
 
         objDB.sqlExecute("insert into DummyPromotionCoupon (TransactionID,ComputerID,PriceGroupID,TotalCoupon) select a.transactionid,a.computerid,PriceGroupID,count(*) As TotalCoupon from ordertransaction a, paybyvoucher b where a.TransactionID=b.TransactionID AND a.computerid=b.computerid " & whereString & " group by a.transactionid,a.computerid,PriceGroupID", objCnn)
         strDateTime &= "<br>" & DateTimeUtil.CurrentDateTime
@@ -204,7 +204,7 @@ Partial Public Class GenReports
         PromotionData = objDB.List(strCom, objCnn)
         strDateTime &= "<br>" & DateTimeUtil.CurrentDateTime
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionCoupon", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPromotionCoupon", objCnn)
         PromotionDiscountReport = "Success"
     End Function
 
