@@ -133,7 +133,7 @@ Partial Public Class GenReports
                 strReceiptLan = dtReceiptDocType.Rows(0)("DocumentTypeHeader")
             End If
             dtExtraDocType = CCategory.GetDocType(1, 0, 35, 1, objCnn)
-            If dtExtraDocType.Rows.Count > 0 Then
+            If dtExtraDocType.Rows.Count > 0 AndAlso Not IsDBNull(dtExtraDocType.Rows(0)("DocumentTypeHeader")) Then
                 strExtraLan = dtExtraDocType.Rows(0)("DocumentTypeHeader")
             End If
         End If
@@ -509,7 +509,7 @@ Partial Public Class GenReports
                     If Not IsDBNull(dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)) Then
                         StrSimpleReport.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strFontColor & Chr(34) & ">(" & CDbl(dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)).ToString(FormatObject.CurrencyFormat, FormatInfo) & ")</td>")
                         TotalNotInRevToTable = TotalNotInRevToTable + dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)
-                        NotInRev(iRev) = NotInRev(iRev) + dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)
+                        If DisplayReceipt <> True OrElse dtTable.Rows(TRow)("TransactionStatusID") = 2 Then NotInRev(iRev) = NotInRev(iRev) + dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)
                     Else
                         StrSimpleReport.Append("<td align=""right"" class=""" & strFontColor & """>-</td>")
                     End If
@@ -521,7 +521,7 @@ Partial Public Class GenReports
                     ' package value for the prepaid column and is reset to zero at the start of
                     ' each row's not-in-revenue block.
                     TotalNotInRev = dtTable.Rows(TRow)("TotalUsedPackage")
-                    TotalPackageRevNotAllTime = TotalPackageRevNotAllTime + dtTable.Rows(TRow)("TotalUsedPackage")
+                    If DisplayReceipt <> True OrElse dtTable.Rows(TRow)("TransactionStatusID") = 2 Then TotalPackageRevNotAllTime = TotalPackageRevNotAllTime + dtTable.Rows(TRow)("TotalUsedPackage")
                 Else
                     StrSimpleReport.Append("<td align=""right"" class=""" & strFontColor & """>-</td>")
                 End If

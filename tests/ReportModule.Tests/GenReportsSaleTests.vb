@@ -236,9 +236,9 @@ Public Class GenReportsSaleTests
                 "|P2|Green Tea|30.00|3|37.50%|90.00|26.47%|", "|8|340.00|0.00|0.00|340.00|")
     End Sub
 
-    Private Shared Function SaleReportA(ByVal ReportByProduct As Boolean) As String
+    Private Shared Function SaleReportA(ByVal ReportByProduct As Boolean, Optional ByVal ViewOption As Integer = 1) As String
         Dim payTypes As DataTable = Nothing, graph As New DataSet, output As String = "", grandTotal As Double, vat As Double
-        Return Cells(New GenReports().SaleReports_A(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, ReportByProduct, False, 0, StartDate, EndDate, "", "", "", "", 1, 0, 0, True, False, False, Db.LangPath, cnn))
+        Return Cells(New GenReports().SaleReports_A(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, False, ReportByProduct, False, 0, StartDate, EndDate, "", "", "", "", 1, 0, 0, True, False, False, Db.LangPath, cnn))
     End Function
 
     <Fact>
@@ -248,6 +248,9 @@ Public Class GenReportsSaleTests
         HasRows(SaleReportA(False), "|01/03/2024|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|",
                 "|02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|",
                 "|Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|")
+        ' The receipts, also when the void document type has no header.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        HasRows(SaleReportA(False, ViewOption:=0), "|R2403/000001|100.00|0.00|100.00|")
     End Sub
 
     <Fact>
