@@ -123,6 +123,7 @@ Partial Public Class GenReports
         ResultData.Tables.Add(dtSum)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReportSummary" & SessionString, objCnn)
+        Return curDT
     End Function
 #End Region
 

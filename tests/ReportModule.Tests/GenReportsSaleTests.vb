@@ -309,8 +309,8 @@ Public Class GenReportsSaleTests
         TwoDaysTwoShops()
         Db.Exec("INSERT INTO SessionEndDayDetail (ProductLevelID, SessionDate, IsEndDay, TotalPayPrice, TotalReceipt) VALUES (1,'2024-03-01',1,100,2)")
         Dim data As New DataSet
-        Call New GenReports().SaleSummaryReport(data, StartDate, EndDate, 0, "ProductLevelCode,SaleDate", "t1", False, cnn)
-        Dim rows As DataTable = data.Tables("DataOutput")
+        Dim rows As DataTable = New GenReports().SaleSummaryReport(data, StartDate, EndDate, 0, "ProductLevelCode,SaleDate", "t1", False, cnn)
+        Assert.Same(data.Tables("DataOutput"), rows)
         Assert.Equal({"S1", "S1", "S2"}, rows.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ProductLevelCode"))))
         Assert.Equal({130D, 150D, 120D}, rows.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TotalSale"))))
         Assert.Equal({2L, 1L, 1L}, rows.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("TotalBill"))))
