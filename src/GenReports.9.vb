@@ -577,11 +577,12 @@ Partial Public Class GenReports
             If EnableNotInRevenue = True Then
                 ' Reset for each row so that the net column uses only this row's amounts.
                 TotalNotInRevenue = 0 : TotalPaidPackage = 0
+                Dim RowInTotals As Boolean = Not (DisplayReceipt = True And ShopID > 0) OrElse CInt(dtTable.Rows(j).Item("TransactionStatusID")) = 2
                 For i1 = 0 To dtNotInRevenueType.Rows.Count - 1
                     If Not IsDBNull(dtTable.Rows(j).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i1).Item("NotInRevenueID").ToString)) Then
                         sb = sb.Append("<td align=""right"" class=""" & tmpColor & """>(" & CDbl(dtTable.Rows(j).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i1).Item("NotInRevenueID").ToString)).ToString(FormatObject.CurrencyFormat, formatter) & ")</td>")
                         TotalNotInRevenue += dtTable.Rows(j).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i1).Item("NotInRevenueID").ToString)
-                        TotalNotInRevenue_All(i1) += dtTable.Rows(j).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i1).Item("NotInRevenueID").ToString)
+                        If RowInTotals Then TotalNotInRevenue_All(i1) += dtTable.Rows(j).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i1).Item("NotInRevenueID").ToString)
                     Else
                         sb = sb.Append("<td align=""right"" class=""" & tmpColor & """>-</td>")
                     End If
@@ -592,7 +593,7 @@ Partial Public Class GenReports
                     ' Assigned, not added, because a row has one package amount.
                     ' TotalDeliveryCharge carries the running sum for the footer.
                     TotalPaidPackage = dtTable.Rows(j).Item("TotalUsedPackage")
-                    TotalDeliveryCharge += dtTable.Rows(j).Item("TotalUsedPackage")
+                    If RowInTotals Then TotalDeliveryCharge += dtTable.Rows(j).Item("TotalUsedPackage")
                 Else
                     sb = sb.Append("<td align=""right"" class=""" & tmpColor & """>-</td>")
                 End If
