@@ -230,8 +230,8 @@ Partial Public Class PromiseReport
                 TransactionPart2 = "a.TransactionID,a.ComputerID"
                 TransactionPart = "a.TransactionID,a.ComputerID"
 
-                objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue", objCnn)
-                objDB.sqlExecute("create table DummyProductRevenue " _
+                objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyProductRevenue", objCnn)
+                objDB.sqlExecute("create temporary table DummyProductRevenue " _
                     & "(TransactionID int, ComputerID int, TotalNotInRevenue1 decimal(18,4))", objCnn)
                 objDB.sqlExecute("ALTER TABLE DummyProductRevenue ADD INDEX DummyRevenueIndex (TransactionID,ComputerID)", objCnn)
 
@@ -242,8 +242,8 @@ Partial Public Class PromiseReport
                 objDB.sqlExecute("insert into DummyProductRevenue " & sqlCmd, objCnn)
 
                 'For not in Revenue type 2
-                objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue1", objCnn)
-                objDB.sqlExecute("create table DummyProductRevenue1 " _
+                objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyProductRevenue1", objCnn)
+                objDB.sqlExecute("create temporary table DummyProductRevenue1 " _
                     & "(TransactionID int, ComputerID int, TotalNotInRevenue2 decimal(18,4))", objCnn)
                 objDB.sqlExecute("ALTER TABLE DummyProductRevenue1 ADD INDEX DummyRevenueIndex1 (TransactionID,ComputerID)", objCnn)
 
@@ -253,8 +253,8 @@ Partial Public Class PromiseReport
 
                 objDB.sqlExecute("insert into DummyProductRevenue1 " & sqlCmd, objCnn)
 
-                objDB.sqlExecute("DROP TABLE IF EXISTS DummyUsedPackage", objCnn)
-                objDB.sqlExecute("create table DummyUsedPackage " _
+                objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyUsedPackage", objCnn)
+                objDB.sqlExecute("create temporary table DummyUsedPackage " _
                     & "(TransactionID int, ComputerID int, TotalUsedPackage decimal(18,4))", objCnn)
                 objDB.sqlExecute("ALTER TABLE DummyUsedPackage ADD INDEX DummyUsedPackageIndex (TransactionID,ComputerID)", objCnn)
 
@@ -467,10 +467,10 @@ Partial Public Class PromiseReport
 
 
             If ReportByBill = True And (ViewOption = 1 Or ViewOption = 2 Or ViewOption = 4) Or ReportByTime = True Or (ReportByBill = True And ViewOption = 0 And ExpandReceipt = False) Then
+                hasPrepaid = False
+                hasReceiptVat = False
                 For RowIndex = 0 To dtResult.Rows.Count - 1
                     PayHeader = ""
-                    hasPrepaid = False
-                    hasReceiptVat = False
 
                     If dtResult.Rows(RowIndex).Item("PrepaidDiscountPercent") > 0 Then
                         hasReceiptVat = True
@@ -586,11 +586,11 @@ Partial Public Class PromiseReport
             MyRow.Item("TotalVAT") = "Total VAT"
 
             If ReportByBill = True And (ViewOption = 1 Or ViewOption = 2 Or ViewOption = 4) Or ReportByTime = True Or (ReportByBill = True And ViewOption = 0 And ExpandReceipt = False) Then
+                hasPrepaid = False
+
+                hasReceiptVat = False
                 For RowIndex = 0 To dtResult.Rows.Count - 1
                     PayHeader = ""
-                    hasPrepaid = False
-
-                    hasReceiptVat = False
                     If dtResult.Rows(RowIndex).Item("PrepaidDiscountPercent") > 0 Then
                         hasReceiptVat = True
                         PayHeader = "<br>Total/Disc"
@@ -674,9 +674,9 @@ Partial Public Class PromiseReport
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyNoVAT", objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue1", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyUsedPackage", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyProductRevenue", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyProductRevenue1", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyUsedPackage", objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & x, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyDeptOrdering_" & x, objCnn)

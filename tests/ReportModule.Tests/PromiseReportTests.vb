@@ -40,6 +40,9 @@ Public Class PromiseReportTests
         Dim payments As DataTable = summary.Tables("PaymentSummary")
         Assert.Equal("Cash 250.00", CStr(payments.Rows(0)("Col1") & " " & payments.Rows(0)("Col2")))
         Assert.Equal("Total Payment 280.00", CStr(payments.Rows(2)("Col1") & " " & payments.Rows(2)("Col2")))
+        ' Cash, the first pay type, is prepaid money, not a sale: the Prepaid column shows it.
+        Dim prepaid = Sub() Exec("UPDATE Property SET SummaryPrepaidInSaleReport=1", "UPDATE PayType SET IsSale=0 WHERE TypeID=1", "UPDATE DummyTranPayment SET IsSale=0 WHERE PayTypeID=1")
+        Assert.Equal({"100.00", "150.00", "250.00"}, Column(Sale(1, True, False, False, more:=prepaid), "Prepaid"))
     End Sub
 
     ' A shop that keeps sales out of revenue: bill 2 (30, 2024-03-01) sells a deposit, a type not
