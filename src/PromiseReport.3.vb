@@ -124,7 +124,9 @@ Partial Public Class PromiseReport
 
             ShopInfo = objCategory.GetDocType(1, 0, 35, 1, objCnn)
             If ShopInfo.Rows.Count > 0 Then
-                TaxInvCrDocHeader = ShopInfo.Rows(0).Item("DocumentTypeHeader")
+                If Not IsDBNull(ShopInfo.Rows(0).Item("DocumentTypeHeader")) Then
+                    TaxInvCrDocHeader = ShopInfo.Rows(0).Item("DocumentTypeHeader")
+                End If
             End If
         End If
         FrontAllowNotInRevenueType = False

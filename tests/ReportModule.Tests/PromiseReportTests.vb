@@ -83,6 +83,8 @@ Public Class PromiseReportTests
     Public Sub SaleByBillListsTheBillsOfTheShop()
         Dim data As DataSet = Sale(0, True, False, False)
         Assert.Equal({"100.00", "30.00", "150.00", "280.00"}, Column(data, "TotalSale"))
+        Dim noVoidHeader = Sub() Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        Assert.Equal({"100.00", "30.00", "150.00", "280.00"}, Column(Sale(0, True, False, False, more:=noVoidHeader), "TotalSale"))
     End Sub
 
     <Fact>
