@@ -50,7 +50,7 @@ Partial Public Class PromiseReport
         Dim cssClassHeader As String = "smallText"
         Dim i As Integer = 1
         Dim sumqty As Double = 0
-        Dim totalQty As Integer = 0
+        Dim totalQty As Double = 0
         Dim dtLabels As New DataTable
         dtLabels.Columns.Add("Description", Type.GetType("System.String"))
         dtLabels.Columns.Add("Value1", Type.GetType("System.Double"))
@@ -63,7 +63,9 @@ Partial Public Class PromiseReport
             If Not IsDBNull(dtTable.Rows(p)("TotalRetailPrice")) Then
                 dblTotalRetailPriceAll += dtTable.Rows(p)("TotalRetailPrice")
             End If
-            totalQty += dtTable.Rows(p)("Amount")
+            If Not IsDBNull(dtTable.Rows(p)("Amount")) Then
+                totalQty += dtTable.Rows(p)("Amount")
+            End If
         Next
 
 
@@ -205,7 +207,7 @@ Partial Public Class PromiseReport
                     dblTotalRetailPrice = dtTable.Rows(p)("TotalRetailPrice")
                 End If
 
-                dblCost = dblTotalRetailPrice / dblQty
+                If dblQty <> 0 Then dblCost = dblTotalRetailPrice / dblQty Else dblCost = 0
 
                 dr("UnitPrice") = dblCost.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
                 If dblQty > 0 Then
@@ -234,7 +236,7 @@ Partial Public Class PromiseReport
                     dr("QtyPercent") = "-"
                 End If
                 dr("SubTotal") = (0).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                dr("SubTotalPercent") = (0).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                dr("SubTotalPercent") = (0).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
                 dblCost = 0
 
             End If

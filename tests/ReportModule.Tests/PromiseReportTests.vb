@@ -77,6 +77,9 @@ Public Class PromiseReportTests
         Assert.Equal({"Fried Rice:5:250.00", "Green Tea:1:30.00"}, rows.Select(Function(r) r("ProductName") & ":" & r("Qty") & ":" & r("Total")).ToArray())
         Assert.Equal("280.00", data.Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())
         Assert.Equal("280.00", Sale(0, False, True, False, Nothing, 1, "", "").Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())   ' no dates: every day
+        ' Half a cup of tea: 5 of the 5.5 items are Fried Rice.
+        Dim half As DataSet = Sale(0, False, True, False, more:=Sub() Exec("UPDATE DummyTran SET Amount=0.5 WHERE TransactionID=2"))
+        Assert.Equal({"90.91%", "9.09%"}, half.Tables("DataOutput").Select("Property='Detail'").Select(Function(r) CStr(r("QtyPercent"))).ToArray())
     End Sub
 
     <Fact>
