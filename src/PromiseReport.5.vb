@@ -291,7 +291,7 @@ Partial Public Class PromiseReport
 
                     TmpRow.Item("Col1") = "<a class=""" & CurrentPaymentTypeName & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=0&PayTypeID=" & PayByCreditMoney.Rows(LoopIndex).Item("PayTypeID").ToString & "&StartDate=" & Replace(StartDate, "'", "\'") & "&EndDate=" & Replace(EndDate, "'", "\'") & "', '', 'width=900,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">Credit Money: Paid By " & PaidByName & "</a>"
                     If VATDisplay Then
-                        TmpRow.Item("Col2") = CDbl(PayByCreditMoney.Rows(LoopIndex).Item("TotalPay") * (CompanyVAT / (CompanyVAT + 100))).ToString(FormatObject.CurrencyFormat, myCultureInfo)
+                        TmpRow.Item("Col2") = CDbl(PayByCreditMoney.Rows(LoopIndex).Item("TotalVAT")).ToString(FormatObject.CurrencyFormat, myCultureInfo)
                         TmpRow.Item("Col3") = CDbl(PayByCreditMoney.Rows(LoopIndex).Item("TotalPay")).ToString(FormatObject.CurrencyFormat, myCultureInfo)
                         TmpRow.Item("Col4") = CDbl(PayByCreditMoney.Rows(LoopIndex).Item("TotalPay") / TotalPayAfterDiscount).ToString(FormatObject.PercentFormat, myCultureInfo)
                     Else
@@ -338,7 +338,7 @@ Partial Public Class PromiseReport
         ResultDataSet.Tables.Add(SubPayDiscountTable)
 
         'discount result table
-        FinalSaleAmount = grandTotalAfterVAT
+        FinalSaleAmount = grandTotalAfterVAT + Max(TotalPayAfterDiscount, 0)
         TotalMinus = grandTotalAfterVAT
 
 
@@ -493,7 +493,7 @@ Partial Public Class PromiseReport
             'count qty per bill
             PromotionMixMatch = objDB.List("select SUM(b.Amount) AS TotalQty from OrderTransaction a, OrderDetail b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND b.OrderStatusID<>3" & ShopWhereA, objCnn)
 
-            TotalBill = 1
+            TotalBill = BillStat.Rows(0).Item("TotalBill")
             TotalCustomer = 1
 
             'get data
@@ -517,7 +517,11 @@ Partial Public Class PromiseReport
                     TmpBillRow.Item("Col1") = "Avg Per Customer"
                     TmpBillRow.Item("Col2") = TotalCustomer.ToString(FormatObject.QtyFormat, myCultureInfo)
                     TmpBillRow.Item("Col3") = grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, myCultureInfo)
-                    TmpBillRow.Item("Col4") = (grandTotalAfterVAT / TotalCustomer).ToString(FormatObject.CurrencyFormat, myCultureInfo)
+                    If TotalCustomer > 0 Then
+                        TmpBillRow.Item("Col4") = (grandTotalAfterVAT / TotalCustomer).ToString(FormatObject.CurrencyFormat, myCultureInfo)
+                    Else
+                        TmpBillRow.Item("Col4") = "-"
+                    End If
                     StatSummaryTable.Rows.Add(TmpBillRow)
                 End If
 
@@ -528,7 +532,7 @@ Partial Public Class PromiseReport
                     TmpBillRow.Item("ColSpan") = 0
                     TmpBillRow.Item("Col1") = "Avg Per Bill"
                     TmpBillRow.Item("Col2") = TotalBill.ToString(FormatObject.QtyFormat, myCultureInfo)
-                    TmpBillRow.Item("Col3") = grandTotalAfterVAT.ToString(FormatObject.QtyFormat, myCultureInfo)
+                    TmpBillRow.Item("Col3") = grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, myCultureInfo)
                     TmpBillRow.Item("Col4") = (grandTotalAfterVAT / TotalBill).ToString(FormatObject.CurrencyFormat, myCultureInfo)
                     StatSummaryTable.Rows.Add(TmpBillRow)
                 End If

@@ -124,6 +124,9 @@ Public Class PromiseReportTests
         Assert.Equal({"100.00", "30.00", "150.00", "30.00", "310.00"}, Column(receipts, "TotalSale"))
         Assert.Equal({"Used Bills:4", "Voided Bills:1"}, summary.Tables("BillSummary").AsEnumerable().Take(2).Select(Function(r) r("Col1") & ":" & r("Col2")).ToArray())
         Assert.Equal("4", CStr(summary.Tables("StatSummary").Rows(0)("Col2")))   ' customers
+        ' Only a voided bill in the order tables: no bill used.
+        Sale(0, True, False, False, summary, more:=Sub() Exec("INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, ReceiptID, TransactionStatusID) VALUES (5,1,1,'2024-03-01',5,4)"))
+        Assert.Equal({"Used Bills:0", "Voided Bills:1", "Total Bills:1"}, summary.Tables("BillSummary").AsEnumerable().Take(3).Select(Function(r) r("Col1") & ":" & r("Col2")).ToArray())
         Assert.Equal({"11 - 12", "12 - 13", "13 - 14", "14 - 15", "Summary"}, Column(Sale(0, False, False, True, Nothing, 0), "Header"))
         Assert.Equal({"310.00", "310.00"}, Column(Sale(4, True, False, False, Nothing, 0), "TotalSale"))
     End Sub
