@@ -221,6 +221,13 @@ CREATE TABLE OrderDetail (
   PRIMARY KEY (OrderDetailID, TransactionID, ComputerID)
 );
 
+CREATE TABLE OrderCommentDetail (
+  TransactionID int NOT NULL,
+  ComputerID int NOT NULL,
+  CommentID int,
+  Amount decimal(18,4) DEFAULT 0
+);
+
 CREATE TABLE OrderDiscountDetail (
   OrderDetailID int NOT NULL,
   TransactionID int NOT NULL,

@@ -81,7 +81,7 @@ Partial Public Class ReportV6
         dtGraph.Columns.Add("Value1", GetType(Double))
         nRow = 1
         Dim misc As Double
-        Dim totalQty As Integer = 0
+        Dim totalQty As Double = 0
         Dim totalSalePrice As Double = 0
         Dim totalRetailPrice As Double = 0
         saleModeNetPriceVat = 0
@@ -286,6 +286,7 @@ Partial Public Class ReportV6
                     End If
                     returntext = returntext.Append("<td align=""right"" class=""" & temp & """>" & CDbl(0).ToString(FormatObject.CurrencyFormat, mCulture) & "</td>")
                     RowTotalAmount = 0
+                    RowTotalPrice = 0
                 End If
 
                 If Not IsDBNull(dtTable.Rows(i)("TotalRetailPrice")) And Not IsDBNull(dtTable.Rows(i)("TotalPrice")) And ((dtTable.Rows(i)("ProductSettype") >= 0) Or (dtTable.Rows(i)("ProductSettype") = -4)) Then
@@ -301,8 +302,8 @@ Partial Public Class ReportV6
                 End If
 
                 '-----------------------Total Discount-----------
+                misc = 0
                 If dtTable.Rows(i)("TransactionStatusID") = 2 Then
-                    misc = 0
                     If Not IsDBNull(dtTable.Rows(i)("MemberDiscount")) Then
                         misc += dtTable.Rows(i)("MemberDiscount")
                         AllPrice(2) += dtTable.Rows(i)("MemberDiscount")
@@ -550,9 +551,9 @@ Partial Public Class ReportV6
                             dtGroup(0)("AlreadyProcess") = 1
                             totalItemQty = CDbl(dtGroup(0)("Amount"))
                             sumRowTotalQty += totalItemQty
-                            If dtGroup(0)("TransactionStatusID") = 2 And Not IsDBNull(dtGroup(0)("TotalRetailPrice")) And Not IsDBNull(dtGroup(0)("TotalPrice")) Then
+                            If Not IsDBNull(dtGroup(0)("TotalRetailPrice")) And Not IsDBNull(dtGroup(0)("TotalPrice")) Then
 
-                                If (dtGroup(0)("ProductSettype") >= 0) Or (dtGroup(0)("ProductSettype") = -4) Then
+                                If dtGroup(0)("TransactionStatusID") = 2 And ((dtGroup(0)("ProductSettype") >= 0) Or (dtGroup(0)("ProductSettype") = -4)) Then
                                     My_ProductTotalPrice += dtGroup(0)("TotalRetailPrice")
                                     My_RowTotalPrice += dtGroup(0)("TotalRetailPrice") - dtGroup(0)("TotalPrice")
                                     If Not IsDBNull(dtGroup(0)("MemberDiscount")) Then
@@ -860,11 +861,13 @@ Partial Public Class ReportV6
             ServiceChargeVATAmount = 0
             txVatType = "V"
 
-            sqlstr = "Select * from ProductLevel where ProductLevelID IN (" & ShopID & ") AND DisplayReceiptVATAbleType = 2 "
-            newTableVAT = objDB.List(sqlstr, objCnn)
+            If ShopID <> "" Then
+                sqlstr = "Select * from ProductLevel where ProductLevelID IN (" & ShopID & ") AND DisplayReceiptVATAbleType = 2 "
+                newTableVAT = objDB.List(sqlstr, objCnn)
 
-            If newTableVAT.Rows.Count > 0 Then
-                txVatType = "E"
+                If newTableVAT.Rows.Count > 0 Then
+                    txVatType = "E"
+                End If
             End If
 
             returntext = returntext.Append("<tr><td colspan=""" & c & """ height=""5""></td></tr>")
@@ -993,7 +996,7 @@ Partial Public Class ReportV6
             '----------------------Eachproduct Comment-----------------
             rtEachProductComment = objDB.List("select * from ProgramPropertyValue where ProgramTypeID=1 AND PropertyID=91 AND KeyID=1", objCnn)
             If rtEachProductComment.Rows.Count > 0 AndAlso rtEachProductComment.Rows(0)("PropertyValue") = 1 Then
-                rtEachProductCommentResult = objDB.List("select SUM(b.Amount) As TotalQty,ProductID,ProductCode,ProductName from ordertransaction a, ordercommentdetail b, Products p where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.CommentID=p.ProductID AND a.TransactionStatusID=2 AND a.ReceiptID>0 AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & " group by ProductID,ProductCode,ProductName", objCnn)
+                rtEachProductCommentResult = objDB.List("select SUM(b.Amount) As TotalQty,ProductID,ProductCode,ProductName from ordertransaction a, ordercommentdetail b, Products p where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.CommentID=p.ProductID AND a.TransactionStatusID=2 AND a.ReceiptID>0 AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & If(ShopID <> "", " AND FIND_IN_SET(a.ShopID, REPLACE(@p0, ' ', '')) > 0", "") & " group by ProductID,ProductCode,ProductName", objCnn, ShopID)
                 returntext = returntext.Append("<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">")
                 returntext = returntext.Append("<tr bgColor=""" & AdminBGColor & """>")
                 returntext = returntext.Append("<td align=""center"" class=""tdHeader"">Comment Code</td>")

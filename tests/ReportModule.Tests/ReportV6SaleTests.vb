@@ -189,6 +189,13 @@ Public Class ReportV6SaleTests
         Setup()
         Dim html As String = Sale("1", ReportByProduct:=True)
         HasRows(html, "Food :: Rice|" & vbLf & "1)|P1|Fried Rice|50.00|5|83.33%|250.00|", "Drink :: Tea|" & vbLf & "1)|P2|Green Tea|30.00|1|16.67%|30.00|", "Total|6|100.00%|280.00|", "Cash|250.00|")
+        ' Half a cup of tea: 5 of the 5.5 items are Fried Rice.
+        Setup("UPDATE OrderDetail SET Amount=0.5 WHERE TransactionID=2")
+        HasRows(Sale("1", ReportByProduct:=True), "1)|P1|Fried Rice|50.00|5|90.91%|250.00|")
+        ' The comments of shop 1's bill are counted, not those of shop 2's.
+        Setup("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,91,1,1)",
+              "INSERT INTO OrderCommentDetail (TransactionID, ComputerID, CommentID, Amount) VALUES (1,1,2,2),(4,1,2,3)")
+        HasRows(Sale("1", ReportByProduct:=True), "P2|Green Tea|2|")
     End Sub
 
     ' Bill 2 (the green tea on card) is taken away; the others are eaten in.
