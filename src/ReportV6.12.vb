@@ -293,8 +293,8 @@ Partial Public Class ReportV6
 
             ExemptVATSQL = ""
             If CheckColumnExist Then
-                ExemptVATSQL &= ", a.TransactionExemptVAT as TransactionExemptVAT, "
-                ExemptVATSQL &= " (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
+                ExemptVATSQL &= ", Sum(a.TransactionExemptVAT) as TransactionExemptVAT, "
+                ExemptVATSQL &= " Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                 Sql2 &= ", a.TransactionExemptVAT "
             Else
                 ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
@@ -792,8 +792,8 @@ Partial Public Class ReportV6
                                         "TransactionExemptVAT decimal(18,4), DiffForPaymentNotCalVAT decimal(18,4))", objCnn)
                         ExemptVATSQL = ""
                         If CheckColumnExist Then
-                            ExemptVATSQL &= ", a.TransactionExemptVAT as TransactionExemptVAT, "
-                            ExemptVATSQL &= " (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
+                            ExemptVATSQL &= ", Sum(a.TransactionExemptVAT) as TransactionExemptVAT, "
+                            ExemptVATSQL &= " Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                             Sql2 &= ", a.TransactionExemptVAT "
                         Else
                             ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "

@@ -153,6 +153,9 @@ Public Class ReportV6OtherTests
                 "Sub Total|2|2|30.00|100.00|130.00|0.00|130.00|0.00|130.00|130.00|0.00|65.00|65.00|100.00|30.00|30.00|130.00|-",
                 "Sub Total|1|1|0.00|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-|-|150.00|-",
                 "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-")
+        ' Per shop, the exempt VAT of bills 1 and 3 (5 each) adds up for shop 1.
+        ByGroup(2, "0", dt, Mapping:="UPDATE OrderTransaction SET TransactionExemptVAT=5 WHERE TransactionID IN (1,3)")
+        Assert.Equal({"1:10:-10", "1:10:-10", "2:0:0"}, dt.Rows.Cast(Of DataRow).Select(Function(r) $"{r("ShopID")}:{CDbl(r("TransactionExemptVAT"))}:{CDbl(r("DiffForPaymentNotCalVAT"))}"))
     End Sub
 
     ' Per day of one shop, and per shop when shop 0 asks for every shop.
@@ -188,6 +191,9 @@ Public Class ReportV6OtherTests
         HasRows(html, "02/03/2024|1|1|-|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-||150.00|-|1|40.00",
                 "01/03/2024|1|1|30.00|-|30.00|0.00|30.00|0.00|30.00|30.00|0.00|30.00|30.00|-|30.00|30.00|30.00|-|&nbsp;|&nbsp;",
                 "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-|1|40.00")
+        ' Bill 2 moved to Garden: day 1 there adds the exempt VAT of bills 1 and 2 (5 each).
+        ByGroup(2, "1", dt, 0, "UPDATE OrderTransaction SET TableID=1, TransactionExemptVAT=5 WHERE TransactionID IN (1,2)")
+        Assert.Equal(10.0, CDbl(dt.Rows(0)("TransactionExemptVAT")))
         html = ByGroup(3, "1", dt, 1)
         Assert.Equal("032024:Z=1 Garden 5 250", String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("ZoneName")} {CDbl(r("Amount"))} {CDbl(r("RetailPrice"))}")))
         HasRows(html, "03/2024|2|2|-|250.00|250.00|0.00|250.00|0.00|250.00|250.00|0.00|125.00|125.00|250.00|-||250.00|-|1|40.00")
