@@ -100,7 +100,7 @@ Partial Public Class ReportV6
                 If Integer.TryParse(ShopItem, ShopValue) Then ShopIDList.Add(ShopValue.ToString(CultureInfo.InvariantCulture))
             Next
         End If
-        Dim StrFilterShop As String = "Select * from ProductLevel where ProductLevelID IN (" & String.Join(",", ShopIDList) & ") AND DisplayReceiptVATableType = 2 "
+        Dim StrFilterShop As String = "Select * from ProductLevel where ProductLevelID IN (" & If(ShopIDList.Count > 0, String.Join(",", ShopIDList), "NULL") & ") AND DisplayReceiptVATableType = 2 "
         Dim TaxResult As DataTable = objDB.List(StrFilterShop, objCnn)
         ' "E" is chosen if any selected shop has DisplayReceiptVATableType = 2. It changes the
         ' bill footer. "V" shows service charge and other income with their VAT added, then
@@ -189,12 +189,13 @@ Partial Public Class ReportV6
                     filterstr = "LinkTransactionID = " & resultTable.Rows(k)("TransactionID").ToString & " AND LinkComputerID = " & resultTable.Rows(k)("ComputerID").ToString
                     IncomeRow = FullTaxData.Select(filterstr)
                     If IncomeRow.GetUpperBound(0) >= 0 Then
+                        Dim FullTaxHeader As String
                         If Not IsDBNull(IncomeRow(0)("DocumentTypeHeader")) Then
-                            HeaderDocString = IncomeRow(0)("DocumentTypeHeader")
+                            FullTaxHeader = IncomeRow(0)("DocumentTypeHeader")
                         Else
-                            HeaderDocString = ""
+                            FullTaxHeader = ""
                         End If
-                        ReturnDocNumber = " (" & FormatDocNumber.GetReceiptHeader(HeaderDocString, IncomeRow(0)("ReceiptYear"), IncomeRow(0)("ReceiptMonth"), IncomeRow(0)("ReceiptID")) & ") "
+                        ReturnDocNumber = " (" & FormatDocNumber.GetReceiptHeader(FullTaxHeader, IncomeRow(0)("ReceiptYear"), IncomeRow(0)("ReceiptMonth"), IncomeRow(0)("ReceiptID")) & ") "
                     Else
                         ReturnDocNumber = ""
                     End If
@@ -235,8 +236,8 @@ Partial Public Class ReportV6
                 If Trim(CancelBillText) <> "" Then
                     'Void Message
                     ShowAllNotes = ShowAllNotes.Append("<tr>")
-                    ' The void note spans 5 + CountColspan columns.
-                    ShowAllNotes = ShowAllNotes.Append("<td colspan=""" & (5 + CountColspan).ToString & """ align=""left"" class=""" & ProductStyle & """>" & CancelBillText & "</td>")
+                    ' The void note spans 4 + CountColspan columns.
+                    ShowAllNotes = ShowAllNotes.Append("<td colspan=""" & (4 + CountColspan).ToString & """ align=""left"" class=""" & ProductStyle & """>" & CancelBillText & "</td>")
                     ShowAllNotes = ShowAllNotes.Append("</tr>")
                 End If
 

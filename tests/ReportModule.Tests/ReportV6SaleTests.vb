@@ -169,6 +169,12 @@ Public Class ReportV6SaleTests
         Assert.Contains("Receipt No. R2403/000003", detail)
         HasRows(detail, "1)|P1|Fried Rice|50.00|3|150.00|V|")
         Assert.DoesNotContain("R2403/000001", detail)
+        ' Tax invoices: bill 1's has a document type without a header, bill 3's is of type 11 (TX).
+        Db.Exec("INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeHeader) VALUES (11,0,1,1,'TX')",
+                "INSERT INTO OrderFullTaxInvoiceLink (TransactionID, ComputerID, FullTaxInvoiceID, FullTaxInvoiceComputerID) VALUES (1,1,1,1),(3,1,2,1)",
+                "INSERT INTO OrderTransactionFullTaxInvoice (FullTaxInvoiceID, FullTaxInvoiceComputerID, TransactionID, ComputerID, DocType, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1,1,1,1,99,1,3,2024),(2,1,3,1,11,2,3,2024)")
+        detail = Rows(New ReportV6().BillDetailReport(detail, "#eee", "#ccc", False, 1, "", "", "1", 0, 0, Db.LangPath, New DataTable, New DataTable, "", 1, cnn))
+        Assert.Contains("Receipt No. R2403/000003 (TX2403/000002)", detail)
     End Sub
 
     <Fact>
