@@ -1146,6 +1146,12 @@ Partial Public Class ReportV6
             SQLErr = "Sale Report Error At Step : " & FindErrorOn & " : " & ex.ToString
             SQLErr = "Insert INTO ErrorLog(ErrorMessage, ErrorTime) VALUES('" & Replace(SQLErr, "'", "''") & "', {ts '" & Now.Year & Format(Now, "-MM-dd HH:mm:ss") & "'})"
             objDB.sqlExecute(SQLErr, objCnn)
+            If stamp <> "" Then
+                objDB.sqlExecute("DROP TABLE IF EXISTS DummyHourly" & stamp, objCnn)
+                objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType" & stamp, objCnn)
+                objDB.sqlExecute("DROP TABLE IF EXISTS AllProductReport" & stamp, objCnn)
+                objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductRevenue" & stamp & ",DummyProductRevenue1" & stamp & ",DummyUsedPackage" & stamp, objCnn)
+            End If
             Throw ex
         End Try
     End Function
