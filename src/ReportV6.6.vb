@@ -204,6 +204,7 @@ Partial Public Class ReportV6
         Dim TotalCashIn As Double = 0
         Dim GrandTotalCashInOut As Decimal = 0
         Dim GrandTotalInOut As Decimal = 0
+        Dim GrandTotalRefundCash As Decimal = 0
         Dim havemenualAddIncome, haveMulti As Boolean
         Dim NotInRev As Double
         For a = 0 To dtTable.Rows.Count - 1
@@ -698,8 +699,7 @@ Partial Public Class ReportV6
                 detail = detail.Append("<td bgColor=""#ccffff"" align=""right"" class=""smallText"">" & formatTime & "</td>")
 
                 TotalCash = TotalCash + TotalCashOut
-                GrandTotalCashInOut = GrandTotalCashInOut + TotalCashOut
-                GrandTotalInOut = GrandTotalInOut + TotalCash
+                GrandTotalRefundCash = GrandTotalRefundCash + TotalCashOut
             End If ' CashOUT 
             If dtTable.Rows(a)("TotalBill") = 0 Then
                 detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & "-" & "</td>")   ' 8   
@@ -830,7 +830,7 @@ Partial Public Class ReportV6
                 detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTaxEx, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
 
             End If
-            If TotalIncomeAll <> 0 Then
+            If IncomeType.Rows.Count <> 0 Then
                 For i = 0 To IncomeType.Rows.Count - 1
                     detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(TotalIncomeType(i), Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '5'0
                 Next i
@@ -921,7 +921,7 @@ Partial Public Class ReportV6
             detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalInOut.ToString(FormatObject.CurrencyFormat, c) & "</td>")
         End If
         If haveCashInOutRefundCashData = True Then
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalCashInOut.ToString(FormatObject.CurrencyFormat, c) & "</td>")
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalRefundCash.ToString(FormatObject.CurrencyFormat, c) & "</td>")
         End If
         If GrandNoTransaction = 0 Then
             detail = detail.Append("<td align=""right"" class=""smallText"">-</td>")
