@@ -80,7 +80,11 @@ Partial Public Class ReportV6
                 ColVisible = "3"
             End If
         Else
-            ColVisible = "4"
+            If IsDiscount Then
+                ColVisible = "7"
+            Else
+                ColVisible = "4"
+            End If
         End If
 
         HTML = New StringBuilder
