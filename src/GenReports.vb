@@ -75,9 +75,9 @@ Partial Public Class GenReports
          " GROUP BY g.MaterialCode,g.MaterialName,h.UnitSmallName" & ExtCol
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyCalMaterial", objCnn)
         If Radio4 = True Then
-            objDB.sqlExecute("create table DummyCalMaterial (MaterialCode varchar(50), MaterialName varchar(100), TotalAmount decimal(18,4), UnitSmallName varchar(50), SaleDate date)", objCnn)
+            objDB.sqlExecute("create temporary table DummyCalMaterial (MaterialCode varchar(50), MaterialName varchar(100), TotalAmount decimal(18,4), UnitSmallName varchar(50), SaleDate date)", objCnn)
         Else
-            objDB.sqlExecute("create table DummyCalMaterial (MaterialCode varchar(50), MaterialName varchar(100), TotalAmount decimal(18,4), UnitSmallName varchar(50))", objCnn)
+            objDB.sqlExecute("create temporary table DummyCalMaterial (MaterialCode varchar(50), MaterialName varchar(100), TotalAmount decimal(18,4), UnitSmallName varchar(50))", objCnn)
         End If
 
         objDB.sqlExecute("insert into DummyCalMaterial " & ExtendQuery, objCnn)
