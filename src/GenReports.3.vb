@@ -54,14 +54,14 @@ Partial Public Class GenReports
                                 "from packagehistoryrecord " & _
                                 "where 0=0" & strShopQry & " group by PackageID,ProductLevelID"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyChangePackage", objCnn)
-        objDB.sqlExecute("create table DummyChangePackage (PackageID int, ProductLevelID int, TotalChangeRecord int, TotalDelRecord int)", objCnn)
+        objDB.sqlExecute("create temporary table DummyChangePackage (PackageID int, ProductLevelID int, TotalChangeRecord int, TotalDelRecord int)", objCnn)
         objDB.sqlExecute("insert into DummyChangePackage " + strCriteria, objCnn)
 
         strCriteria = "select a.PackageID,a.ProductLevelID,count(*) AS TotalNum, sum(b.PackageStatus) AS TotalUsed" & _
                             " from DummyChangePackage a, PackageHistory b" & _
                             " where a.PackageID=b.PackageID AND a.ProductLevelID=b.ProductLevelID group by a.PackageID,a.ProductLevelID"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPackage1", objCnn)
-        objDB.sqlExecute("create table DummyPackage1 (PackageID int, ProductLevelID int, TotalNum int, TotalUsed int)", objCnn)
+        objDB.sqlExecute("create temporary table DummyPackage1 (PackageID int, ProductLevelID int, TotalNum int, TotalUsed int)", objCnn)
         objDB.sqlExecute("insert into DummyPackage1 " + strCriteria, objCnn)
 
         strCriteria = "select a.*,b.*,CONCAT(h.MemberFirstName,' ',h.MemberLastName) AS MemberFullName,ot.ReceiptID,ot.ReceiptMonth,ot.ReceiptYear" & _
