@@ -38,14 +38,14 @@ Partial Public Class GenReports
         ' Dropping first clears tables left behind by an earlier run that stopped before its
         ' final drops.
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialCost", objCnn)
-        objDB.sqlExecute("create table DummyMaterialCost (MaterialID int, UnitSmallID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummyMaterialCost (MaterialID int, UnitSmallID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4))", objCnn)
         ' Purchase cost per material and unit, from document types marked for standard
         ' profit/loss. The actual-cost query below joins this table, so it must be filled
         ' first.
         objDB.sqlExecute("insert into DummyMaterialCost " & Sqltotal, objCnn)
         'calculate total amount stand use material
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialStdCost", objCnn)
-        objDB.sqlExecute("create table DummyMaterialStdCost (MaterialID int, TotalAmountStd decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummyMaterialStdCost (MaterialID int, TotalAmountStd decimal(18,4))", objCnn)
         ' Standard use comes from document types 20 and 21. The stock movement is negated so
         ' that outgoing stock counts as positive use.
         Sqltotal = "select b.ProductID as MaterialID, sum(-c.MovementInStock*b.UnitSmallAmount) as TotalAmountStd " & _
@@ -56,7 +56,7 @@ Partial Public Class GenReports
                   "a.DocumentDate < " & EndDateStr & ") and a.productlevelid=" & ShopID.ToString & " group by b.ProductID"
         objDB.sqlExecute("insert into DummyMaterialStdCost " & Sqltotal, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialActualCost", objCnn)
-        objDB.sqlExecute("create table DummyMaterialActualCost (MaterialGroupID int, MaterialDeptID int, MaterialGroupName varchar(100), MaterialDeptName varchar(100), MaterialName varchar(100), MaterialCode varchar(50), MaterialID int, UnitSmallID int, TotalUse decimal(18,4), TotalPrice decimal(18,4), TotalAmount decimal(18,4), PricePerUnit float, UnitSmallName varchar(50), Deleted bit)", objCnn)
+        objDB.sqlExecute("create temporary table DummyMaterialActualCost (MaterialGroupID int, MaterialDeptID int, MaterialGroupName varchar(100), MaterialDeptName varchar(100), MaterialName varchar(100), MaterialCode varchar(50), MaterialID int, UnitSmallID int, TotalUse decimal(18,4), TotalPrice decimal(18,4), TotalAmount decimal(18,4), PricePerUnit float, UnitSmallName varchar(50), Deleted bit)", objCnn)
         ' Materials are left-joined, so a product with no materials row still appears, with
         ' NULL names. PricePerUnit = TotalPrice/TotalAmount, for example 500/250 = 2 per small
         ' unit. It is NULL when there was no purchase or the amount is 0.
@@ -166,7 +166,7 @@ Partial Public Class GenReports
                 "a.ReceiptID > 0 AND b.VATType IN (1,2) AND b.ProductSetType NOT IN (-1,-3,14,16) AND (a.SaleDate >= " & StartDateStr & " AND " & _
                 "a.SaleDate < " & EndDateStr & ") GROUP BY a.TransactionID,a.ComputerID,b.VATType"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
-        objDB.sqlExecute("create table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint,TotalProductSale decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint,TotalProductSale decimal(18,4))", objCnn)
         ' This table is left in place on purpose, because PackageProductCost reads it
         ' afterwards.
         objDB.sqlExecute("insert into DummySaleReport " & strsql, objCnn)
