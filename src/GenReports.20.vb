@@ -64,7 +64,7 @@ Partial Public Class GenReports
                             "from Products a left outer join DummyFlexibleProducts_1 b ON a.ProductID=b.ProductID left outer join DummyFlexibleProducts_2 c " & _
                                 "on b.ProductID=c.ProductID AND b.SessionID=c.SessionID where c.SessionID='" & MySqlHelper.EscapeString(If(SessionID, "")) & "'" & ProductSQL
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProducts", objCnn)
-        objDB.sqlExecute("create table DummyProducts (ProductID int, ProductDeptID int, ProductCode varchar(50), ProductName varchar(100), ProductSet tinyint, " & _
+        objDB.sqlExecute("create temporary table DummyProducts (ProductID int, ProductDeptID int, ProductCode varchar(50), ProductName varchar(100), ProductSet tinyint, " & _
                             "MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int, Deleted bit, TotalMaterialAmount decimal(18,4), TotalSold int)", objCnn)
 
         objDB.sqlExecute("insert into DummyProducts " & StrSQL, objCnn)
@@ -76,7 +76,7 @@ Partial Public Class GenReports
                     ") and a.productlevelid=" & ShopID.ToString & " group by b.ProductID, b.ProductUnit"
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialCost", objCnn)
-        objDB.sqlExecute("create table DummyMaterialCost (MaterialID int, UnitSmallID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4))", objCnn)
+        objDB.sqlExecute("create temporary table DummyMaterialCost (MaterialID int, UnitSmallID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4))", objCnn)
         objDB.sqlExecute("insert into DummyMaterialCost " & StrSQL, objCnn)
 
         StrSQL = "SELECT a.*,b.*,c.MaterialName,c.MaterialCode,d.UnitSmallName FROM DummyProducts a " & _
@@ -278,7 +278,7 @@ Partial Public Class GenReports
         End If
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyDiscount", objCnn)
-        objDB.sqlExecute("create table DummyDiscount (TransactionID int, ComputerID int, CouponDiscount decimal(18,4), VoucherDiscount decimal(18,4)," & _
+        objDB.sqlExecute("create temporary table DummyDiscount (TransactionID int, ComputerID int, CouponDiscount decimal(18,4), VoucherDiscount decimal(18,4)," & _
                          " TotalPayment decimal(18,4))", objCnn)
 
         'now add from discount
@@ -404,7 +404,7 @@ Partial Public Class GenReports
 
         If isForVoidPTTQRPaymentReport Then
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyQRPaymentInfo", objCnn)
-            sSQL = "create table DummyQRPaymentInfo (TransactionID int, ComputerID int, " & _
+            sSQL = "create temporary table DummyQRPaymentInfo (TransactionID int, ComputerID int, " & _
                                                     "EDC_ReferenceNo varchar(50) NULL, " & _
                                                     "EDC_TransID varchar(50) NULL, " & _
                                                     "EDC_BankAccount varchar(50) NULL, " & _
@@ -444,7 +444,7 @@ Partial Public Class GenReports
             mds = objDB.List(sSQL, objCnn)
         Else
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType", objCnn)
-            objDB.sqlExecute("create table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
+            objDB.sqlExecute("create temporary table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))", objCnn)
             objDB.sqlExecute("insert into DummyDocType select DocumentTypeID,ComputerID,DocumentTypeHeader from DocumentType where DocumentTypeID=11" _
                                    & " AND langid=" & LangID.ToString, objCnn)
 
