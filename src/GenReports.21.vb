@@ -291,7 +291,7 @@ Partial Public Class GenReports
         Else
             SQL = "DROP TABLE IF EXISTS DummyDocType"
             objDB.sqlExecute(SQL, objCnn)
-            SQL = "create table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))"
+            SQL = "create temporary table DummyDocType (DocumentTypeID int, ComputerID int, DocumentTypeHeader varchar(50))"
             objDB.sqlExecute(SQL, objCnn)
             SQL = "insert into DummyDocType select DocumentTypeID,ComputerID,DocumentTypeHeader from DocumentType Where DocumentTypeID=11 AND langid=" & LangID.ToString()
             objDB.sqlExecute(SQL, objCnn)
@@ -348,7 +348,7 @@ Partial Public Class GenReports
         If ViewOption = 0 Then
             SQL = "select a.TransactionID, a.ComputerID, sum(payamount) AS TotalPay from paybycreditmoney a group by a.TransactionID, a.ComputerID"
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyCreditMoney", objCnn)
-            objDB.sqlExecute("create table DummyCreditMoney (TransactionID int, ComputerID int, TotalPay decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummyCreditMoney (TransactionID int, ComputerID int, TotalPay decimal(18,4))", objCnn)
             objDB.sqlExecute("insert into DummyCreditMoney " & SQL, objCnn)
 
             SQL = "SELECT c.ReceiptYear AS CMReceiptYear,c.ReceiptMonth AS CMReceiptMonth,c.ReceiptID AS CMReceiptID,c.CreditMoneyStatusID"
