@@ -54,7 +54,7 @@ Partial Public Class GenReports
         strFoodID = ""
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscount", objCnn)
-        objDB.sqlExecute("create table DummyPromotionDiscount (OrderStatusID int, OrderDetailID int, TransactionID int, ComputerID int, MemberDiscount decimal(18,4),StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),VoucherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4),SalePrice decimal(18,4),TotalRetailPrice decimal(18,4),TotalPrice decimal(18,4),Amount decimal(18,4), MemberPriceGroupID int,StaffPriceGroupID int,PromotionPriceID int, PromotionNPriceID int, ProductID int, ProductName varchar(255), ProductName1 varchar(255), ProductCode varchar(255), ShopID int )", objCnn)
+        objDB.sqlExecute("create temporary table DummyPromotionDiscount (OrderStatusID int, OrderDetailID int, TransactionID int, ComputerID int, MemberDiscount decimal(18,4),StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),VoucherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4),SalePrice decimal(18,4),TotalRetailPrice decimal(18,4),TotalPrice decimal(18,4),Amount decimal(18,4), MemberPriceGroupID int,StaffPriceGroupID int,PromotionPriceID int, PromotionNPriceID int, ProductID int, ProductName varchar(255), ProductName1 varchar(255), ProductCode varchar(255), ShopID int )", objCnn)
 
         sSQL1 = "select d.OrderStatusID,b.OrderDetailID,b.TransactionID,b.ComputerID,b.MemberDiscount,b.StaffDiscount,b.CouponDiscount,b.OtherPercentDiscount,b.EachProductOtherDiscount,b.VoucherDiscount,b.PricePromotionDiscount,b.SalePrice,b.TotalRetailPrice,b.TotalPrice,d.Amount,a.MemberPriceGroupID,a.StaffPriceGroupID,d.PromotionPriceID,d.PromotionNPriceID,p.ProductID,p.ProductName,p.ProductName1,p.ProductCode,a.ShopID "
         sSQL1 = sSQL1 & "from ordertransaction a, orderdiscountdetail b, products p, orderdetail d where a.transactionid=b.transactionid AND a.ComputerID=b.ComputerID AND b.FoodID=p.ProductID AND b.TransactionID=d.TransactionID AND b.OrderDetailID=d.OrderDetailID AND b.ComputerID=d.ComputerID AND a.TransactionStatusID=2 AND a.ReceiptID>0 "
@@ -65,7 +65,7 @@ Partial Public Class GenReports
         dtTable = objDB.List(sSQL1, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscountSummary", objCnn)
-        objDB.sqlExecute("create table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4) )", objCnn)
+        objDB.sqlExecute("create temporary table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4) )", objCnn)
 
         StaffPriceGID = "8"
         DummyValue = 0
