@@ -27,7 +27,7 @@ Partial Public Class GenReports
         strSQL = "DROP TABLE IF EXISTS DummyPromotionOrder"
         objDB.sqlExecute(strSQL, objCnn)
 
-        strSQL = "CREATE TABLE DummyPromotionOrder " & _
+        strSQL = "CREATE TEMPORARY TABLE DummyPromotionOrder " & _
         "(TransactionID int, ComputerID int, OrderDetailID int, OrderStatusID int, PromotionID int, " & _
         " ProductID int, Amount decimal(18,4), TotalPrice decimal(18,4), ProductSetType int, " & _
         " Discount decimal(18,4), SessionID int, CloseComputerID int) "
@@ -98,7 +98,7 @@ Partial Public Class GenReports
         strSQL = "DROP TABLE IF EXISTS DummyPromotionOrderSummary"
         objDB.sqlExecute(strSQL, objCnn)
 
-        strSQL = "CREATE TABLE DummyPromotionOrderSummary " & _
+        strSQL = "CREATE TEMPORARY TABLE DummyPromotionOrderSummary " & _
         "(TransactionID int, ComputerID int, OrderDetailID int, " & _
         "Discount decimal(18,4)) "
         objDB.sqlExecute(strSQL, objCnn)
@@ -168,7 +168,7 @@ Partial Public Class GenReports
         strSQL = "DROP TABLE IF EXISTS DummyPromotionDiscountSummary"
         objDB.sqlExecute(strSQL, objCnn)
 
-        strSQL = "CREATE TABLE DummyPromotionDiscountSummary " & _
+        strSQL = "CREATE TEMPORARY TABLE DummyPromotionDiscountSummary " & _
         "(PromotionID int, ProductID int, Amount decimal(18,4), TotalPrice decimal(18,4), " & _
         " Discount decimal(18,4), SessionID int, CloseComputerID int) "
         objDB.sqlExecute(strSQL, objCnn)
