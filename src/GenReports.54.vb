@@ -76,7 +76,7 @@ Partial Public Class GenReports
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMinMaxTran", objCnn)
         If dtProperty.Rows(0).Item("FrontSystemType") = 1 Then
-            objDB.sqlExecute("create table DummyMinMaxTran (SaleDate date,ComputerID int, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
+            objDB.sqlExecute("create temporary table DummyMinMaxTran (SaleDate date,ComputerID int, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
 
             If GroupType = 2 Then
                 ShopImportCode = "select a.SaleDate,a.CloseComputerID,MIN(pt.ReceiptID) AS ReceiptID,MIN(pt.ReceiptMonth) AS ReceiptMonth,MIN(pt.ReceiptYear) AS ReceiptYear, " &
@@ -98,7 +98,7 @@ Partial Public Class GenReports
             " inner join ComputerName t ON a.CloseComputerID=t.ComputerID  left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
             "where a.TransactionStatusID=2 AND a.ReceiptID > 0 AND a.DocType IN (8) AND dt.LangID=" & LangID.ToString & Condition & " group by a.SaleDate,a.CloseComputerID,t.RegistrationNumber Order By a.SaleDate,a.CloseComputerID"
         Else
-            objDB.sqlExecute("create table DummyMinMaxTran (SaleDate date, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
+            objDB.sqlExecute("create temporary table DummyMinMaxTran (SaleDate date, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
 
 
             If GroupType = 2 Then
