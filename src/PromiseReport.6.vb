@@ -61,7 +61,7 @@ Partial Public Class PromiseReport
 
             sql = "select a.TransactionID, a.ComputerID, sum(payamount) AS TotalPay from paybycreditmoney a group by a.TransactionID, a.ComputerID"
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyCreditMoney", objCnn)
-            objDB.sqlExecute("create table DummyCreditMoney (TransactionID int, ComputerID int, TotalPay decimal(18,4))", objCnn)
+            objDB.sqlExecute("create temporary table DummyCreditMoney (TransactionID int, ComputerID int, TotalPay decimal(18,4))", objCnn)
             objDB.sqlExecute("insert into DummyCreditMoney " & sql, objCnn)
 
             sql = "SELECT c.ReceiptYear AS CMReceiptYear,c.ReceiptMonth AS CMReceiptMonth,c.ReceiptID AS CMReceiptID,c.CreditMoneyStatusID,CONCAT(sf1.StaffFirstName, ' ',sf1.StaffLastName) AS PaidStaffName,"
