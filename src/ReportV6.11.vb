@@ -135,7 +135,7 @@ Partial Public Class ReportV6
             SQLStr = "Select a.ShopID,pl.ProductLevelCode,pl.ProductLevelName As ShopName, PromotionID, PromotionName, SUM(TotalDiscount) As TotalDiscount,  SUM(TotalBill) As TotalBill, Sum(PriceAfterDiscount) as PriceAfterDiscount From " & tbName & " a Left outer join ProductLevel pl ON a.ShopID=pl.ProductLevelID Where 0=0 " & Condtion & " Group by a.ShopID,pl.ProductLevelCode,pl.ProductLevelName,PromotionID,PromotionName Order by pl.ProductLevelCode ASC, TotalDiscount DESC "
         Else
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionCoupon", objCnn)
-            objDB.sqlExecute("create table DummyPromotionCoupon (TransactionID int, ComputerID int, PriceGroupID int, TotalCoupon int)", objCnn)
+            objDB.sqlExecute("create temporary table DummyPromotionCoupon (TransactionID int, ComputerID int, PriceGroupID int, TotalCoupon int)", objCnn)
 
             strSQL = "insert into DummyPromotionCoupon (TransactionID,ComputerID,PriceGroupID,TotalCoupon) select a.transactionid,a.computerid,PriceGroupID,count(*) As TotalCoupon from ordertransaction a, paybyvoucher b where a.TransactionID=b.TransactionID AND a.computerid=b.computerid AND a.TransactionStatusID=2 AND a.ReceiptID>0 " & Replace(Condtion, "a.PromotionID", "b.PriceGroupID") & " group by a.transactionid,a.computerid,PriceGroupID"
             objDB.sqlExecute(strSQL, objCnn)
