@@ -521,12 +521,9 @@ Partial Public Class GenReports
             End If
 
 
-        Else
-            outputString += "</table>"
-
         End If
 
-        ' In the summary branch, this closes the totals table that the cash rows were added to.
+        ' This closes the totals table that the cash rows were added to.
         outputString += "</table><br>"
     End Function
 
