@@ -430,14 +430,16 @@ Partial Public Class GenReports
                     html &= "<td align=""center"" class=""smallText"" bgColor=""" & GrayBGColor & """>Total</td>"
                     html &= "<td align=""center"" class=""smallText"" bgColor=""" & GrayBGColor & """>Avg.</td>"
                     html &= "</tr>"
-                    html &= "<tr>"
-                    html &= "<td align=""left"" class=""smallText"">Avg Per Customer</td>"
-                    html &= "<td align=""right"" class=""smallText"">" & VoidSale.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
-                    html &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, cultureNew) & " </td>"
+                    If VoidSale <> 0 Then
+                        html &= "<tr>"
+                        html &= "<td align=""left"" class=""smallText"">Avg Per Customer</td>"
+                        html &= "<td align=""right"" class=""smallText"">" & VoidSale.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
+                        html &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, cultureNew) & " </td>"
 
-                    html &= "<td align=""right"" class=""smallText"">" & _
-                    (grandTotalAfterVAT / VoidSale).ToString(FormatObject.CurrencyFormat, cultureNew) & "</td>"
-                    html &= "</tr>"
+                        html &= "<td align=""right"" class=""smallText"">" & _
+                        (grandTotalAfterVAT / VoidSale).ToString(FormatObject.CurrencyFormat, cultureNew) & "</td>"
+                        html &= "</tr>"
+                    End If
                     html &= "<tr>"
 
                     html &= "<td align=""left"" class=""smallText"">Avg Per Bill</td>"

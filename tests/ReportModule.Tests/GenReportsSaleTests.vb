@@ -182,6 +182,9 @@ Public Class GenReportsSaleTests
                 "|Cash|370.00|92.50%|",
                 "|Avg Items Per Bill|4|10.00|2.50|",
                 "|Used Bills|4|400.00|")
+        ' Bills that count no customers give no average per customer.
+        Db.Exec("UPDATE OrderTransaction SET NoCustomer=0")
+        Assert.DoesNotContain("Avg Per Customer", New GenReports().SaleReportsAll(payTypes, output, grandTotal, New DataSet, True, "#eee", "#ccc", 1, 1, True, False, False, 0, StartDate, EndDate, 0, 0, 0, True, False, False, cnn))
         ' Shop 1 with its data in copy tables.
         Db.Exec("UPDATE Property SET ImportDataToCopyTable=1", "CREATE TABLE PayByCreditMoney0001 LIKE PayByCreditMoney")
         HasRows(Cells(New GenReports().SaleReportsAll(payTypes, output, grandTotal, New DataSet, True, "#eee", "#ccc", 1, 1, True, False, False, 0, StartDate, EndDate, 1, 0, 0, True, False, False, cnn)),
