@@ -394,9 +394,7 @@ Public Class GenReportsMemberTests
         Assert.Equal({"1:1|Food|Member 10%|100|10", "1:1|Drink|Happy Hour|30|5", "2:1|Food|Other Discount (Manual)|150|15"}, Rows(data, "SessionKey", "ProductGroupName", "PromotionName", "TotalPrice", "Discount"))
         Assert.Equal({"Ann Lee|REG-01"}, Rows(data, "OpenStaffName", "RegistrationNumber").Distinct())
         ' One promotion asked for: Happy Hour alone.
-        If Not Old Then
-            g.PromotionDiscountByStaffReport(0, dt, data, March, April, 1, 1, 12, cnn)
-            Assert.Equal({"1:1|Drink|Happy Hour|30|5"}, Rows(data, "SessionKey", "ProductGroupName", "PromotionName", "TotalPrice", "Discount"))
-        End If
+        If Old Then g.PromotionDiscountByStaffReport_Old(0, dt, data, March, April, 1, 1, 12, cnn) Else g.PromotionDiscountByStaffReport(0, dt, data, March, April, 1, 1, 12, cnn)
+        Assert.Equal({"1:1|Drink|Happy Hour|30|5"}, Rows(data, "SessionKey", "ProductGroupName", "PromotionName", "TotalPrice", "Discount"))
     End Sub
 End Class
