@@ -143,7 +143,7 @@ Partial Public Class GenReports
             End If
 
             ReceiptDocType = clsCat.GetDocType(1, 0, "35", 1, objCnn)
-            If ReceiptDocType.Rows.Count > 0 Then
+            If ReceiptDocType.Rows.Count > 0 AndAlso Not IsDBNull(ReceiptDocType.Rows(0).Item("DocumentTypeHeader")) Then
                 FReceiptID_Type = CStr(ReceiptDocType.Rows(0).Item("DocumentTypeHeader"))
             End If
 

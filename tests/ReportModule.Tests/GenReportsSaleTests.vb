@@ -63,6 +63,9 @@ Public Class GenReportsSaleTests
                 "|R2403/000002|30.00|0.00|30.00|0.00|30.00|30.00|0.00|-|30.00|30.00|-|30.00|",
                 "|R2403/000003|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|",
                 "|Total|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|")
+        ' A void document type stored without a header still lists the receipts.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        HasRows(SaleReport(1, ViewOption:=0), "|R2403/000001|100.00|0.00|100.00|")
     End Sub
 
     <Fact>
