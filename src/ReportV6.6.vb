@@ -167,7 +167,7 @@ Partial Public Class ReportV6
             End If
             Dim DocTypeBillCom As DataTable
             DocTypeBillCom = objCategory.GetDocType(1, 0, CStr(35), 1, objCnn)
-            If DocTypeBillCom.Rows.Count > 0 Then
+            If DocTypeBillCom.Rows.Count > 0 AndAlso Not IsDBNull(DocTypeBillCom.Rows(0)("DocumentTypeHeader")) Then
                 companyReceiptHeader = DocTypeBillCom.Rows(0)("DocumentTypeHeader")
             End If
             Dim dt1 As DataTable

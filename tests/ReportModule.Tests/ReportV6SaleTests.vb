@@ -113,6 +113,9 @@ Public Class ReportV6SaleTests
         Dim bills As String = Sale("1", ViewOption:=0)
         HasRows(bills, "R2403/000001|100.00|", "R2403/000002|30.00|", "R2403/000003|150.00|", "Total|280.00|")
         Assert.DoesNotContain("R2403/000004", bills)
+        ' A void document type stored without a header still lists the bills.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        HasRows(Sale("1", ViewOption:=0), "R2403/000001|100.00|")
 
         Dim months As String = Sale("1", ViewOption:=4)
         HasRows(months, "March|3|280.00|")
