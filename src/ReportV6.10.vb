@@ -223,7 +223,7 @@ Partial Public Class ReportV6
                         RowTotalPrice = CDbl(dtTable.Rows(i)("TotalRetailPrice"))
                     End If
 
-                    RowTotalAmount = RowTotalPrice / totalItemQty
+                    If totalItemQty <> 0 Then RowTotalAmount = RowTotalPrice / totalItemQty Else RowTotalAmount = 0
                     returntext = returntext.Append("<td align=""right"" class=""" & temp & """>" & RowTotalAmount.ToString(FormatObject.CurrencyFormat, mCulture) & "</td>")
                     If totalItemQty > 0 Then
                         returntext = returntext.Append("<td align=""center"" class=""" & temp & """>" & totalItemQty.ToString(FormatObject.QtyFormat, mCulture) & "</td>")
