@@ -297,7 +297,7 @@ Partial Public Class ReportV6
                 ExemptVATSQL &= " Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                 Sql2 &= ", a.TransactionExemptVAT "
             Else
-                ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
+                ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                 Sql2 &= " "
             End If
 
@@ -796,7 +796,7 @@ Partial Public Class ReportV6
                             ExemptVATSQL &= " Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                             Sql2 &= ", a.TransactionExemptVAT "
                         Else
-                            ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
+                            ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                             Sql2 &= " "
                         End If
 
