@@ -66,7 +66,7 @@ Partial Public Class ReportV6
         ' Looked up with LangID 1 regardless of the report language.
         Dim VoidBillDocType As DataTable = getInfo.GetDocType(1, 0, CStr(35), 1, objCnn)
         Dim PrVoidBillDocType As String = ""
-        If VoidBillDocType.Rows.Count > 0 Then
+        If VoidBillDocType.Rows.Count > 0 AndAlso Not IsDBNull(VoidBillDocType.Rows(0)("DocumentTypeHeader")) Then
             PrVoidBillDocType = VoidBillDocType.Rows(0)("DocumentTypeHeader")
         End If
 

@@ -178,6 +178,9 @@ Public Class ReportV6SaleTests
                 "INSERT INTO OrderTransactionFullTaxInvoice (FullTaxInvoiceID, FullTaxInvoiceComputerID, TransactionID, ComputerID, DocType, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1,1,1,1,99,1,3,2024),(2,1,3,1,11,2,3,2024)")
         detail = Rows(New ReportV6().BillDetailReport(detail, "#eee", "#ccc", False, 1, "", "", "1", 0, 0, Db.LangPath, New DataTable, New DataTable, "", 1, cnn))
         Assert.Contains("Receipt No. R2403/000003 (TX2403/000002)", detail)
+        ' A void document type stored without a header still shows the bill.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        Assert.Contains("Receipt No. R2403/000002", Sale("1", ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True, TransactionID:=2))
     End Sub
 
     <Fact>
