@@ -128,10 +128,11 @@ Public Class GenReportsGroupTests
         Assert.Contains(Cell("93.33"), html)   ' 280 / 3 bills
         Assert.DoesNotContain("120.00", html)
 
-        ' A session still open whose bills are all voided: no bill counted, so no average.
-        html = ByGroup(1, 1, cards, Nothing, "UPDATE Session SET CloseSessionDateTime=NULL; UPDATE OrderTransaction SET TransactionStatusID=8")
+        ' A session still open whose bills, all voided, had no customers: nothing counted, so no average.
+        html = ByGroup(1, 1, cards, Nothing, "UPDATE Session SET CloseSessionDateTime=NULL; UPDATE OrderTransaction SET TransactionStatusID=8, NoCustomer=0")
         Assert.Contains("Ann Lee (Closed By Ann Lee) Reg. No. POS-1 Time 08:00 - ", html)
         Assert.DoesNotContain("NaN", html)
+        Assert.DoesNotContain("∞", html)
         Assert.Contains(Cell("Sub Total", "0", "0", "-"), html)
     End Sub
 
