@@ -216,7 +216,7 @@ Partial Public Class GenReports
         objPreference = New BackOfficeClass.Configuration.CPreferences
         objShop = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString(), objCnn)
         strDisplayReceiptVATableType = "V"
-        If objShop.Rows(0)("DisplayReceiptVATableType") = 2 Then
+        If objShop.Rows.Count > 0 AndAlso objShop.Rows(0)("DisplayReceiptVATableType") = 2 Then
             strDisplayReceiptVATableType = "E"    'NonVatable
         End If
 
@@ -236,7 +236,7 @@ Partial Public Class GenReports
         dblTranNetAmount = 0
 
 
-        strShopCode = objShop.Rows(0)("ProductLevelCode")
+        strShopCode = If(objShop.Rows.Count > 0, objShop.Rows(0)("ProductLevelCode"), "")
 
         Dim OutputTable As New DataTable("DataOutput")
         Dim OutputColumn As New DataColumn

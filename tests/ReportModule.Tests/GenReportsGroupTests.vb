@@ -286,6 +286,11 @@ Public Class GenReportsGroupTests
         result = New DataSet
         Call New GenReports().MelvilorSaleByGroup(result, columns, StartDate, EndDate, 1, 1, cnn)
         Assert.Equal("-", CStr(result.Tables("DataOutput").Rows(1)("AvgHead")))
+
+        ' Shop 0 is every shop: on 2024-03-01 shop 1 sells 130 and shop 2 120.
+        result = New DataSet
+        Assert.True(New GenReports().MelvilorSaleByGroup(result, columns, StartDate, EndDate, 0, 1, cnn))
+        Assert.Equal("250.00", CStr(result.Tables("DataOutput").Rows(0)("TotalSale")))
     End Sub
 
     <Fact>
