@@ -110,7 +110,7 @@ Partial Public Class GenReports
         Dim dtDocTypeBackOffice As DataTable
         dtDocTypeBackOffice = clsDocType.GetDocType(1, 0, 35, 1, objCnn)
         DocTypeBackOffice = ""
-        If dtDocTypeBackOffice.Rows.Count > 0 Then
+        If dtDocTypeBackOffice.Rows.Count > 0 AndAlso Not IsDBNull(dtDocTypeBackOffice.Rows(0).Item("DocumentTypeHeader")) Then
             DocTypeBackOffice = dtDocTypeBackOffice.Rows(0).Item("DocumentTypeHeader")
         End If
         Dim StartRunning As Integer

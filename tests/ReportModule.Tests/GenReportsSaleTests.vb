@@ -140,6 +140,9 @@ Public Class GenReportsSaleTests
                 "|R2403/000003 : 02/03/2024 10:45:00|",
                 "|300.00|20.00|0.00|280.00|",
                 "|Price Discount|20.00|")
+        ' A void document type stored without a header still lists the receipts.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|R2403/000003 : 02/03/2024 10:45:00|")
     End Sub
 
     <Fact>
