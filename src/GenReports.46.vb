@@ -44,7 +44,7 @@ Partial Public Class GenReports
         End If
         Dim dtRunHeader As DataTable = getInfo.GetDocType(1, 0, 35, 1, objCnn)
         Dim RunHeader As String = ""
-        If dtRunHeader.Rows.Count > 0 Then
+        If dtRunHeader.Rows.Count > 0 AndAlso Not IsDBNull(dtRunHeader.Rows(0).Item("DocumentTypeHeader")) Then
             RunHeader = dtRunHeader.Rows(0).Item("DocumentTypeHeader")
         End If
 
@@ -209,7 +209,7 @@ Partial Public Class GenReports
         End If
         Dim dtRunHeader As DataTable = getInfo.GetDocType(1, 0, 35, 1, objCnn)
         Dim RunHeader As String = ""
-        If dtRunHeader.Rows.Count > 0 Then
+        If dtRunHeader.Rows.Count > 0 AndAlso Not IsDBNull(dtRunHeader.Rows(0).Item("DocumentTypeHeader")) Then
             RunHeader = dtRunHeader.Rows(0).Item("DocumentTypeHeader")
         End If
 

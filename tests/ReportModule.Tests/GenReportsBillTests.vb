@@ -222,6 +222,9 @@ Public Class GenReportsBillTests
         Columns(dt, "TotalSale:100.00|150.00", "TableName:T1|T1", "OrderNoList:/7, A/5|")
         Assert.Contains(">R2403/000003</a>", dt.Rows(1)("ReceiptNumber").ToString())
         Assert.Equal("Ann Lee", CStr(dt.Rows(0)("OpenBy")))
+        ' A void document type stored without a header still lists the bills.
+        Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        Assert.Equal(2, report.CreateSearchTableReportDataTable(raw, 1, cnn).Rows.Count)
     End Sub
 
     <Fact>
@@ -241,6 +244,9 @@ Public Class GenReportsBillTests
         ' A line of a set type below 0 has ** after its name.
         Exec("UPDATE OrderDetail SET ProductSetType=-4 WHERE TransactionID=1 AND OrderDetailID=2")
         Columns(report.CreateSearchOrderNumberReportDataTable(report.SearchOrderNumberReport("", Start, Finish, 1, "A", "5", 1, cnn), 1, cnn), "ProductName:Fried Rice|Green Tea**")
+        ' A void document type stored without a header still lists the lines.
+        Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        Assert.Equal(2, report.CreateSearchOrderNumberReportDataTable(raw, 1, cnn).Rows.Count)
     End Sub
 
     ' On 2024-03-01 bill 1 moves from table 1 to table 3 and moves one Fried Rice (of two, 50 each)
