@@ -242,7 +242,7 @@ Partial Public Class GenReports
 
         End If
         finalSummaryText += "</table>"
-        FinalSaleAmount = grandTotalAfterVAT
+        FinalSaleAmount = grandTotalAfterVAT + If(totalSale > 0, totalSale, 0)
         tmp_grandTotalFood = grandTotalAfterVAT
         If ShowStatistics = True Then
             finalSummaryText += "<br><table><tr>"

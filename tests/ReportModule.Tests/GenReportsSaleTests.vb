@@ -166,6 +166,10 @@ Public Class GenReportsSaleTests
         html = New GenReports().SaleReportSummary(final, "#eee", "#ccc", 1, 1, "'2024-04-01'", "'2024-04-02'", 0, 280, 0, payments, credit, New Double(7) {}, True, False, "", "", 1, cnn)
         Assert.Equal(320, final)
         Assert.EndsWith("<br><table><tr></tr></table>", html)
+        ' So does the summary of the receipt listing.
+        final = 0
+        Call New GenReports().SaleReportSummaryNew(0, 0, final, "#eee", "#ccc", 1, 1, StartDate, EndDate, 0, 280, 0, payments, credit, New Double(7) {}, False, False, 1, Db.LangPath, "", cnn)
+        Assert.Equal(320, final)
     End Sub
 
     ' DummyTran and DummyTranPayment hold one row a bill line and one a payment, as the back
