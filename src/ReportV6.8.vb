@@ -386,7 +386,7 @@ Partial Public Class ReportV6
 
         HTML.Append("</tr></table>")
 
-        FinalSaleAmount = grandTotalAfterVAT
+        FinalSaleAmount = grandTotalAfterVAT + If(TotalBillCreditSale > 0, TotalBillCreditSale, 0)
         otherBahtResultSale = grandTotalAfterVAT
 
         If ShowStatistics Then

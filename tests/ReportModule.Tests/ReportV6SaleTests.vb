@@ -80,6 +80,13 @@ Public Class ReportV6SaleTests
 
         Shop.Bill(5, 1, "2024-04-01", 2, 2, 30, 1)
         HasRows(Sale("1", StartDate:="", EndDate:=""), "01/04/2024|1|60.00|", "Total|4|340.00|", "Used Bills|4|340.00|")   ' no dates: every day
+
+        ' The payment summary gives its caller the sale of 280 and the credit money of 40.
+        Dim final As Double
+        Call New ReportV6().SaleReportSummaryNew(1, New DataTable, 0, 0, final, "#eee", "#ccc", "1", 1, "'2024-03-01'", "'2024-03-03'", 0, 280, 0,
+            New CDBUtil().List("select 1 AS PayTypeID, 'Cash' AS PayTypeName, 280 AS TotalPay, 0 AS TotalVAT, 0 AS TotalPayDiscount, 1 AS IsSale, 1 AS IsVAT, 0 AS IsOtherReceipt", cnn),
+            New CDBUtil().List("select 1 AS PayTypeID, 'Cash' AS PayTypeName, 40 AS TotalPay, 0 AS TotalVAT", cnn), New Double(7) {}, False, False, 1, Db.LangPath, cnn)
+        Assert.Equal(320, final)
     End Sub
 
     <Fact>
