@@ -379,14 +379,14 @@ Partial Public Class GenReports
                     detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(dt.Rows(0).Item("TotalBill")).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
                     detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
 
-                    ' Both averages divide the after-VAT grand total, not TotalSale. A bill or
-                    ' customer count of 0 gives infinity or NaN, not an exception.
+                    ' Both averages divide the after-VAT grand total, not TotalSale. A customer
+                    ' sum of 0 skips the customer row, so neither divisor is 0.
                     detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT / dt.Rows(0).Item("TotalBill")).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
                     detailRow = detailRow & "</tr>"
 
                 End If
 
-                If IsDBNull(dt.Rows(0).Item("TotalCustomer")) = False Then
+                If IsDBNull(dt.Rows(0).Item("TotalCustomer")) = False AndAlso CDbl(dt.Rows(0).Item("TotalCustomer")) <> 0 Then
                     detailRow = detailRow & "<tr>"
                     detailRow = detailRow & "<td align=""left"" class=""smallText"">Avg Per Customer</td>"
                     detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(dt.Rows(0).Item("TotalCustomer")).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
