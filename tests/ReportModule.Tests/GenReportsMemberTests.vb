@@ -361,6 +361,9 @@ Public Class GenReportsMemberTests
         Assert.Equal({"Other Discount (Manual)|Fried Rice|3|150|15", "Member 10%|Fried Rice|2|100|10", "Happy Hour|Green Tea|1|30|5"}, Rows(data, "PromotionName", "ProductName", "Amount", "TotalPrice", "Discount"))
         g.PromotionDiscountReport(0, dt, data, March, April, 1, 1, 0, cnn)
         Assert.Equal({"Food|Other Discount (Manual)|15", "Food|Member 10%|10", "Drink|Happy Hour|5"}, Rows(data, "ProductGroupName", "PromotionName", "Discount"))
+        ' One promotion asked for: Happy Hour alone.
+        g.PromotionDiscountReport(0, dt, data, March, April, 1, 1, 12, cnn)
+        Assert.Equal({"Drink|Happy Hour|5"}, Rows(data, "ProductGroupName", "PromotionName", "Discount"))
         ' Type 99, every shop: the items given free, by shop. Bill 7 (shop 1) 1 Fried Rice and bill
         ' 8 (shop 2) 1 Green Tea, both free by promotion 12.
         Shop.Bill(7, 1, "2024-03-02", 1, 1, 50, 1)
