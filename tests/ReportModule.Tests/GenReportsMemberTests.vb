@@ -383,6 +383,9 @@ Public Class GenReportsMemberTests
         Assert.Equal({"11|Fried Rice|2|10", "11|Green Tea|4|20", "12|Green Tea|1|5"}, Rows(summary, "PromotionID", "ProductName", "Amount", "Discount"))
         g.PromotionDiscountReport(summary, 0, dt, data, March, April, 0, 1, 0, cnn)
         Assert.Equal({"G1|Member 10%|10|1", "G2|Member 10%|20|1", "G2|Happy Hour|5|"}, Rows(data, "ProductGroupCode", "PromotionName", "Discount", "TotalQty"))
+        ' One promotion asked for: Happy Hour alone.
+        g.PromotionDiscountReport(summary, 0, dt, data, March, April, 0, 1, 12, cnn)
+        Assert.Equal({"G2|Happy Hour|5|"}, Rows(data, "ProductGroupCode", "PromotionName", "Discount", "TotalQty"))
     End Sub
 
     ' The by-staff report and its old form give the same figures of each session.
