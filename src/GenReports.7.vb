@@ -529,7 +529,7 @@ Partial Public Class GenReports
                 If dtPropertyValue1.Rows(0).Item("PropertyValue") = 1 Then
                     Dim dtComment As DataTable
                     dtComment = objDB.List("select SUM(b.Amount) As TotalQty,ProductID,ProductCode,ProductName from ordertransaction a, ordercommentdetail b, Products p " & _
-                                                "where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.CommentID=p.ProductID AND a.TransactionStatusID=2 AND a.ReceiptID>0 AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & " group by ProductID,ProductCode,ProductName", objCnn)
+                                                "where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.CommentID=p.ProductID AND a.TransactionStatusID=2 AND a.ReceiptID>0 AND a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ShopQuery & " group by ProductID,ProductCode,ProductName", objCnn)
                     strBuilder = strBuilder.Append("<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">")
                     strBuilder = strBuilder.Append("<tr bgColor=""" & AdminBGColor & """>")
                     strBuilder = strBuilder.Append("<td align=""center"" class=""tdHeader"">Comment Code</td>")

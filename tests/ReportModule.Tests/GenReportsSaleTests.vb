@@ -123,6 +123,10 @@ Public Class GenReportsSaleTests
                 "|Total Food Group|5|83.33%|250.00|89.29%|",
                 "|Total Drink Group|1|16.67%|30.00|10.71%|",
                 "|Total|6|100.00%|280.00|100.00%|0.00|280.00|100.00%|")
+        ' The comments of shop 1's bill are counted, not those of shop 2's.
+        Db.Exec("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,91,1,1)",
+                "INSERT INTO OrderCommentDetail (TransactionID, ComputerID, CommentID, Amount) VALUES (1,1,2,2),(4,1,2,3)")
+        HasRows(SaleReport(1, ReportByProduct:=True), "|P2|Green Tea|2|")
     End Sub
 
     <Fact>
