@@ -500,7 +500,7 @@ Partial Public Class ReportV6
                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl(SumBefVAT + dtTable.Rows(i)("ServiceCharge") + dtTable.Rows(i)("ServiceChargeVAT") - SumTotalDiscount + SumSubIncVAT).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl(dtTable.Rows(i)("TransactionVATable") - dtTable.Rows(i)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl(dtTable.Rows(i)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
-                    strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl((SumBefVAT + dtTable.Rows(i)("ServiceCharge") + dtTable.Rows(i)("ServiceChargeVAT") - SumTotalDiscount + SumSubIncVAT) / dtTable.Rows(i)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
+                    strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & If(dtTable.Rows(i)("TotalCustomer") <> 0, CDbl((SumBefVAT + dtTable.Rows(i)("ServiceCharge") + dtTable.Rows(i)("ServiceChargeVAT") - SumTotalDiscount + SumSubIncVAT) / dtTable.Rows(i)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, CultInfo), "-") & "</td>")
                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl((SumBefVAT + dtTable.Rows(i)("ServiceCharge") + dtTable.Rows(i)("ServiceChargeVAT") - SumTotalDiscount + SumSubIncVAT) / dtTable.Rows(i)("TotalBill")).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
 
 
@@ -539,7 +539,7 @@ Partial Public Class ReportV6
                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl(dtTable.Rows(i)("TransactionVATable") - dtTable.Rows(i)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl(dtTable.Rows(i)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl(SumBefVAT + dtTable.Rows(i)("ServiceCharge") - SumTotalDiscount + dtTable.Rows(i)("TransactionVAT") + SumSubIncVAT).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
-                    strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl((SumBefVAT + dtTable.Rows(i)("ServiceCharge") - SumTotalDiscount + SumSubIncVAT) / dtTable.Rows(i)("TotalCustomer")).ToString(FormatObject.NumericFormat, CultInfo) & "</td>")
+                    strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & If(dtTable.Rows(i)("TotalCustomer") <> 0, CDbl((SumBefVAT + dtTable.Rows(i)("ServiceCharge") - SumTotalDiscount + SumSubIncVAT) / dtTable.Rows(i)("TotalCustomer")).ToString(FormatObject.NumericFormat, CultInfo), "-") & "</td>")
                     strSQL.Append("<td align=""right"" class=""" & TransactionClass & """>" & CDbl((SumBefVAT + dtTable.Rows(i)("ServiceCharge") - SumTotalDiscount + SumSubIncVAT) / dtTable.Rows(i)("TotalBill")).ToString(FormatObject.NumericFormat, CultInfo) & "</td>")
 
                     BillNetTotal = SumBefVAT + dtTable.Rows(i)("ServiceCharge") - SumTotalDiscount + dtTable.Rows(i)("TransactionVAT") + SumSubIncVAT
@@ -773,8 +773,8 @@ Partial Public Class ReportV6
         If DealerVATType = "E" Then
             strSQL.Append("<td align=""right"" class=""smallText"">" & CDbl(SumTransWithVAT).ToString(FormatObject.CurrencyFormat, CultInfo) & "</td>")
         End If
-        strSQL.Append("<td align=""right"" class=""smallText"">" & CDbl(SumTrans / SumTotalCustomer).ToString(FormatObject.NumericFormat, CultInfo) & "</td>")
-        strSQL.Append("<td align=""right"" class=""smallText"">" & CDbl(SumTrans / SumTotalBill).ToString(FormatObject.NumericFormat, CultInfo) & "</td>")
+        strSQL.Append("<td align=""right"" class=""smallText"">" & If(SumTotalCustomer <> 0, CDbl(SumTrans / SumTotalCustomer).ToString(FormatObject.NumericFormat, CultInfo), "-") & "</td>")
+        strSQL.Append("<td align=""right"" class=""smallText"">" & If(SumTotalBill <> 0, CDbl(SumTrans / SumTotalBill).ToString(FormatObject.NumericFormat, CultInfo), "-") & "</td>")
 
         For i = 0 To PayTypeList.Rows.Count - 1
 

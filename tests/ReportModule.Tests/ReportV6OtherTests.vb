@@ -153,6 +153,10 @@ Public Class ReportV6OtherTests
                 "Sub Total|2|2|30.00|100.00|130.00|0.00|130.00|0.00|130.00|130.00|0.00|65.00|65.00|100.00|30.00|30.00|130.00|-",
                 "Sub Total|1|1|0.00|150.00|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|150.00|150.00|-|-|150.00|-",
                 "Total|3|3|30.00|250.00|280.00|0.00|280.00|0.00|280.00|280.00|0.00|93.33|93.33|250.00|30.00|30.00|280.00|-")
+        ' Sessions still open whose bills, all voided, had no customers: nothing counted, so no average.
+        html = ByGroup(1, "1", dt, Mapping:="UPDATE Session SET CloseSessionDateTime=NULL; UPDATE OrderTransaction SET TransactionStatusID=8, NoCustomer=0")
+        HasRows(html, "R2403/000001 (Void)|1|0|-|100.00|100.00|0.00|100.00|0.00|100.00|100.00|0.00|-|100.00|0.00|-100.00",
+                "Total|0|0|0.00|0.00|0.00|0.00|0.00|0.00|0.00|0.00|0.00|-|-|0.00|-")
         ' Per shop, the exempt VAT of bills 1 and 3 (5 each) adds up for shop 1.
         ByGroup(2, "0", dt, Mapping:="UPDATE OrderTransaction SET TransactionExemptVAT=5 WHERE TransactionID IN (1,3)")
         Assert.Equal({"1:10:-10", "1:10:-10", "2:0:0"}, dt.Rows.Cast(Of DataRow).Select(Function(r) $"{r("ShopID")}:{CDbl(r("TransactionExemptVAT"))}:{CDbl(r("DiffForPaymentNotCalVAT"))}"))
