@@ -65,9 +65,7 @@ Partial Public Class ReportV6
         OutputString = OutputString.Append("<tr bgColor=""#ebebeb"">")
         OutputString = OutputString.Append("<td align=""right"" class=""smallText"">" + LangData2.Rows(34).Item(LangText) + "</td>")
 
-        If SubTotalBill > 0 Then
-            OutputString = OutputString.Append("<td align=""right"" class=""smallText"">" & SubTotalBill.ToString(FormatObject.QtyFormat, c) & "</td>")
-        End If
+        OutputString = OutputString.Append("<td align=""right"" class=""smallText"">" & SubTotalBill.ToString(FormatObject.QtyFormat, c) & "</td>")
 
         OutputString = OutputString.Append("<td align=""right"" class=""smallText"">" & SubTotalCustomer.ToString(FormatObject.QtyFormat, c) & "</td>")
 
@@ -126,9 +124,9 @@ Partial Public Class ReportV6
         End If
 
         ' --display avg cover price
-        OutputString = OutputString.Append("<td align=""right"" class=""smallText"">" & (SubTotalSale / SubTotalCustomer).ToString(FormatObject.NumericFormat, c) & "</td>")
+        OutputString = OutputString.Append("<td align=""right"" class=""smallText"">" & If(SubTotalCustomer <> 0, (SubTotalSale / SubTotalCustomer).ToString(FormatObject.NumericFormat, c), "-") & "</td>")
 
-        OutputString = OutputString.Append("<td align=""right"" class=""smallText"">" & (SubTotalSale / SubTotalBill).ToString(FormatObject.NumericFormat, c) & "</td>")
+        OutputString = OutputString.Append("<td align=""right"" class=""smallText"">" & If(SubTotalBill <> 0, (SubTotalSale / SubTotalBill).ToString(FormatObject.NumericFormat, c), "-") & "</td>")
 
         'PayTypeData
         For j = 0 To PayTypeList.Rows.Count - 1

@@ -156,6 +156,7 @@ Public Class ReportV6OtherTests
         ' Sessions still open whose bills, all voided, had no customers: nothing counted, so no average.
         html = ByGroup(1, "1", dt, Mapping:="UPDATE Session SET CloseSessionDateTime=NULL; UPDATE OrderTransaction SET TransactionStatusID=8, NoCustomer=0")
         HasRows(html, "R2403/000001 (Void)|1|0|-|100.00|100.00|0.00|100.00|0.00|100.00|100.00|0.00|-|100.00|0.00|-100.00",
+                "Sub Total|0|0|0.00|0.00|0.00|0.00|0.00|0.00|0.00|0.00|0.00|-|-|0.00|-",
                 "Total|0|0|0.00|0.00|0.00|0.00|0.00|0.00|0.00|0.00|0.00|-|-|0.00|-")
         ' Per shop, the exempt VAT of bills 1 and 3 (5 each) adds up for shop 1.
         ByGroup(2, "0", dt, Mapping:="UPDATE OrderTransaction SET TransactionExemptVAT=5 WHERE TransactionID IN (1,3)")
