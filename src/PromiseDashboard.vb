@@ -621,7 +621,7 @@ Public Class PromiseDashBoard
         DeptRow = DataTab.NewRow
         DeptRow("Property") = "S"
         DeptRow("Description") = "Total"
-        DeptRow("Qty") = GrandTotalQty.ToString(FormatObject.QtyFormat, Provider) & "/" & (grandTotal / GrandTotalQty).ToString(FormatObject.NumericFormat, Provider)
+        DeptRow("Qty") = GrandTotalQty.ToString(FormatObject.QtyFormat, Provider) & "/" & If(GrandTotalQty <> 0, (grandTotal / GrandTotalQty).ToString(FormatObject.NumericFormat, Provider), "")
         DeptRow("TotalAmount") = grandTotal.ToString(FormatObject.CurrencyFormat, Provider)
         DataTab.Rows.Add(DeptRow)
 

@@ -159,5 +159,6 @@ Public Class PromiseDashBoardTests
         days = noStart.Tables("MonthlySaleData")
         Assert.Equal(29, days.Rows.Count)   ' February 2024, without figures
         Assert.True(IsDBNull(days.Rows(0)("TotalBill")))
+        Assert.Equal("0/", CStr(noStart.Tables("SummarySaleData").Select("Description='Total'")(0)("Qty")))   ' no bill, so no average
     End Sub
 End Class
