@@ -72,7 +72,11 @@ Partial Public Class GenReports
                 rowcount = "3"
             End If
         Else
-            rowcount = "4"
+            If ShowDisc = True Then
+                rowcount = "7"
+            Else
+                rowcount = "4"
+            End If
         End If
 
         html &= "<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
@@ -287,7 +291,7 @@ Partial Public Class GenReports
 
         html &= "</table>"
 
-        FinalSaleAmount = grandTotalAfterVAT
+        FinalSaleAmount = grandTotalAfterVAT + If(TotalPayDiscount2 > 0, TotalPayDiscount2, 0)
 
         TotalNoPayDiscount = grandTotalAfterVAT
 
@@ -426,19 +430,21 @@ Partial Public Class GenReports
                     html &= "<td align=""center"" class=""smallText"" bgColor=""" & GrayBGColor & """>Total</td>"
                     html &= "<td align=""center"" class=""smallText"" bgColor=""" & GrayBGColor & """>Avg.</td>"
                     html &= "</tr>"
-                    html &= "<tr>"
-                    html &= "<td align=""left"" class=""smallText"">Avg Per Customer</td>"
-                    html &= "<td align=""right"" class=""smallText"">" & VoidSale.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
-                    html &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, cultureNew) & " </td>"
+                    If VoidSale <> 0 Then
+                        html &= "<tr>"
+                        html &= "<td align=""left"" class=""smallText"">Avg Per Customer</td>"
+                        html &= "<td align=""right"" class=""smallText"">" & VoidSale.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
+                        html &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, cultureNew) & " </td>"
 
-                    html &= "<td align=""right"" class=""smallText"">" & _
-                    (grandTotalAfterVAT / VoidSale).ToString(FormatObject.CurrencyFormat, cultureNew) & "</td>"
-                    html &= "</tr>"
+                        html &= "<td align=""right"" class=""smallText"">" & _
+                        (grandTotalAfterVAT / VoidSale).ToString(FormatObject.CurrencyFormat, cultureNew) & "</td>"
+                        html &= "</tr>"
+                    End If
                     html &= "<tr>"
 
                     html &= "<td align=""left"" class=""smallText"">Avg Per Bill</td>"
                     html &= "<td align=""right"" class=""smallText"">" & VoidCustomer.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
-                    html &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.QtyFormat, cultureNew) & " </td>"
+                    html &= "<td align=""right"" class=""smallText"">" & grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, cultureNew) & " </td>"
                     html &= "<td align=""right"" class=""smallText"">" & _
                     (grandTotalAfterVAT / VoidCustomer).ToString(FormatObject.CurrencyFormat, cultureNew) & "</td>"
                     html &= "</tr>"
@@ -501,11 +507,10 @@ Partial Public Class GenReports
                     html &= "<td align=""right"" class=""smallText"">" & (grandTotalAfterVAT + grandTotalVoid).ToString(FormatObject.CurrencyFormat, cultureNew) & " </td>"
                     html &= "</tr>"
                 End If
+                html &= "</table>"
+
+                html &= "</td>" 'VoidTable End
             End If
-
-            html &= "</table>"
-
-            html &= "</td>" 'VoidTable End
             html &= "</tr></table>"
         End If
 

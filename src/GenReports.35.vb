@@ -27,7 +27,7 @@ Partial Public Class GenReports
         strSQL = "DROP TABLE IF EXISTS DummyPromotionOrder"
         objDB.sqlExecute(strSQL, objCnn)
 
-        strSQL = "CREATE TABLE DummyPromotionOrder " & _
+        strSQL = "CREATE TEMPORARY TABLE DummyPromotionOrder " & _
         "(TransactionID int, ComputerID int, OrderDetailID int, OrderStatusID int, PromotionID int, " & _
         " ProductID int, Amount decimal(18,4), TotalPrice decimal(18,4), ProductSetType int, " & _
         " Discount decimal(18,4), SessionID int, CloseComputerID int) "
@@ -98,7 +98,7 @@ Partial Public Class GenReports
         strSQL = "DROP TABLE IF EXISTS DummyPromotionOrderSummary"
         objDB.sqlExecute(strSQL, objCnn)
 
-        strSQL = "CREATE TABLE DummyPromotionOrderSummary " & _
+        strSQL = "CREATE TEMPORARY TABLE DummyPromotionOrderSummary " & _
         "(TransactionID int, ComputerID int, OrderDetailID int, " & _
         "Discount decimal(18,4)) "
         objDB.sqlExecute(strSQL, objCnn)
@@ -168,7 +168,7 @@ Partial Public Class GenReports
         strSQL = "DROP TABLE IF EXISTS DummyPromotionDiscountSummary"
         objDB.sqlExecute(strSQL, objCnn)
 
-        strSQL = "CREATE TABLE DummyPromotionDiscountSummary " & _
+        strSQL = "CREATE TEMPORARY TABLE DummyPromotionDiscountSummary " & _
         "(PromotionID int, ProductID int, Amount decimal(18,4), TotalPrice decimal(18,4), " & _
         " Discount decimal(18,4), SessionID int, CloseComputerID int) "
         objDB.sqlExecute(strSQL, objCnn)
@@ -201,13 +201,13 @@ Partial Public Class GenReports
             " LEFT OUTER JOIN staffs os ON ss.OpenStaffID = os.StaffID " & _
             " LEFT OUTER JOIN staffs cs ON ss.CloseStaffID = cs.StaffID" & _
             " LEFT OUTER JOIN ComputerName t ON a.CloseComputerID = t.ComputerID " & _
-            "Where 0=0 " & _
+            "Where 0=0 " & If(PromotionID > 0, " AND a.PromotionID = @p0 ", "") & _
             "Group By a.PromotionID, pg.ProductGroupID, pg.ProductGroupName, b.PromotionPriceName, a.SessionID," & _
             "a.CloseComputerID, ss.OpenStaffID, " & _
             " ss.CloseStaffID, ss.OpenSessionDateTime, ss.CloseSessionDateTime," & _
             " t.RegistrationNumber" & _
             " Order By a.SessionID, a.CloseComputerID, pg.ProductGroupID, a.PromotionID, ProductGroupName "
-        PromotionData = objDB.List(strSQL, objCnn)
+        PromotionData = objDB.List(strSQL, objCnn, PromotionID)
 
         dtTable = New DataTable
 

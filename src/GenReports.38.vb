@@ -228,7 +228,7 @@ Partial Public Class GenReports
                     ' only its open time, followed by a dash.
                     CloseStaffDisplay += " " + LangTable.Rows(31).Item(strLangID) + " " + CDate(dtTable.Rows(i).Item("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, objFormatNumber) + " - " + CDate(dtTable.Rows(i).Item("CloseSessionDateTime")).ToString(FormatObject.TimeFormat, objFormatNumber)
                 ElseIf IsDate(dtTable.Rows(i).Item("OpenSessionDateTime")) Then
-                    CloseStaffDisplay += " " + LangTable.Rows(30).Item(strLangID) + " " + CDate(dtTable.Rows(i).Item("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, objFormatNumber) + " - " + " "
+                    CloseStaffDisplay += " " + LangTable.Rows(31).Item(strLangID) + " " + CDate(dtTable.Rows(i).Item("OpenSessionDateTime")).ToString(FormatObject.TimeFormat, objFormatNumber) + " - " + " "
                 Else
                     CloseStaffDisplay += " " + LangTable.Rows(30).Item(strLangID) + " -"
                 End If
@@ -460,7 +460,7 @@ Partial Public Class GenReports
                     DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
                     DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(dtTable.Rows(i).Item("TransactionVATable") - dtTable.Rows(i).Item("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
                     DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(dtTable.Rows(i).Item("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
-                    DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat) / dtTable.Rows(i).Item("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
+                    DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & If(dtTable.Rows(i).Item("TotalCustomer") <> 0, CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat) / dtTable.Rows(i).Item("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objFormatNumber), "-") & "</td>")
                     DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat) / dtTable.Rows(i).Item("TotalBill")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
                     ' PriceNoVatDefault holds this bill's computed total. The difference cell
                     ' checks the row's payments against it.
@@ -507,7 +507,7 @@ Partial Public Class GenReports
                         DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(dtTable.Rows(i).Item("TransactionVATable") - dtTable.Rows(i).Item("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
                         DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(dtTable.Rows(i).Item("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
                         DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") - PriceNoVat + dtTable.Rows(i).Item("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
-                        DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") - PriceNoVat) / dtTable.Rows(i).Item("TotalCustomer")).ToString(FormatObject.NumericFormat, objFormatNumber) & "</td>")
+                        DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & If(dtTable.Rows(i).Item("TotalCustomer") <> 0, CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") - PriceNoVat) / dtTable.Rows(i).Item("TotalCustomer")).ToString(FormatObject.NumericFormat, objFormatNumber), "-") & "</td>")
                         DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") - PriceNoVat) / dtTable.Rows(i).Item("TotalBill")).ToString(FormatObject.NumericFormat, objFormatNumber) & "</td>")
                         PriceNoVatDefault = PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") - PriceNoVat + dtTable.Rows(i).Item("TransactionVAT")
                     Else
@@ -516,7 +516,7 @@ Partial Public Class GenReports
                         DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(dtTable.Rows(i).Item("TransactionVATable") - dtTable.Rows(i).Item("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
                         DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(dtTable.Rows(i).Item("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
                         DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl(PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat).ToString(FormatObject.CurrencyFormat, objFormatNumber) & "</td>")
-                        DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat) / dtTable.Rows(i).Item("TotalCustomer")).ToString(FormatObject.NumericFormat, objFormatNumber) & "</td>")
+                        DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & If(dtTable.Rows(i).Item("TotalCustomer") <> 0, CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat) / dtTable.Rows(i).Item("TotalCustomer")).ToString(FormatObject.NumericFormat, objFormatNumber), "-") & "</td>")
                         DocTypeList = DocTypeList.Append("<td align=""right"" class=""" & BGColor & """>" & CDbl((PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat) / dtTable.Rows(i).Item("TotalBill")).ToString(FormatObject.NumericFormat, objFormatNumber) & "</td>")
                         PriceNoVatDefault = PriceWithVat + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - PriceNoVat
                     End If
@@ -713,8 +713,8 @@ Partial Public Class GenReports
 
         ' The averages per customer and per bill use the net total of status 2 transactions over
         ' the whole report.
-        DocTypeList = DocTypeList.Append("<td align=""right"" class=""smallText"">" & (TotalTotalAmount / TotalCusAll).ToString(FormatObject.NumericFormat, objFormatNumber) & "</td>")
-        DocTypeList = DocTypeList.Append("<td align=""right"" class=""smallText"">" & (TotalTotalAmount / TotalBillAll).ToString(FormatObject.NumericFormat, objFormatNumber) & "</td>")
+        DocTypeList = DocTypeList.Append("<td align=""right"" class=""smallText"">" & If(TotalCusAll <> 0, (TotalTotalAmount / TotalCusAll).ToString(FormatObject.NumericFormat, objFormatNumber), "-") & "</td>")
+        DocTypeList = DocTypeList.Append("<td align=""right"" class=""smallText"">" & If(TotalBillAll <> 0, (TotalTotalAmount / TotalBillAll).ToString(FormatObject.NumericFormat, objFormatNumber), "-") & "</td>")
 
 
         ' The totals row walks PayTypeList in the same order as the bill rows, so the columns line

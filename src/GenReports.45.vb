@@ -216,7 +216,7 @@ Partial Public Class GenReports
         objPreference = New BackOfficeClass.Configuration.CPreferences
         objShop = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString(), objCnn)
         strDisplayReceiptVATableType = "V"
-        If objShop.Rows(0)("DisplayReceiptVATableType") = 2 Then
+        If objShop.Rows.Count > 0 AndAlso objShop.Rows(0)("DisplayReceiptVATableType") = 2 Then
             strDisplayReceiptVATableType = "E"    'NonVatable
         End If
 
@@ -236,7 +236,7 @@ Partial Public Class GenReports
         dblTranNetAmount = 0
 
 
-        strShopCode = objShop.Rows(0)("ProductLevelCode")
+        strShopCode = If(objShop.Rows.Count > 0, objShop.Rows(0)("ProductLevelCode"), "")
 
         Dim OutputTable As New DataTable("DataOutput")
         Dim OutputColumn As New DataColumn
@@ -374,7 +374,7 @@ Partial Public Class GenReports
                     TempRow("VAT") = CDbl(dtTable.Rows(intTransactionIndex)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
                     TempRow("GrossSale") = CDbl(dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") + dtTable.Rows(intTransactionIndex)("ServiceChargeVAT") - dblTempDiscount).ToString(FormatObject.CurrencyFormat, objCultureInfo)
 
-                    TempRow("AvgHead") = CDbl((dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") + dtTable.Rows(intTransactionIndex)("ServiceChargeVAT") - dblTempDiscount) / dtTable.Rows(intTransactionIndex)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
+                    TempRow("AvgHead") = If(CDbl(dtTable.Rows(intTransactionIndex)("TotalCustomer")) = 0, "-", CDbl((dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") + dtTable.Rows(intTransactionIndex)("ServiceChargeVAT") - dblTempDiscount) / dtTable.Rows(intTransactionIndex)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objCultureInfo))
 
                     dblTotalGrossAmount = dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") + dtTable.Rows(intTransactionIndex)("ServiceChargeVAT") - dblTempDiscount
                 Else
@@ -395,7 +395,7 @@ Partial Public Class GenReports
                     TempRow("VATable") = CDbl(dtTable.Rows(intTransactionIndex)("TransactionVATable") - dtTable.Rows(intTransactionIndex)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
                     TempRow("VAT") = CDbl(dtTable.Rows(intTransactionIndex)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
                     TempRow("GrossSale") = CDbl(dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") - dblTempDiscount + dtTable.Rows(intTransactionIndex)("TransactionVAT")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
-                    TempRow("AvgHead") = CDbl((dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") - dblTempDiscount) / dtTable.Rows(intTransactionIndex)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objCultureInfo)
+                    TempRow("AvgHead") = If(CDbl(dtTable.Rows(intTransactionIndex)("TotalCustomer")) = 0, "-", CDbl((dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") - dblTempDiscount) / dtTable.Rows(intTransactionIndex)("TotalCustomer")).ToString(FormatObject.CurrencyFormat, objCultureInfo))
                     dblTotalGrossAmount = dblTemp + dtTable.Rows(intTransactionIndex)("ServiceCharge") - dblTempDiscount + dtTable.Rows(intTransactionIndex)("TransactionVAT")
 
                 End If

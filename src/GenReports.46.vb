@@ -44,7 +44,7 @@ Partial Public Class GenReports
         End If
         Dim dtRunHeader As DataTable = getInfo.GetDocType(1, 0, 35, 1, objCnn)
         Dim RunHeader As String = ""
-        If dtRunHeader.Rows.Count > 0 Then
+        If dtRunHeader.Rows.Count > 0 AndAlso Not IsDBNull(dtRunHeader.Rows(0).Item("DocumentTypeHeader")) Then
             RunHeader = dtRunHeader.Rows(0).Item("DocumentTypeHeader")
         End If
 
@@ -209,7 +209,7 @@ Partial Public Class GenReports
         End If
         Dim dtRunHeader As DataTable = getInfo.GetDocType(1, 0, 35, 1, objCnn)
         Dim RunHeader As String = ""
-        If dtRunHeader.Rows.Count > 0 Then
+        If dtRunHeader.Rows.Count > 0 AndAlso Not IsDBNull(dtRunHeader.Rows(0).Item("DocumentTypeHeader")) Then
             RunHeader = dtRunHeader.Rows(0).Item("DocumentTypeHeader")
         End If
 
@@ -259,7 +259,7 @@ Partial Public Class GenReports
             drNew("OrderStaffCode") = dtTable.Rows(i)("OrderStaffCode")
             drNew("OrderStaffName") = dtTable.Rows(i)("OrderStaff")
             drNew("ProductCode") = dtTable.Rows(i)("ProductCode")
-            drNew("ProductName") = dtTable.Rows(i)("ProductName")
+            drNew("ProductName") = strOrderNumber
             drNew("ProductQty") = CDbl(dtTable.Rows(i)("Amount")).ToString(FormatObject.QtyFormat, CultureInfo)
             drNew("PricePerUnit") = PerUnitPrice.ToString(FormatObject.CurrencyFormat, CultureInfo)
             drNew("TotalRetailPrice") = TotalPrice.ToString(FormatObject.CurrencyFormat, CultureInfo)

@@ -170,11 +170,11 @@ Partial Public Class GenReports
         Dim strResult As String = ""
         strDateTime = DateTimeUtil.CurrentDateTime
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscountSummary", objCnn)
-        objDB.sqlExecute("create table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4),TotalCoupon int, ProductSetType int)", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPromotionDiscountSummary", objCnn)
+        objDB.sqlExecute("create temporary table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4),TotalCoupon int, ProductSetType int)", objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionCoupon", objCnn)
-        objDB.sqlExecute("create table DummyPromotionCoupon (TransactionID int, ComputerID int, PriceGroupID int, TotalCoupon int)", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPromotionCoupon", objCnn)
+        objDB.sqlExecute("create temporary table DummyPromotionCoupon (TransactionID int, ComputerID int, PriceGroupID int, TotalCoupon int)", objCnn)
 
         objDB.sqlExecute("insert into DummyPromotionCoupon (TransactionID,ComputerID,PriceGroupID,TotalCoupon) select a.transactionid,a.computerid,PriceGroupID,count(*) As TotalCoupon from ordertransaction a, paybyvoucher b where a.TransactionID=b.TransactionID AND a.computerid=b.computerid " & whereString & " group by a.transactionid,a.computerid,PriceGroupID", objCnn)
         strDateTime &= "<br>" & DateTimeUtil.CurrentDateTime
@@ -183,7 +183,7 @@ Partial Public Class GenReports
         dblPP = 0
         dblVP = 0
         dblVQTY = 0
-        objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount,TotalCoupon,ProductSetType) select a.ShopID,c.PriceGroupID,b.ProductID,p.ProductCode,p.ProductName,b.Amount,b.RetailPrice,DiscountPrice,IF(e.TotalCoupon is NULL,0,e.TotalCoupon),b.ProductSetType from ordertransaction a inner join orderdetail b ON a.transactionid=b.transactionid and a.computerid=b.computerid inner join orderpromotiondiscountdetail c ON b.orderdetailid=c.orderdetailid and b.transactionid=c.transactionid and b.computerid=c.computerid inner join promotionpricegroup d ON c.pricegroupid=d.pricegroupid inner join Products p ON b.ProductID=p.ProductID left outer join DummyPromotionCoupon e ON a.TransactionID=e.TransactionID AND a.ComputerID=e.ComputerID AND e.PriceGroupID=c.pricegroupid where b.OrderStatusID NOT IN (3,4) " & whereString, objCnn)
+        objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount,TotalCoupon,ProductSetType) select a.ShopID,c.PriceGroupID,b.ProductID,p.ProductCode,p.ProductName,b.Amount,b.RetailPrice,DiscountPrice,IF(e.TotalCoupon is NULL,0,e.TotalCoupon),b.ProductSetType from ordertransaction a inner join orderdetail b ON a.transactionid=b.transactionid and a.computerid=b.computerid inner join orderpromotiondiscountdetail c ON b.orderdetailid=c.orderdetailid and b.transactionid=c.transactionid and b.computerid=c.computerid inner join promotionpricegroup d ON c.pricegroupid=d.pricegroupid inner join Products p ON b.ProductID=p.ProductID left outer join DummyPromotionCoupon e ON a.TransactionID=e.TransactionID AND a.ComputerID=e.ComputerID AND e.PriceGroupID=c.pricegroupid where b.OrderStatusID NOT IN (3,4) " & whereString & If(PromotionID > 0, " AND c.PriceGroupID = @p0", ""), objCnn, PromotionID)
         strDateTime &= "<br>" & DateTimeUtil.CurrentDateTime
 
         Dim strCom As String
@@ -204,7 +204,7 @@ Partial Public Class GenReports
         PromotionData = objDB.List(strCom, objCnn)
         strDateTime &= "<br>" & DateTimeUtil.CurrentDateTime
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionCoupon", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyPromotionCoupon", objCnn)
         PromotionDiscountReport = "Success"
     End Function
 

@@ -293,11 +293,11 @@ Partial Public Class ReportV6
 
             ExemptVATSQL = ""
             If CheckColumnExist Then
-                ExemptVATSQL &= ", a.TransactionExemptVAT as TransactionExemptVAT, "
-                ExemptVATSQL &= " (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
+                ExemptVATSQL &= ", Sum(a.TransactionExemptVAT) as TransactionExemptVAT, "
+                ExemptVATSQL &= " Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                 Sql2 &= ", a.TransactionExemptVAT "
             Else
-                ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
+                ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                 Sql2 &= " "
             End If
 
@@ -792,11 +792,11 @@ Partial Public Class ReportV6
                                         "TransactionExemptVAT decimal(18,4), DiffForPaymentNotCalVAT decimal(18,4))", objCnn)
                         ExemptVATSQL = ""
                         If CheckColumnExist Then
-                            ExemptVATSQL &= ", a.TransactionExemptVAT as TransactionExemptVAT, "
-                            ExemptVATSQL &= " (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
+                            ExemptVATSQL &= ", Sum(a.TransactionExemptVAT) as TransactionExemptVAT, "
+                            ExemptVATSQL &= " Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT - a.TransactionExemptVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                             Sql2 &= ", a.TransactionExemptVAT "
                         Else
-                            ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, (a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT as DiffForPaymentNotCalVAT "
+                            ExemptVATSQL &= ", 0.00 as TransactionExemptVAT, Sum((a.TransactionExcludeVAT + a.ServiceChargeVAT + a.OtherIncomeVAT) - a.TransactionVAT) as DiffForPaymentNotCalVAT "
                             Sql2 &= " "
                         End If
 

@@ -80,7 +80,11 @@ Partial Public Class ReportV6
                 ColVisible = "3"
             End If
         Else
-            ColVisible = "4"
+            If IsDiscount Then
+                ColVisible = "7"
+            Else
+                ColVisible = "4"
+            End If
         End If
 
         HTML = New StringBuilder
@@ -382,7 +386,7 @@ Partial Public Class ReportV6
 
         HTML.Append("</tr></table>")
 
-        FinalSaleAmount = grandTotalAfterVAT
+        FinalSaleAmount = grandTotalAfterVAT + If(TotalBillCreditSale > 0, TotalBillCreditSale, 0)
         otherBahtResultSale = grandTotalAfterVAT
 
         If ShowStatistics Then

@@ -129,6 +129,9 @@ Public Class GenReportsBillTests
         Columns(dt, "ShopName:Shop One|Shop Two", "TransactionVatable:250.0000|50.0000", "ReceiptID:1|5", "MaxReceiptID:3|5")
         Assert.Equal("2", Texts(voids, "ReceiptID"))
         Assert.Equal("R", CStr(voids.Rows(0)("DocumentTypeHeader")))
+        Exec("INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader) VALUES (8,0,1,2,'Receipt','RE')")
+        Call New GenReports().SaleVATReports("'2024-03-01'", Finish, 0, 2, 0, 1, True, True, voids, cnn)
+        Assert.Equal("RE", CStr(voids.Rows(0)("DocumentTypeHeader")))
     End Sub
 
     ' A shop that does not pick its receipts (no property 30) gives every day and every bill's
@@ -219,6 +222,9 @@ Public Class GenReportsBillTests
         Columns(dt, "TotalSale:100.00|150.00", "TableName:T1|T1", "OrderNoList:/7, A/5|")
         Assert.Contains(">R2403/000003</a>", dt.Rows(1)("ReceiptNumber").ToString())
         Assert.Equal("Ann Lee", CStr(dt.Rows(0)("OpenBy")))
+        ' A void document type stored without a header still lists the bills.
+        Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        Assert.Equal(2, report.CreateSearchTableReportDataTable(raw, 1, cnn).Rows.Count)
     End Sub
 
     <Fact>
@@ -234,6 +240,13 @@ Public Class GenReportsBillTests
         Dim dt = report.CreateSearchOrderNumberReportDataTable(raw, 1, cnn)
         Columns(dt, "ProductName:Fried Rice|Green Tea", "OrderNumber:#A/5|#A/5", "PricePerUnit:50.00|30.00", "DiscountPrice:0.00|5.00", "SalePrice:100.00|25.00", "OrderStaffCode:ST1|ST1")
         Assert.Equal(4, report.SearchOrderNumberReport("", Start, Finish, 1, "", "", 1, cnn).Rows.Count)
+
+        ' A line of a set type below 0 has ** after its name.
+        Exec("UPDATE OrderDetail SET ProductSetType=-4 WHERE TransactionID=1 AND OrderDetailID=2")
+        Columns(report.CreateSearchOrderNumberReportDataTable(report.SearchOrderNumberReport("", Start, Finish, 1, "A", "5", 1, cnn), 1, cnn), "ProductName:Fried Rice|Green Tea**")
+        ' A void document type stored without a header still lists the lines.
+        Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        Assert.Equal(2, report.CreateSearchOrderNumberReportDataTable(raw, 1, cnn).Rows.Count)
     End Sub
 
     ' On 2024-03-01 bill 1 moves from table 1 to table 3 and moves one Fried Rice (of two, 50 each)
@@ -265,6 +278,12 @@ Public Class GenReportsBillTests
         Columns(dt, "ProductName:01 March 2024|-|Fried Rice|02 March 2024|Fried Rice", "TotalMoveAmountPrice:||50.00||50.00", "AfterMoveAmount:||1||2", "DiffMinute:||13:30||10")
         Assert.Contains(">#R/2</a>", dt.Rows(2)("MoveToReference").ToString())
         Assert.Equal("Move order", CStr(dt.Rows(2)("OperationDesp")))
+
+        ' One Fried Rice of bill 3 at T1 moved to bill 5, at no table.
+        Shop.Bill(5, 1, "2024-03-02", 2, 1, 30, 1)
+        Exec("INSERT INTO HistoryOfMoveOrderDetail (HistoryID, TransactionID, ComputerID, OrderDetailID, TableID, ProductID, OrderAmount, ToTransactionID, ToComputerID, ToTableID, MoveAmount, MoveStaffID, MoveDateTime, MoveComputerID, FrontFunctionID, ProductPrice, OrderDateTime, ToTransactionOriginalAmount) VALUES " &
+             "(2,3,1,1,1,1,3,5,1,0,1,1,'2024-03-02 10:40:00',1,10,50,'2024-03-02 10:20:00',0)")
+        Columns(report.CreateHistoryOfOrderReport(cnn, 1, Start, Finish, 1, 7, True, True, True, 1), "FrontFunctionID:8|10|1|10", "ToTransactionID:1|2|0|5")
     End Sub
 
     <Fact>
@@ -288,6 +307,11 @@ Public Class GenReportsBillTests
         Assert.Equal("01 March 2024||Fried Rice|รวมจำนวน|02 March 2024|Fried Rice|รวมจำนวน|รวมจำนวนทั้งหมด", labels)
         Columns(dt, "MoveAmount:|0|1|1||1|1|2", "TotalMoveAmountPrice:||50.00|50.00||50.00|50.00|100.00", "TotalAfterMoveAmountPrice:||50.00|50.00||100.00|100.00|150.00")
         Assert.Equal("Cash pay", CStr(dt.Rows(2)("FromPayTypeName")))
+        ' Function 2 shows the order amount, 3, first, and the day's sum adds that amount.
+        Exec("INSERT INTO FrontFunctionDescription (FrontFunctionID, FrontFunctionCode, Description, DisplayInReport) VALUES (2,'CHG','Change order',1)",
+             "UPDATE HistoryOfChangeDetailSubmitOrder SET FrontFunctionID=2 WHERE HistoryID=1")
+        raw = report.CreateHistoryOfOrderReport(cnn, 1, Start, Finish, 1, 7, True, True, True, 1, display, types)
+        Columns(report.CreateHistoryOrderReportDataTable(raw, display, types, 1, 1, cnn), "MoveAmount:|0|1|1||3|3|4")
     End Sub
 
     <Fact>

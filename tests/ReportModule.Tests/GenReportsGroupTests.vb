@@ -67,6 +67,12 @@ Public Class GenReportsGroupTests
         html = ""
         report.GenOutputSaleByDept(New DataSet, True, html, total, vat, True, "#eee", "#ccc", dept, pay, credit, 0, StartDate, EndDate, 1, Db.LangPath, cnn)
         Assert.Contains(Cell("400.00"), html)
+        ' Weighed goods: 1.5 Green Tea in bill 2, so shop 1 sells 6.5 and the 5 Rice are 76.92%.
+        Db.Exec("UPDATE OrderDetail SET Amount=1.5 WHERE TransactionID=2")
+        dept = report.SaleReportByDept(False, output, total, vat, New DataSet, pay, credit, StartDate, EndDate, 1, 0, 0, 1, Db.LangPath, cnn)
+        html = ""
+        report.GenOutputSaleByDept(New DataSet, False, html, total, vat, True, "#eee", "#ccc", dept, pay, credit, 1, StartDate, EndDate, 1, Db.LangPath, cnn)
+        Assert.Contains(Cell("Total Food", "5", "76.92%"), html)
     End Sub
 
     <Fact>
@@ -121,6 +127,13 @@ Public Class GenReportsGroupTests
         Assert.Contains(Cell("280.00"), html)
         Assert.Contains(Cell("93.33"), html)   ' 280 / 3 bills
         Assert.DoesNotContain("120.00", html)
+
+        ' A session still open whose bills, all voided, had no customers: nothing counted, so no average.
+        html = ByGroup(1, 1, cards, Nothing, "UPDATE Session SET CloseSessionDateTime=NULL; UPDATE OrderTransaction SET TransactionStatusID=8, NoCustomer=0")
+        Assert.Contains("Ann Lee (Closed By Ann Lee) Reg. No. POS-1 Time 08:00 - ", html)
+        Assert.DoesNotContain("NaN", html)
+        Assert.DoesNotContain("∞", html)
+        Assert.Contains(Cell("Sub Total", "0", "0", "-"), html)
     End Sub
 
     <Fact>
@@ -147,11 +160,11 @@ Public Class GenReportsGroupTests
 
     ' Bills 1 and 3 at table T1 in the Garden, bill 2 at T2 in the Hall. Runs the report by zone
     ' (no table names) or by table, then its output, as the page does.
-    Private Shared Function ByPlace(ByVal FromTable As String, ByVal ToTable As String, ByRef header As String, ByRef places As DataTable) As String
+    Private Shared Function ByPlace(ByVal FromTable As String, ByVal ToTable As String, ByRef header As String, ByRef places As DataTable, Optional ByVal more As String = "SELECT 1") As String
         Dim cnn = Open()
         Db.Exec("INSERT INTO TableZone (ZoneID, ZoneName) VALUES (1,'Garden'),(2,'Hall')",
                 "INSERT INTO TableNo (TableID, TableNumber, TableName, ZoneID) VALUES (1,'1','T1',1),(2,'2','T2',2)",
-                "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)")
+                "UPDATE OrderTransaction SET TableID=IF(TransactionID=2,2,1)", more)
         Dim report As New GenReports
         Dim output As String = "", groups As DataTable = Nothing
         header = ""
@@ -177,6 +190,13 @@ Public Class GenReportsGroupTests
         Assert.Contains(Cell("30.00"), output)
         Assert.Contains(">Summary</td>", output)
         Assert.Contains(Cell("280.00"), output)
+
+        ' Bill 1 at no table, with an item of 10 that is no product: one row for no zone.
+        output = ByPlace(Nothing, Nothing, header, zones, "UPDATE OrderTransaction SET TableID=0 WHERE TransactionID=1; " &
+                         "INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, OtherFoodName, Amount) VALUES (2,1,1,0,'Extra',1); " &
+                         "INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, SalePrice) VALUES (2,1,1,10)")
+        Assert.Equal(3, zones.Rows.Count)
+        Assert.Contains(Cell("290.00"), output)
     End Sub
 
     <Fact>
@@ -194,6 +214,11 @@ Public Class GenReportsGroupTests
         Assert.Equal(2, tables.Rows.Count)
         Assert.Contains(">T2</td><td class=""smallText"" align=""left"">Hall</td>", output)
         Assert.Contains(Cell("280.00"), output)
+
+        ' A name without a number: the two tables named.
+        output = ByPlace("T2", "Bar", header, tables)
+        Assert.Equal(1, tables.Rows.Count)
+        Assert.Contains(">T2</td><td class=""smallText"" align=""left"">Hall</td>", output)
     End Sub
 
     ' Rice maps to the new group Kitchen; Tea has no mapping of type 1.
@@ -255,6 +280,17 @@ Public Class GenReportsGroupTests
         Assert.Equal("150.00", CStr(days.Rows(1)("GroupCode_G1")))
         Assert.Equal("-", CStr(days.Rows(1)("GroupCode_G2")))
         Assert.Equal(2, result.Tables("GroupData").Rows.Count)
+
+        ' A day whose only bill has no customers has no average per head.
+        Db.Exec("UPDATE OrderTransaction SET NoCustomer=0 WHERE TransactionID=3")
+        result = New DataSet
+        Call New GenReports().MelvilorSaleByGroup(result, columns, StartDate, EndDate, 1, 1, cnn)
+        Assert.Equal("-", CStr(result.Tables("DataOutput").Rows(1)("AvgHead")))
+
+        ' Shop 0 is every shop: on 2024-03-01 shop 1 sells 130 and shop 2 120.
+        result = New DataSet
+        Assert.True(New GenReports().MelvilorSaleByGroup(result, columns, StartDate, EndDate, 0, 1, cnn))
+        Assert.Equal("250.00", CStr(result.Tables("DataOutput").Rows(0)("TotalSale")))
     End Sub
 
     <Fact>

@@ -361,6 +361,9 @@ Public Class GenReportsMemberTests
         Assert.Equal({"Other Discount (Manual)|Fried Rice|3|150|15", "Member 10%|Fried Rice|2|100|10", "Happy Hour|Green Tea|1|30|5"}, Rows(data, "PromotionName", "ProductName", "Amount", "TotalPrice", "Discount"))
         g.PromotionDiscountReport(0, dt, data, March, April, 1, 1, 0, cnn)
         Assert.Equal({"Food|Other Discount (Manual)|15", "Food|Member 10%|10", "Drink|Happy Hour|5"}, Rows(data, "ProductGroupName", "PromotionName", "Discount"))
+        ' One promotion asked for: Happy Hour alone.
+        g.PromotionDiscountReport(0, dt, data, March, April, 1, 1, 12, cnn)
+        Assert.Equal({"Drink|Happy Hour|5"}, Rows(data, "ProductGroupName", "PromotionName", "Discount"))
         ' Type 99, every shop: the items given free, by shop. Bill 7 (shop 1) 1 Fried Rice and bill
         ' 8 (shop 2) 1 Green Tea, both free by promotion 12.
         Shop.Bill(7, 1, "2024-03-02", 1, 1, 50, 1)
@@ -380,6 +383,9 @@ Public Class GenReportsMemberTests
         Assert.Equal({"11|Fried Rice|2|10", "11|Green Tea|4|20", "12|Green Tea|1|5"}, Rows(summary, "PromotionID", "ProductName", "Amount", "Discount"))
         g.PromotionDiscountReport(summary, 0, dt, data, March, April, 0, 1, 0, cnn)
         Assert.Equal({"G1|Member 10%|10|1", "G2|Member 10%|20|1", "G2|Happy Hour|5|"}, Rows(data, "ProductGroupCode", "PromotionName", "Discount", "TotalQty"))
+        ' One promotion asked for: Happy Hour alone.
+        g.PromotionDiscountReport(summary, 0, dt, data, March, April, 0, 1, 12, cnn)
+        Assert.Equal({"G2|Happy Hour|5|"}, Rows(data, "ProductGroupCode", "PromotionName", "Discount", "TotalQty"))
     End Sub
 
     ' The by-staff report and its old form give the same figures of each session.
@@ -393,5 +399,8 @@ Public Class GenReportsMemberTests
         Assert.Equal(If(Old, 3, 0), dt.Rows.Count)
         Assert.Equal({"1:1|Food|Member 10%|100|10", "1:1|Drink|Happy Hour|30|5", "2:1|Food|Other Discount (Manual)|150|15"}, Rows(data, "SessionKey", "ProductGroupName", "PromotionName", "TotalPrice", "Discount"))
         Assert.Equal({"Ann Lee|REG-01"}, Rows(data, "OpenStaffName", "RegistrationNumber").Distinct())
+        ' One promotion asked for: Happy Hour alone.
+        If Old Then g.PromotionDiscountByStaffReport_Old(0, dt, data, March, April, 1, 1, 12, cnn) Else g.PromotionDiscountByStaffReport(0, dt, data, March, April, 1, 1, 12, cnn)
+        Assert.Equal({"1:1|Drink|Happy Hour|30|5"}, Rows(data, "SessionKey", "ProductGroupName", "PromotionName", "TotalPrice", "Discount"))
     End Sub
 End Class

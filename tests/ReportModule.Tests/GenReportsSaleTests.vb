@@ -63,6 +63,9 @@ Public Class GenReportsSaleTests
                 "|R2403/000002|30.00|0.00|30.00|0.00|30.00|30.00|0.00|-|30.00|30.00|-|30.00|",
                 "|R2403/000003|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|",
                 "|Total|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|")
+        ' A void document type stored without a header still lists the receipts.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        HasRows(SaleReport(1, ViewOption:=0), "|R2403/000001|100.00|0.00|100.00|")
     End Sub
 
     <Fact>
@@ -120,6 +123,10 @@ Public Class GenReportsSaleTests
                 "|Total Food Group|5|83.33%|250.00|89.29%|",
                 "|Total Drink Group|1|16.67%|30.00|10.71%|",
                 "|Total|6|100.00%|280.00|100.00%|0.00|280.00|100.00%|")
+        ' The comments of shop 1's bill are counted, not those of shop 2's.
+        Db.Exec("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,91,1,1)",
+                "INSERT INTO OrderCommentDetail (TransactionID, ComputerID, CommentID, Amount) VALUES (1,1,2,2),(4,1,2,3)")
+        HasRows(SaleReport(1, ReportByProduct:=True), "|P2|Green Tea|2|")
     End Sub
 
     <Fact>
@@ -137,6 +144,9 @@ Public Class GenReportsSaleTests
                 "|R2403/000003 : 02/03/2024 10:45:00|",
                 "|300.00|20.00|0.00|280.00|",
                 "|Price Discount|20.00|")
+        ' A void document type stored without a header still lists the receipts.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|R2403/000003 : 02/03/2024 10:45:00|")
     End Sub
 
     <Fact>
@@ -144,7 +154,7 @@ Public Class GenReportsSaleTests
         TwoDaysTwoShops()
         Db.Exec("UPDATE PayType SET IsSale=0 WHERE TypeID=2",
                 "INSERT INTO PayByCreditMoney (TransactionID, ComputerID, ShopID, PayDate, PayTypeID, PayAmount) VALUES (1,1,1,'2024-03-01',1,40)")
-        Dim payments As DataTable = Query("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(b.PaymentVAT) AS TotalVAT,c.IsSale,c.IsVAT,c.IsOtherReceipt from OrderTransaction a, PayDetail b, PayType c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND a.ShopID=1 group by b.PayTypeID,c.PayType,c.IsSale,c.IsVAT,c.IsOtherReceipt order by b.PayTypeID")
+        Dim payments As DataTable = Query("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(b.PaymentVAT) AS TotalVAT,0 AS TotalPayDiscount,c.IsSale,c.IsVAT,c.IsOtherReceipt from OrderTransaction a, PayDetail b, PayType c where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND a.ShopID=1 group by b.PayTypeID,c.PayType,c.IsSale,c.IsVAT,c.IsOtherReceipt order by b.PayTypeID")
         Dim credit As DataTable = Query("select sum(a.PayAmount) AS TotalPay, sum(a.PaymentVAT) AS TotalVAT, a.PayTypeID, b.PayType AS PayTypeName from PayByCreditMoney a left outer join PayType b ON a.PayTypeID=b.TypeID group by a.PayTypeID, b.PayType")
         Dim final As Double
         Dim html As String = Cells(New GenReports().SaleReportSummary(final, "#eee", "#ccc", 1, 1, StartDate, EndDate, 0, 280, payments, credit, New Double(7) {}, 5, False, 1, cnn))
@@ -155,6 +165,15 @@ Public Class GenReportsSaleTests
                 "|Credit Money: Paid By Cash|40.00|",
                 "|Total Payment (include credit money)|290.00|")
         Assert.Equal(290, final)
+        ' The form with statistics gives the sale and the credit money too, and on days without
+        ' bills no statistics table, so the outer table closes once.
+        html = New GenReports().SaleReportSummary(final, "#eee", "#ccc", 1, 1, "'2024-04-01'", "'2024-04-02'", 0, 280, 0, payments, credit, New Double(7) {}, True, False, "", "", 1, cnn)
+        Assert.Equal(320, final)
+        Assert.EndsWith("<br><table><tr></tr></table>", html)
+        ' So does the summary of the receipt listing.
+        final = 0
+        Call New GenReports().SaleReportSummaryNew(0, 0, final, "#eee", "#ccc", 1, 1, StartDate, EndDate, 0, 280, 0, payments, credit, New Double(7) {}, False, False, 1, Db.LangPath, "", cnn)
+        Assert.Equal(320, final)
     End Sub
 
     ' DummyTran and DummyTranPayment hold one row a bill line and one a payment, as the back
@@ -177,14 +196,22 @@ Public Class GenReportsSaleTests
                 "|Cash|370.00|92.50%|",
                 "|Avg Items Per Bill|4|10.00|2.50|",
                 "|Used Bills|4|400.00|")
+        ' Bills that count no customers give no average per customer.
+        Db.Exec("UPDATE OrderTransaction SET NoCustomer=0")
+        Assert.DoesNotContain("Avg Per Customer", New GenReports().SaleReportsAll(payTypes, output, grandTotal, New DataSet, True, "#eee", "#ccc", 1, 1, True, False, False, 0, StartDate, EndDate, 0, 0, 0, True, False, False, cnn))
+        ' Shop 1 with its data in copy tables.
+        Db.Exec("UPDATE Property SET ImportDataToCopyTable=1", "CREATE TABLE PayByCreditMoney0001 LIKE PayByCreditMoney")
+        HasRows(Cells(New GenReports().SaleReportsAll(payTypes, output, grandTotal, New DataSet, True, "#eee", "#ccc", 1, 1, True, False, False, 0, StartDate, EndDate, 1, 0, 0, True, False, False, cnn)),
+                "|Shop One|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|")
     End Sub
 
     <Fact>
     Public Sub SaleReportAllByProductSumsTheProductsOfAllShops()
         TwoDaysTwoShops()
-        Dim products As DataTable = Query("select a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName,SUM(b.Amount) AS Amount,SUM(c.TotalRetailPrice) AS TotalRetailPrice,SUM(c.TotalPrice) AS TotalPrice,SUM(c.SalePrice) AS SalePriceBeforeVAT,0 AS ProductVAT,0 AS ProductExcludeVAT,0 AS CompensateOtherDiscount,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount,SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount,SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" &
+        Dim sql As String = "select a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName,SUM(b.Amount) AS Amount,SUM(c.TotalRetailPrice) AS TotalRetailPrice,SUM(c.TotalPrice) AS TotalPrice,SUM(c.SalePrice) AS SalePriceBeforeVAT,0 AS ProductVAT,0 AS ProductExcludeVAT,0 AS CompensateOtherDiscount,SUM(c.MemberDiscount) AS MemberDiscount,SUM(c.StaffDiscount) AS StaffDiscount,SUM(c.CouponDiscount) AS CouponDiscount,SUM(c.VoucherDiscount) AS VoucherDiscount,SUM(c.OtherPercentDiscount) AS OtherPercentDiscount,SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,SUM(c.PricePromotionDiscount) AS PricePromotionDiscount" &
             " from OrderTransaction a, OrderDetail b, OrderDiscountDetail c, Products p, ProductDept pd, ProductGroup pg where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.ProductID=p.ProductID AND p.ProductDeptID=pd.ProductDeptID AND pd.ProductGroupID=pg.ProductGroupID" &
-            " group by a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName order by pg.ProductGroupCode,pd.ProductDeptCode")
+            " group by a.TransactionStatusID,b.ProductSetType,b.VATType,p.ProductCode,p.ProductName,b.OtherFoodName,pg.ProductGroupCode,pg.ProductGroupName,pd.ProductDeptCode,pd.ProductDeptName order by pg.ProductGroupCode,pd.ProductDeptCode,a.TransactionStatusID"
+        Dim products As DataTable = Query(sql)
         Dim payments As DataTable = Query("select a.ShopID,pl.ProductLevelName AS ShopName,b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(b.PaymentVAT) AS TotalVAT,c.IsSale,c.IsVAT from OrderTransaction a, PayDetail b, PayType c, ProductLevel pl where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.PayTypeID=c.TypeID AND a.ShopID=pl.ProductLevelID group by a.ShopID,pl.ProductLevelName,b.PayTypeID,c.PayType,c.IsSale,c.IsVAT order by a.ShopID,b.PayTypeID")
         Dim output As String = "", grandTotal As Double
         Call New GenReports().SaleReportAllByProduct(output, grandTotal, True, "#eee", "#ccc", "0", 1, StartDate, EndDate, products, payments, New DataTable, "OrderTransaction", 1, cnn)
@@ -198,6 +225,13 @@ Public Class GenReportsSaleTests
                 "|Shop Two|Cash|-|120.00|",
                 "|Total Payment|400.00|",
                 "|Avg Per Bill|4.00|400.00|100.00|")
+        ' A voided Green Tea right after the discounted ones shows no discount of its own, and bills
+        ' that count no customers give no average per customer.
+        Shop.Bill(6, 1, "2024-03-01", 2, 1, 30, 1)
+        Db.Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=6", "UPDATE OrderDiscountDetail SET MemberDiscount=10 WHERE TransactionID=4", "UPDATE OrderTransaction SET NoCustomer=0")
+        Call New GenReports().SaleReportAllByProduct(output, grandTotal, True, "#eee", "#ccc", "0", 1, StartDate, EndDate, Query(sql), payments, New DataTable, "OrderTransaction", 1, cnn)
+        HasRows(Cells(output), "|P2|Green Tea|5|150.00|0.00|10.00|150.00|0.00|150.00|V|", "|P2|Green Tea|1|30.00|0.00|0.00|30.00|0.00|30.00|V|")
+        Assert.DoesNotContain("Avg Per Customer", output)
     End Sub
 
     <Fact>
@@ -219,9 +253,9 @@ Public Class GenReportsSaleTests
                 "|P2|Green Tea|30.00|3|37.50%|90.00|26.47%|", "|8|340.00|0.00|0.00|340.00|")
     End Sub
 
-    Private Shared Function SaleReportA(ByVal ReportByProduct As Boolean) As String
+    Private Shared Function SaleReportA(ByVal ReportByProduct As Boolean, Optional ByVal ViewOption As Integer = 1) As String
         Dim payTypes As DataTable = Nothing, graph As New DataSet, output As String = "", grandTotal As Double, vat As Double
-        Return Cells(New GenReports().SaleReports_A(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, ReportByProduct, False, 0, StartDate, EndDate, "", "", "", "", 1, 0, 0, True, False, False, Db.LangPath, cnn))
+        Return Cells(New GenReports().SaleReports_A(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, ViewOption, False, ReportByProduct, False, 0, StartDate, EndDate, "", "", "", "", 1, 0, 0, True, False, False, Db.LangPath, cnn))
     End Function
 
     <Fact>
@@ -231,6 +265,9 @@ Public Class GenReportsSaleTests
         HasRows(SaleReportA(False), "|01/03/2024|2|130.00|0.00|130.00|0.00|130.00|130.00|0.00|100.00|30.00|130.00|-|65.00|",
                 "|02/03/2024|1|150.00|0.00|150.00|0.00|150.00|150.00|0.00|150.00|-|150.00|-|150.00|",
                 "|Total|3|280.00|0.00|280.00|0.00|280.00|280.00|0.00|250.00|30.00|280.00|-|93.33|")
+        ' The receipts, also when the void document type has no header.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        HasRows(SaleReportA(False, ViewOption:=0), "|R2403/000001|100.00|0.00|100.00|")
     End Sub
 
     <Fact>
@@ -277,6 +314,11 @@ Public Class GenReportsSaleTests
                 "|Summary for Drink group|1|16.67%|30.00|10.71%|",
                 "|6|280.00|0.00|0.00|280.00|")
         Assert.Equal(280, grandTotal)
+
+        ' Weighed goods: half a Green Tea is 0.5 of 5.5 in all.
+        Db.Exec("UPDATE OrderDetail SET Amount=0.5 WHERE TransactionID=2")
+        html = Cells(New GenReports().SaleReportsByTime(payTypes, output, grandTotal, vat, graph, True, "#eee", "#ccc", 1, 1, False, True, True, 0, StartDate, EndDate, "10", "00", "11", "00", 1, 0, 0, True, False, False, cnn))
+        HasRows(html, "|Summary for Drink group|1|9.09%|30.00|10.71%|")
     End Sub
 
     <Fact>
@@ -284,8 +326,8 @@ Public Class GenReportsSaleTests
         TwoDaysTwoShops()
         Db.Exec("INSERT INTO SessionEndDayDetail (ProductLevelID, SessionDate, IsEndDay, TotalPayPrice, TotalReceipt) VALUES (1,'2024-03-01',1,100,2)")
         Dim data As New DataSet
-        Call New GenReports().SaleSummaryReport(data, StartDate, EndDate, 0, "ProductLevelCode,SaleDate", "t1", False, cnn)
-        Dim rows As DataTable = data.Tables("DataOutput")
+        Dim rows As DataTable = New GenReports().SaleSummaryReport(data, StartDate, EndDate, 0, "ProductLevelCode,SaleDate", "t1", False, cnn)
+        Assert.Same(data.Tables("DataOutput"), rows)
         Assert.Equal({"S1", "S1", "S2"}, rows.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ProductLevelCode"))))
         Assert.Equal({130D, 150D, 120D}, rows.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TotalSale"))))
         Assert.Equal({2L, 1L, 1L}, rows.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("TotalBill"))))

@@ -40,6 +40,9 @@ Public Class PromiseReportTests
         Dim payments As DataTable = summary.Tables("PaymentSummary")
         Assert.Equal("Cash 250.00", CStr(payments.Rows(0)("Col1") & " " & payments.Rows(0)("Col2")))
         Assert.Equal("Total Payment 280.00", CStr(payments.Rows(2)("Col1") & " " & payments.Rows(2)("Col2")))
+        ' Cash, the first pay type, is prepaid money, not a sale: the Prepaid column shows it.
+        Dim prepaid = Sub() Exec("UPDATE Property SET SummaryPrepaidInSaleReport=1", "UPDATE PayType SET IsSale=0 WHERE TypeID=1", "UPDATE DummyTranPayment SET IsSale=0 WHERE PayTypeID=1")
+        Assert.Equal({"100.00", "150.00", "250.00"}, Column(Sale(1, True, False, False, more:=prepaid), "Prepaid"))
     End Sub
 
     ' A shop that keeps sales out of revenue: bill 2 (30, 2024-03-01) sells a deposit, a type not
@@ -74,12 +77,17 @@ Public Class PromiseReportTests
         Assert.Equal({"Fried Rice:5:250.00", "Green Tea:1:30.00"}, rows.Select(Function(r) r("ProductName") & ":" & r("Qty") & ":" & r("Total")).ToArray())
         Assert.Equal("280.00", data.Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())
         Assert.Equal("280.00", Sale(0, False, True, False, Nothing, 1, "", "").Tables("DataOutput").Select("Property='Summary3'")(0)("Total").ToString())   ' no dates: every day
+        ' Half a cup of tea: 5 of the 5.5 items are Fried Rice.
+        Dim half As DataSet = Sale(0, False, True, False, more:=Sub() Exec("UPDATE DummyTran SET Amount=0.5 WHERE TransactionID=2"))
+        Assert.Equal({"90.91%", "9.09%"}, half.Tables("DataOutput").Select("Property='Detail'").Select(Function(r) CStr(r("QtyPercent"))).ToArray())
     End Sub
 
     <Fact>
     Public Sub SaleByBillListsTheBillsOfTheShop()
         Dim data As DataSet = Sale(0, True, False, False)
         Assert.Equal({"100.00", "30.00", "150.00", "280.00"}, Column(data, "TotalSale"))
+        Dim noVoidHeader = Sub() Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        Assert.Equal({"100.00", "30.00", "150.00", "280.00"}, Column(Sale(0, True, False, False, more:=noVoidHeader), "TotalSale"))
     End Sub
 
     <Fact>
@@ -116,6 +124,9 @@ Public Class PromiseReportTests
         Assert.Equal({"100.00", "30.00", "150.00", "30.00", "310.00"}, Column(receipts, "TotalSale"))
         Assert.Equal({"Used Bills:4", "Voided Bills:1"}, summary.Tables("BillSummary").AsEnumerable().Take(2).Select(Function(r) r("Col1") & ":" & r("Col2")).ToArray())
         Assert.Equal("4", CStr(summary.Tables("StatSummary").Rows(0)("Col2")))   ' customers
+        ' Only a voided bill in the order tables: no bill used.
+        Sale(0, True, False, False, summary, more:=Sub() Exec("INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, ReceiptID, TransactionStatusID) VALUES (5,1,1,'2024-03-01',5,4)"))
+        Assert.Equal({"Used Bills:0", "Voided Bills:1", "Total Bills:1"}, summary.Tables("BillSummary").AsEnumerable().Take(3).Select(Function(r) r("Col1") & ":" & r("Col2")).ToArray())
         Assert.Equal({"11 - 12", "12 - 13", "13 - 14", "14 - 15", "Summary"}, Column(Sale(0, False, False, True, Nothing, 0), "Header"))
         Assert.Equal({"310.00", "310.00"}, Column(Sale(4, True, False, False, Nothing, 0), "TotalSale"))
     End Sub

@@ -80,6 +80,13 @@ Public Class ReportV6SaleTests
 
         Shop.Bill(5, 1, "2024-04-01", 2, 2, 30, 1)
         HasRows(Sale("1", StartDate:="", EndDate:=""), "01/04/2024|1|60.00|", "Total|4|340.00|", "Used Bills|4|340.00|")   ' no dates: every day
+
+        ' The payment summary gives its caller the sale of 280 and the credit money of 40.
+        Dim final As Double
+        Call New ReportV6().SaleReportSummaryNew(1, New DataTable, 0, 0, final, "#eee", "#ccc", "1", 1, "'2024-03-01'", "'2024-03-03'", 0, 280, 0,
+            New CDBUtil().List("select 1 AS PayTypeID, 'Cash' AS PayTypeName, 280 AS TotalPay, 0 AS TotalVAT, 0 AS TotalPayDiscount, 1 AS IsSale, 1 AS IsVAT, 0 AS IsOtherReceipt", cnn),
+            New CDBUtil().List("select 1 AS PayTypeID, 'Cash' AS PayTypeName, 40 AS TotalPay, 0 AS TotalVAT", cnn), New Double(7) {}, False, False, 1, Db.LangPath, cnn)
+        Assert.Equal(320, final)
     End Sub
 
     <Fact>
@@ -113,6 +120,9 @@ Public Class ReportV6SaleTests
         Dim bills As String = Sale("1", ViewOption:=0)
         HasRows(bills, "R2403/000001|100.00|", "R2403/000002|30.00|", "R2403/000003|150.00|", "Total|280.00|")
         Assert.DoesNotContain("R2403/000004", bills)
+        ' A void document type stored without a header still lists the bills.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        HasRows(Sale("1", ViewOption:=0), "R2403/000001|100.00|")
 
         Dim months As String = Sale("1", ViewOption:=4)
         HasRows(months, "March|3|280.00|")
@@ -169,6 +179,15 @@ Public Class ReportV6SaleTests
         Assert.Contains("Receipt No. R2403/000003", detail)
         HasRows(detail, "1)|P1|Fried Rice|50.00|3|150.00|V|")
         Assert.DoesNotContain("R2403/000001", detail)
+        ' Tax invoices: bill 1's has a document type without a header, bill 3's is of type 11 (TX).
+        Db.Exec("INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeHeader) VALUES (11,0,1,1,'TX')",
+                "INSERT INTO OrderFullTaxInvoiceLink (TransactionID, ComputerID, FullTaxInvoiceID, FullTaxInvoiceComputerID) VALUES (1,1,1,1),(3,1,2,1)",
+                "INSERT INTO OrderTransactionFullTaxInvoice (FullTaxInvoiceID, FullTaxInvoiceComputerID, TransactionID, ComputerID, DocType, ReceiptID, ReceiptMonth, ReceiptYear) VALUES (1,1,1,1,99,1,3,2024),(2,1,3,1,11,2,3,2024)")
+        detail = Rows(New ReportV6().BillDetailReport(detail, "#eee", "#ccc", False, 1, "", "", "1", 0, 0, Db.LangPath, New DataTable, New DataTable, "", 1, cnn))
+        Assert.Contains("Receipt No. R2403/000003 (TX2403/000002)", detail)
+        ' A void document type stored without a header still shows the bill.
+        Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        Assert.Contains("Receipt No. R2403/000002", Sale("1", ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True, TransactionID:=2))
     End Sub
 
     <Fact>
@@ -189,6 +208,13 @@ Public Class ReportV6SaleTests
         Setup()
         Dim html As String = Sale("1", ReportByProduct:=True)
         HasRows(html, "Food :: Rice|" & vbLf & "1)|P1|Fried Rice|50.00|5|83.33%|250.00|", "Drink :: Tea|" & vbLf & "1)|P2|Green Tea|30.00|1|16.67%|30.00|", "Total|6|100.00%|280.00|", "Cash|250.00|")
+        ' Half a cup of tea: 5 of the 5.5 items are Fried Rice.
+        Setup("UPDATE OrderDetail SET Amount=0.5 WHERE TransactionID=2")
+        HasRows(Sale("1", ReportByProduct:=True), "1)|P1|Fried Rice|50.00|5|90.91%|250.00|")
+        ' The comments of shop 1's bill are counted, not those of shop 2's.
+        Setup("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,91,1,1)",
+              "INSERT INTO OrderCommentDetail (TransactionID, ComputerID, CommentID, Amount) VALUES (1,1,2,2),(4,1,2,3)")
+        HasRows(Sale("1", ReportByProduct:=True), "P2|Green Tea|2|")
     End Sub
 
     ' Bill 2 (the green tea on card) is taken away; the others are eaten in.
