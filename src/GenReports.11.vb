@@ -3,27 +3,23 @@ Imports MySql.Data.MySqlClient
 Imports pRoMiSe.Web.Util
 Imports POSMySQL.POSControl
 Imports BackOfficeClass.Configuration.CostingAndPromotion
-Imports REAL = System.Double
-Imports INT64 = System.Int64
-Imports DATETIME = System.DateTime
-Imports BOOL = System.Boolean
 Imports Newtonsoft.Json
 
 Partial Public Class GenReports
 
 #Region "SaleReportSummaryNew"
-    Function SaleReportSummaryNew(ByVal grandTotalSaleAvg As REAL, ByVal grandTotalRetailPrice As REAL, ByRef FinalSaleAmount As REAL _
-                               , ByVal GrayBGColor As STRING, ByVal AdminBGColor As STRING, ByVal ShopID As INTEGER, ByVal ViewOption As INTEGER, ByVal StartDate As STRING, ByVal EndDate As STRING _
-                               , ByVal grandTotalVAT As REAL, ByVal grandTotalAfterVAT As REAL, ByVal grandTotalVoid As REAL, ByVal PaymentResult As DataTable _
-                               , ByVal PayByCreditMoney As DataTable, ByVal DiscountArray() As REAL, ByVal ShowStatistics As BOOL, ByVal VATDisplay As BOOL _
-                               , ByVal LangID As INTEGER, ByVal LangPath As String, ByVal timeString As STRING, objCnn As MySqlConnection) As STRING
+    Function SaleReportSummaryNew(ByVal grandTotalSaleAvg As Double, ByVal grandTotalRetailPrice As Double, ByRef FinalSaleAmount As Double _
+                               , ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As Integer, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String _
+                               , ByVal grandTotalVAT As Double, ByVal grandTotalAfterVAT As Double, ByVal grandTotalVoid As Double, ByVal PaymentResult As DataTable _
+                               , ByVal PayByCreditMoney As DataTable, ByVal DiscountArray() As Double, ByVal ShowStatistics As Boolean, ByVal VATDisplay As Boolean _
+                               , ByVal LangID As Integer, ByVal LangPath As String, ByVal timeString As String, objCnn As MySqlConnection) As String
 
         Dim arPayInformation As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim myCultureInfo As New Globalization.CultureInfo(FormatObject.CultureString)
 
-        Dim TotalRowSpan As STRING
-        Dim IsDiscountExist As BOOL
-        Dim i As INTEGER
+        Dim TotalRowSpan As String
+        Dim IsDiscountExist As Boolean
+        Dim i As Integer
         Dim arLanguage As DataTable
         Dim strLangCode As String
         Dim [Class] As String
@@ -196,7 +192,7 @@ Partial Public Class GenReports
                 If Not IsDBNull(PayByCreditMoney.Rows(i).Item("TotalPay")) Then
                     totalSaleAmount += PayByCreditMoney.Rows(i).Item("TotalVAT")
                     finalSummaryText += "<tr>"
-                    Dim arPayTypeName As STRING
+                    Dim arPayTypeName As String
                     If Not IsDBNull(PayByCreditMoney.Rows(i).Item("PayTypeName")) Then
                         arPayTypeName = PayByCreditMoney.Rows(i).Item("PayTypeName")
                     Else
