@@ -159,14 +159,14 @@ Partial Public Class ReportV6
         End If
 
         If DisplayReceipt Then
-            DocTypeBill = objCategory.GetDocType(1, 0, CStr(8), 1, objCnn)
+            DocTypeBill = objCategory.GetDocType(1, 0, 8, 1, objCnn)
             If DocTypeBill.Rows.Count > 0 Then
                 If Not IsDBNull(DocTypeBill.Rows(0)("DocumentTypeHeader")) Then
                     FrontEndReceiptHeader = DocTypeBill.Rows(0)("DocumentTypeHeader")
                 End If
             End If
             Dim DocTypeBillCom As DataTable
-            DocTypeBillCom = objCategory.GetDocType(1, 0, CStr(35), 1, objCnn)
+            DocTypeBillCom = objCategory.GetDocType(1, 0, 35, 1, objCnn)
             If DocTypeBillCom.Rows.Count > 0 AndAlso Not IsDBNull(DocTypeBillCom.Rows(0)("DocumentTypeHeader")) Then
                 companyReceiptHeader = DocTypeBillCom.Rows(0)("DocumentTypeHeader")
             End If
@@ -420,7 +420,7 @@ Partial Public Class ReportV6
             End If
 
             detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(dtTable.Rows(a)("RetailPrice"), Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")   '2
-            detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalDiscount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '3
+            detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & TotalDiscount.ToString(FormatObject.CurrencyFormat, c) & "</td>") '3
 
             detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(dtTable.Rows(a)("RetailPrice") - TotalDiscount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '4 N
 
@@ -481,13 +481,13 @@ Partial Public Class ReportV6
 
                 If ReportType = FORCOMPANY_FENMENIX Then
                     If IncomeType.Rows.Count <> 0 Then
-                        detail = detail.Append("<td bgColor=""#ffe4b5"" align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalIncome, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                        detail = detail.Append("<td bgColor=""#ffe4b5"" align=""right"" class=""" & strBGColorDisplay & """>" & TotalIncome.ToString(FormatObject.CurrencyFormat, c) & "</td>")
                     End If
                     detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(dtTable.Rows(a)("ServiceCharge") + dtTable.Rows(a)("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
 
                 End If
 
-                detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(ReceiptTotal, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '6
+                detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & ReceiptTotal.ToString(FormatObject.CurrencyFormat, c) & "</td>") '6
                 detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(dtTable.Rows(a)("TransactionVATable") - dtTable.Rows(a)("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
 
                 detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(dtTable.Rows(a)("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '7
@@ -548,7 +548,7 @@ Partial Public Class ReportV6
 
                 If ReportType = FORCOMPANY_FENMENIX Then
                     If IncomeType.Rows.Count <> 0 Then
-                        detail = detail.Append("<td bgColor=""#ffe4b5"" align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalIncome, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                        detail = detail.Append("<td bgColor=""#ffe4b5"" align=""right"" class=""" & strBGColorDisplay & """>" & TotalIncome.ToString(FormatObject.CurrencyFormat, c) & "</td>")
                     End If
                     detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(dtTable.Rows(a)("ServiceCharge"), Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
                 End If
@@ -561,7 +561,7 @@ Partial Public Class ReportV6
 
                 detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(dtTable.Rows(a)("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '7
 
-                detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalCalAmount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")      '6
+                detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & TotalCalAmount.ToString(FormatObject.CurrencyFormat, c) & "</td>")      '6
 
             End If
 
@@ -633,18 +633,18 @@ Partial Public Class ReportV6
                 End If
 
             Next
-            detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalPay, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '39
+            detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & TotalPay.ToString(FormatObject.CurrencyFormat, c) & "</td>") '39
 
             If Math.Round(TotalCalAmount, 2) - Math.Round(TotalPay, 2) <> 0 Then  '40
                 If DisplayReceipt = True And chkShopAll = False Then
                     Select Case dtTable.Rows(a)("TransactionStatusID")
                         Case TRANS_COMPLETE, 11
-                            detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalPay - TotalCalAmount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                            detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & (TotalPay - TotalCalAmount).ToString(FormatObject.CurrencyFormat, c) & "</td>")
                         Case Else
                             detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>-</td>")
                     End Select
                 Else
-                    detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalPay - TotalCalAmount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                    detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & (TotalPay - TotalCalAmount).ToString(FormatObject.CurrencyFormat, c) & "</td>")
                 End If
             Else
                 detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>-</td>")
@@ -740,16 +740,16 @@ Partial Public Class ReportV6
             End If
 
             If HavePrepaidDiscount = True Then
-                detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalPay - TotalPayDiscountPrepaid - NotInRev + TotalUsedPackage, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '50
+                detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & (TotalPay - TotalPayDiscountPrepaid - NotInRev + TotalUsedPackage).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '50
             End If
 
             If PrepaidSummary = True Then
                 If PayNonSale > 0 Then
-                    detail = detail.Append("<td bgColor=""#ffffcc"" align=""right"" class=""" & strBGColorDisplay & """>" & CType(PayNonSale, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") ' 50                         
+                    detail = detail.Append("<td bgColor=""#ffffcc"" align=""right"" class=""" & strBGColorDisplay & """>" & PayNonSale.ToString(FormatObject.CurrencyFormat, c) & "</td>") ' 50                         
                 Else
                     detail = detail.Append("<td bgColor=""#ffffcc"" align=""right"" class=""" & strBGColorDisplay & """>-</td>")
                 End If
-                detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & CType(TotalPay - PayNonSale, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                detail = detail.Append("<td align=""right"" class=""" & strBGColorDisplay & """>" & (TotalPay - PayNonSale).ToString(FormatObject.CurrencyFormat, c) & "</td>")
             End If
 
             detail = detail.Append("</tr>")
@@ -792,20 +792,20 @@ Partial Public Class ReportV6
         For i = 0 To IncomeType.Rows.Count - 1
             TotalIncomeAll = TotalIncomeAll + TotalIncomeType(i)
         Next
-        detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalPriceFood, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '2            
-        detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandDiscount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '3
-        detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalPriceFood - GrandDiscount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")   '4         
+        detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalPriceFood.ToString(FormatObject.CurrencyFormat, c) & "</td>") '2            
+        detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandDiscount.ToString(FormatObject.CurrencyFormat, c) & "</td>")  '3
+        detail = detail.Append("<td align=""right"" class=""smallText"">" & (GrandTotalPriceFood - GrandDiscount).ToString(FormatObject.CurrencyFormat, c) & "</td>")   '4         
 
         If ExempVATCredit = "V" Then
 
             GrandReceiptTotal = GrandTotalGrossAmount + TotalIncomeAll
 
             If ReportType <> FORCOMPANY_FENMENIX Then
-                detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")      '6
+                detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalServiceCharge.ToString(FormatObject.CurrencyFormat, c) & "</td>")      '6
             End If
 
             If haveExemptVAT = True Then
-                detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTaxEx, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTaxEx.ToString(FormatObject.CurrencyFormat, c) & "</td>")
 
             End If
 
@@ -814,20 +814,20 @@ Partial Public Class ReportV6
             Next i
             If ReportType = FORCOMPANY_FENMENIX Then
                 If IncomeType.Rows.Count <> 0 Then
-                    detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalIncome, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                    detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalIncome.ToString(FormatObject.CurrencyFormat, c) & "</td>")
                 End If
-                detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '6
+                detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalServiceCharge.ToString(FormatObject.CurrencyFormat, c) & "</td>")  '6
             End If
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalGrossAmount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '10
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalTransactionVATable - GrandTaxInc, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '1 7
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTaxInc, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '1 7
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalGrossAmount.ToString(FormatObject.CurrencyFormat, c) & "</td>")  '10
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & (GrandTotalTransactionVATable - GrandTaxInc).ToString(FormatObject.CurrencyFormat, c) & "</td>") '1 7
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTaxInc.ToString(FormatObject.CurrencyFormat, c) & "</td>") '1 7
         Else
             GrandReceiptTotal = GrandTotalPriceFood - GrandDiscount + GrandTotalServiceCharge - GrandTotalVAT + TotalIncomeAll
             If ReportType <> FORCOMPANY_FENMENIX Then
-                detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalServiceCharge - GrandTotalVAT, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")      '6
+                detail = detail.Append("<td align=""right"" class=""smallText"">" & (GrandTotalServiceCharge - GrandTotalVAT).ToString(FormatObject.CurrencyFormat, c) & "</td>")      '6
             End If
             If haveExemptVAT = True Then
-                detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTaxEx, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTaxEx.ToString(FormatObject.CurrencyFormat, c) & "</td>")
 
             End If
             If IncomeType.Rows.Count <> 0 Then
@@ -837,13 +837,13 @@ Partial Public Class ReportV6
             End If
             If ReportType = FORCOMPANY_FENMENIX Then
                 If IncomeType.Rows.Count <> 0 Then
-                    detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalIncome, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")
+                    detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalIncome.ToString(FormatObject.CurrencyFormat, c) & "</td>")
                 End If
-                detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalServiceCharge - GrandTotalVAT, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '6
+                detail = detail.Append("<td align=""right"" class=""smallText"">" & (GrandTotalServiceCharge - GrandTotalVAT).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '6
             End If
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalGrossAmount - GrandTotalVatable, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '10
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalVatable, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '1 7
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalGrossAmount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '9
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & (GrandTotalGrossAmount - GrandTotalVatable).ToString(FormatObject.CurrencyFormat, c) & "</td>")  '10
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalVatable.ToString(FormatObject.CurrencyFormat, c) & "</td>") '1 7
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalGrossAmount.ToString(FormatObject.CurrencyFormat, c) & "</td>")  '9
         End If
         For a = 0 To PayTypeList.Rows.Count - 1
 
@@ -910,9 +910,9 @@ Partial Public Class ReportV6
             End Select
 
         Next
-        detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalPay, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '13
+        detail = detail.Append("<td align=""right"" class=""smallText"">" & GrandTotalPay.ToString(FormatObject.CurrencyFormat, c) & "</td>") '13
         If Math.Round(GrandTotalGrossAmount, 2) - Math.Round(GrandTotalPay, 2) <> 0 Then
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalPay - GrandTotalGrossAmount, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>") '20
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & (GrandTotalPay - GrandTotalGrossAmount).ToString(FormatObject.CurrencyFormat, c) & "</td>") '20
         Else
             detail = detail.Append("<td align=""right"" class=""smallText"">-</td>") '20
         End If
@@ -958,7 +958,7 @@ Partial Public Class ReportV6
                 detail = detail.Append("<td align=""right"" class=""smallText""><a class=""smallText"" href=""JavaScript: newWindow = window.open( 'report_service_package.aspx?DisplayOnly=yes&ShopID=" & LinkQueryValue(ShopID) & "&StartDate=" & _
                                   LinkQueryValue(StartDate) & "&EndDate=" & _
                                   LinkQueryValue(EndDate) & _
-                                  "', '', 'width=1000,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(GrandTotalUsePackage, Double).ToString(FormatObject.CurrencyFormat, c) & "</a></td>") '22
+                                  "', '', 'width=1000,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & GrandTotalUsePackage.ToString(FormatObject.CurrencyFormat, c) & "</a></td>") '22
             Else
                 detail = detail.Append("<td align=""right"" class=""smallText"">-</td>") '22
             End If
@@ -971,11 +971,11 @@ Partial Public Class ReportV6
 
         If PrepaidSummary = True Then
             If grandPayNonSale > 0 Then
-                detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(grandPayNonSale, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")    ' H  25
+                detail = detail.Append("<td align=""right"" class=""smallText"">" & grandPayNonSale.ToString(FormatObject.CurrencyFormat, c) & "</td>")    ' H  25
             Else
                 detail = detail.Append("<td align=""right"" class=""smallText"">" & "-" & "</td>")    ' H  25
             End If
-            detail = detail.Append("<td align=""right"" class=""smallText"">" & CType(GrandTotalPay - grandPayNonSale, Double).ToString(FormatObject.CurrencyFormat, c) & "</td>")    ' H  25
+            detail = detail.Append("<td align=""right"" class=""smallText"">" & (GrandTotalPay - grandPayNonSale).ToString(FormatObject.CurrencyFormat, c) & "</td>")    ' H  25
         End If
 
         detail = detail.Append("</tr>")
