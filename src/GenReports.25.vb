@@ -150,7 +150,7 @@ Partial Public Class GenReports
         If DisplayReceipt = True Then
 
             Dim dtBillDocument As DataTable
-            dtBillDocument = clsC.GetDocType(1, 0, CStr(8), 1, objCnn)
+            dtBillDocument = clsC.GetDocType(1, 0, 8, 1, objCnn)
 
             If dtBillDocument.Rows.Count > 0 Then
 
@@ -160,7 +160,7 @@ Partial Public Class GenReports
             End If
 
             Dim dtBillDocumentV As DataTable
-            dtBillDocumentV = clsC.GetDocType(1, 0, CStr(35), 1, objCnn)
+            dtBillDocumentV = clsC.GetDocType(1, 0, 35, 1, objCnn)
 
             If dtBillDocumentV.Rows.Count > 0 Then
 

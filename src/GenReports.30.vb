@@ -47,7 +47,7 @@ Partial Public Class GenReports
         blnUseCopyTable = False
         If blnUseCopyTable = True Then
             Dim strRptDesc As String
-            strRptDesc = CStr(19)
+            strRptDesc = "19"
             PreGenDataSQL.PreGenSQL.PrepareSummaryDataForCreateSaleReport(objDB, objCnn, staffRoleID, strRptDesc, shopIDList, StartDate, EndDate)
         End If
 

@@ -57,7 +57,7 @@ Partial Public Class GenReports
         'Get cash out and cash in order to show the payment type
         Dim strCashInOutSQL As String, strRefundStatus As String
         Dim CashOutFieldName As String
-        strRefundStatus = CStr(6)
+        strRefundStatus = "6"
 
         If IsFieldNameExist(objDB, objCnn, "CashOutOrderDetail", "CashOutAmount") Then
             CashOutFieldName = "Sum(a.CashMovement * b.CashOutPrice * b.CashOutAmount) "

@@ -226,8 +226,8 @@ Partial Public Class GenReports
             Year1 = SelYear
             Year2 = SelYear
         End If
-        CurentDate1 = DateTimeUtil.FormatDate(CStr(1), CStr(Month1), CStr(Year1))
-        DateQuery = DateTimeUtil.FormatDate(CStr(1), CStr(Month2), CStr(Year2))
+        CurentDate1 = DateTimeUtil.FormatDate("1", CStr(Month1), CStr(Year1))
+        DateQuery = DateTimeUtil.FormatDate("1", CStr(Month2), CStr(Year2))
         DataOfShopInTable = objDB.List("select * from Property", objCnn)
 
         Dim SQLString As String

@@ -11,8 +11,7 @@ Public Class ReportMySQL
     End Function
 
     Public Shared Function IsDisplayRefundCashInSaleReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As Boolean
-        Dim EDCTypes As String = CStr(21) & ", " & _
-                            CStr(22)
+        Dim EDCTypes As String = "21, 22"
 
         Dim ss As String = "Select * From EDC_TypeName Where Deleted = 0 AND EDCTypeID IN (" & EDCTypes & ") "
         Dim dt As DataTable

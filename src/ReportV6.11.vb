@@ -88,13 +88,13 @@ Partial Public Class ReportV6
         Select Case ReportType
             Case FORCOMPANY_FENMENIX, FORCOMPANY_LANLAVEL
                 If filterSaleModeID = "" Then
-                    tbName = CStr(4)
+                    tbName = "4"
                 Else
-                    tbName = CStr(18)
+                    tbName = "18"
                 End If
 
             Case Else
-                tbName = CStr(6)
+                tbName = "6"
         End Select
 
         PreGenSQL.PrepareSummaryDataForCreateSaleReport(objDB, objCnn, 1, tbName, ShopID, StartDate, EndDate)

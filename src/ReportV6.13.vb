@@ -245,7 +245,7 @@ Partial Public Class ReportV6
             sqlStr = "Select ot.ReferenceTransactionID as TransactionID, ot.ReferenceComputerID as ComputerID, ot.ShopID, ot.CashOutDate as SaleDate, CAST(CONCAT('T=',ot.ReferenceTransactionID,':C=',ot.ReferenceComputerID) AS CHAR(200)) AS TransactionKey," + _
                        " Sum(od.CashOutPrice * ot.CashMovement) AS RefundCash from CashOutOrderTransaction ot, CashOutOrderDetail od" + _
                        " where ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " + _
-                       " od.CashOutType = " & CStr(6) & " AND ot.CashOutDate >= " & StartDate + _
+                       " od.CashOutType = 6 AND ot.CashOutDate >= " & StartDate + _
                        " AND ot.CashOutDate <= " & EndDate + " AND " + _
                        " ot.ShopID IN (" & ShopID & ") Group By ot.ReferenceTransactionID, ot.ReferenceComputerID, ot.ShopID, ot.CashOutDate " + _
                        "Order By SaleDate, ComputerID,TransactionID "
@@ -253,7 +253,7 @@ Partial Public Class ReportV6
             sqlStr = "Select ot.ShopID, ot.CashOutDate as SaleDate, DATE_FORMAT(ot.CashOutDate,'%d%m%Y') As TransactionKey," + _
                        " Sum(od.CashOutPrice * ot.CashMovement) AS RefundCash from CashOutOrderTransaction ot, CashOutOrderDetail od" + _
                        " where ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " + _
-                       " od.CashOutType = " & CStr(6) & " AND ot.CashOutDate >= " & StartDate + _
+                       " od.CashOutType = 6 AND ot.CashOutDate >= " & StartDate + _
                        " AND ot.CashOutDate <= " & EndDate + " AND " + _
                        " ot.ShopID IN (" & ShopID & ") Group By ot.ShopID, ot.CashOutDate Order By SaleDate "
         End If
@@ -270,7 +270,7 @@ Partial Public Class ReportV6
                 " Where ot.ComputerID = hb.ComputerID AND ot.TransactionID = hb.TransactionID AND hb.RequestPrintBillStaffID = s.StaffID AND " + _
                 " ot.SaleDate >= " & StartDate & " AND ot.SaleDate <= " & EndDate + _
                 " AND ot.ShopID IN (" & ShopID & ") AND " + _
-                " hb.FrontFunctionID = " & CStr(3) & _
+                " hb.FrontFunctionID = 3" & _
                 " Order By ot.SaleDate, ot.TransactionID, ot.ComputerID, PrintDateTime DESC "
             dt = objDB.List(sqlStr, objCnn)
         Catch ex As Exception

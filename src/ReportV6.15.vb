@@ -251,7 +251,7 @@ Partial Public Class ReportV6
         Else
             tableName = "Summary_PaymentReportBySaleMode"
             filterString = " AND SaleMode IN (" & filterOnlySaleModeID & ") "
-            PreGenDataSQL.PreGenSQL.PrepareSummaryDataForCreateSaleReport(objDB, objCnn, 0, CStr(11), ShopID, StartDate, EndDate)
+            PreGenDataSQL.PreGenSQL.PrepareSummaryDataForCreateSaleReport(objDB, objCnn, 0, "11", ShopID, StartDate, EndDate)
         End If
 
         Dim sql As String

@@ -59,12 +59,12 @@ Partial Public Class ReportV6
         Dim Total_Discount As Double
 
         propTable = getProp.PropertyInfo(1, objCnn)
-        DocTypeDT = getInfo.GetDocType(1, 0, CStr(8), LangID, objCnn)
+        DocTypeDT = getInfo.GetDocType(1, 0, 8, LangID, objCnn)
         If DocTypeDT.Rows.Count > 0 AndAlso Not IsDBNull(DocTypeDT.Rows(0)("DocumentTypeHeader")) Then
             Header = DocTypeDT.Rows(0)("DocumentTypeHeader")
         End If
         ' Looked up with LangID 1 regardless of the report language.
-        Dim VoidBillDocType As DataTable = getInfo.GetDocType(1, 0, CStr(35), 1, objCnn)
+        Dim VoidBillDocType As DataTable = getInfo.GetDocType(1, 0, 35, 1, objCnn)
         Dim PrVoidBillDocType As String = ""
         If VoidBillDocType.Rows.Count > 0 AndAlso Not IsDBNull(VoidBillDocType.Rows(0)("DocumentTypeHeader")) Then
             PrVoidBillDocType = VoidBillDocType.Rows(0)("DocumentTypeHeader")

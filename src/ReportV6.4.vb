@@ -229,31 +229,31 @@ Partial Public Class ReportV6
                 If (ReportByProduct = True) Then
                     Select Case ReceiptSaleNonSaleType
                         Case 2
-                            GroupBySaleModeID = GroupBySaleModeID & CStr(12) & ", "
+                            GroupBySaleModeID = GroupBySaleModeID & "12, "
                         Case 3
-                            GroupBySaleModeID = GroupBySaleModeID & CStr(12) & ", " & CStr(1) & ", " & CStr(16) & ", "
+                            GroupBySaleModeID = GroupBySaleModeID & "12, 1, 16, "
                         Case Else
-                            GroupBySaleModeID = GroupBySaleModeID & CStr(1) & ", "
+                            GroupBySaleModeID = GroupBySaleModeID & "1, "
                     End Select
-                    GroupBySaleModeID = GroupBySaleModeID & CStr(4) & ", " & CStr(3) & ", "
+                    GroupBySaleModeID = GroupBySaleModeID & "4, 3, "
                     If ReportByBillFilterOnlySaleModeID <> "" Then
-                        GroupBySaleModeID = GroupBySaleModeID & CStr(11) & ", " & CStr(18) & ", "
+                        GroupBySaleModeID = GroupBySaleModeID & "11, 18, "
                     End If
                 Else
                     If ReportByBillFilterOnlySaleModeID = "" Then
                         GroupBySaleModeID = ""
                     Else
-                        GroupBySaleModeID = CStr(11) & ", " & CStr(18) & ", "
+                        GroupBySaleModeID = "11, 18, "
                     End If
                 End If
             Else
                 If ReportByBillFilterOnlySaleModeID = "" Then
-                    GroupBySaleModeID = CStr(2) & ", " & CStr(4) & ", " & CStr(3) & ", "
+                    GroupBySaleModeID = "2, 4, 3, "
                     If ReportByTime And GroupByParam >= 2 Then
-                        GroupBySaleModeID = GroupBySaleModeID & CStr(5) & ", "
+                        GroupBySaleModeID = GroupBySaleModeID & "5, "
                     End If
                 Else
-                    GroupBySaleModeID = CStr(11) & ", " & CStr(18) & ", "
+                    GroupBySaleModeID = "11, 18, "
                 End If
             End If
 
@@ -598,7 +598,7 @@ Partial Public Class ReportV6
                                 "CashOutOrderTransaction ot, CashOutOrderDetail od " & _
                                 "where a.TransactionID = ot.ReferenceTransactionID AND a.ComputerID = ot.ReferenceComputerID AND " & _
                                 " ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
-                                " od.CashOutType = " & CStr(6) & CashOutDetailCriteria & AllShopSaleModeCriteria & _
+                                " od.CashOutType = 6" & CashOutDetailCriteria & AllShopSaleModeCriteria & _
                                 " Group By ot.ShopID "
 
                         FindErrorOn = "Create CashInOut Data For ReportByBill All Shop (For Lanlavel) "
@@ -701,7 +701,7 @@ Partial Public Class ReportV6
                 Else
                     If DisplayRefundCash = True Then
                         CashInOutSQL = "Select CONCAT(pl.ProductLevelCode,':',pl.ProductLevelName) AS SaleDate,ot.ShopID,pl.ProductLevelOrder, SUM(od.CashOutPrice * ot.CashMovement) AS RefundCash from CashOutOrderTransaction ot, CashOutOrderDetail od, ProductLevel pl where ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
-                                    " od.CashOutType = " & CStr(6) & " AND ot.ShopID = pl.ProductLevelID " & CashOutDetailCriteria & _
+                                    " od.CashOutType = 6 AND ot.ShopID = pl.ProductLevelID " & CashOutDetailCriteria & _
                                     " Group By pl.ProductLevelCode, pl.ProductLevelName,ot.ShopID, pl.ProductLevelOrder Order By ProductLevelOrder,ShopID "
                     End If
                 End If
@@ -794,7 +794,7 @@ Partial Public Class ReportV6
                     CashInOutSQL = "Select CONCAT('T=',ot.ReferenceTransactionID,':C=',ot.ReferenceComputerID) AS SaleDate, " & _
                             " ot.ReferenceTransactionID as TransactionID, ot.ReferenceComputerID as ComputerID, ot.ShopID, SUM(od.CashOutPrice * ot.CashMovement) AS RefundCash from CashOutOrderTransaction ot, CashOutOrderDetail od where " & _
                             "ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
-                            " od.CashOutType = " & CStr(6) & CashOutDetailCriteria & " Group By " & _
+                            " od.CashOutType = 6" & CashOutDetailCriteria & " Group By " & _
                             "ot.ReferenceTransactionID, ot.ReferenceComputerID, ot.ShopID Order By ComputerID,TransactionID "
                 End If
 
@@ -834,7 +834,7 @@ Partial Public Class ReportV6
                         CashInOutSQL = "Select DAYNAME(ot.CashOutDate) AS SaleDate, ot.ShopID, " & _
                                 " SUM(od.CashOutPrice * ot.CashMovement) AS RefundCash from CashOutOrderTransaction ot, CashOutOrderDetail od where ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND " & _
                                 "ot.ComputerID = od.ComputerID AND " & _
-                                " od.CashOutType = " & CStr(6) & CashOutDetailCriteria & " Group By WEEKDAY(ot.CashOutDate), ot.ShopID Order By " & _
+                                " od.CashOutType = 6" & CashOutDetailCriteria & " Group By WEEKDAY(ot.CashOutDate), ot.ShopID Order By " & _
                                 "WEEKDAY(ot.CashOutDate) "
                     End If
                 Else
@@ -940,7 +940,7 @@ Partial Public Class ReportV6
                         CashInOutSQL = "Select HOUR(" & PaidTimeFieldName & ") AS SaleDate, ot.ShopID, " & _
                                " SUM(od.CashOutPrice * ot.CashMovement) AS RefundCash from OrderTransaction a, CashOutOrderTransaction ot, CashOutOrderDetail od where a.TransactionID = ot.ReferenceTransactionID AND a.ComputerID = ot.ReferenceComputerID AND " & _
                                " ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
-                               " od.CashOutType = " & CStr(6) & CashOutDetailCriteria & " Group By HOUR(" & PaidTimeFieldName & "), ot.ShopID Order By SaleDate "
+                               " od.CashOutType = 6" & CashOutDetailCriteria & " Group By HOUR(" & PaidTimeFieldName & "), ot.ShopID Order By SaleDate "
                     End If
                 End If
 
@@ -988,12 +988,12 @@ Partial Public Class ReportV6
                             CashInOutSQL = "Select DATE_FORMAT(ot.CashOutDate,'%M') AS SaleDate, ot.ShopID, " & _
                            " SUM(od.CashOutPrice * ot.CashMovement) AS RefundCash from OrderTransaction a, CashOutOrderTransaction ot, CashOutOrderDetail od where a.TransactionID = ot.ReferenceTransactionID AND a.ComputerID = ot.ReferenceComputerID AND " & _
                            " ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
-                           " a.SaleMode IN (" & ReportByBillFilterOnlySaleModeID & ") AND  od.CashOutType = " & CStr(6) & CashOutDetailCriteria & " Group By DATE_FORMAT(ot.CashOutDate,'%M'), ot.ShopID Order By SaleDate "
+                           " a.SaleMode IN (" & ReportByBillFilterOnlySaleModeID & ") AND  od.CashOutType = 6" & CashOutDetailCriteria & " Group By DATE_FORMAT(ot.CashOutDate,'%M'), ot.ShopID Order By SaleDate "
                         Else
                             CashInOutSQL = "Select DATE_FORMAT(ot.CashOutDate,'%M') AS SaleDate, ot.ShopID, " & _
                                 " SUM(od.CashOutPrice * ot.CashMovement) AS RefundCash from CashOutOrderTransaction ot, CashOutOrderDetail od where ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND " & _
                                 "ot.ComputerID = od.ComputerID AND " & _
-                                " od.CashOutType = " & CStr(6) & CashOutDetailCriteria & " Group By DATE_FORMAT(ot.CashOutDate,'%M'), ot.ShopID Order By SaleDate "
+                                " od.CashOutType = 6" & CashOutDetailCriteria & " Group By DATE_FORMAT(ot.CashOutDate,'%M'), ot.ShopID Order By SaleDate "
                         End If
                     End If
                 Else
@@ -1040,12 +1040,12 @@ Partial Public Class ReportV6
                             CashInOutSQL = "Select ot.CashOutDate AS SaleDate, ot.ShopID, " & _
                            " SUM(od.CashOutPrice * ot.CashMovement) AS RefundCash from OrderTransaction a, CashOutOrderTransaction ot, CashOutOrderDetail od where a.TransactionID = ot.ReferenceTransactionID AND a.ComputerID = ot.ReferenceComputerID AND " & _
                            " ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID AND " & _
-                           " a.SaleMode IN (" & ReportByBillFilterOnlySaleModeID & ") AND  od.CashOutType = " & CStr(6) & CashOutDetailCriteria & " Group By ot.CashOutDate, ot.ShopID Order By SaleDate "
+                           " a.SaleMode IN (" & ReportByBillFilterOnlySaleModeID & ") AND  od.CashOutType = 6" & CashOutDetailCriteria & " Group By ot.CashOutDate, ot.ShopID Order By SaleDate "
                         Else
                             CashInOutSQL = "Select ot.CashOutDate AS SaleDate, ot.ShopID, " & _
                                 " SUM(od.CashOutPrice * ot.CashMovement) AS RefundCash from CashOutOrderTransaction ot, CashOutOrderDetail od where ot.TransactionStatusID = 2 AND ot.TransactionID = od.TransactionID AND " & _
                                 "ot.ComputerID = od.ComputerID AND " & _
-                                " od.CashOutType = " & CStr(6) & CashOutDetailCriteria & " Group By ot.CashOutDate, ot.ShopID Order By SaleDate "
+                                " od.CashOutType = 6" & CashOutDetailCriteria & " Group By ot.CashOutDate, ot.ShopID Order By SaleDate "
                         End If
                     End If
                 End If
