@@ -21,7 +21,6 @@ Partial Public Class GenReports
         Dim objPro As BackOfficeClass.Configuration.CPreferences
         Dim x, y As Integer
         Dim tmpSQL As String
-        Dim verShopID As String
         Dim prpList As DataTable
         Dim TempOutput As String = ""
         objPro = New BackOfficeClass.Configuration.CPreferences
@@ -58,7 +57,6 @@ Partial Public Class GenReports
         End If
 
         WhereString = WhereString & " AND DocType IN (4,8)"
-        verShopID = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
 
         Dim todayString As String = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
 

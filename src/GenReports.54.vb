@@ -10,7 +10,6 @@ Partial Public Class GenReports
 
     Public Function SaleVATReports_A(ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal ViewOption As Integer, ByVal objCnn As MySqlConnection) As DataTable
 
-        Dim expression As String = ""
         Dim ShopCode As String
         Dim ShopImportCode As String
         Dim dsTotalReceipt As DataTable

@@ -449,7 +449,7 @@ Public Class PromiseDashBoard
         Dim filter2 As String
         Dim SumSaleRow As DataRow
         Dim ProductFile As String
-        Dim Sumhavey, dblSub1, dblSub2, dblVariance, dblGrandQty, SumAmount, Dept_GrandTotal, Dept_GroupQty, ProductTruck_GrandTotal As Double
+        Dim dblSub1, dblSub2, dblVariance, dblGrandQty, SumAmount, Dept_GrandTotal, Dept_GroupQty As Double
         Dim VoidBillText As String
         Dim dblVoidBill, VoidAmount As Double
         Dim dblPax As Double
@@ -460,7 +460,7 @@ Public Class PromiseDashBoard
         Dim VatRate As String
         Dim VatPercent As Double
         Dim CompanyID As Integer
-        Dim GrandQty, NoCus, GrandPayment, grandTotal, GrandDiscount, GrandVoid, GrandRounding, TotalWaste, varGrandTotalQty, GrandTotalQty, InFromWS, OutToWS As Double
+        Dim GrandQty, NoCus, GrandPayment, grandTotal, GrandDiscount, GrandVoid, GrandRounding, TotalWaste, varGrandTotalQty, GrandTotalQty As Double
         Dim TotalNoCustomer, VoidAmt, Percentage As Double
         Dim ServicesAmt, TotalNoBillSC, VoidTotalBill, TotalPaymentBill As Double
         Dim ShopTab, PaymentTab, DeptLevel, ProductLevel, PromotionTab, SaleByTimeBuzzerTab As DataTable
