@@ -12,7 +12,7 @@ Partial Public Class PromiseReport
     Public Function SaleReportByDateDataTable(ByRef dtTableOut As DataTable, ByRef SummaryResult As DataSet, ByRef GraphData As DataSet, ByVal ShopID As Integer, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PaymentResult As DataTable, ByVal PayByCreditMoney As DataTable, ByVal PayTypeList As DataTable, ByVal PayTypeData As DataTable, ByVal DisplayReceipt As Boolean, ByVal LangID As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As String
         Dim CurFormat As DataTable
         Dim TblFmt As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim myCustomer As New CultureInfo(FormatObject.CultureString)
+        Dim culture As New CultureInfo(FormatObject.CultureString)
         Dim HasData As Boolean
         Dim DocHeader As String
         Dim DefaultCurrentVat As String
@@ -263,9 +263,9 @@ Partial Public Class PromiseReport
                 row1("Description") = Day(dtTable.Rows(rowcount).Item("SaleDate"))
                 CurrentData = DateTimeUtil.FormatDateTime(dtTable.Rows(rowcount).Item("SaleDate"), "DateOnly")
             ElseIf IsNumeric(dtTable.Rows(rowcount).Item("SaleDate")) Then
-                Dim incwwrkno As Integer = (dtTable.Rows(rowcount).Item("SaleDate") + 1)
-                row1("Description") = dtTable.Rows(rowcount).Item("SaleDate").ToString & " - " & incwwrkno.ToString
-                CurrentData = dtTable.Rows(rowcount).Item("SaleDate").ToString & " - " & incwwrkno.ToString
+                Dim nextHour As Integer = (dtTable.Rows(rowcount).Item("SaleDate") + 1)
+                row1("Description") = dtTable.Rows(rowcount).Item("SaleDate").ToString & " - " & nextHour.ToString
+                CurrentData = dtTable.Rows(rowcount).Item("SaleDate").ToString & " - " & nextHour.ToString
             Else
                 If dtTable.Rows(rowcount).Item("SaleDate").IndexOf("T=") >= 0 And dtTable.Rows(rowcount).Item("SaleDate").IndexOf("C=") >= 0 Then
                     ReceiptNo = ""
@@ -364,25 +364,25 @@ Partial Public Class PromiseReport
             If DisplayReceipt = False Then
                 ' Bill counts exist only in day view. In receipt view each row is one bill.
                 ItemCount = ItemCount + dtTable.Rows(rowcount).Item("TotalBill")
-                row("Bill") = CType(dtTable.Rows(rowcount).Item("TotalBill"), Double).ToString(FormatObject.QtyFormat, myCustomer)
+                row("Bill") = CType(dtTable.Rows(rowcount).Item("TotalBill"), Double).ToString(FormatObject.QtyFormat, culture)
             End If
-            row("TotalPrice") = CType(dtTable.Rows(rowcount).Item("RetailPrice"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("Discount") = CType(TotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            If ShopID > 0 Then row("SubTotal") = CType(dtTable.Rows(rowcount).Item("RetailPrice") - TotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            row("TotalPrice") = CType(dtTable.Rows(rowcount).Item("RetailPrice"), Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("Discount") = CType(TotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
+            If ShopID > 0 Then row("SubTotal") = CType(dtTable.Rows(rowcount).Item("RetailPrice") - TotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
             If DefaultCurrentVat = "V" Then
-                row("ServiceCharge") = CType(dtTable.Rows(rowcount).Item("ServiceCharge") + dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-                row("TotalSale") = CType(TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-                row("Vatable") = CType(dtTable.Rows(rowcount).Item("TransactionVATable"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-                row("TotalVAT") = CType(dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                row("ServiceCharge") = CType(dtTable.Rows(rowcount).Item("ServiceCharge") + dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalSale") = CType(TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("Vatable") = CType(dtTable.Rows(rowcount).Item("TransactionVATable"), Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalVAT") = CType(dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
             Else
-                row("ServiceCharge") = CType(dtTable.Rows(rowcount).Item("ServiceCharge"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                row("ServiceCharge") = CType(dtTable.Rows(rowcount).Item("ServiceCharge"), Double).ToString(FormatObject.CurrencyFormat, culture)
                 ' Equals RetailPrice - discount + ServiceCharge. For example, 105.70 - 0 - 0.70 =
                 ' 105.00.
-                row("ProductVAT") = CType(TmpTotalServiceCharge - dtTable.Rows(rowcount).Item("TransactionExcludeVAT") - dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-                row("TotalSaleIncludeVAT") = CType(dtTable.Rows(rowcount).Item("TransactionExcludeVAT") + dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-                row("TotalSale") = CType(TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-                row("Vatable") = CType(dtTable.Rows(rowcount).Item("TransactionVATable") - dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-                row("TotalVAT") = CType(dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                row("ProductVAT") = CType(TmpTotalServiceCharge - dtTable.Rows(rowcount).Item("TransactionExcludeVAT") - dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalSaleIncludeVAT") = CType(dtTable.Rows(rowcount).Item("TransactionExcludeVAT") + dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalSale") = CType(TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("Vatable") = CType(dtTable.Rows(rowcount).Item("TransactionVATable") - dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalVAT") = CType(dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
             End If
             TotalPay = 0
             TotalPrepaid = 0
@@ -421,9 +421,9 @@ Partial Public Class PromiseReport
                         ' A positive pay discount is shown as "pay/discount", for example
                         ' "100.00/5.00".
                         If PayTypeData.Rows(i).Item("TotalPayDiscount") > 0 Then
-                            row("PayType_" & PayTypeData.Rows(i).Item("PayTypeID").ToString) = CType(PayTypeData.Rows(i).Item("TotalPay"), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & "/" & CType(PayTypeData.Rows(i).Item("TotalPayDiscount"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                            row("PayType_" & PayTypeData.Rows(i).Item("PayTypeID").ToString) = CType(PayTypeData.Rows(i).Item("TotalPay"), Double).ToString(FormatObject.CurrencyFormat, culture) & "/" & CType(PayTypeData.Rows(i).Item("TotalPayDiscount"), Double).ToString(FormatObject.CurrencyFormat, culture)
                         Else
-                            row("PayType_" & PayTypeData.Rows(i).Item("PayTypeID").ToString) = CType(PayTypeData.Rows(i).Item("TotalPay"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                            row("PayType_" & PayTypeData.Rows(i).Item("PayTypeID").ToString) = CType(PayTypeData.Rows(i).Item("TotalPay"), Double).ToString(FormatObject.CurrencyFormat, culture)
                         End If
                         TotalPayDiscount = TotalPayDiscount + PayTypeData.Rows(i).Item("TotalPayDiscount")
                         ' The row's own TotalPay counts payments even for a voided receipt. Only
@@ -438,19 +438,19 @@ Partial Public Class PromiseReport
                     row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "-"
                 End If
             Next
-            row("TotalPayment") = CType(TotalPay, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            row("TotalPayment") = CType(TotalPay, Double).ToString(FormatObject.CurrencyFormat, culture)
             ' Both sides are rounded to 2 decimals so floating-point residue does not count as a
             ' difference. For example, 105.70 and 105.6999 both round to 105.70 and show "-". Diff
             ' is paid minus net total, so a positive value means overpaid.
             If Round(TmpTotalServiceCharge, 2) - Round(TotalPay, 2) <> 0 Then
                 If DisplayReceipt = True Then
                     If dtTable.Rows().Item(rowcount).Item("TransactionStatusID") = 2 Then
-                        row("Diff") = CType(TotalPay - TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                        row("Diff") = CType(TotalPay - TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
                     Else
                         row("Diff") = "-"
                     End If
                 Else
-                    row("Diff") = CType(TotalPay - TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                    row("Diff") = CType(TotalPay - TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
                 End If
             Else
                 row("Diff") = "-"
@@ -465,7 +465,7 @@ Partial Public Class PromiseReport
                     ' dtTable must have a "TotalNotInRevenue<id>" column for every not-in-revenue
                     ' type, or the lookup throws. DBNull shows "-" and adds nothing.
                     If Not IsDBNull(dtTable.Rows(rowcount).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString)) Then
-                        row("NotInRevenue_" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString) = "(" & CType(dtTable.Rows(rowcount).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & ")"
+                        row("NotInRevenue_" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString) = "(" & CType(dtTable.Rows(rowcount).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString), Double).ToString(FormatObject.CurrencyFormat, culture) & ")"
                         TotalPayNotInRevenue = TotalPayNotInRevenue + dtTable.Rows(rowcount).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString)
                         SumNotInRevenue(i) += dtTable.Rows(rowcount).Item("TotalNotInRevenue" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString)
                     Else
@@ -473,7 +473,7 @@ Partial Public Class PromiseReport
                     End If
                 Next
                 If Not IsDBNull(dtTable.Rows(rowcount).Item("TotalUsedPackage")) Then
-                    row("Package") = CType(dtTable.Rows(rowcount).Item("TotalUsedPackage"), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                    row("Package") = CType(dtTable.Rows(rowcount).Item("TotalUsedPackage"), Double).ToString(FormatObject.CurrencyFormat, culture)
                     NotInRevenuePackage = dtTable.Rows(rowcount).Item("TotalUsedPackage")
                     TotalUsedPackage = TotalUsedPackage + dtTable.Rows(rowcount).Item("TotalUsedPackage")
                 Else
@@ -483,17 +483,17 @@ Partial Public Class PromiseReport
             If DisplayTotalRevenue1Column Then
                 ' Paid minus pay discounts minus not-in-revenue amounts plus used package. For
                 ' example, 110 - 5 - 10 + 10 = 105.
-                row("TotalRevenue1") = CType(TotalPay - TotalPayDiscount - TotalPayNotInRevenue + NotInRevenuePackage, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                row("TotalRevenue1") = CType(TotalPay - TotalPayDiscount - TotalPayNotInRevenue + NotInRevenuePackage, Double).ToString(FormatObject.CurrencyFormat, culture)
             End If
             If DisplayPrepaidColumn Then
                 If TotalPrepaid > 0 Then
-                    row("Prepaid") = CType(TotalPrepaid, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                    row("Prepaid") = CType(TotalPrepaid, Double).ToString(FormatObject.CurrencyFormat, culture)
                 Else
                     row("Prepaid") = "-"
                 End If
                 ' Revenue excluding prepaid pay types. For example, 110 paid with 30 prepaid gives
                 ' 80.
-                row("TotalRevenue2") = CType(TotalPay - TotalPrepaid, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                row("TotalRevenue2") = CType(TotalPay - TotalPrepaid, Double).ToString(FormatObject.CurrencyFormat, culture)
             End If
             dtTableOut.Rows.Add(row)
 
@@ -512,26 +512,26 @@ Partial Public Class PromiseReport
         End If
         row("Header") = "Summary"
         If DisplayReceipt = False Then
-            row("Bill") = CType(ItemCount, Double).ToString(FormatObject.QtyFormat, myCustomer)
+            row("Bill") = CType(ItemCount, Double).ToString(FormatObject.QtyFormat, culture)
         End If
-        row("TotalPrice") = CType(sumRetailPrice, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-        row("Discount") = CType(sumDiscount, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-        If ShopID > 0 Then row("SubTotal") = CType(sumRetailPrice - sumDiscount, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+        row("TotalPrice") = CType(sumRetailPrice, Double).ToString(FormatObject.CurrencyFormat, culture)
+        row("Discount") = CType(sumDiscount, Double).ToString(FormatObject.CurrencyFormat, culture)
+        If ShopID > 0 Then row("SubTotal") = CType(sumRetailPrice - sumDiscount, Double).ToString(FormatObject.CurrencyFormat, culture)
         If DefaultCurrentVat = "V" Then
-            row("ServiceCharge") = CType(sumServiceCharge, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("TotalSale") = CType(sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("Vatable") = CType(sumVatable, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("TotalVAT") = CType(sumVat, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            row("ServiceCharge") = CType(sumServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalSale") = CType(sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("Vatable") = CType(sumVatable, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalVAT") = CType(sumVat, Double).ToString(FormatObject.CurrencyFormat, culture)
 
         Else
-            row("ServiceCharge") = CType(sumServiceCharge - sumServiceChargeVat, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            row("ServiceCharge") = CType(sumServiceCharge - sumServiceChargeVat, Double).ToString(FormatObject.CurrencyFormat, culture)
             ' Matches the sum of the per-row ProductVAT values, because sumServiceCharge includes
             ' ServiceChargeVAT.
-            row("ProductVAT") = CType(sumRetailPrice - sumDiscount + sumServiceCharge - sumServiceChargeVat, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("TotalSaleIncludeVAT") = CType(sumSaleIncludeVat, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("TotalSale") = CType(sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("Vatable") = CType(sumVatable - sumVat, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
-            row("TotalVAT") = CType(sumVat, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            row("ProductVAT") = CType(sumRetailPrice - sumDiscount + sumServiceCharge - sumServiceChargeVat, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalSaleIncludeVAT") = CType(sumSaleIncludeVat, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalSale") = CType(sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("Vatable") = CType(sumVatable - sumVat, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalVAT") = CType(sumVat, Double).ToString(FormatObject.CurrencyFormat, culture)
         End If
 
         For j = 0 To PayTypeList.Rows.Count - 1
@@ -546,7 +546,7 @@ Partial Public Class PromiseReport
             ' formula.
             sumTotalPayment = sumTotalPayment + TmpPayDiscount(j)
             If TmpPayDiscount(j) > 0 Then
-                LoopSumPayDiscount = "/" & CType(TmpPayDiscount(j), Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                LoopSumPayDiscount = "/" & CType(TmpPayDiscount(j), Double).ToString(FormatObject.CurrencyFormat, culture)
             Else
                 LoopSumPayDiscount = ""
             End If
@@ -555,24 +555,24 @@ Partial Public Class PromiseReport
             ' other receipt, opens the coupon/voucher page. 2 opens the credit card report. 3, 5
             ' and 9 open the credit money report with their own id. Any other type is plain text.
             If PayTypeList.Rows(j).Item("PayTypeID") = 7 Or (PayTypeList.Rows(j).Item("PayTypeID") >= 10 And PayTypeList.Rows(j).Item("IsSale") = 1 And PayTypeList.Rows(j).Item("IsOtherReceipt") = 0) Then
-                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'coupon_voucher.aspx?ViewOption=0&PayTypeID=" & PayTypeList.Rows(j).Item("PayTypeID").ToString & "&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & LoopSumPayDiscount & "</a>"
+                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'coupon_voucher.aspx?ViewOption=0&PayTypeID=" & PayTypeList.Rows(j).Item("PayTypeID").ToString & "&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, culture) & LoopSumPayDiscount & "</a>"
             ElseIf PayTypeList.Rows(j).Item("PayTypeID") = 2 Then
-                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'CreditCard/CreditCard_SaleReport.aspx?ViewOption=0&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & LoopSumPayDiscount & "</a>"
+                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'CreditCard/CreditCard_SaleReport.aspx?ViewOption=0&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, culture) & LoopSumPayDiscount & "</a>"
             ElseIf PayTypeList.Rows(j).Item("PayTypeID") = 5 Then
-                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & LoopSumPayDiscount & "</a>"
+                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, culture) & LoopSumPayDiscount & "</a>"
             ElseIf PayTypeList.Rows(j).Item("PayTypeID") = 3 Then
-                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=3&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & LoopSumPayDiscount & "</a>"
+                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=3&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, culture) & LoopSumPayDiscount & "</a>"
             ElseIf PayTypeList.Rows(j).Item("PayTypeID") = 9 Then
-                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=9&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & LoopSumPayDiscount & "</a>"
+                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "<a class=""" & StrClass & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=9&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, culture) & LoopSumPayDiscount & "</a>"
             Else
-                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & LoopSumPayDiscount
+                row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, culture) & LoopSumPayDiscount
             End If
         Next
-        row("TotalPayment") = CType(TmpPayTotal, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+        row("TotalPayment") = CType(TmpPayTotal, Double).ToString(FormatObject.CurrencyFormat, culture)
         ' Uses the same 2-decimal rounding as the detail rows, over status-2-only totals in
         ' receipt view.
         If Round(sumTotalSale, 2) - Round(TmpPayTotal, 2) <> 0 Then
-            row("Diff") = CType(TmpPayTotal - sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            row("Diff") = CType(TmpPayTotal - sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
         Else
             row("Diff") = "-"
         End If
@@ -582,9 +582,9 @@ Partial Public Class PromiseReport
                 ' summary page and the others show plain amounts.
                 If SumNotInRevenue(i) > 0 Then
                     If i = 0 Then
-                        row("NotInRevenue_" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString) = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'report_packagesummary.aspx?DisplayOnly=yes&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=1000,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">(" & CType(SumNotInRevenue(i), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & ")</a>"
+                        row("NotInRevenue_" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString) = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'report_packagesummary.aspx?DisplayOnly=yes&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=1000,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">(" & CType(SumNotInRevenue(i), Double).ToString(FormatObject.CurrencyFormat, culture) & ")</a>"
                     Else
-                        row("NotInRevenue_" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString) = "(" & CType(SumNotInRevenue(i), Double).ToString(FormatObject.CurrencyFormat, myCustomer) & ")"
+                        row("NotInRevenue_" & dtNotInRevenueType.Rows(i).Item("NotInRevenueID").ToString) = "(" & CType(SumNotInRevenue(i), Double).ToString(FormatObject.CurrencyFormat, culture) & ")"
                     End If
                     ' Only positive sums reach TmpDiscount, so zero or negative types leave
                     ' TotalRevenue1 unchanged.
@@ -594,7 +594,7 @@ Partial Public Class PromiseReport
                 End If
             Next
             If TotalUsedPackage > 0 Then
-                row("Package") = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'report_service_package.aspx?DisplayOnly=yes&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=1000,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(TotalUsedPackage, Double).ToString(FormatObject.CurrencyFormat, myCustomer) & "</a>"
+                row("Package") = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'report_service_package.aspx?DisplayOnly=yes&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=1000,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(TotalUsedPackage, Double).ToString(FormatObject.CurrencyFormat, culture) & "</a>"
             Else
                 row("Package") = "-"
             End If
@@ -603,15 +603,15 @@ Partial Public Class PromiseReport
         If DisplayTotalRevenue1Column Then
             ' Same formula as each detail row, over the whole period. sumTotalPayment holds summed
             ' pay discounts and TmpDiscount holds summed not-in-revenue amounts.
-            row("TotalRevenue1") = CType(TmpPayTotal - sumTotalPayment - TmpDiscount + TotalUsedPackage, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            row("TotalRevenue1") = CType(TmpPayTotal - sumTotalPayment - TmpDiscount + TotalUsedPackage, Double).ToString(FormatObject.CurrencyFormat, culture)
         End If
         If DisplayPrepaidColumn Then
             If TotalPrepaidPayment > 0 Then
-                row("Prepaid") = CType(TotalPrepaidPayment, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+                row("Prepaid") = CType(TotalPrepaidPayment, Double).ToString(FormatObject.CurrencyFormat, culture)
             Else
                 row("Prepaid") = "-"
             End If
-            row("TotalRevenue2") = CType(TmpPayTotal - TotalPrepaidPayment, Double).ToString(FormatObject.CurrencyFormat, myCustomer)
+            row("TotalRevenue2") = CType(TmpPayTotal - TotalPrepaidPayment, Double).ToString(FormatObject.CurrencyFormat, culture)
         End If
 
         dtTableOut.Rows.Add(row)
