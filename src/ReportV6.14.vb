@@ -76,7 +76,7 @@ Partial Public Class ReportV6
         Dim dtMainPos As DataTable
         Dim dtReceiptFormat As DataTable
         Dim ReceiptNumber As String
-        Dim strs55 As String
+        Dim shopIDListText As String
         Dim dtLvl As DataTable
         Dim SessionText As String
         Dim SumSubCashAmount As Double
@@ -153,9 +153,9 @@ Partial Public Class ReportV6
 
         DealerVATType = "V"
 
-        strs55 = "," & ShopID & ","
+        shopIDListText = "," & ShopID & ","
         IsAllShop = False
-        If strs55.IndexOf(",0,") <> -1 Then
+        If shopIDListText.IndexOf(",0,") <> -1 Then
             IsAllShop = True
         End If
 
