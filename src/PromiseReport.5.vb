@@ -31,10 +31,10 @@ Partial Public Class PromiseReport
         Dim ExtraData As Double
         Dim CreditMoneyVAT As Double
         Dim TotalPayDenominator As Double
-        Dim PromotionMixMatch As DataTable
-        Dim PromotionCountTable As DataTable
+        Dim ItemQtyStat As DataTable
+        Dim VoidBillStat As DataTable
         Dim BillStat As DataTable
-        Dim CustomerStat As DataTable
+        Dim MinusBillStat As DataTable
         Dim TotalBill As Double
         Dim TotalCustomer As Double
 
@@ -485,13 +485,13 @@ Partial Public Class PromiseReport
             BillStat = objDB.List("select count(*) AS TotalBill, SUM(NoCustomer) AS TotalCustomer from OrderTransaction where " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0" & ShopWhere, objCnn)
 
             'cal minus
-            CustomerStat = objDB.List("select count(*) AS MinusBill, SUM(NoCustomer) AS MinusCustomer from OrderTransaction a left outer join orderdetail b on a.transactionid=b.transactionid and a.computerid=b.computerid where b.transactionid is null AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0" & ShopWhere, objCnn)
+            MinusBillStat = objDB.List("select count(*) AS MinusBill, SUM(NoCustomer) AS MinusCustomer from OrderTransaction a left outer join orderdetail b on a.transactionid=b.transactionid and a.computerid=b.computerid where b.transactionid is null AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0" & ShopWhere, objCnn)
 
             'count voided bill
-            PromotionCountTable = objDB.List("select count(*) AS VoidBill from OrderTransaction where " & DateWhere & " AND TransactionStatusID<>2 AND ReceiptID>0 AND DocType IN (4,8)" & ShopWhere, objCnn)
+            VoidBillStat = objDB.List("select count(*) AS VoidBill from OrderTransaction where " & DateWhere & " AND TransactionStatusID<>2 AND ReceiptID>0 AND DocType IN (4,8)" & ShopWhere, objCnn)
 
             'count qty per bill
-            PromotionMixMatch = objDB.List("select SUM(b.Amount) AS TotalQty from OrderTransaction a, OrderDetail b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND b.OrderStatusID<>3" & ShopWhereA, objCnn)
+            ItemQtyStat = objDB.List("select SUM(b.Amount) AS TotalQty from OrderTransaction a, OrderDetail b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND " & DateWhere & " AND TransactionStatusID=2 AND DocType IN (4,8) AND ReceiptID>0 AND b.OrderStatusID<>3" & ShopWhereA, objCnn)
 
             TotalBill = BillStat.Rows(0).Item("TotalBill")
             TotalCustomer = 1
@@ -501,11 +501,11 @@ Partial Public Class PromiseReport
                 TotalBill = BillStat.Rows(0).Item("TotalBill")
                 TotalCustomer = BillStat.Rows(0).Item("TotalCustomer")
 
-                If Not IsDBNull(CustomerStat.Rows(0).Item("MinusBill")) Then
-                    TotalBill = TotalBill - CustomerStat.Rows(0).Item("MinusBill")
+                If Not IsDBNull(MinusBillStat.Rows(0).Item("MinusBill")) Then
+                    TotalBill = TotalBill - MinusBillStat.Rows(0).Item("MinusBill")
                 End If
-                If Not IsDBNull(CustomerStat.Rows(0).Item("MinusCustomer")) Then
-                    TotalCustomer = TotalCustomer - CustomerStat.Rows(0).Item("MinusCustomer")
+                If Not IsDBNull(MinusBillStat.Rows(0).Item("MinusCustomer")) Then
+                    TotalCustomer = TotalCustomer - MinusBillStat.Rows(0).Item("MinusCustomer")
                 End If
 
 
@@ -538,14 +538,14 @@ Partial Public Class PromiseReport
                 End If
 
                 'avg item per bill
-                If Not IsDBNull(PromotionMixMatch.Rows(0).Item("totalQty")) Then
+                If Not IsDBNull(ItemQtyStat.Rows(0).Item("totalQty")) Then
                     TmpBillRow = StatSummaryTable.NewRow
                     TmpBillRow.Item("Property") = "Detail"
                     TmpBillRow.Item("ColSpan") = 0
                     TmpBillRow.Item("Col1") = "Avg Items Per Bill"
                     TmpBillRow.Item("Col2") = TotalBill.ToString(FormatObject.QtyFormat, myCultureInfo)
-                    TmpBillRow.Item("Col3") = CDbl(PromotionMixMatch.Rows(0).Item("totalQty")).ToString(FormatObject.CurrencyFormat, myCultureInfo)
-                    TmpBillRow.Item("Col4") = CDbl(PromotionMixMatch.Rows(0).Item("totalQty") / TotalBill).ToString(FormatObject.CurrencyFormat, myCultureInfo)
+                    TmpBillRow.Item("Col3") = CDbl(ItemQtyStat.Rows(0).Item("totalQty")).ToString(FormatObject.CurrencyFormat, myCultureInfo)
+                    TmpBillRow.Item("Col4") = CDbl(ItemQtyStat.Rows(0).Item("totalQty") / TotalBill).ToString(FormatObject.CurrencyFormat, myCultureInfo)
                     StatSummaryTable.Rows.Add(TmpBillRow)
                 End If
             End If
@@ -575,7 +575,7 @@ Partial Public Class PromiseReport
             TmpRow.Item("Col3") = "Amount"
             BillDiscountTable.Rows.Add(TmpRow)
             'total bills
-            If BillStat.Rows(0).Item("TotalBill") > 0 Or PromotionCountTable.Rows(0).Item("VoidBill") > 0 Then
+            If BillStat.Rows(0).Item("TotalBill") > 0 Or VoidBillStat.Rows(0).Item("VoidBill") > 0 Then
 
 
                 'used bill
@@ -588,13 +588,13 @@ Partial Public Class PromiseReport
                     TmpRow.Item("Col3") = grandTotalAfterVAT.ToString(FormatObject.CurrencyFormat, myCultureInfo)
                     BillSummaryTable.Rows.Add(TmpRow)
                 End If
-                If Not IsDBNull(PromotionCountTable.Rows(0).Item("VoidBill")) Then
+                If Not IsDBNull(VoidBillStat.Rows(0).Item("VoidBill")) Then
                     TmpRow = BillSummaryTable.NewRow
                     TmpRow.Item("Property") = "Detail"
                     TmpRow.Item("ColSpan") = 0
                     TmpRow.Item("Col1") = "Voided Bills"
-                    TmpRow.Item("Col2") = CDbl(PromotionCountTable.Rows(0).Item("VoidBill")).ToString(FormatObject.QtyFormat, myCultureInfo)
-                    If grandTotalVoid = 0 And PromotionCountTable.Rows(0).Item("VoidBill") > 0 Then
+                    TmpRow.Item("Col2") = CDbl(VoidBillStat.Rows(0).Item("VoidBill")).ToString(FormatObject.QtyFormat, myCultureInfo)
+                    If grandTotalVoid = 0 And VoidBillStat.Rows(0).Item("VoidBill") > 0 Then
                         Dim sqlQuery As String = ""
                         Dim voidRecord As DataTable
 
@@ -609,12 +609,12 @@ Partial Public Class PromiseReport
                     BillSummaryTable.Rows.Add(TmpRow)
                 End If
 
-                If Not IsDBNull(BillStat.Rows(0).Item("TotalBill")) And Not IsDBNull(PromotionCountTable.Rows(0).Item("VoidBill")) Then
+                If Not IsDBNull(BillStat.Rows(0).Item("TotalBill")) And Not IsDBNull(VoidBillStat.Rows(0).Item("VoidBill")) Then
                     TmpRow = BillSummaryTable.NewRow
                     TmpRow.Item("Property") = "Detail"
                     TmpRow.Item("ColSpan") = 0
                     TmpRow.Item("Col1") = "Total Bills"
-                    TmpRow.Item("Col2") = CDbl(TotalBill + PromotionCountTable.Rows(0).Item("VoidBill")).ToString(FormatObject.QtyFormat, myCultureInfo)
+                    TmpRow.Item("Col2") = CDbl(TotalBill + VoidBillStat.Rows(0).Item("VoidBill")).ToString(FormatObject.QtyFormat, myCultureInfo)
                     TmpRow.Item("Col3") = (grandTotalAfterVAT + grandTotalVoid).ToString(FormatObject.CurrencyFormat, myCultureInfo)
                     BillSummaryTable.Rows.Add(TmpRow)
                 End If
