@@ -14,7 +14,7 @@ Partial Public Class GenReports
                                , ByVal PayByCreditMoney As DataTable, ByVal DiscountArray() As Double, ByVal ShowStatistics As Boolean, ByVal VATDisplay As Boolean _
                                , ByVal LangID As Integer, ByVal LangPath As String, ByVal timeString As String, objCnn As MySqlConnection) As String
 
-        Dim arPayInformation As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Dim formatTable As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim myCultureInfo As New Globalization.CultureInfo(FormatObject.CultureString)
 
         Dim TotalRowSpan As String
@@ -23,7 +23,7 @@ Partial Public Class GenReports
         Dim arLanguage As DataTable
         Dim strLangCode As String
         Dim [Class] As String
-        Dim totalAlter, permission As Double
+        Dim totalPayDiscount, totalPayAfterDiscount As Double
         Dim creditTotal As Double = 0
         Dim tmp_grandTotalFood As Double = 0
         Dim finalSummaryText As String = ""
@@ -45,10 +45,10 @@ Partial Public Class GenReports
         ' Part 3. Display information
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         IsDiscountExist = False
-        permission = 0
+        totalPayAfterDiscount = 0
         For i = 0 To PaymentResult.Rows.Count - 1
             creditTotal += PaymentResult.Rows(i).Item("TotalPay")
-            permission += PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount")
+            totalPayAfterDiscount += PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount")
             If PaymentResult.Rows(i).Item("TotalPayDiscount") > 0 Then
                 IsDiscountExist = True
             End If
@@ -79,7 +79,7 @@ Partial Public Class GenReports
             finalSummaryText += "<td align=""center"" class=""tdHeader"">%</td>"
         End If
         finalSummaryText += "</tr>"
-        totalAlter = 0
+        totalPayDiscount = 0
         For i = 0 To PaymentResult.Rows.Count - 1
             If PaymentResult.Rows(i).Item("IsSale") = 1 Then
                 tmp_grandTotalFood += PaymentResult.Rows(i).Item("TotalPay")
@@ -87,7 +87,7 @@ Partial Public Class GenReports
             Else
                 [Class] = "smallText"
             End If
-            totalAlter += PaymentResult.Rows(i).Item("TotalPayDiscount")
+            totalPayDiscount += PaymentResult.Rows(i).Item("TotalPayDiscount")
             finalSummaryText += "<tr>"
             If PaymentResult.Rows(i).Item("PayTypeID") = 7 Or PaymentResult.Rows(i).Item("PayTypeID") >= 10 And PaymentResult.Rows(i).Item("IsOtherReceipt") = 0 And PaymentResult.Rows(i).Item("IsSale") = 1 Then
                 finalSummaryText += "<td align=""right"" class=""" + [Class] + """><a class=""" & [Class] & """ href=""JavaScript: newWindow = window.open( 'coupon_voucher.aspx?ViewOption=0&PayTypeID=" & PaymentResult.Rows(i).Item("PayTypeID").ToString & "&ShopID=" & ShopID.ToString & "&StartDate=" & Replace(StartDate, "'", "\'") & "&EndDate=" & Replace(EndDate, "'", "\'") & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" + PaymentResult.Rows(i).Item("PayTypeName") + "</a></td>"
@@ -122,7 +122,7 @@ Partial Public Class GenReports
                     finalSummaryText += "<td align=""right"" class=""" + [Class] + """>-</td>"
                 End If
                 finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl((PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount"))).ToString(FormatObject.CurrencyFormat, myCultureInfo) + "</td>"
-                finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl(((PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount")) / permission)).ToString(FormatObject.PercentFormat, myCultureInfo) + "</td>"
+                finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl(((PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount")) / totalPayAfterDiscount)).ToString(FormatObject.PercentFormat, myCultureInfo) + "</td>"
             End If
             finalSummaryText += "</tr>"
         Next
@@ -136,8 +136,8 @@ Partial Public Class GenReports
         finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl(creditTotal).ToString(FormatObject.CurrencyFormat, myCultureInfo) + "</td>"
         finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl((1)).ToString(FormatObject.PercentFormat, myCultureInfo) + "</td>"
         If IsDiscountExist = True Then
-            finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl((totalAlter)).ToString(FormatObject.CurrencyFormat, myCultureInfo) + "</td>"
-            finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl((creditTotal - totalAlter)).ToString(FormatObject.CurrencyFormat, myCultureInfo) + "</td>"
+            finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl((totalPayDiscount)).ToString(FormatObject.CurrencyFormat, myCultureInfo) + "</td>"
+            finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl((creditTotal - totalPayDiscount)).ToString(FormatObject.CurrencyFormat, myCultureInfo) + "</td>"
             finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" + CDbl((1)).ToString(FormatObject.PercentFormat, myCultureInfo) + "</td>"
         End If
         finalSummaryText += "</tr>"
