@@ -18,8 +18,8 @@ Partial Public Class GenReports
         Dim errorText As String = ""
         outputString = ""
 
-        Dim BizPro As BackOfficeClass.Configuration.CPreferences = New BackOfficeClass.Configuration.CPreferences()
-        Dim dtProperty As DataTable = BizPro.PropertyInfo(1, objCnn)
+        Dim preferences As BackOfficeClass.Configuration.CPreferences = New BackOfficeClass.Configuration.CPreferences()
+        Dim dtProperty As DataTable = preferences.PropertyInfo(1, objCnn)
 
         Dim TrMember As Double = 0
         Dim DiMember As Double = 0
@@ -70,7 +70,7 @@ Partial Public Class GenReports
         Dim forLoopCnt As Integer = 0
 
         Dim ftArray(7) As Double
-        Dim ftWording As String = "white"
+        Dim rowBGColor As String = "white"
         Dim VatTypeString As String
 
         Dim textSetType As String
@@ -116,7 +116,7 @@ Partial Public Class GenReports
             Else
                 'Check Last Dept Code to sum last group
                 If Not forLoopCnt = 0 Then
-                    outputString = outputString & "<tr bgColor=""" & ftWording & """>"
+                    outputString = outputString & "<tr bgColor=""" & rowBGColor & """>"
                     outputString = outputString & "<td colspan=""4"" align=""right"" class=""" & ftTag & """>Summary</td>"
                     outputString = outputString & "<td align=""right"" class=""" & ftTag & """>" & CDbl(SumTrTotalGoods).ToString(FormatObject.CurrencyFormat, formatHelper) & "</td>"
                     outputString = outputString & "<td align=""right"" class=""" & ftTag & """>" & CDbl(SumTrTotalPrice).ToString(FormatObject.CurrencyFormat, formatHelper) & "</td>"
@@ -165,7 +165,7 @@ Partial Public Class GenReports
                 SumTrTotalSale = 0
                 SumTrTotalGoods = 0
             End If
-            outputString = outputString & "<tr bgColor=""" & ftWording & """>"
+            outputString = outputString & "<tr bgColor=""" & rowBGColor & """>"
             outputString = outputString & "<td align=""right"" class=""" & ftTag & """>" & data.ToString & ")</td>"
             If Not IsDBNull(dtTable.Rows(forLoopCnt).Item("ProductCode")) Then
                 outputString = outputString & "<td align=""left"" class=""" & ftTag & """>" & dtTable.Rows(forLoopCnt).Item("ProductCode") & "</td>"
@@ -320,7 +320,7 @@ Partial Public Class GenReports
         Next
         'Summary each dept.
         If data > 0 Then
-            outputString = outputString & "<tr bgColor=""" & ftWording & """>"
+            outputString = outputString & "<tr bgColor=""" & rowBGColor & """>"
             outputString = outputString & "<td colspan=""4"" align=""right"" class=""" & ftTag & """>Summary</td>"
             outputString = outputString & "<td align=""right"" class=""" & ftTag & """>" & CDbl(SumTrTotalGoods).ToString(FormatObject.CurrencyFormat, formatHelper) & "</td>"
             outputString = outputString & "<td align=""right"" class=""" & ftTag & """>" & CDbl(SumTrTotalPrice).ToString(FormatObject.CurrencyFormat, formatHelper) & "</td>"
