@@ -8,17 +8,17 @@ Partial Public Class GenReports
         Dim strShopQry As String = ""
         Dim ShopListTemp As String
         Dim dtTemp As DataTable
-        Dim UsePosterity As New BackOfficeClass.Configuration.CPreferences
+        Dim preferences As New BackOfficeClass.Configuration.CPreferences
         Dim dtConfig As DataTable
         ShopList = ToIdList(ShopList)
-        dtConfig = UsePosterity.PropertyInfo(1, objCnn)
+        dtConfig = preferences.PropertyInfo(1, objCnn)
         If dtConfig.Rows(0)("ImportDataToCopyTable") = 1 Then
-            Dim PosteritySuffix As String
-            PosteritySuffix = ""
+            Dim zeroPadding As String
+            zeroPadding = ""
             For i As Integer = 1 To 4 - Len(ShopList.ToString())
-                PosteritySuffix = PosteritySuffix & "0"
+                zeroPadding = zeroPadding & "0"
             Next
-            ShopListTemp = PosteritySuffix & ShopList.ToString()
+            ShopListTemp = zeroPadding & ShopList.ToString()
         Else
             ShopListTemp = ""
         End If
