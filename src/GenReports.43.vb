@@ -18,17 +18,17 @@ Partial Public Class GenReports
 
         Dim SQLAdd1 As String = ""
         Dim CheckImportTable As String
-        Dim Ti As New BackOfficeClass.Configuration.CPreferences
+        Dim preferences As New BackOfficeClass.Configuration.CPreferences
         Dim i As Integer
         Dim sortBy, MetaTable As String
-        Dim PropertyTi As DataTable = Ti.PropertyInfo(1, objCnn)
-        Dim TiSpace As String = ""
+        Dim propertyTable As DataTable = preferences.PropertyInfo(1, objCnn)
+        Dim zeroPadding As String = ""
         Dim k As Integer
-        If PropertyTi.Rows(0).Item("ImportDataToCopyTable") = 1 Then
+        If propertyTable.Rows(0).Item("ImportDataToCopyTable") = 1 Then
             For k = 1 To 4 - Len(ShopID.ToString)
-                TiSpace = TiSpace + "0"
+                zeroPadding = zeroPadding + "0"
             Next
-            CheckImportTable = TiSpace + ShopID.ToString
+            CheckImportTable = zeroPadding + ShopID.ToString
         Else
             CheckImportTable = ""
         End If
