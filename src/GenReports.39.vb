@@ -302,24 +302,24 @@ Partial Public Class GenReports
                                 ByVal TableNameString As String, ByVal StartDate As String, ByVal EndDate As String,
                                 ByVal ShopID As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As DataTable
         Dim SearchString As String = ""
-        Dim HDQueue As String
+        Dim tableSuffix As String
         Dim j As Integer
         Dim tmpTable As DataTable
         Dim strTmp As String = ""
         Dim tmpPreferences As New BackOfficeClass.Configuration.CPreferences
-        Dim SearchShopID As String
+        Dim zeroPadding As String
         Dim sqlCreateTable, sqlGroupSearchString, sqlZoneSearchString As String
 
 
         tmpTable = tmpPreferences.PropertyInfo(1, objCnn)
         If tmpTable.Rows(0).Item("ImportDataToCopyTable") = 1 Then
-            SearchShopID = ""
+            zeroPadding = ""
             For j = 1 To 4 - Len(ShopID.ToString)
-                SearchShopID = SearchShopID & "0"
+                zeroPadding = zeroPadding & "0"
             Next
-            HDQueue = SearchShopID & ShopID.ToString
+            tableSuffix = zeroPadding & ShopID.ToString
         Else
-            HDQueue = ""
+            tableSuffix = ""
         End If
 
         If ShopID > 0 Then
