@@ -19,7 +19,7 @@ Partial Public Class GenReports
         Dim dtResult As DataTable
         Dim FieldGroup, SessionOrderField, SessionPayField As String
         Dim dtPayResult, dtPay As DataTable
-        Dim SumPaySQL, OrderSQL, PaySQL, ProductNameSt, ProDeptNameV, CriteriaSQL As String
+        Dim SumPaySQL, OrderSQL, PaySQL, ProductNameSt, ShopCriteriaSQL, CriteriaSQL As String
         Dim lang As String = "text"
         SessionReportsB = ""
 
@@ -67,16 +67,16 @@ Partial Public Class GenReports
         CriteriaSQL = CriteriaSQL & " AND a.DocType=8"
 
         FieldGroup = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
-        ProDeptNameV = ""
+        ShopCriteriaSQL = ""
 
         If ShopID > 0 Then
-            ProDeptNameV = ProDeptNameV & " AND ProductLevelID=" & ShopID.ToString
+            ShopCriteriaSQL = ShopCriteriaSQL & " AND ProductLevelID=" & ShopID.ToString
         End If
 
 
-        Dim SisionRow As DataTable
+        Dim sessionTable As DataTable
 
-        SisionRow = objDB.List("select * from Session" & FullShopCode & " ss where 0=0 " & OrderSQL & ProDeptNameV & " order by ss.computerid,ss.sessionid", objCnn)
+        sessionTable = objDB.List("select * from Session" & FullShopCode & " ss where 0=0 " & OrderSQL & ShopCriteriaSQL & " order by ss.computerid,ss.sessionid", objCnn)
 
         PickJoinSQL = ""
 
@@ -124,7 +124,7 @@ Partial Public Class GenReports
 
         If dtResult.Rows.Count > 0 Then
 
-            DailyPayCriteriaSQL = " AND a.SessionID=" & SisionRow.Rows(j)("SessionID").ToString & " AND a.CloseComputerID=" & SisionRow.Rows(j)("ComputerID").ToString
+            DailyPayCriteriaSQL = " AND a.SessionID=" & sessionTable.Rows(j)("SessionID").ToString & " AND a.CloseComputerID=" & sessionTable.Rows(j)("ComputerID").ToString
 
             PaySQL = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS totalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & FullShopCode & " a left outer join paytype b ON a.PayTypeID=b.TypeID where 0=0 " & DailyPayCriteriaSQL & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
 
@@ -132,11 +132,11 @@ Partial Public Class GenReports
 
             SumPaySQL = SumPaySQL & "<p>" & PaySQL
 
-            SessionEndDayReportByProduct(buf, CompensateOtherDiscountSale, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, dtResult, dtPayResult, dtPay, True, SisionRow.Rows(j)("SessionID"), SisionRow.Rows(j)("ComputerID"), LangID, objCnn)
+            SessionEndDayReportByProduct(buf, CompensateOtherDiscountSale, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, dtResult, dtPayResult, dtPay, True, sessionTable.Rows(j)("SessionID"), sessionTable.Rows(j)("ComputerID"), LangID, objCnn)
 
             CompensateOtherDiscountAmount = CompensateOtherDiscountAmount + CompensateOtherDiscountSale
 
-            i = i + SisionRow.Rows(j)("CloseSessionAmount")
+            i = i + sessionTable.Rows(j)("CloseSessionAmount")
 
             buf = buf & "</table>"
 
