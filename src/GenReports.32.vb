@@ -198,7 +198,7 @@ Partial Public Class GenReports
 
         Dim SqlCmd As String : Dim Id As String : Dim SqlCmd1 As String
         Dim rsYes As DataTable : Dim rsSumPay As DataTable : Dim rsPayTypeMatDoc As DataTable
-        Dim ToogleMatDocDisplay As Integer
+        Dim docIndex As Integer
         Dim GetMatDocListSqlCmd As String : Dim ExcludeMatDocCondition As String
 
         Dim GetTableSummarySQLCmd As String
@@ -247,8 +247,8 @@ Partial Public Class GenReports
 
             'Get Paytype & it's material doc
             SqlCmd1 = ""
-            For ToogleMatDocDisplay = 0 To rsPayTypeMatDoc.Rows.Count - 1
-                SqlCmd1 = SqlCmd1 & "," & rsPayTypeMatDoc.Rows(ToogleMatDocDisplay).Item("SaleDocumentTypeID").ToString
+            For docIndex = 0 To rsPayTypeMatDoc.Rows.Count - 1
+                SqlCmd1 = SqlCmd1 & "," & rsPayTypeMatDoc.Rows(docIndex).Item("SaleDocumentTypeID").ToString
             Next
 
             SqlCmd1 = "0" & SqlCmd1
