@@ -11,7 +11,7 @@ Partial Public Class GenReports
     Public Function CreditCardReport(ByVal LangID As Integer, ByVal Radio1 As Boolean, ByVal Radio2 As Boolean, ByVal selMonth As Integer, ByVal selYear As Integer, ByVal DateFrom As String, ByVal DateTo As String, ByVal ShopIDList As String, ByVal filterSaleModeID As String, ByVal GroupByOption As Integer, ByVal GroupDate As Boolean, ByVal CCTypeID As Integer, ByVal forOriginalPayTypeID As Integer, ByVal OrderBy As String, ByVal objCnn As MySqlConnection) As DataTable
         Dim tmpSQL As String = ""
         Dim isAllShop As Boolean
-        Dim KeyBool As Boolean
+        Dim useOriginalPayType As Boolean
 
         Dim ShopIDStr_ForCopyData As String
 
@@ -63,13 +63,13 @@ Partial Public Class GenReports
         If filterSaleModeID <> "" Then
             tmpSQL &= " AND a.SaleMode IN (" & filterSaleModeID & ") "
         End If
-        KeyBool = False
+        useOriginalPayType = False
         Dim dtProPerValue As DataTable
         dtProPerValue = objDB.List("select * from ProgramPropertyValue where ProgramTypeID=2 AND PropertyID=16 AND KeyID=1", objCnn)
         If dtProPerValue.Rows.Count > 0 Then
-            If dtProPerValue.Rows(0)("PropertyValue") = 1 Then KeyBool = True
+            If dtProPerValue.Rows(0)("PropertyValue") = 1 Then useOriginalPayType = True
         End If
-        If CCTypeID = -1 And KeyBool = True Then
+        If CCTypeID = -1 And useOriginalPayType = True Then
             tmpSQL = tmpSQL & " AND b.SmartcardType=" & forOriginalPayTypeID
         End If
 
