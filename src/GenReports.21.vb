@@ -20,7 +20,7 @@ Partial Public Class GenReports
         Dim SelectProd As String
         Dim ProdName As String
         Dim ProdCodeSel As String
-        Dim ProdNameJap As String = ""
+        Dim orderByString As String = ""
         Dim objPref As New BackOfficeClass.Configuration.CPreferences
         Dim ImportDataToCopyTable As DataTable = objPref.PropertyInfo(1, objCnn)
         Dim Zero As String
@@ -84,10 +84,10 @@ Partial Public Class GenReports
         ProdName = "p." + ProductNameForReport(LangID, objCnn)
         SelectProd = "IF(" & ProdName & " is NULL, b.OtherFoodName, " + ProdName + ") AS ProductName, p.ProductCode,b.ProductID As ProductID"
         ProdCodeSel = "b.ProductID,b.OtherFoodName, p.ProductCode," + ProdName
-        ProdNameJap = ""
+        orderByString = ""
         If ProductNameLang = 2 Then
         End If
-        GroupingByReport(GroupByParam, shopCondition, condStr, SelectProd, ProdCodeSel, ProdNameJap, objCnn)
+        GroupingByReport(GroupByParam, shopCondition, condStr, SelectProd, ProdCodeSel, orderByString, objCnn)
 
 
         If GroupByParam = 5 And ShopID <> 0 Then
@@ -162,7 +162,7 @@ Partial Public Class GenReports
         Dim SelectProd As String
         Dim ProdName As String
         Dim ProdCodeSel As String
-        Dim ProdNameJap As String = ""
+        Dim orderByString As String = ""
 
         If groupOfShopID <> "" Then
             shopCondition = shopCondition & " AND a.ShopID IN (" & groupOfShopID & ")"
@@ -220,10 +220,10 @@ Partial Public Class GenReports
         SelectProd = "IF(" & ProdName & " is NULL, b.OtherFoodName, " & ProdName & ") AS ProductName, p.ProductCode,b.ProductID As ProductID"
         ProdCodeSel = "b.ProductID,b.OtherFoodName, p.ProductCode," + ProdName
 
-        ProdNameJap = ""
+        orderByString = ""
         If ProductNameLang = 2 Then
         End If
-        GroupingByReport(GroupByParam, shopCondition, condStr, SelectProd, ProdCodeSel, ProdNameJap, objCnn)
+        GroupingByReport(GroupByParam, shopCondition, condStr, SelectProd, ProdCodeSel, orderByString, objCnn)
 
 
         If GroupByParam = 5 And groupOfShopID <> "" Then
