@@ -242,14 +242,14 @@ Partial Public Class GenReports
                                    , ByVal LangID As Integer _
                                    , ByVal ViewOption As Integer _
                                    , ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As DataTable
-        Dim SHL_Len As Integer ' Shop Length
+        Dim reportShopID As Integer ' the shop to report on, 1 when ShopID is 0 or less
         If ShopID <= 0 Then
-            SHL_Len = 1
+            reportShopID = 1
         Else
-            SHL_Len = ShopID
+            reportShopID = ShopID
         End If
 
-        Return SaleVATReports(StartDate, EndDate, SHL_Len, LangID, ViewOption, 1, False, objCnn)
+        Return SaleVATReports(StartDate, EndDate, reportShopID, LangID, ViewOption, 1, False, objCnn)
     End Function
 
     Public Function SaleVATReports(ByVal StartDate As String _
