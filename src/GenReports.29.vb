@@ -230,12 +230,12 @@ Partial Public Class GenReports
         Dim iSubCat, pSubCat, ArrVal As String
         Dim PayData As DataTable
         Dim Qstr As DataTable
-        Dim Q2str As DataTable
+        Dim saleData As DataTable
         Dim OrdByData As DataTable
         Dim FullStartBill, FullEndBill, iFullStartBill, iFullEndBill, pCrStartBill, pCrEndBill As String
         Dim TextRegion As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(10, 2, -1, LangPath)
         Dim lang As String = "lang" & LangID.ToString
-        Dim FormatTin As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Dim formatTable As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim Sel2Product As String
 
         strParam = ""
@@ -333,14 +333,14 @@ Partial Public Class GenReports
         End If
         PayByCreditMoney = objDB.List("select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & PayStmt & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType", objCnn)
         PaymentResult = objDB.List("select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt from ordertransaction a, paydetail b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID " & strParam & outputString2 & " group by b.PayTypeID,c.PayType,IsSale, IsVAT order by b.PayTypeID,c.PayType,IsSale DESC", objCnn)
-        Q2str = objDB.List(sqlStmt, objCnn)
+        saleData = objDB.List(sqlStmt, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & pCurrentDateTH, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyDeptOrdering_" & pCurrentDateTH, objCnn)
 
         outputString = ""
         grandTotal = 0.0
-        Return Q2str
+        Return saleData
     End Function
 
     Public Function SaleReportBySaleMode(ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByRef GraphData As DataSet, ByRef PaymentResult As DataTable, ByRef PayByCreditMoney As DataTable, ByVal StartDate As String, ByVal EndDate As String, ByVal shopID As Integer, TransactionID As Integer, ComputerID As Integer, ByVal objCnn As MySqlConnection) As DataTable
