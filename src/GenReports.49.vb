@@ -152,7 +152,7 @@ Partial Public Class GenReports
             'Display Detail
             '****
             Dim att As String
-            Dim tname, tortable As String
+            Dim tname, to_table_name As String
             Dim ffunc, fdesc, move_amt_str, move_price_str As String
             Dim move_amt_org_str As String
             Dim move_price_total_str, move_price_org_str As String
@@ -169,9 +169,9 @@ Partial Public Class GenReports
 
             'Find To Table Name
             If Not IsDBNull(dtHistRawData.Rows(i).Item("ToTableName")) Then
-                tortable = dtHistRawData.Rows(i).Item("ToTableName")
+                to_table_name = dtHistRawData.Rows(i).Item("ToTableName")
             Else
-                tortable = ""
+                to_table_name = ""
             End If
 
             'Find Function Code
@@ -380,7 +380,7 @@ Partial Public Class GenReports
 
             ' The argument order matches the column positions used by the header and sum rows
             ' above.
-            InsertDataIntoHistoryOrderDataTable(dtResult, dtHistRawData.Rows(i).Item("TransactionID"), dtHistRawData.Rows(i).Item("ComputerID"), dtHistRawData.Rows(i).Item("ToTransactionID"), dtHistRawData.Rows(i).Item("ToComputerID"), tname, tortable, dtHistRawData.Rows(i).Item("FrontFunctionID"), ffunc, fdesc, createby_name, order_time, att_org, styear, att, move_price_str, move_amt_str, move_price_total_str, move_amt_org_str, move_price_org_str, bill_num, to_bill_num, pay_name, to_pay_name, notes)
+            InsertDataIntoHistoryOrderDataTable(dtResult, dtHistRawData.Rows(i).Item("TransactionID"), dtHistRawData.Rows(i).Item("ComputerID"), dtHistRawData.Rows(i).Item("ToTransactionID"), dtHistRawData.Rows(i).Item("ToComputerID"), tname, to_table_name, dtHistRawData.Rows(i).Item("FrontFunctionID"), ffunc, fdesc, createby_name, order_time, att_org, styear, att, move_price_str, move_amt_str, move_price_total_str, move_amt_org_str, move_price_org_str, bill_num, to_bill_num, pay_name, to_pay_name, notes)
         Next
 
         Return dtResult
