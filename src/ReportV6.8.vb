@@ -68,8 +68,8 @@ Partial Public Class ReportV6
             totalDiscount = totalDiscount + Format(PaymentResult.Rows(iLoop)("TotalPay") - PaymentResult.Rows(iLoop)("TotalPayDiscount"), FormatObject.CurrencyFormat)
             If PaymentResult.Rows(iLoop)("TotalPayDiscount") > 0 Then IsDiscount = True
         Next iLoop
-        Dim columnProp As BackOfficeClass.Configuration.CPreferences
-        Dim ColumnNotice As DataTable
+        Dim preferences As BackOfficeClass.Configuration.CPreferences
+        Dim propertyTable As DataTable
         Dim AlterRecBaht As Double
         Dim ColVisible As String
 
@@ -231,11 +231,11 @@ Partial Public Class ReportV6
         End If
         HTML.Append("</tr>")
 
-        columnProp = New BackOfficeClass.Configuration.CPreferences
-        ColumnNotice = columnProp.PropertyInfo(1, objCnn)
+        preferences = New BackOfficeClass.Configuration.CPreferences
+        propertyTable = preferences.PropertyInfo(1, objCnn)
         AlterRecBaht = Math.Round(OtherBahtResult * 100) - Math.Round(grandTotalAfterVAT * 100)
 
-        If ColumnNotice.Rows.Item(0).Item("SummaryPrepaidInSaleReport") = 1 Then
+        If propertyTable.Rows.Item(0).Item("SummaryPrepaidInSaleReport") = 1 Then
             If Not AlterRecBaht = 0 Then
                 HTML.Append("<tr>")
                 HTML.Append("<td align=""right"" class=""" + FontClass + """>" + RstLabel.Rows(44).Item(LangField) + "</td>")
@@ -417,11 +417,11 @@ Partial Public Class ReportV6
                 ReceiptType = 2
             End If
 
-            Dim IsLoop As Integer
-            Dim mSD2 As String
+            Dim promotionIndex As Integer
+            Dim linkEndDate As String
 
             If PromotionData.Rows.Count > 0 Then
-                mSD2 = ""
+                linkEndDate = ""
                 Dim indexEndDate As Integer
                 Dim fString As String
                 Dim myDate As Date
@@ -437,43 +437,43 @@ Partial Public Class ReportV6
                             Try
                                 myDate = New Date(mEndDate(0), mEndDate(1), mEndDate(2))
                                 myDate = myDate.AddDays(-1)
-                                mSD2 = DateTimeUtil.FormatDate(CStr(myDate.Day), CStr(myDate.Month), CStr(myDate.Year))
+                                linkEndDate = DateTimeUtil.FormatDate(CStr(myDate.Day), CStr(myDate.Month), CStr(myDate.Year))
                             Catch ex As Exception
 
                             End Try
                         End If
                     End If
                 End If
-                If mSD2 = "" Then mSD2 = EndDate
+                If linkEndDate = "" Then linkEndDate = EndDate
             Else
-                mSD2 = EndDate
+                linkEndDate = EndDate
             End If
 
-            For IsLoop = 0 To PromotionData.Rows.Count - 1
+            For promotionIndex = 0 To PromotionData.Rows.Count - 1
 
                 ' line
                 HTML.Append("<tr>")
                 ' promotion name.
                 HTML.Append("<td align=""left"" class=""smallText"">" & "<a class=""smallText"" href=""JavaScript: newWindow = window.open( " & _
-                "'report_promotions.aspx?op=1&viewreporttype=" & ReceiptType.ToString & "&PromotionID=" & PromotionData.Rows(IsLoop)("PromotionID").ToString _
+                "'report_promotions.aspx?op=1&viewreporttype=" & ReceiptType.ToString & "&PromotionID=" & PromotionData.Rows(promotionIndex)("PromotionID").ToString _
                 & "&ShopID=" + ShopID.ToString _
-                & "&fromdate=" & Replace(StartDate, "'", "\'") & "&todate=" & Replace(mSD2, "'", "\'") & AddInfo & "', '', 'width=800,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' );" + _
-                " newWindow.focus()"">" + PromotionData.Rows(IsLoop)("PromotionName") + "</a></td>")
+                & "&fromdate=" & Replace(StartDate, "'", "\'") & "&todate=" & Replace(linkEndDate, "'", "\'") & AddInfo & "', '', 'width=800,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' );" + _
+                " newWindow.focus()"">" + PromotionData.Rows(promotionIndex)("PromotionName") + "</a></td>")
                 ' Value
-                HTML.Append("<td align=""right"" class=""smallText"">" & CDbl(PromotionData.Rows(IsLoop)("TotalDiscount")).ToString(FormatObject.CurrencyFormat, mCIDec) & " </td>")
+                HTML.Append("<td align=""right"" class=""smallText"">" & CDbl(PromotionData.Rows(promotionIndex)("TotalDiscount")).ToString(FormatObject.CurrencyFormat, mCIDec) & " </td>")
                 ' Percent
-                HTML.Append("<td align=""right"" class=""smallText"">" & CDbl(PromotionData.Rows(IsLoop)("TotalDiscount") / grandTotalRetailPrice).ToString(FormatObject.PercentFormat, mCIDec) & "</td>")
+                HTML.Append("<td align=""right"" class=""smallText"">" & CDbl(PromotionData.Rows(promotionIndex)("TotalDiscount") / grandTotalRetailPrice).ToString(FormatObject.PercentFormat, mCIDec) & "</td>")
                 ' End Line
                 HTML.Append("</tr>")
 
-                mTotalDiscount = mTotalDiscount + PromotionData.Rows(IsLoop)("TotalDiscount")
-            Next IsLoop
+                mTotalDiscount = mTotalDiscount + PromotionData.Rows(promotionIndex)("TotalDiscount")
+            Next promotionIndex
 
             If mTotalDiscount <> 0 Then
                 HTML.Append("<tr>")
                 HTML.Append("<td align=""right"" class=""smallText"" bgColor=""" & GrayBGColor & """>" & "<a class=""smallText"" href=""JavaScript: newWindow = window.open( " & _
                 "'report_promotions.aspx?op=1&viewreporttype=" & ReceiptType.ToString & "&PromotionID=" & "-1" & "&ShopID=" + ShopID.ToString _
-                & "&fromdate=" & Replace(StartDate, "'", "\'") & "&todate=" & Replace(mSD2, "'", "\'") & AddInfo & "', '', 'width=800,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' );" + _
+                & "&fromdate=" & Replace(StartDate, "'", "\'") & "&todate=" & Replace(linkEndDate, "'", "\'") & AddInfo & "', '', 'width=800,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' );" + _
                 " newWindow.focus()"">" + RstLabel.Rows(82).Item(LangField) + "</a></td>")
                 HTML.Append("<td align=""right"" class=""smallText"" bgColor=""" & GrayBGColor & """>" & CDbl(mTotalDiscount).ToString(FormatObject.CurrencyFormat, mCIDec) & " </td>")
                 HTML.Append("<td align=""right"" class=""smallText"" bgColor=""" & GrayBGColor & """>" & CDbl(mTotalDiscount / grandTotalRetailPrice).ToString(FormatObject.PercentFormat, mCIDec) & "</td>")
