@@ -9,9 +9,9 @@ Partial Public Class ReportV6
         Dim strSQL As String
         Dim i As Integer = 0
         Dim dt As DataTable
-        Dim objDelDummy As Boolean
+        Dim rebuildOrdering As Boolean
         Dim objCheck As Object
-        Dim totalTime As Date
+        Dim updateTime As Date
         Dim currentTime As Date
         Dim datetransaction As POSMySQL.GlobalFunctions.MyDateTime
         Dim productprice As String
@@ -51,35 +51,35 @@ Partial Public Class ReportV6
         If getProp.CheckTableExist("DummyGroupOrdering", objCnn) Then
             ' The table is rebuilt when it is missing, cannot be read, is empty, or was stamped
             ' more than 30 minutes ago. Otherwise the existing ordering is kept.
-            objDelDummy = False
+            rebuildOrdering = False
             strSQL = "Select Distinct UpdateDate From DummyGroupOrdering"
             Try
                 dt = DBUtil.List(strSQL, objCnn)
             Catch ex As Exception
                 dt = New DataTable
                 ' A failed read is treated like a stale table, so the rebuild below replaces it.
-                objDelDummy = True
+                rebuildOrdering = True
             End Try
 
             If dt.Rows.Count > 0 Then
                 currentTime = Now()
                 ' Only the first distinct UpdateDate is read, because all rows share one stamp.
-                totalTime = CDate(dt.Rows(0)("UpdateDate"))
+                updateTime = CDate(dt.Rows(0)("UpdateDate"))
 
                 ' DateDiff counts minute boundaries crossed. A stamp of 10:00 rebuilds at 10:31
                 ' (31 > 30) but not at 10:30.
-                If (DateDiff(DateInterval.Minute, totalTime, currentTime) > 30) Then
-                    objDelDummy = True
+                If (DateDiff(DateInterval.Minute, updateTime, currentTime) > 30) Then
+                    rebuildOrdering = True
                 End If
             Else
-                objDelDummy = True
+                rebuildOrdering = True
             End If
 
         Else
-            objDelDummy = True
+            rebuildOrdering = True
         End If
 
-        If objDelDummy Then
+        If rebuildOrdering Then
             ' Dropping rather than deleting resets AUTO_INCREMENT, so GroupOrdering starts again
             ' at 1 and has no gaps.
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering", objCnn)
@@ -96,31 +96,31 @@ Partial Public Class ReportV6
         'DeptOrdering
         If getProp.CheckTableExist("DummyDeptOrdering", objCnn) Then
             ' Same rebuild rules as DummyGroupOrdering, for department codes.
-            objDelDummy = False
+            rebuildOrdering = False
             strSQL = "Select Distinct UpdateDate From DummyDeptOrdering"
             Try
                 dt = DBUtil.List(strSQL, objCnn)
             Catch ex As Exception
                 dt = New DataTable
-                objDelDummy = True
+                rebuildOrdering = True
             End Try
 
             If dt.Rows.Count > 0 Then
                 currentTime = Now()
-                totalTime = CDate(dt.Rows(0)("UpdateDate"))
+                updateTime = CDate(dt.Rows(0)("UpdateDate"))
 
-                If (DateDiff(DateInterval.Minute, totalTime, currentTime) > 30) Then
-                    objDelDummy = True
+                If (DateDiff(DateInterval.Minute, updateTime, currentTime) > 30) Then
+                    rebuildOrdering = True
                 End If
             Else
-                objDelDummy = True
+                rebuildOrdering = True
             End If
 
         Else
-            objDelDummy = True
+            rebuildOrdering = True
         End If
 
-        If objDelDummy Then
+        If rebuildOrdering Then
             ' The drop resets AUTO_INCREMENT, so DeptOrdering restarts at 1 in code order.
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyDeptOrdering", objCnn)
             objDB.sqlExecute("create table DummyDeptOrdering (DeptOrdering int NOT NULL AUTO_INCREMENT PRIMARY KEY, ProductDeptCode varchar(100), UpdateDate datetime)", objCnn)
