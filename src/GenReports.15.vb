@@ -122,7 +122,7 @@ Partial Public Class GenReports
 
         outputString = ""
 
-        Dim priv As New BackOfficeClass.Configuration.CPreferences
+        Dim preferences As New BackOfficeClass.Configuration.CPreferences
         Dim dtSystem As DataTable
         Dim dtTransPickDetail As DataTable
         Dim shopInfo As String = ""
@@ -182,7 +182,7 @@ Partial Public Class GenReports
 
         headerCaption = "white"
 
-        dtSystem = priv.PropertyInfo(1, objCnn)
+        dtSystem = preferences.PropertyInfo(1, objCnn)
         Dim tmpClass As String = "smallText"
 
         i = 1
@@ -207,7 +207,7 @@ Partial Public Class GenReports
 
         ' Receipts are picked only when setting 1/30 is 2, 3 or 4, as SessionReportsB reads them.
         Dim PickJoinSQL As String = ""
-        Dim cPickData As DataTable = priv.PropertyValue(1, 30, ShopID, objCnn)
+        Dim cPickData As DataTable = preferences.PropertyValue(1, 30, ShopID, objCnn)
         If cPickData.Rows.Count > 0 AndAlso (cPickData.Rows(0)("PropertyValue") = 2 OrElse cPickData.Rows(0)("PropertyValue") = 3 OrElse cPickData.Rows(0)("PropertyValue") = 4) Then
             PickJoinSQL = " inner join PickTransactionDetail pk ON a.TransactionID=pk.TransactionID AND a.ComputerID=pk.ComputerID "
         End If
@@ -568,7 +568,7 @@ Partial Public Class GenReports
         Dim showOtherPayment As Boolean = False
         Dim propCollection As DataTable
 
-        propCollection = priv.PropertyValue(1, 23, ShopID, objCnn)
+        propCollection = preferences.PropertyValue(1, 23, ShopID, objCnn)
         If propCollection.Rows.Count > 0 Then
             If propCollection.Rows(0)("PropertyValue") = 1 Then
                 showOtherPayment = True
