@@ -203,15 +203,15 @@ Partial Public Class GenReports
         Dim ShopSQL As String = ""
         Dim ShopCode As String
         Dim mds As DataTable
-        Dim systemMds As New BackOfficeClass.Configuration.CPreferences
-        Dim CopyShop As DataTable
+        Dim preferences As New BackOfficeClass.Configuration.CPreferences
+        Dim propertyTable As DataTable
         Dim prefix As String = ""
         Dim i As Integer
         Dim StrSQL As String
 
-        CopyShop = systemMds.PropertyInfo(1, objCnn)
+        propertyTable = preferences.PropertyInfo(1, objCnn)
 
-        If CopyShop.Rows(0)("ImportDataToCopyTable") = 1 Then
+        If propertyTable.Rows(0)("ImportDataToCopyTable") = 1 Then
             For i = 1 To 4 - Len(ShopID.ToString)
                 prefix = prefix & "0"
             Next
@@ -374,13 +374,13 @@ Partial Public Class GenReports
         Dim sSQL As String = ""
         Dim QRJoinSQL As String
         Dim QRFieldSQL As String
-        Dim systemMds As New BackOfficeClass.Configuration.CPreferences
-        Dim CopyShop As DataTable
+        Dim preferences As New BackOfficeClass.Configuration.CPreferences
+        Dim propertyTable As DataTable
         Dim prefix As String = ""
         Dim i As Integer
-        CopyShop = systemMds.PropertyInfo(1, objCnn)
+        propertyTable = preferences.PropertyInfo(1, objCnn)
 
-        If CopyShop.Rows(0)("ImportDataToCopyTable") = 1 Then
+        If propertyTable.Rows(0)("ImportDataToCopyTable") = 1 Then
             prefix = ""
             For i = 1 To 4 - Len(ShopID.ToString)
                 prefix = prefix & "0"
