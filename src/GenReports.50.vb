@@ -138,10 +138,10 @@ Partial Public Class GenReports
 
     Public Function PromotionDiscountReport(ByRef SummaryPromotion As DataTable, ByVal ReportType As Integer, ByRef dtTable As DataTable, ByRef PromotionData As DataTable, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal PromotionID As Integer, ByVal objCnn As MySqlConnection) As String
         Dim whereString As String = ""
-        Dim strGen As New BackOfficeClass.Configuration.CPreferences
-        Dim dtProperty As DataTable = strGen.PropertyInfo(1, objCnn)
+        Dim preferences As New BackOfficeClass.Configuration.CPreferences
+        Dim dtProperty As DataTable = preferences.PropertyInfo(1, objCnn)
 
-        Dim LabelTxt As String
+        Dim tableSuffix As String
         Dim i As Integer, strDateTime As String
         Dim DateString As String
         Dim dblPP As Double
@@ -154,9 +154,9 @@ Partial Public Class GenReports
             For i = 1 To (4 - Len(ShopID.ToString))
                 zeroString = zeroString & "0"
             Next
-            LabelTxt = zeroString & ShopID.ToString
+            tableSuffix = zeroString & ShopID.ToString
         Else
-            LabelTxt = ""
+            tableSuffix = ""
         End If
 
         If ShopID > 0 Then
