@@ -17,8 +17,8 @@ Partial Public Class PromiseReport
     Function SaleReportByProductDataTable(ByRef dtTableOut As DataTable, ByRef SummaryResult As DataSet, ByRef GraphData As DataSet, ByVal ShopID As String, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PaymentResult As DataTable, ByVal PayByCreditMoney As DataTable, ByVal StartTime As String, ByVal EndTime As String, ByVal LangID As Integer, ByVal objCnn As MySqlConnection) As String
 
         Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim _cultureInfoAmerica = New CultureInfo(FormatObject.CultureString)
-        Dim Session As New BackOfficeClass.Configuration.CPreferences
+        Dim culture = New CultureInfo(FormatObject.CultureString)
+        Dim preferences As New BackOfficeClass.Configuration.CPreferences
 
         Dim sbResult As New StringBuilder
         Dim dblTotalQty, dblTotalRealPrice, dblTotalRetailPrice, dblPromotionDiscount As Double
@@ -45,7 +45,7 @@ Partial Public Class PromiseReport
 
         PromotionName = "white"
         Dim tableproperty As DataTable
-        tableproperty = Session.PropertyInfo(1, objCnn)
+        tableproperty = preferences.PropertyInfo(1, objCnn)
 
         Dim cssClassHeader As String = "smallText"
         Dim i As Integer = 1
@@ -91,13 +91,13 @@ Partial Public Class PromiseReport
                     dr("Property") = "Summary1"
                     dr("ColSpan") = 4
                     dr("Header") = "Total for " + dtTable.Rows(p - 1)("ProductDeptName")
-                    dr("Qty") = sumqty.ToString(FormatObject.QtyFormat, _cultureInfoAmerica)
-                    dr("QtyPercent") = (sumqty / totalQty).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
-                    dr("SubTotal") = dblSumProductTotalRetailPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                    dr("SubTotalPercent") = (dblSumProductTotalRetailPrice / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
-                    dr("Discount") = (dblSumPromotionDiscount + dblProductTotalDiscount).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                    dr("Total") = dblSumProductTotalRealPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                    dr("TotalPercent") = (dblSumProductTotalRealPrice / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+                    dr("Qty") = sumqty.ToString(FormatObject.QtyFormat, culture)
+                    dr("QtyPercent") = (sumqty / totalQty).ToString(FormatObject.PercentFormat, culture)
+                    dr("SubTotal") = dblSumProductTotalRetailPrice.ToString(FormatObject.CurrencyFormat, culture)
+                    dr("SubTotalPercent") = (dblSumProductTotalRetailPrice / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, culture)
+                    dr("Discount") = (dblSumPromotionDiscount + dblProductTotalDiscount).ToString(FormatObject.CurrencyFormat, culture)
+                    dr("Total") = dblSumProductTotalRealPrice.ToString(FormatObject.CurrencyFormat, culture)
+                    dr("TotalPercent") = (dblSumProductTotalRealPrice / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, culture)
                     dr("VAT") = ""
                     dtTableOut.Rows.Add(dr)
                     dblGroupPromotionDiscount += dblSumPromotionDiscount
@@ -116,13 +116,13 @@ Partial Public Class PromiseReport
                         dr("Property") = "Summary2"
                         dr("ColSpan") = 4
                         dr("Header") = "Summary for " + dtTable.Rows(p - 1)("ProductGroupName")
-                        dr("Qty") = sumGroupQty.ToString(FormatObject.QtyFormat, _cultureInfoAmerica)
-                        dr("QtyPercent") = (sumGroupQty / totalQty).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
-                        dr("SubTotal") = dblGrandSumTotalRetailPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                        dr("SubTotalPercent") = (dblGrandSumTotalRetailPrice / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
-                        dr("Discount") = (dblGroupPromotionDiscount + dblGroupProductDiscount).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                        dr("Total") = dblGrandSumTotalRealPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                        dr("TotalPercent") = (dblGrandSumTotalRealPrice / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+                        dr("Qty") = sumGroupQty.ToString(FormatObject.QtyFormat, culture)
+                        dr("QtyPercent") = (sumGroupQty / totalQty).ToString(FormatObject.PercentFormat, culture)
+                        dr("SubTotal") = dblGrandSumTotalRetailPrice.ToString(FormatObject.CurrencyFormat, culture)
+                        dr("SubTotalPercent") = (dblGrandSumTotalRetailPrice / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, culture)
+                        dr("Discount") = (dblGroupPromotionDiscount + dblGroupProductDiscount).ToString(FormatObject.CurrencyFormat, culture)
+                        dr("Total") = dblGrandSumTotalRealPrice.ToString(FormatObject.CurrencyFormat, culture)
+                        dr("TotalPercent") = (dblGrandSumTotalRealPrice / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, culture)
                         dr("VAT") = ""
                         dtTableOut.Rows.Add(dr)
 
@@ -209,34 +209,34 @@ Partial Public Class PromiseReport
 
                 If dblQty <> 0 Then dblCost = dblTotalRetailPrice / dblQty Else dblCost = 0
 
-                dr("UnitPrice") = dblCost.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                dr("UnitPrice") = dblCost.ToString(FormatObject.CurrencyFormat, culture)
                 If dblQty > 0 Then
-                    dr("Qty") = dblQty.ToString(FormatObject.QtyFormat, _cultureInfoAmerica)
-                    dr("QtyPercent") = (dblQty / totalQty).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+                    dr("Qty") = dblQty.ToString(FormatObject.QtyFormat, culture)
+                    dr("QtyPercent") = (dblQty / totalQty).ToString(FormatObject.PercentFormat, culture)
                 Else
                     dr("Qty") = "-"
                     dr("QtyPercent") = "-"
                 End If
-                dr("SubTotal") = dblTotalRetailPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                dr("SubTotalPercent") = (dblTotalRetailPrice / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+                dr("SubTotal") = dblTotalRetailPrice.ToString(FormatObject.CurrencyFormat, culture)
+                dr("SubTotalPercent") = (dblTotalRetailPrice / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, culture)
 
                 If dtTable.Rows(p)("ProductSettype") >= 0 Or dtTable.Rows(p)("ProductSettype") = -4 Then
                     dblSumProductTotalRetailPrice += dtTable.Rows(p)("TotalRetailPrice")
                     dblProductTotalSubTotal += dtTable.Rows(p)("TotalRetailPrice")
                 End If
             Else
-                dr("UnitPrice") = (0).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                dr("UnitPrice") = (0).ToString(FormatObject.CurrencyFormat, culture)
 
 
                 If dblQty > 0 Then
-                    dr("Qty") = dblQty.ToString(FormatObject.QtyFormat, _cultureInfoAmerica)
-                    dr("QtyPercent") = (dblQty / totalQty).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+                    dr("Qty") = dblQty.ToString(FormatObject.QtyFormat, culture)
+                    dr("QtyPercent") = (dblQty / totalQty).ToString(FormatObject.PercentFormat, culture)
                 Else
                     dr("Qty") = "-"
                     dr("QtyPercent") = "-"
                 End If
-                dr("SubTotal") = (0).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                dr("SubTotalPercent") = (0).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+                dr("SubTotal") = (0).ToString(FormatObject.CurrencyFormat, culture)
+                dr("SubTotalPercent") = (0).ToString(FormatObject.PercentFormat, culture)
                 dblCost = 0
 
             End If
@@ -297,9 +297,9 @@ Partial Public Class PromiseReport
             dblProductTotalDiscount += dblDiscount
             dblDiscountAll += dblDiscount
 
-            dr("Discount") = (dblDiscount + dblPromotionDiscount).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-            dr("Total") = (dblTotalRetailPrice - dblDiscount - dblPromotionDiscount).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-            dr("TotalPercent") = ((dblTotalRetailPrice - dblDiscount - dblPromotionDiscount) / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+            dr("Discount") = (dblDiscount + dblPromotionDiscount).ToString(FormatObject.CurrencyFormat, culture)
+            dr("Total") = (dblTotalRetailPrice - dblDiscount - dblPromotionDiscount).ToString(FormatObject.CurrencyFormat, culture)
+            dr("TotalPercent") = ((dblTotalRetailPrice - dblDiscount - dblPromotionDiscount) / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, culture)
 
             If dtTable.Rows(p)("ProductSettype") >= 0 Or dtTable.Rows(p)("ProductSettype") = -4 Then
                 dblSumProductTotalRealPrice += dblTotalRetailPrice - dblDiscount - dblPromotionDiscount
@@ -346,14 +346,14 @@ Partial Public Class PromiseReport
                 dr("Header") = ""
             End If
 
-            dr("Qty") = sumqty.ToString(FormatObject.QtyFormat, _cultureInfoAmerica)
-            dr("QtyPercent") = (sumqty / totalQty).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
-            dr("SubTotal") = dblSumProductTotalRetailPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-            dr("SubTotalPercent") = (dblSumProductTotalRetailPrice / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica) & ""
+            dr("Qty") = sumqty.ToString(FormatObject.QtyFormat, culture)
+            dr("QtyPercent") = (sumqty / totalQty).ToString(FormatObject.PercentFormat, culture)
+            dr("SubTotal") = dblSumProductTotalRetailPrice.ToString(FormatObject.CurrencyFormat, culture)
+            dr("SubTotalPercent") = (dblSumProductTotalRetailPrice / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, culture) & ""
 
-            dr("Discount") = (dblSumPromotionDiscount + dblProductTotalDiscount).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-            dr("Total") = dblSumProductTotalRealPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-            dr("TotalPercent") = (dblSumProductTotalRealPrice / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+            dr("Discount") = (dblSumPromotionDiscount + dblProductTotalDiscount).ToString(FormatObject.CurrencyFormat, culture)
+            dr("Total") = dblSumProductTotalRealPrice.ToString(FormatObject.CurrencyFormat, culture)
+            dr("TotalPercent") = (dblSumProductTotalRealPrice / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, culture)
             dr("VAT") = ""
             dtTableOut.Rows.Add(dr)
 
@@ -363,14 +363,14 @@ Partial Public Class PromiseReport
                 dr("Property") = "Summary2"
                 dr("ColSpan") = 4
                 dr("Header") = "Summary for " + dtTable.Rows(p - 1)("ProductGroupName")
-                dr("Qty") = (sumqty + sumGroupQty).ToString(FormatObject.QtyFormat, _cultureInfoAmerica)
-                dr("QtyPercent") = ((sumqty + sumGroupQty) / totalQty).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
-                dr("SubTotal") = (dblGrandSumTotalRetailPrice + dblSumProductTotalRetailPrice).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                dr("SubTotalPercent") = ((dblGrandSumTotalRetailPrice + dblSumProductTotalRetailPrice) / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
-                dr("Discount") = (dblGroupPromotionDiscount + dblSumPromotionDiscount + dblGroupProductDiscount + dblProductTotalDiscount).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                dr("Qty") = (sumqty + sumGroupQty).ToString(FormatObject.QtyFormat, culture)
+                dr("QtyPercent") = ((sumqty + sumGroupQty) / totalQty).ToString(FormatObject.PercentFormat, culture)
+                dr("SubTotal") = (dblGrandSumTotalRetailPrice + dblSumProductTotalRetailPrice).ToString(FormatObject.CurrencyFormat, culture)
+                dr("SubTotalPercent") = ((dblGrandSumTotalRetailPrice + dblSumProductTotalRetailPrice) / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, culture)
+                dr("Discount") = (dblGroupPromotionDiscount + dblSumPromotionDiscount + dblGroupProductDiscount + dblProductTotalDiscount).ToString(FormatObject.CurrencyFormat, culture)
 
-                dr("Total") = (dblGrandSumTotalRealPrice + dblSumProductTotalRealPrice).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                dr("TotalPercent") = ((dblGrandSumTotalRealPrice + dblSumProductTotalRealPrice) / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+                dr("Total") = (dblGrandSumTotalRealPrice + dblSumProductTotalRealPrice).ToString(FormatObject.CurrencyFormat, culture)
+                dr("TotalPercent") = ((dblGrandSumTotalRealPrice + dblSumProductTotalRealPrice) / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, culture)
                 dr("VAT") = ""
                 dtTableOut.Rows.Add(dr)
 
@@ -383,14 +383,14 @@ Partial Public Class PromiseReport
                 dr("Property") = "Summary3"
                 dr("ColSpan") = 4
                 dr("Header") = "Grand Total"
-                dr("Qty") = CDbl(totalQty).ToString(FormatObject.QtyFormat, _cultureInfoAmerica)
-                dr("QtyPercent") = (totalQty / totalQty).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
-                dr("SubTotal") = dblTotalRetailPriceAll.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                dr("SubTotalPercent") = (dblTotalRetailPriceAll / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica) & ""
+                dr("Qty") = CDbl(totalQty).ToString(FormatObject.QtyFormat, culture)
+                dr("QtyPercent") = (totalQty / totalQty).ToString(FormatObject.PercentFormat, culture)
+                dr("SubTotal") = dblTotalRetailPriceAll.ToString(FormatObject.CurrencyFormat, culture)
+                dr("SubTotalPercent") = (dblTotalRetailPriceAll / dblTotalRetailPriceAll).ToString(FormatObject.PercentFormat, culture) & ""
 
-                dr("Discount") = (dblTotalRetailPriceAll - dblTotalRealPriceAll).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                dr("Total") = dblTotalRealPriceAll.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
-                dr("TotalPercent") = (dblTotalRealPriceAll / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, _cultureInfoAmerica)
+                dr("Discount") = (dblTotalRetailPriceAll - dblTotalRealPriceAll).ToString(FormatObject.CurrencyFormat, culture)
+                dr("Total") = dblTotalRealPriceAll.ToString(FormatObject.CurrencyFormat, culture)
+                dr("TotalPercent") = (dblTotalRealPriceAll / dblTotalRealPriceAll).ToString(FormatObject.PercentFormat, culture)
                 dr("VAT") = ""
                 dtTableOut.Rows.Add(dr)
 
@@ -440,7 +440,7 @@ Partial Public Class PromiseReport
                         dr("Property") = "Detail"
                         dr("ColSpan") = 9
                         dr("Header") = "Service Charge"
-                        dr("Total") = dblServiceCharge.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                        dr("Total") = dblServiceCharge.ToString(FormatObject.CurrencyFormat, culture)
                         dtTableOut.Rows.Add(dr)
 
                         dblTotalRealPrice += dblServiceCharge
@@ -449,7 +449,7 @@ Partial Public Class PromiseReport
                         dr("Property") = "Summary3"
                         dr("ColSpan") = 9
                         dr("Header") = "Total Sale"
-                        dr("Total") = dblTotalRealPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                        dr("Total") = dblTotalRealPrice.ToString(FormatObject.CurrencyFormat, culture)
                         dtTableOut.Rows.Add(dr)
                     Else
                         Dim dtVat1 As DataTable = objDB.List("select SUM(a.TransactionExcludeVAT) AS TotalVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0" & strCondition, objCnn)
@@ -457,14 +457,14 @@ Partial Public Class PromiseReport
                         dr("Property") = "Detail"
                         dr("ColSpan") = 9
                         dr("Header") = "Service Charge"
-                        dr("Total") = (dblServiceCharge - dblServiceChargeVAT).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                        dr("Total") = (dblServiceCharge - dblServiceChargeVAT).ToString(FormatObject.CurrencyFormat, culture)
                         dtTableOut.Rows.Add(dr)
 
                         dr = dtTableOut.NewRow
                         dr("Property") = "Detail"
                         dr("ColSpan") = 9
                         dr("Header") = "VAT"
-                        dr("Total") = CDbl(dtVat1.Rows(0)("TotalVAT") + dblServiceChargeVAT).ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                        dr("Total") = CDbl(dtVat1.Rows(0)("TotalVAT") + dblServiceChargeVAT).ToString(FormatObject.CurrencyFormat, culture)
                         dtTableOut.Rows.Add(dr)
 
                         dblTotalRealPrice += dblServiceCharge + dtVat1.Rows(0)("TotalVAT")
@@ -473,7 +473,7 @@ Partial Public Class PromiseReport
                         dr("Property") = "Summary3"
                         dr("ColSpan") = 9
                         dr("Header") = "Total Sale"
-                        dr("Total") = dblTotalRealPrice.ToString(FormatObject.CurrencyFormat, _cultureInfoAmerica)
+                        dr("Total") = dblTotalRealPrice.ToString(FormatObject.CurrencyFormat, culture)
                         dtTableOut.Rows.Add(dr)
 
 
