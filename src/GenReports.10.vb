@@ -25,7 +25,7 @@ Partial Public Class GenReports
         Dim FormatDt As DataTable
         FormatDt = Fm.FormatParam(FormatObject, LangID, objCnn)
 
-        Dim valueF As New CultureInfo(FormatObject.CultureString)
+        Dim culture As New CultureInfo(FormatObject.CultureString)
 
         Dim PaymentCount As Integer
         Dim HTML As String, detailRow As String
@@ -137,10 +137,10 @@ Partial Public Class GenReports
                     detailRow = detailRow & "<td align=""right"" class=""" & CSS & """>-</td>"
                 Else
                     iTotalVAT = iTotalVAT + PaymentResult.Rows(PaymentCount).Item("TotalVAT")
-                    detailRow = detailRow & "<td align=""right"" class=""" & CSS & """>" & CDbl(PaymentResult.Rows(PaymentCount).Item("TotalVAT")).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""" & CSS & """>" & CDbl(PaymentResult.Rows(PaymentCount).Item("TotalVAT")).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
                 End If
             End If
-            detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(PaymentResult.Rows(PaymentCount).Item("TotalPay")).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+            detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(PaymentResult.Rows(PaymentCount).Item("TotalPay")).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
             detailRow = detailRow & "</tr>"
         Next
 
@@ -150,7 +150,7 @@ Partial Public Class GenReports
 
         detailRow = detailRow & "<tr>"
         detailRow = detailRow & "<td colspan=""" & detailColSpan & """ align=""right"" class=""" & CSS & """>Total Payment</td>"
-        detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalPay).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+        detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalPay).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
         detailRow = detailRow & "</tr>"
 
         ' This is set before the credit-money section, which may add TotalCredit to it later.
@@ -164,7 +164,7 @@ Partial Public Class GenReports
         If iDifAmount <> 0 Then
             detailRow = detailRow & "<tr>"
             detailRow = detailRow & "<td colspan=""" & detailColSpan & """ align=""right"" class=""" & CSS & """>Amount Diff</td>"
-            detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalPay - grandTotalAfterVAT).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+            detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalPay - grandTotalAfterVAT).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
             detailRow = detailRow & "</tr>"
         End If
 
@@ -174,9 +174,9 @@ Partial Public Class GenReports
             detailRow = detailRow & "<tr bgColor=""#ebebeb"">"
             detailRow = detailRow & "<td colspan=""" & iDetailColSpan.ToString & """ align=""right"" class=""" & CSS & """>Total Payment (Not count prepaid payment)</td>"
             If ShowStatistics = True Then
-                detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(grandTotalVAT - iTotalVAT).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(grandTotalVAT - iTotalVAT).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
             End If
-            detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalSale).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+            detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalSale).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
             detailRow = detailRow & "</tr>"
         End If
 
@@ -216,10 +216,10 @@ Partial Public Class GenReports
                         ' 100). For example, 107 at 7% gives 107 × 7 / 107 = 7. The summary
                         ' row below uses the summed TotalVAT column instead, so the two may
                         ' not add up to the same figure.
-                        detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(PayByCreditMoney.Rows(PaymentCount).Item("TotalPay") * (dVAT / (dVAT + 100))).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                        detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(PayByCreditMoney.Rows(PaymentCount).Item("TotalPay") * (dVAT / (dVAT + 100))).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
                     End If
 
-                    detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(PayByCreditMoney.Rows(PaymentCount).Item("TotalPay")).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(PayByCreditMoney.Rows(PaymentCount).Item("TotalPay")).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
 
                     detailRow = detailRow & "</tr>"
                 End If
@@ -233,9 +233,9 @@ Partial Public Class GenReports
                               & "&EndDate=" & Replace(EndDate, "'", "\'") _
                               & "', '', 'width=900,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & "Summary Credit Money" & "</a></td>"
                 If ShowStatistics = True Then
-                    detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(GrandTotalVATCredit).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(GrandTotalVATCredit).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
                 End If
-                detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalCredit).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalCredit).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
 
                 detailRow = detailRow & "</tr>"
                 detailRow = detailRow & "<tr bgColor=""#ebebeb"">"
@@ -244,10 +244,10 @@ Partial Public Class GenReports
                 If ShowStatistics = True Then
                     ' Same VAT base as the "Not count prepaid payment" row, plus the
                     ' credit-money VAT.
-                    detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(grandTotalVAT + GrandTotalVATCredit - iTotalVAT).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(grandTotalVAT + GrandTotalVATCredit - iTotalVAT).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
                 End If
 
-                detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalSale + TotalCredit).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                detailRow = detailRow & "<td class=""" & CSS & """ align=""right"">" & CDbl(TotalSale + TotalCredit).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
                 detailRow = detailRow & "</tr>"
 
                 FinalSaleAmount = FinalSaleAmount + TotalCredit '' update final sale amount without prepaid discount
@@ -276,7 +276,7 @@ Partial Public Class GenReports
                 detailRow = detailRow & "<td valign=""top"">"
                 detailRow = detailRow & "<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
                 detailRow = detailRow & "<tr>"
-                detailRow = detailRow & "<td colspan=""3"" align=""center"" class=""tdHeader"" bgColor=""" & AdminBGColor & """>Discount Summary (% based on " & CDbl(TotalSale).ToString(FormatObject.CurrencyFormat, valueF) & ")</td>"
+                detailRow = detailRow & "<td colspan=""3"" align=""center"" class=""tdHeader"" bgColor=""" & AdminBGColor & """>Discount Summary (% based on " & CDbl(TotalSale).ToString(FormatObject.CurrencyFormat, culture) & ")</td>"
                 detailRow = detailRow & "</tr>"
                 detailRow = detailRow & "<tr>"
                 detailRow = detailRow & "<td align=""center"" class=""smallText"" bgColor=""" & GrayBGColor & """>Name</td>"
@@ -288,27 +288,27 @@ Partial Public Class GenReports
                 If DiscountArray(1) <> 0 Then
                     detailRow = detailRow & "<tr>"
                     detailRow = detailRow & "<td align=""left"" class=""smallText"">Price Discount</td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(1)).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(1)).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
                     ' Percentages are relative to TotalSale: 50 / 1000 = 0.05 before
                     ' PercentFormat is applied. When TotalSale is 0, the Double division gives
                     ' infinity or NaN instead of throwing.
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(1) / TotalSale).ToString(FormatObject.PercentFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(1) / TotalSale).ToString(FormatObject.PercentFormat, culture) & "</td>"
                     detailRow = detailRow & "</tr>"
                 End If
                 '---- Discount member -----
                 If DiscountArray(2) <> 0 Then
                     detailRow = detailRow & "<tr>"
                     detailRow = detailRow & "<td align=""left"" class=""smallText"">Member Discount</td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(2)).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(2) / TotalSale).ToString(FormatObject.PercentFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(2)).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(2) / TotalSale).ToString(FormatObject.PercentFormat, culture) & "</td>"
                     detailRow = detailRow & "</tr>"
                 End If
                 '---- Discount staff -----
                 If DiscountArray(3) <> 0 Then
                     detailRow = detailRow & "<tr>"
                     detailRow = detailRow & "<td align=""left"" class=""smallText"">Staff Discount</td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(3)).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(3) / TotalSale).ToString(FormatObject.PercentFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(3)).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(3) / TotalSale).ToString(FormatObject.PercentFormat, culture) & "</td>"
                     detailRow = detailRow & "</tr>"
                 End If
                 If DiscountArray(4) <> 0 Then
@@ -318,8 +318,8 @@ Partial Public Class GenReports
                     detailRow = detailRow & "<td align=""left"" class=""smallText""><a href=""JavaScript: newWindow = window.open( 'coupon_voucher.aspx?ViewOption=4&ShopID=" & ShopID.ToString() & "&StartDate=" & Replace(StartDate, "'", "\'") _
                     & "&EndDate=" & Replace(EndDate, "'", "\'") _
                     & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">Coupon Discount</a></td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(4)).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(4) / TotalSale).ToString(FormatObject.PercentFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(4)).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(4) / TotalSale).ToString(FormatObject.PercentFormat, culture) & "</td>"
                     detailRow = detailRow & "</tr>"
                 End If
                 If DiscountArray(5) <> 0 Then
@@ -327,8 +327,8 @@ Partial Public Class GenReports
                     detailRow = detailRow & "<td align=""left"" class=""smallText""><a href=""JavaScript: newWindow = window.open( 'coupon_voucher.aspx?ViewOption=5&ShopID=" & ShopID.ToString() & "&StartDate=" & Replace(StartDate, "'", "\'") _
                                & "&EndDate=" & Replace(EndDate, "'", "\'") _
                                & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">Voucher Discount</a></td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(5)).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(5) / TotalSale).ToString(FormatObject.PercentFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(5)).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(5) / TotalSale).ToString(FormatObject.PercentFormat, culture) & "</td>"
                     detailRow = detailRow & "</tr>"
                 End If
 
@@ -336,8 +336,8 @@ Partial Public Class GenReports
                 If DiscountArray(6) <> 0 Then
                     detailRow = detailRow & "<tr>"
                     detailRow = detailRow & "<td align=""left"" class=""smallText"">Other Discount</td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(6)).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(6) / TotalSale).ToString(FormatObject.PercentFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(6)).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(DiscountArray(6) / TotalSale).ToString(FormatObject.PercentFormat, culture) & "</td>"
                     detailRow = detailRow & "</tr>"
                 End If
 
@@ -346,8 +346,8 @@ Partial Public Class GenReports
                 If DiscountArray(0) <> 0 Then
                     detailRow = detailRow & "<tr>"
                     detailRow = detailRow & "<td align=""right"" class=""smallText"" bgColor=""" & GrayBGColor & """>Total Discount</td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"" bgColor=""" & GrayBGColor & """>" & CDbl(DiscountArray(0)).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"" bgColor=""" & GrayBGColor & """>" & CDbl(DiscountArray(0) / TotalSale).ToString(FormatObject.PercentFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"" bgColor=""" & GrayBGColor & """>" & CDbl(DiscountArray(0)).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"" bgColor=""" & GrayBGColor & """>" & CDbl(DiscountArray(0) / TotalSale).ToString(FormatObject.PercentFormat, culture) & "</td>"
                     detailRow = detailRow & "</tr>"
 
                 End If
@@ -376,12 +376,12 @@ Partial Public Class GenReports
                     detailRow = detailRow & "<tr>"
                     detailRow = detailRow & "<td align=""left"" class=""smallText"">Avg Per Bill</td>"
                     ' The bill count goes through the currency format, so it shows decimals.
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(dt.Rows(0).Item("TotalBill")).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(dt.Rows(0).Item("TotalBill")).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
 
                     ' Both averages divide the after-VAT grand total, not TotalSale. A customer
                     ' sum of 0 skips the customer row, so neither divisor is 0.
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT / dt.Rows(0).Item("TotalBill")).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT / dt.Rows(0).Item("TotalBill")).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
                     detailRow = detailRow & "</tr>"
 
                 End If
@@ -389,9 +389,9 @@ Partial Public Class GenReports
                 If IsDBNull(dt.Rows(0).Item("TotalCustomer")) = False AndAlso CDbl(dt.Rows(0).Item("TotalCustomer")) <> 0 Then
                     detailRow = detailRow & "<tr>"
                     detailRow = detailRow & "<td align=""left"" class=""smallText"">Avg Per Customer</td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(dt.Rows(0).Item("TotalCustomer")).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT).ToString(FormatObject.CurrencyFormat, valueF) & " </td>"
-                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT / dt.Rows(0).Item("TotalCustomer")).ToString(FormatObject.CurrencyFormat, valueF) & "</td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(dt.Rows(0).Item("TotalCustomer")).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT).ToString(FormatObject.CurrencyFormat, culture) & " </td>"
+                    detailRow = detailRow & "<td align=""right"" class=""smallText"">" & CDbl(grandTotalAfterVAT / dt.Rows(0).Item("TotalCustomer")).ToString(FormatObject.CurrencyFormat, culture) & "</td>"
 
                     detailRow = detailRow & "</tr>"
                 End If
