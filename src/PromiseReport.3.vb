@@ -367,11 +367,11 @@ Partial Public Class PromiseReport
                 row("Bill") = CType(dtTable.Rows(rowcount).Item("TotalBill"), Double).ToString(FormatObject.QtyFormat, culture)
             End If
             row("TotalPrice") = CType(dtTable.Rows(rowcount).Item("RetailPrice"), Double).ToString(FormatObject.CurrencyFormat, culture)
-            row("Discount") = CType(TotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("Discount") = TotalSale.ToString(FormatObject.CurrencyFormat, culture)
             If ShopID > 0 Then row("SubTotal") = CType(dtTable.Rows(rowcount).Item("RetailPrice") - TotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
             If DefaultCurrentVat = "V" Then
                 row("ServiceCharge") = CType(dtTable.Rows(rowcount).Item("ServiceCharge") + dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
-                row("TotalSale") = CType(TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalSale") = TmpTotalServiceCharge.ToString(FormatObject.CurrencyFormat, culture)
                 row("Vatable") = CType(dtTable.Rows(rowcount).Item("TransactionVATable"), Double).ToString(FormatObject.CurrencyFormat, culture)
                 row("TotalVAT") = CType(dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
             Else
@@ -380,7 +380,7 @@ Partial Public Class PromiseReport
                 ' 105.00.
                 row("ProductVAT") = CType(TmpTotalServiceCharge - dtTable.Rows(rowcount).Item("TransactionExcludeVAT") - dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
                 row("TotalSaleIncludeVAT") = CType(dtTable.Rows(rowcount).Item("TransactionExcludeVAT") + dtTable.Rows(rowcount).Item("ServiceChargeVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
-                row("TotalSale") = CType(TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalSale") = TmpTotalServiceCharge.ToString(FormatObject.CurrencyFormat, culture)
                 row("Vatable") = CType(dtTable.Rows(rowcount).Item("TransactionVATable") - dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
                 row("TotalVAT") = CType(dtTable.Rows(rowcount).Item("TransactionVAT"), Double).ToString(FormatObject.CurrencyFormat, culture)
             End If
@@ -438,19 +438,19 @@ Partial Public Class PromiseReport
                     row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = "-"
                 End If
             Next
-            row("TotalPayment") = CType(TotalPay, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalPayment") = TotalPay.ToString(FormatObject.CurrencyFormat, culture)
             ' Both sides are rounded to 2 decimals so floating-point residue does not count as a
             ' difference. For example, 105.70 and 105.6999 both round to 105.70 and show "-". Diff
             ' is paid minus net total, so a positive value means overpaid.
             If Round(TmpTotalServiceCharge, 2) - Round(TotalPay, 2) <> 0 Then
                 If DisplayReceipt = True Then
                     If dtTable.Rows().Item(rowcount).Item("TransactionStatusID") = 2 Then
-                        row("Diff") = CType(TotalPay - TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
+                        row("Diff") = (TotalPay - TmpTotalServiceCharge).ToString(FormatObject.CurrencyFormat, culture)
                     Else
                         row("Diff") = "-"
                     End If
                 Else
-                    row("Diff") = CType(TotalPay - TmpTotalServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
+                    row("Diff") = (TotalPay - TmpTotalServiceCharge).ToString(FormatObject.CurrencyFormat, culture)
                 End If
             Else
                 row("Diff") = "-"
@@ -483,17 +483,17 @@ Partial Public Class PromiseReport
             If DisplayTotalRevenue1Column Then
                 ' Paid minus pay discounts minus not-in-revenue amounts plus used package. For
                 ' example, 110 - 5 - 10 + 10 = 105.
-                row("TotalRevenue1") = CType(TotalPay - TotalPayDiscount - TotalPayNotInRevenue + NotInRevenuePackage, Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalRevenue1") = (TotalPay - TotalPayDiscount - TotalPayNotInRevenue + NotInRevenuePackage).ToString(FormatObject.CurrencyFormat, culture)
             End If
             If DisplayPrepaidColumn Then
                 If TotalPrepaid > 0 Then
-                    row("Prepaid") = CType(TotalPrepaid, Double).ToString(FormatObject.CurrencyFormat, culture)
+                    row("Prepaid") = TotalPrepaid.ToString(FormatObject.CurrencyFormat, culture)
                 Else
                     row("Prepaid") = "-"
                 End If
                 ' Revenue excluding prepaid pay types. For example, 110 paid with 30 prepaid gives
                 ' 80.
-                row("TotalRevenue2") = CType(TotalPay - TotalPrepaid, Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("TotalRevenue2") = (TotalPay - TotalPrepaid).ToString(FormatObject.CurrencyFormat, culture)
             End If
             dtTableOut.Rows.Add(row)
 
@@ -514,24 +514,24 @@ Partial Public Class PromiseReport
         If DisplayReceipt = False Then
             row("Bill") = CType(ItemCount, Double).ToString(FormatObject.QtyFormat, culture)
         End If
-        row("TotalPrice") = CType(sumRetailPrice, Double).ToString(FormatObject.CurrencyFormat, culture)
-        row("Discount") = CType(sumDiscount, Double).ToString(FormatObject.CurrencyFormat, culture)
-        If ShopID > 0 Then row("SubTotal") = CType(sumRetailPrice - sumDiscount, Double).ToString(FormatObject.CurrencyFormat, culture)
+        row("TotalPrice") = sumRetailPrice.ToString(FormatObject.CurrencyFormat, culture)
+        row("Discount") = sumDiscount.ToString(FormatObject.CurrencyFormat, culture)
+        If ShopID > 0 Then row("SubTotal") = (sumRetailPrice - sumDiscount).ToString(FormatObject.CurrencyFormat, culture)
         If DefaultCurrentVat = "V" Then
-            row("ServiceCharge") = CType(sumServiceCharge, Double).ToString(FormatObject.CurrencyFormat, culture)
-            row("TotalSale") = CType(sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
-            row("Vatable") = CType(sumVatable, Double).ToString(FormatObject.CurrencyFormat, culture)
-            row("TotalVAT") = CType(sumVat, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("ServiceCharge") = sumServiceCharge.ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalSale") = sumTotalSale.ToString(FormatObject.CurrencyFormat, culture)
+            row("Vatable") = sumVatable.ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalVAT") = sumVat.ToString(FormatObject.CurrencyFormat, culture)
 
         Else
-            row("ServiceCharge") = CType(sumServiceCharge - sumServiceChargeVat, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("ServiceCharge") = (sumServiceCharge - sumServiceChargeVat).ToString(FormatObject.CurrencyFormat, culture)
             ' Matches the sum of the per-row ProductVAT values, because sumServiceCharge includes
             ' ServiceChargeVAT.
-            row("ProductVAT") = CType(sumRetailPrice - sumDiscount + sumServiceCharge - sumServiceChargeVat, Double).ToString(FormatObject.CurrencyFormat, culture)
-            row("TotalSaleIncludeVAT") = CType(sumSaleIncludeVat, Double).ToString(FormatObject.CurrencyFormat, culture)
-            row("TotalSale") = CType(sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
-            row("Vatable") = CType(sumVatable - sumVat, Double).ToString(FormatObject.CurrencyFormat, culture)
-            row("TotalVAT") = CType(sumVat, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("ProductVAT") = (sumRetailPrice - sumDiscount + sumServiceCharge - sumServiceChargeVat).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalSaleIncludeVAT") = sumSaleIncludeVat.ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalSale") = sumTotalSale.ToString(FormatObject.CurrencyFormat, culture)
+            row("Vatable") = (sumVatable - sumVat).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalVAT") = sumVat.ToString(FormatObject.CurrencyFormat, culture)
         End If
 
         For j = 0 To PayTypeList.Rows.Count - 1
@@ -568,11 +568,11 @@ Partial Public Class PromiseReport
                 row("PayType_" & PayTypeList.Rows(j).Item("PayTypeID").ToString) = CType(PrepaidPayType(j), Double).ToString(FormatObject.CurrencyFormat, culture) & LoopSumPayDiscount
             End If
         Next
-        row("TotalPayment") = CType(TmpPayTotal, Double).ToString(FormatObject.CurrencyFormat, culture)
+        row("TotalPayment") = TmpPayTotal.ToString(FormatObject.CurrencyFormat, culture)
         ' Uses the same 2-decimal rounding as the detail rows, over status-2-only totals in
         ' receipt view.
         If Round(sumTotalSale, 2) - Round(TmpPayTotal, 2) <> 0 Then
-            row("Diff") = CType(TmpPayTotal - sumTotalSale, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("Diff") = (TmpPayTotal - sumTotalSale).ToString(FormatObject.CurrencyFormat, culture)
         Else
             row("Diff") = "-"
         End If
@@ -594,7 +594,7 @@ Partial Public Class PromiseReport
                 End If
             Next
             If TotalUsedPackage > 0 Then
-                row("Package") = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'report_service_package.aspx?DisplayOnly=yes&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=1000,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & CType(TotalUsedPackage, Double).ToString(FormatObject.CurrencyFormat, culture) & "</a>"
+                row("Package") = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'report_service_package.aspx?DisplayOnly=yes&ShopID=" & ShopID.ToString & "&StartDate=" & StartDateParam & "&EndDate=" & EndDateParam & "', '', 'width=1000,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & TotalUsedPackage.ToString(FormatObject.CurrencyFormat, culture) & "</a>"
             Else
                 row("Package") = "-"
             End If
@@ -603,15 +603,15 @@ Partial Public Class PromiseReport
         If DisplayTotalRevenue1Column Then
             ' Same formula as each detail row, over the whole period. sumTotalPayment holds summed
             ' pay discounts and TmpDiscount holds summed not-in-revenue amounts.
-            row("TotalRevenue1") = CType(TmpPayTotal - sumTotalPayment - TmpDiscount + TotalUsedPackage, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalRevenue1") = (TmpPayTotal - sumTotalPayment - TmpDiscount + TotalUsedPackage).ToString(FormatObject.CurrencyFormat, culture)
         End If
         If DisplayPrepaidColumn Then
             If TotalPrepaidPayment > 0 Then
-                row("Prepaid") = CType(TotalPrepaidPayment, Double).ToString(FormatObject.CurrencyFormat, culture)
+                row("Prepaid") = TotalPrepaidPayment.ToString(FormatObject.CurrencyFormat, culture)
             Else
                 row("Prepaid") = "-"
             End If
-            row("TotalRevenue2") = CType(TmpPayTotal - TotalPrepaidPayment, Double).ToString(FormatObject.CurrencyFormat, culture)
+            row("TotalRevenue2") = (TmpPayTotal - TotalPrepaidPayment).ToString(FormatObject.CurrencyFormat, culture)
         End If
 
         dtTableOut.Rows.Add(row)
