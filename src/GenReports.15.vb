@@ -11,10 +11,8 @@ Partial Public Class GenReports
         Dim sqlQuery As String
         Dim dtTransaction As DataTable
         Dim dtCashInOut As DataTable
-        Dim avoidString As DataTable
 
 
-        Dim rep As Boolean
         Dim i As Integer
         Dim l As Integer
         Dim m As Integer
@@ -65,7 +63,6 @@ Partial Public Class GenReports
         Dim tmpGrand As Double
         Dim dblComm1 As Double, dblComm2 As Double
         Dim found As Boolean
-        Dim sameshop As Boolean
         Dim numRec As Integer
         Dim tmpShopID As Integer
         Dim tmppluid As Integer
@@ -80,12 +77,9 @@ Partial Public Class GenReports
         Dim tmpIdx As Integer
         Dim tmpIdx2 As Integer
         Dim tmpUnit As Double
-        Dim biggestCommandUnit As Double
         Dim basePLUCommission As Double
         Dim headerCaption As String
         Dim commPrice As Double
-        Dim testCounting As Integer
-        Dim quitValue As Integer
         Dim cashierID As Integer
         Dim staffID As Integer
         Dim promotionID As Integer

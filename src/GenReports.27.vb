@@ -22,7 +22,6 @@ Partial Public Class GenReports
         Dim dtProperty As DataTable = preferences.PropertyInfo(1, objCnn)
 
         Dim TrMember As Double = 0
-        Dim DiMember As Double = 0
 
         Dim trDiscountMember As Double = 0
         Dim trDiscountStaff As Double = 0

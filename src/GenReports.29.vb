@@ -223,13 +223,12 @@ Partial Public Class GenReports
 
     Public Function SaleReportByDept(ByVal receiptSaleNonSaleType As Integer, ByVal ShowGroup As Boolean, ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByRef GraphData As DataSet, ByRef PaymentResult As DataTable, ByRef PayByCreditMoney As DataTable, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, TransactionID As Integer, ComputerID As Integer, ByVal LangID As Integer, ByVal LangPath As String, ByVal objCnn As MySqlConnection) As DataTable
         Dim strParam, iCurrentTable, outputString2, PayParam, OrdParam, ReportFile, sqlStmt, iItem, numRecords, PayStmt As String
-        Dim TVal, iNoOfRec, chkInt, PageIndex, nfRec, e, textStartPos, textEndPos, iCount, g, i, iColPos, linepos, iStartpos, iLoop, iRecCtr As Integer
+        Dim TVal, iNoOfRec, chkInt, PageIndex, e, textStartPos, textEndPos, iCount, g, i, iColPos, linepos, iStartpos, iLoop, iRecCtr As Integer
         Dim iAmount, iTotPrice, iTotalPrice, iTotalRetailPrice, iMember, iStaff, iCoupon, iVoucher, iOther, iOtherDiscountPercent, iOtherDiscountEach, iPromotion, TopTotal As Double
         Dim AddBill, AddNon, AddChange, AddCouponReceive, AddVoucherReceive, AddDepositDeduct As Double
         Dim Action As Boolean
         Dim iSubCat, pSubCat, ArrVal As String
         Dim PayData As DataTable
-        Dim Qstr As DataTable
         Dim saleData As DataTable
         Dim OrdByData As DataTable
         Dim FullStartBill, FullEndBill, iFullStartBill, iFullEndBill, pCrStartBill, pCrEndBill As String
