@@ -232,7 +232,6 @@ Partial Public Class GenReports
                 finalSummaryText += "<td class=""" + [Class] + """ align=""right"">" & "-" & "</td>"
                 finalSummaryText += "</tr>"
 
-                FinalSaleAmount += totalSale
             End If
 
 

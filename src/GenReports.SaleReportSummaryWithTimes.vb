@@ -284,7 +284,6 @@ Partial Public Class GenReports
                 (TotalPay2 + TotalPayDiscount2).ToString(FormatObject.CurrencyFormat, cultureNew) & "</td>"
                 html &= "<td class=""" & classname & """ align=""right"">-</td>"
                 html &= "</tr>"
-                FinalSaleAmount = FinalSaleAmount + TotalPayDiscount2
             End If
         End If
 

@@ -330,7 +330,6 @@ Partial Public Class PromiseReport
                     TmpRow.Item("Col3") = "-"
                 End If
                 SubPayDiscountTable.Rows.Add(TmpRow)
-                FinalSaleAmount = FinalSaleAmount + TotalPayAfterDiscount
             End If
         End If
 

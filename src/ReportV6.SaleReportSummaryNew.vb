@@ -317,7 +317,6 @@ Partial Public Class ReportV6
                 HTML.Append("<td class=""" & FontClass & """ align=""right"">" & "-" & "</td>")
                 HTML.Append("</tr>")
 
-                FinalSaleAmount = FinalSaleAmount + TotalBillCreditSale
             End If
         End If
 
