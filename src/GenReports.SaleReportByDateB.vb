@@ -503,13 +503,14 @@ Partial Public Class GenReports
             If EnableNotInRevenue = True Then
                 TotalNotInRevToTable = 0
                 TotalNotInRev = 0
+                Dim RowInTotals As Boolean = DisplayReceipt <> True OrElse dtTable.Rows(TRow)("TransactionStatusID") = 2
                 ' One bracketed cell per not-in-revenue type, in NotInRevenue order, then one cell
                 ' for the used package.
                 For iRev = 0 To NotInRevenue.Rows.Count - 1
                     If Not IsDBNull(dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)) Then
                         StrSimpleReport.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strFontColor & Chr(34) & ">(" & CDbl(dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)).ToString(FormatObject.CurrencyFormat, FormatInfo) & ")</td>")
                         TotalNotInRevToTable = TotalNotInRevToTable + dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)
-                        If DisplayReceipt <> True OrElse dtTable.Rows(TRow)("TransactionStatusID") = 2 Then NotInRev(iRev) = NotInRev(iRev) + dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)
+                        If RowInTotals Then NotInRev(iRev) = NotInRev(iRev) + dtTable.Rows(TRow)("TotalNotInRevenue" & NotInRevenue.Rows(iRev)("NotInRevenueID").ToString)
                     Else
                         StrSimpleReport.Append("<td align=""right"" class=""" & strFontColor & """>-</td>")
                     End If
@@ -521,7 +522,7 @@ Partial Public Class GenReports
                     ' package value for the prepaid column and is reset to zero at the start of
                     ' each row's not-in-revenue block.
                     TotalNotInRev = dtTable.Rows(TRow)("TotalUsedPackage")
-                    If DisplayReceipt <> True OrElse dtTable.Rows(TRow)("TransactionStatusID") = 2 Then TotalPackageRevNotAllTime = TotalPackageRevNotAllTime + dtTable.Rows(TRow)("TotalUsedPackage")
+                    If RowInTotals Then TotalPackageRevNotAllTime = TotalPackageRevNotAllTime + dtTable.Rows(TRow)("TotalUsedPackage")
                 Else
                     StrSimpleReport.Append("<td align=""right"" class=""" & strFontColor & """>-</td>")
                 End If
