@@ -179,7 +179,7 @@ Partial Public Class GenReports
 
 #End Region
 
-    Public Function GroupingByReport(ByVal TypeID As Integer, ByVal AdditionalQuery As String, ByVal ExtraQuery As String, ByVal SelectString As String, ByVal GroupByString As String, ByVal OrderByString As String, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As DataTable
+    Public Function GroupingByReport(ByVal TypeID As Integer, ByVal AdditionalQuery As String, ByVal ExtraQuery As String, ByVal SelectString As String, ByVal GroupByString As String, ByVal OrderByString As String, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal ParamArray values() As Object) As DataTable
         Dim tmpSQLString As String
         If TypeID = 5 Then
             tmpSQLString = "SELECT p.ProductName,p.ProductCode,p.ProductID,0 As TotalQty,0 As TotalSale from Products p LEFT OUTER JOIN ProductDept pd ON p.ProductDeptID=pd.ProductDeptID" &
@@ -204,7 +204,7 @@ Partial Public Class GenReports
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyOutput", objCnn)
         objDB.sqlExecute("create table DummyOutput (PName varchar(100), PCode varchar(100), PID int, TotalQty decimal(18,2), TotalSale decimal(18,6))", objCnn)
-        objDB.sqlExecute("insert into DummyOutput " & tmpSQLString, objCnn)
+        objDB.sqlExecute("insert into DummyOutput " & tmpSQLString, objCnn, values)
     End Function
 
     Public Function NotInRevenueType(ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As DataTable

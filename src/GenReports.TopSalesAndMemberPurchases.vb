@@ -39,7 +39,7 @@ Partial Public Class GenReports
         End If
 
         If Trim(MemberIDList) <> "" Then
-            shopCondition = shopCondition & " AND a.MemberDiscountID IN (" & MemberIDList & ")"
+            shopCondition = shopCondition & " AND FIND_IN_SET(a.MemberDiscountID, REPLACE(@p0, ' ', '')) > 0"
         End If
 
         strDeptCode = ""
@@ -87,7 +87,7 @@ Partial Public Class GenReports
         orderByString = ""
         If ProductNameLang = 2 Then
         End If
-        GroupingByReport(GroupByParam, shopCondition, condStr, SelectProd, ProdCodeSel, orderByString, objCnn)
+        GroupingByReport(GroupByParam, shopCondition, condStr, SelectProd, ProdCodeSel, orderByString, objCnn, MemberIDList)
 
 
         If GroupByParam = 5 And ShopID <> 0 Then
@@ -124,10 +124,10 @@ Partial Public Class GenReports
 
         sqlCommand = "Select Distinct ProductLevelID "
         sqlCommand = sqlCommand & "From ProductLevel "
-        sqlCommand = sqlCommand & "Where MasterShop IN (Select Distinct MasterShopLink From ProductLevel Where ProductLevelID IN (" & groupOfShopID & ") AND MasterShopLink <> 0) AND "
+        sqlCommand = sqlCommand & "Where MasterShop IN (Select Distinct MasterShopLink From ProductLevel Where FIND_IN_SET(ProductLevelID, REPLACE(@p0, ' ', '')) > 0 AND MasterShopLink <> 0) AND "
         sqlCommand = sqlCommand & " Deleted = 0 "
 
-        dtDummyOutput = objDB.List(sqlCommand, objCnn)
+        dtDummyOutput = objDB.List(sqlCommand, objCnn, groupOfShopID)
 
         If dtDummyOutput.Rows.Count > 0 Then
             For index = 0 To dtDummyOutput.Rows.Count - 1
@@ -144,9 +144,9 @@ Partial Public Class GenReports
         sqlCommand = sqlCommand & "ProductGroup pg "
         sqlCommand = sqlCommand & "Where p.ProductDeptID = pd.ProductDeptID AND "
         sqlCommand = sqlCommand & "      pd.ProductGroupID = pg.ProductGroupID AND "
-        sqlCommand = sqlCommand & "pg.ProductLevelID IN (" & output & ")) "
+        sqlCommand = sqlCommand & "FIND_IN_SET(pg.ProductLevelID, REPLACE(@p0, ' ', '')) > 0) "
 
-        objDB.sqlExecute(sqlCommand, objCnn)
+        objDB.sqlExecute(sqlCommand, objCnn, output)
 
     End Sub
 
@@ -165,7 +165,7 @@ Partial Public Class GenReports
         Dim orderByString As String = ""
 
         If groupOfShopID <> "" Then
-            shopCondition = shopCondition & " AND a.ShopID IN (" & groupOfShopID & ")"
+            shopCondition = shopCondition & " AND FIND_IN_SET(a.ShopID, REPLACE(@p0, ' ', '')) > 0"
         End If
 
         If SaleModeID > 0 Then
@@ -173,7 +173,7 @@ Partial Public Class GenReports
         End If
 
         If Trim(MemberIDList) <> "" Then
-            shopCondition = shopCondition & " AND a.MemberDiscountID IN (" & MemberIDList & ")"
+            shopCondition = shopCondition & " AND FIND_IN_SET(a.MemberDiscountID, REPLACE(@p1, ' ', '')) > 0"
         End If
 
         strGroupCode = ""
@@ -223,7 +223,7 @@ Partial Public Class GenReports
         orderByString = ""
         If ProductNameLang = 2 Then
         End If
-        GroupingByReport(GroupByParam, shopCondition, condStr, SelectProd, ProdCodeSel, orderByString, objCnn)
+        GroupingByReport(GroupByParam, shopCondition, condStr, SelectProd, ProdCodeSel, orderByString, objCnn, groupOfShopID, MemberIDList)
 
 
         If GroupByParam = 5 And groupOfShopID <> "" Then
@@ -259,7 +259,7 @@ Partial Public Class GenReports
         Dim dtNetSale As DataTable
 
         If ShopList <> "" Then
-            shopCondition = shopCondition & " AND a.ShopID IN (" & ShopList & ")"
+            shopCondition = shopCondition & " AND FIND_IN_SET(a.ShopID, REPLACE(@p0, ' ', '')) > 0"
         End If
 
         If StartDate <> "" And EndDate <> "" Then shopCondition = shopCondition & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
@@ -280,10 +280,10 @@ Partial Public Class GenReports
                 & "  GROUP BY a.TransactionStatusID,b.ProductID,b.OtherFoodName,b.OrderStatusID,b.ProductSetType,b.VATType, " _
                 & " p.ProductCode,p.ProductName, p.ProductDeptID,pd.ProductGroupID, pd.ProductDeptName,pg.ProductGroupName ORDER BY Amount DESC"
 
-            dt = objDB.List(SQL, objCnn)
+            dt = objDB.List(SQL, objCnn, ShopList)
 
             SQL = "select SUM(ReceiptSalePrice) As NetSale from ordertransaction a Where 0=0 AND a.ReceiptID > 0 AND a.TransactionStatusID = 2 " & shopCondition
-            dtNetSale = objDB.List(SQL, objCnn)
+            dtNetSale = objDB.List(SQL, objCnn, ShopList)
             NetSale = 0 : If Not IsDBNull(dtNetSale.Rows(0)("NetSale")) = True Then NetSale = dtNetSale.Rows(0)("NetSale")
 
             Return dt
@@ -311,7 +311,7 @@ Partial Public Class GenReports
                 & " a.ReceiptID,a.ReceiptMonth,a.ReceiptYear" _
                 & " Order By a.SaleDate,a.ShopID,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID"
 
-            dt = objDB.List(SQL, objCnn)
+            dt = objDB.List(SQL, objCnn, ShopList)
 
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType", objCnn)
 

@@ -410,7 +410,7 @@ Public Class PromiseDashBoard
                 filter = filter & " AND a.TableID=" & TableID.ToString
             End If
             OrderBy = "TableName,WaitingTime DESC"
-            If Trim(OrderingParam) <> "" Then
+            If System.Text.RegularExpressions.Regex.IsMatch(Trim(OrderingParam), "^[\w.]+(\s+(ASC|DESC))?(\s*,\s*[\w.]+(\s+(ASC|DESC))?)*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                 OrderBy = OrderingParam
             End If
             If ReportType = 1 Then '- All Order
