@@ -242,6 +242,7 @@ Partial Public Class GenReports
 
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & UniqueNumber, objCnn)
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyDeptOrdering_" & UniqueNumber, objCnn)
+                objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport" & UniqueNumber, objCnn)
                 Return outputString
             End If
 
@@ -255,6 +256,7 @@ Partial Public Class GenReports
                 " f ON a.TransactionID=f.TransactionID AND a.ComputerID=f.ComputerID AND b.VATType=f.VATType left outer join Products p ON b.ProductID=p.ProductID left outer join BankName bn ON d.BankName=bn.BankNameID left outer join CreditCardType cct ON d.CreditCardType=cct.CCTypeID left outer join Staffs sv ON a.VoidStaffID=sv.StaffID left outer join Staffs sd ON a.StaffDiscountID=sd.StaffID left outer join PromotionPriceGroup ps ON a.StaffPriceGroupID=ps.PriceGroupID left outer join PromotionPriceGroup pm ON a.MemberPriceGroupID=pm.PriceGroupID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND (a.CloseComputerID=dt.ComputerID OR a.ShopID=dt.ShopID) left outer join TableNo t ON a.TableID=t.TableID left outer join OrderBookRecord obk ON b.OrderDetailID=obk.OrderDetailID AND b.ComputerID=obk.ComputerID AND b.TransactionID=obk.TransactionID left outer join SaleMode sm ON b.SaleMode=sm.SaleModeID left outer join PayType pt ON d.SmartCardType=pt.TypeID WHERE a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND dt.LangID=" & LangID.ToString & _
                 whereSQL & " ORDER BY " & UniqueTransactionKey
             saleDT = objDB.List(data_List, objCnn)
+            objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport" & UniqueNumber, objCnn)
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyPayment", objCnn)
             objDB.sqlExecute("create table DummyPayment (PayTypeID int, PayTypeName varchar(100), PayAmount decimal(18,4), PaymentVAT decimal(18,4), IsSale tinyint, IsVAT tinyint, PrepaidDiscountPercent decimal(5,2), IsOtherReceipt tinyint NOT NULL default '0' )", objCnn)
             Return SaleReportDetails(LangID, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, saleDT, salePaymentDT, DisplaySummary, LangPath, objCnn)

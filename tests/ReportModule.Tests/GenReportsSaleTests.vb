@@ -127,6 +127,11 @@ Public Class GenReportsSaleTests
         Db.Exec("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,91,1,1)",
                 "INSERT INTO OrderCommentDetail (TransactionID, ComputerID, CommentID, Amount) VALUES (1,1,2,2),(4,1,2,3)")
         HasRows(SaleReport(1, ReportByProduct:=True), "|P2|Green Tea|2|")
+        ' The report drops the work table it made.
+        Dim countTables As String = "select TABLE_NAME from information_schema.TABLES where TABLE_SCHEMA=DATABASE() AND TABLE_NAME LIKE 'DummySaleReport%'"
+        Dim tables As Integer = Query(countTables).Rows.Count
+        SaleReport(1, ReportByProduct:=True)
+        Assert.Equal(tables, Query(countTables).Rows.Count)
     End Sub
 
     <Fact>
@@ -146,7 +151,11 @@ Public Class GenReportsSaleTests
                 "|Price Discount|20.00|")
         ' A void document type stored without a header still lists the receipts.
         Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
+        ' It drops the work table it made.
+        Dim countTables As String = "select TABLE_NAME from information_schema.TABLES where TABLE_SCHEMA=DATABASE() AND TABLE_NAME LIKE 'DummySaleReport%'"
+        Dim tables As Integer = Query(countTables).Rows.Count
         HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|R2403/000003 : 02/03/2024 10:45:00|")
+        Assert.Equal(tables, Query(countTables).Rows.Count)
     End Sub
 
     <Fact>
