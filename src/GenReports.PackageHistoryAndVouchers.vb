@@ -125,8 +125,8 @@ Partial Public Class GenReports
         If viewByMonthly Then
             Dim beginDate As Date
             Dim endDate As Date
-            beginDate = New Date(selYear, selMonth, 1)
-            endDate = beginDate.AddMonths(1)
+            beginDate = New Date(selYear, Math.Max(selMonth, 1), 1)
+            endDate = beginDate.AddMonths(If(selMonth > 0, 1, 12))
             If selMonth > 0 And IsNumeric(selMonth) Then
                 strExtQry &= " AND MONTH(a.SaleDate)=" & selMonth.ToString
             End If

@@ -195,6 +195,7 @@ Public Class GenReportsMemberTests
         Assert.Equal("Ann Lee", CStr(dt.Rows(0)("AuthorizeStaff")))
         Assert.Equal({"102"}, Rows(g.VoucherReports(1, False, True, 0, 0, March, April, "1,2", "VB", "", cnn), "VoucherID"))
         Assert.Equal({"101"}, Rows(g.VoucherReports(1, True, False, 3, 2024, "", "", 1, "", "101", cnn), "VoucherID"))
+        Assert.Equal({"101", "102"}, Rows(g.VoucherReports(1, True, False, 0, 2024, "", "", "1,2", "", "", cnn), "VoucherID"))   ' month 0: the whole year
     End Sub
 
     <Fact>
