@@ -128,7 +128,7 @@ Partial Public Class GenReports
                " from Products a" & _
                " left outer join DummyFlexibleProducts_1 b ON a.ProductID=b.ProductID" & _
                " left outer join DummyFlexibleProducts_2 c on b.ProductID=c.ProductID AND b.SessionID=c.SessionID" & _
-               " AND a.ProductSet IN (6,7) AND c.SessionID='" & SessionID & "'"
+               " where a.ProductSet IN (6,7) AND c.SessionID='" & SessionID & "'"
 
         objDB.sqlExecute("create table IF NOT EXISTS DummyProducts1_Costing_Temp" & _
                           " (ProductID int, ProductDeptID int, ProductCode varchar(50)," & _

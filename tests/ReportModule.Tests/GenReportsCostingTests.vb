@@ -166,6 +166,9 @@ Public Class GenReportsCostingTests
         Assert.Equal("Green Tea", CStr(use.Rows.Cast(Of DataRow).Single()("ProductName")))
         Near(0.5, use.Rows(0)("TotalUse"))
         Assert.Equal(2, report.MaterialFormularUse(1, 0, "S1", cnn).Rows.Count)
+        ' Only the recipe rows of S1 and S2 are kept, none without a session.
+        Assert.Equal(4L, CLng(New MySql.Data.MySqlClient.MySqlCommand("SELECT COUNT(*) FROM DummyProducts1_Costing_Temp", cnn).ExecuteScalar()))
+
     End Sub
 
     <Fact>
