@@ -248,8 +248,8 @@ Partial Public Class GenReports
         objDB.sqlExecute("insert into DummyMaterialUse2_Costing_Temp " & strSQL, objCnn)
 
         ' TotalAmount here counts linked rows. It is not a sold quantity.
-        strSQL = "select ProductID,MaterialID,count(*) AS TotalAmount, TotalUse, TotalNotUse, SessionID" & _
-                 " from DummyMaterialUse2_Costing_Temp group by ProductID,MaterialID,TotalUse,TotalNotUse,SessionID"
+        strSQL = "select ProductID,MaterialID,count(*) AS TotalAmount, SUM(TotalUse) AS TotalUse, SUM(TotalNotUse) AS TotalNotUse, SessionID" & _
+                 " from DummyMaterialUse2_Costing_Temp where SessionID='" & SessionID & "' group by ProductID,MaterialID,SessionID"
 
         ' This and the inserts below append to DummyMaterialUse1_Costing_Temp without their own
         ' DELETE. They depend on the clear for this session that runs before the first insert into

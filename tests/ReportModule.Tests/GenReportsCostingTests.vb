@@ -169,6 +169,16 @@ Public Class GenReportsCostingTests
         ' Only the recipe rows of S1 and S2 are kept, none without a session.
         Assert.Equal(4L, CLng(New MySql.Data.MySqlClient.MySqlCommand("SELECT COUNT(*) FROM DummyProducts1_Costing_Temp", cnn).ExecuteScalar()))
 
+        ' Bills 5 and 6: 1 Rice Box (a set) each, its choice 1 Fried Rice, so 2 Rice each.
+        Exec("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductSet) VALUES (3,1,'P3','Rice Box',1)",
+             "INSERT INTO ProductType (ProductTypeID, CalculateProfitLoss) VALUES (1,1)")
+        Shop.Bill(5, 1, "2024-03-03", 3, 1, 60, 1)
+        Shop.Bill(6, 1, "2024-03-04", 3, 1, 60, 1)
+        Exec("UPDATE OrderDetail SET ProductSetType=1 WHERE TransactionID IN (5,6)",
+             "INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, ProductSetType) VALUES (2,5,1,1,1,-1),(2,6,1,1,1,-1)",
+             "INSERT INTO OrderSpaProductSetLinkDetail (OrderDetailID, TransactionID, ComputerID, OrderLinkID, ProductID) VALUES (2,5,1,1,1),(2,6,1,1,1)")
+        report.ProductCost(1, 3, 2024, "S1", cnn)
+        Near(4, Row(report.MaterialFormularUse(1, 1, "S1", cnn), "ProductName", "Rice Box")("TotalUse"))
     End Sub
 
     <Fact>
