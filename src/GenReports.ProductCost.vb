@@ -249,12 +249,12 @@ Partial Public Class GenReports
 
         ' TotalAmount here counts linked rows. It is not a sold quantity.
         strSQL = "select ProductID,MaterialID,count(*) AS TotalAmount, SUM(TotalUse) AS TotalUse, SUM(TotalNotUse) AS TotalNotUse, SessionID" & _
-                 " from DummyMaterialUse2_Costing_Temp where SessionID='" & SessionID & "' group by ProductID,MaterialID,SessionID"
+                 " from DummyMaterialUse2_Costing_Temp where SessionID=@p0 group by ProductID,MaterialID,SessionID"
 
         ' This and the inserts below append to DummyMaterialUse1_Costing_Temp without their own
         ' DELETE. They depend on the clear for this session that runs before the first insert into
         ' that table, so that order must be kept.
-        objDB.sqlExecute("insert into DummyMaterialUse1_Costing_Temp " & strSQL, objCnn)
+        objDB.sqlExecute("insert into DummyMaterialUse1_Costing_Temp " & strSQL, objCnn, SessionID)
 
         'Material Use From Flexible Product
         strSQL = "select b.OrderDetailID,b.TransactionID,b.ComputerID,b.ProductID AS ProductSetID,b.Amount AS ProductSetAmount,'" & SessionID & "'" & _
