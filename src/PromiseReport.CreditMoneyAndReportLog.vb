@@ -73,6 +73,7 @@ Partial Public Class PromiseReport
             sql = sql & "left outer join DummyCreditMoney e ON c.TransactionID=e.TransactionID AND c.ComputerID=e.ComputerID "
             sql = sql & "left outer join PayDetail b ON c.TransactionID=b.TransactionID AND c.ComputerID=b.ComputerID "
             sql = sql & "left outer join Members d ON a.MemberDiscountID=d.MemberID "
+            sql = sql & "LEFT OUTER JOIN TableNo t ON a.TableID=t.TableID "
             sql = sql & "LEFT OUTER JOIN Staffs sf1 ON c.PaidStaffID=sf1.StaffID LEFT OUTER JOIN Staffs sf2 ON c.VoidStaffID=sf2.StaffID "
             sql = sql & "left outer join DocumentType dt ON c.DocType=dt.DocumentTypeID AND (c.CMComputerID=dt.ComputerID OR c.ShopID=dt.ShopID) "
             sql = sql & "left outer join DocumentType dt1 ON a.DocType=dt1.DocumentTypeID AND (a.CloseComputerID=dt1.ComputerID OR a.ShopID=dt1.ShopID) "

@@ -152,6 +152,10 @@ Public Class PromiseReportTests
         Assert.Equal({"60.0000/100.0000", "40.0000/100.0000", "30.0000/30.0000"}, payments.AsEnumerable().Select(Function(r) r("ThisPeriodPaid") & "/" & r("TotalPay")).ToArray())
         Dim bills As DataTable = report.CreditMoneyReport(1, "'2024-03-01'", "'2024-03-03'", 1, 5, 1, "", "", cnn)
         Assert.Equal({"Amy:100.0000", "Bob:30.0000"}, bills.AsEnumerable().Select(Function(r) r("PaidByName") & ":" & r("ThisPeriodPaid")).ToArray())
+        ' A zone filter keeps the payments of bills at tables of that zone.
+        Exec("INSERT INTO TableNo (TableID, ZoneID) VALUES (1,7),(2,8)", "UPDATE OrderTransaction SET TableID=TransactionID")
+        payments = report.CreditMoneyReport(0, "'2024-03-05'", "'2024-03-07'", 1, 1, 1, "c.PayDate, a.TransactionID", "7", cnn)
+        Assert.Equal({"60.0000/100.0000", "40.0000/100.0000"}, payments.AsEnumerable().Select(Function(r) r("ThisPeriodPaid") & "/" & r("TotalPay")).ToArray())
     End Sub
 
     <Fact>
