@@ -80,7 +80,7 @@ Partial Public Class GenReports
             If GroupType = 2 Then
                 ShopImportCode = "select a.SaleDate,a.CloseComputerID,MIN(pt.ReceiptID) AS ReceiptID,MIN(pt.ReceiptMonth) AS ReceiptMonth,MIN(pt.ReceiptYear) AS ReceiptYear, " &
                 "MAX(pt.ReceiptID) AS MaxReceiptID,MAX(pt.ReceiptMonth) AS MaxReceiptMonth,MAX(pt.ReceiptYear) AS MaxReceiptYear " &
-                "From OrderTransaction a, PickTransactionDetail pt " &
+                "From OrderTransaction" & ShopCode & " a, PickTransactionDetail pt " &
                 "WHERE a.TransactionID=pt.TransactionID AND a.ComputerID=pt.ComputerID and a.ReceiptID > 0 AND a.DocType IN (8) " & Condition & " group by a.SaleDate,a.CloseComputerID Order By a.SaleDate,a.CloseComputerID"
             Else
                 ShopImportCode = "select a.SaleDate,a.CloseComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear, " & _
@@ -93,7 +93,7 @@ Partial Public Class GenReports
             ShopImportCode = "select a.SaleDate,a.CloseComputerID AS ComputerID,t.RegistrationNumber,MinID AS ReceiptID,MinMonth AS ReceiptMonth,MinYear AS ReceiptYear, " &
                 " MaxID AS MaxReceiptID,MaxMonth AS MaxReceiptMonth,MaxYear AS MaxReceiptYear,DocumentTypeHeader," & _
             "SUM(a.TransactionVatable) AS TransactionVatable," & _
-                " SUM(a.TransactionVAT) AS TransactionVAT from ordertransaction a " & JoinPick & " inner join DummyMinMaxTran e ON a.SaleDate=e.SaleDate AND a.CloseComputerID=e.ComputerID " & _
+                " SUM(a.TransactionVAT) AS TransactionVAT from ordertransaction" & ShopCode & " a " & JoinPick & " inner join DummyMinMaxTran e ON a.SaleDate=e.SaleDate AND a.CloseComputerID=e.ComputerID " & _
             " inner join ComputerName t ON a.CloseComputerID=t.ComputerID  left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
             "where a.TransactionStatusID=2 AND a.ReceiptID > 0 AND a.DocType IN (8) AND dt.LangID=" & LangID.ToString & Condition & " group by a.SaleDate,a.CloseComputerID,t.RegistrationNumber Order By a.SaleDate,a.CloseComputerID"
         Else
