@@ -313,8 +313,8 @@ Partial Public Class GenReports
                 outputString += "<td align=""right"" class=""" + tmpClass + """>-</td>"
             End If
 
+            transactionPrice = 0
             If dtTable.Rows(l).Item("TransactionStatusID") = 2 Then
-                transactionPrice = 0
 
                 If Not IsDBNull(dtTable.Rows(l).Item("MemberDiscount")) Then
                     transactionPrice += dtTable.Rows(l).Item("MemberDiscount")

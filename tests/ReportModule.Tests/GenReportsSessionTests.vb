@@ -153,6 +153,19 @@ Public Class GenReportsSessionTests
         Assert.Contains(" End Day By: N/A ", text)
         Assert.Contains(" Total Payment 280.00 ", text)
         Assert.Contains(" Total Cash In/Out 230.00 ", text)   ' 200 - 50 + 80
+        ' Session 1 with a member discount of 10 on bill 1 (2 Fried Rice), and a voided line of the
+        ' same after it: the voided line shows no discount and its own 100.
+        Exec("UPDATE OrderDiscountDetail SET MemberDiscount=10 WHERE TransactionID=1")
+        report.SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 1, cnn)
+        Dim voided As DataRow = products.NewRow()
+        voided.ItemArray = products.Rows(0).ItemArray
+        voided("TransactionStatusID") = 4
+        voided("MemberDiscount") = 0
+        products.Rows.InsertAt(voided, 1)
+        report.SessionEndDayReportByProduct(html, total, "#eee", "#ccc", 1, 0, Range1, Range2, products, payments, New DataTable, True, 1, 1, 1, cnn)
+        text = Rows(html)
+        Assert.Contains(" 1) P1 Fried Rice 2 10.00 90.00 V ", text)
+        Assert.Contains(" 2) P1 Fried Rice 2 0.00 100.00 V ", text)
     End Sub
 
     <Fact>
