@@ -98,7 +98,7 @@ Partial Public Class GenReports
 
         sNo = 1
 
-        Dim TotalAmount1 As Integer
+        Dim TotalAmount1 As Double
 
         Dim SubTotalSaleValue As Double = 0
 

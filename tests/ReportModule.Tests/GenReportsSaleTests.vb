@@ -132,6 +132,9 @@ Public Class GenReportsSaleTests
         Dim tables As Integer = Query(countTables).Rows.Count
         SaleReport(1, ReportByProduct:=True)
         Assert.Equal(tables, Query(countTables).Rows.Count)
+        ' Weighed goods: 1.5 Green Tea at 20 make 6.5 in all; Fried Rice is 5 / 6.5 of it.
+        Db.Exec("UPDATE OrderDetail SET Amount=1.5 WHERE TransactionID=2")
+        HasRows(SaleReport(1, ReportByProduct:=True), "|P1|Fried Rice|50.00|5|76.92%|", "|P2|Green Tea|20.00|2|23.08%|")
     End Sub
 
     <Fact>
