@@ -294,8 +294,8 @@ Partial Public Class GenReports
             Else
                 DiffPrice = 0
             End If
+            DiscountLoop = 0
             If dtTable.Rows(row).Item("TransactionStatusID") = 2 Then
-                DiscountLoop = 0
                 If Not IsDBNull(dtTable.Rows(row).Item("MemberDiscount")) Then
                     DiscountLoop = DiscountLoop + dtTable.Rows(row).Item("MemberDiscount")
                     DiscountArray(2) = DiscountArray(2) + dtTable.Rows(row).Item("MemberDiscount")

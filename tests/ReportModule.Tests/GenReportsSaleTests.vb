@@ -135,6 +135,20 @@ Public Class GenReportsSaleTests
         ' Weighed goods: 1.5 Green Tea at 20 make 6.5 in all; Fried Rice is 5 / 6.5 of it.
         Db.Exec("UPDATE OrderDetail SET Amount=1.5 WHERE TransactionID=2")
         HasRows(SaleReport(1, ReportByProduct:=True), "|P1|Fried Rice|50.00|5|76.92%|", "|P2|Green Tea|20.00|2|23.08%|")
+        ' A page's rows of Fried Rice by bill status: bill 1 paid with a member discount of 10, then
+        ' bill 6 voided (1 x 50), which shows no discount and its own net of 50 (50 / 90 of the sale).
+        Shop.Bill(6, 1, "2024-03-01", 1, 1, 50, 1)
+        Db.Exec("UPDATE OrderTransaction SET TransactionStatusID=4 WHERE TransactionID=6",
+                "UPDATE OrderDiscountDetail SET MemberDiscount=10, SalePrice=90 WHERE TransactionID=1")
+        Dim rows As DataTable = Query("SELECT a.TransactionStatusID, NULL AS ProductIDLink, b.OtherFoodName, b.OrderStatusID, b.ProductSetType, b.VATType, p.ProductCode, p.ProductName, pd.ProductDeptCode, pd.ProductDeptName, pg.ProductGroupCode, pg.ProductGroupName, " &
+                                      "SUM(b.Amount) AS Amount, SUM(c.TotalPrice) AS TotalPrice, SUM(c.TotalRetailPrice) AS TotalRetailPrice, SUM(c.SalePrice) AS SalePrice, SUM(c.MemberDiscount) AS MemberDiscount, SUM(c.StaffDiscount) AS StaffDiscount, SUM(c.CouponDiscount) AS CouponDiscount, " &
+                                      "SUM(c.VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(c.PricePromotionDiscount) AS PricePromotionDiscount " &
+                                      "FROM OrderTransaction a JOIN OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID JOIN OrderDiscountDetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID " &
+                                      "JOIN Products p ON b.ProductID=p.ProductID JOIN ProductDept pd ON p.ProductDeptID=pd.ProductDeptID JOIN ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID WHERE a.TransactionID IN (1,6) GROUP BY a.TransactionStatusID ORDER BY a.TransactionStatusID")
+        Dim result As String = "", total As Double, vat As Double
+        Call New GenReports().SaleReportByProduct(New DataSet, result, total, vat, False, "#eee", "#ccc", 1, 1, StartDate, EndDate, rows, New DataTable, New DataTable, 1, Db.LangPath, cnn)
+        HasRows(Cells(result), "|1)|P1|Fried Rice|50.00|2|100.00%|100.00|100.00%|10.00|90.00|100.00%|",
+                "|2)|P1|Fried Rice|50.00|1|50.00%|50.00|50.00%|0.00|50.00|55.56%|")
     End Sub
 
     <Fact>
