@@ -84,7 +84,7 @@ Namespace Global.PreGenDataSQL
                     "from ordertransaction a inner join orderdetail b on a.transactionid=b.transactionid and a.computerid=b.computerid " &
                     "inner join orderpromotiondiscountdetail c on b.orderdetailid=c.orderdetailid and b.transactionid=c.transactionid and b.computerid=c.computerid " &
                     "left outer join promotionpricegroup d ON c.PriceGroupID=d.PriceGroupID where a.TransactionStatusID IN (2,11) AND a.ReceiptID>0 " &
-                    "group by a.ShopID,a.SaleDate,a.SaleMode,c.PriceGroupID,d.PromotionPriceName", cnn)
+                    "group by a.ShopID,a.TransactionStatusID,a.SaleDate,a.SaleMode,c.PriceGroupID,d.PromotionPriceName", cnn)
             End If
         End Sub
     End Class

@@ -215,6 +215,16 @@ Public Class ReportV6SaleTests
         Setup("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,91,1,1)",
               "INSERT INTO OrderCommentDetail (TransactionID, ComputerID, CommentID, Amount) VALUES (1,1,2,2),(4,1,2,3)")
         HasRows(Sale("1", ReportByProduct:=True), "P2|Green Tea|2|")
+        ' Promoted lines on a sale bill (1, discount 10) and an other-receipt bill (2, discount 5) of one
+        ' shop and day: each receipt type shows only its own discount, with or without a sale mode filter.
+        Setup("UPDATE OrderTransaction SET TransactionStatusID=11, DocType=9 WHERE TransactionID=2",
+              "INSERT INTO PromotionPriceGroup (PriceGroupID, PromotionPriceName) VALUES (1,'Happy Hour')",
+              "INSERT INTO OrderPromotionDiscountDetail (OrderDetailID, TransactionID, ComputerID, PriceGroupID, DiscountPrice, PriceAfterDiscount) VALUES (1,1,1,1,10,90),(1,2,1,1,5,25)")
+        For Each mode As String In {"", "1"}
+            HasRows(Sale("1", ReportByProduct:=True, SaleModeID:=mode), "Happy Hour|10.00|")
+            HasRows(Sale("1", ReportByProduct:=True, SaleModeID:=mode, ReceiptType:=2), "Happy Hour|5.00|")
+            HasRows(Sale("1", ReportByProduct:=True, SaleModeID:=mode, ReceiptType:=3), "Happy Hour|15.00|")
+        Next
     End Sub
 
     ' Bill 2 (the green tea on card) is taken away; the others are eaten in.
