@@ -1031,7 +1031,7 @@ Partial Public Class GenReports
             If TickVatType = "V" Then
                 sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" + TotalAllServiceCharge.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) + "</td>")
                 If TotalExemptVAT <> 0 Then
-                    sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & (-TotalExemptVAT.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat)) & "</td>")
+                    sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & (-TotalExemptVAT).ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
                 End If
                 sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" + TotalAllNetSale.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) + "</td>")
                 sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" + TotalAllVATable.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) + "</td>")
@@ -1040,7 +1040,7 @@ Partial Public Class GenReports
                 ' removed. For example, a net sale of 1070 with 70 VAT shows as 1000.
                 sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" + (TotalAllServiceCharge - TotalAllSecondServiceCharge).ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) + "</td>")
                 If TotalExemptVAT <> 0 Then
-                    sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & (-TotalExemptVAT.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat)) & "</td>")
+                    sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" & (-TotalExemptVAT).ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
                 End If
                 sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" + (TotalAllNetSale - TotalAllVAT).ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) + "</td>")
                 sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & "smallText" & Chr(34) & ">" + (TotalAllVATable - TotalAllVAT).ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) + "</td>")

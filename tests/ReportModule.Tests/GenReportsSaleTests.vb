@@ -173,6 +173,11 @@ Public Class GenReportsSaleTests
         Dim tables As Integer = Query(countTables).Rows.Count
         HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|R2403/000003 : 02/03/2024 10:45:00|")
         Assert.Equal(tables, Query(countTables).Rows.Count)
+        ' An exempt VAT of 5 on bill 1 shows as -5.00 in the grand total, with VAT or without (E).
+        Db.Exec("UPDATE OrderTransaction SET TransactionExemptVAT=5 WHERE TransactionID=1")
+        HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|300.00|20.00|0.00|-5.00|275.00|")
+        Db.Exec("UPDATE ProductLevel SET DisplayReceiptVATableType=2 WHERE ProductLevelID=1")
+        HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|300.00|20.00|0.00|-5.00|")
     End Sub
 
     <Fact>
