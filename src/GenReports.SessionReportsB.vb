@@ -95,7 +95,7 @@ Partial Public Class GenReports
             End If
         End If
 
-        DummyProductSaleSQL = "select a.TransactionID,a.ComputerID,b.VATType,NoCustomer,SUM(c.SalePrice) AS TotalExcludePrice from OrderTransaction a inner join OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID inner join OrderDiscountDetail c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID inner join Session ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID " & PickJoinSQL & " where a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.ShopID=" & ShopID.ToString & CriteriaSQL & " GROUP BY a.TransactionID,a.ComputerID"
+        DummyProductSaleSQL = "select a.TransactionID,a.ComputerID,b.VATType,NoCustomer,SUM(c.SalePrice) AS TotalExcludePrice from OrderTransaction" & FullShopCode & " a inner join OrderDetail" & FullShopCode & " b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID inner join OrderDiscountDetail" & FullShopCode & " c ON b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID inner join Session" & FullShopCode & " ss ON a.SessionID=ss.SessionID AND a.CloseComputerID=ss.ComputerID " & PickJoinSQL & " where a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,14,16) AND a.ShopID=" & ShopID.ToString & CriteriaSQL & " GROUP BY a.TransactionID,a.ComputerID"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
         objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
         objDB.sqlExecute("insert into DummySaleReport " & DummyProductSaleSQL, objCnn)

@@ -137,6 +137,21 @@ Public Class GenReportsSessionTests
         text = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 2, cnn))
         Assert.Contains(" 1) P1 Fried Rice 3 0.00 150.00 V ", text)   ' session 2 only
         Assert.DoesNotContain("Green Tea", text)
+        ' Shop 1 with its bills and sessions in copy tables.
+        Dim copies() As String = {"OrderTransaction", "OrderDetail", "OrderDiscountDetail", "PayDetail", "Session", "PayByCreditMoney"}
+        Try
+            For Each name As String In copies
+                Exec("CREATE TABLE IF NOT EXISTS " & name & "0001 LIKE " & name, "INSERT INTO " & name & "0001 SELECT * FROM " & name)
+            Next
+            Exec("DELETE FROM OrderTransaction", "UPDATE Property SET ImportDataToCopyTable=1")
+            text = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 0, cnn))
+            Assert.Contains(" 1) P1 Fried Rice 5 0.00 250.00 V ", text)
+            Assert.Contains(" 1) P2 Green Tea 1 0.00 30.00 V ", text)
+        Finally
+            For Each name As String In copies
+                Exec("DROP TABLE IF EXISTS " & name & "0001")
+            Next
+        End Try
     End Sub
 
     <Fact>
