@@ -137,6 +137,12 @@ Public Class GenReportsSessionTests
         text = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 2, cnn))
         Assert.Contains(" 1) P1 Fried Rice 3 0.00 150.00 V ", text)   ' session 2 only
         Assert.DoesNotContain("Green Tea", text)
+        ' Bill 3 also sells a Green Tea of 20 free of VAT.
+        Exec("INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, RetailPrice, VATType) VALUES (2,3,1,2,1,20,0)",
+             "INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, TotalPrice, TotalRetailPrice, SalePrice) VALUES (2,3,1,20,20,20)")
+        text = Rows(New GenReports().SessionReportsB(products, payments, "#eee", "#ccc", 1, 0, Range1, Range2, 1, 0, 2, cnn))
+        Assert.Contains(" 1) P1 Fried Rice 3 0.00 150.00 V ", text)
+        Assert.Contains(" P2 Green Tea 1 0.00 20.00 ", text)
         ' Shop 1 with its bills and sessions in copy tables.
         Dim copies() As String = {"OrderTransaction", "OrderDetail", "OrderDiscountDetail", "PayDetail", "Session", "PayByCreditMoney"}
         Try
