@@ -108,14 +108,13 @@ Partial Public Class GenReports
         ' Set types 0, 3 and 5 take their direct components. Set type 1 goes one level down and
         ' multiplies the amounts, so 2 of a sub-recipe that uses 0.5 of a material gives 1.0. Set
         ' types 6 and 7 use total material over units sold, so 30 used across 12 sold gives 2.5
-        ' per unit. UNION drops identical rows, so two equal rows count only once in the SUM that
-        ' follows.
+        ' per unit. UNION ALL keeps equal rows, so each counts in the SUM that follows.
         strSQL = "select a.ProductID,ProductDeptID,ProductCode,ProductName,ProductSet, c.MaterialID, c.MaterialAmount, c.UnitSmallID, a.Deleted,'" & SessionID & "'" & _
                " from Products a" & _
                " left outer join pcomponentgroup b on a.productid=b.productid" & _
                " left outer join productcomponent c on b.pgroupid=c.pgroupid and b.productid=c.productid" & _
                " where b.EndDate is NULL and a.deleted=0 and ProductSet IN (0,3,5)" & _
-               " UNION" & _
+               " UNION ALL" & _
                " select a.ProductID,a.ProductDeptID,a.ProductCode,a.ProductName,a.ProductSet, e.MaterialID, c.MaterialAmount*e.MaterialAmount AS MaterialAmount, e.UnitSmallID, a.Deleted, '" & SessionID & "'" & _
                " from Products a" & _
                " left outer join pcomponentgroup b on a.productid=b.productid" & _
@@ -123,7 +122,7 @@ Partial Public Class GenReports
                " left outer join pcomponentgroup d ON c.materialid=d.productid" & _
                " left outer join productcomponent e ON d.pgroupid=e.pgroupid and d.ProductID=e.ProductID" & _
                " where b.EndDate is NULL and a.deleted=0 and a.ProductSet IN (1)" & _
-               " UNION" & _
+               " UNION ALL" & _
                " select a.ProductID,a.ProductDeptID,a.ProductCode,a.ProductName,a.ProductSet,b.MaterialID,b.MaterialAmount/c.AmountSold AS MaterialAmount,b.UnitSmallID,a.Deleted,c.SessionID" & _
                " from Products a" & _
                " left outer join DummyFlexibleProducts_1 b ON a.ProductID=b.ProductID" & _

@@ -179,6 +179,12 @@ Public Class GenReportsCostingTests
              "INSERT INTO OrderSpaProductSetLinkDetail (OrderDetailID, TransactionID, ComputerID, OrderLinkID, ProductID) VALUES (2,5,1,1,1),(2,6,1,1,1)")
         report.ProductCost(1, 3, 2024, "S1", cnn)
         Near(4, Row(report.MaterialFormularUse(1, 1, "S1", cnn), "ProductName", "Rice Box")("TotalUse"))
+        ' Rice Box's recipe: half a Fried Rice (2 Rice) and 1 Plain Rice (1 Rice), 1 Rice each, so 2 Rice.
+        Exec("INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES (4,1,'P4','Plain Rice')",
+             "INSERT INTO PComponentGroup (PGroupID, ProductID, StartDate) VALUES (1,3,'2024-01-01'),(1,4,'2024-01-01')",
+             "INSERT INTO ProductComponent (PGroupID, ProductID, MaterialID, MaterialAmount, UnitSmallID) VALUES (1,3,1,0.5,1),(1,3,4,1,1),(1,4,1,1,1)")
+        report.ProductCost(1, 3, 2024, "S1", cnn)
+        Near(2, report.ProductCosting(3, "S1", cnn).Rows.Cast(Of DataRow).Single()("MaterialAmount"))
     End Sub
 
     <Fact>
