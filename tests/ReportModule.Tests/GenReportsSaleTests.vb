@@ -20,6 +20,8 @@ Public Class GenReportsSaleTests
     End Sub
 
     Private Shared cnn As MySql.Data.MySqlClient.MySqlConnection
+    ' The DummySaleReport work tables that SaleReports leaves in the database.
+    Private Const SaleReportTables As String = "select TABLE_NAME from information_schema.TABLES where TABLE_SCHEMA=DATABASE() AND TABLE_NAME LIKE 'DummySaleReport%'"
 
     Private Shared Function Query(ByVal sql As String) As DataTable
         Return New POSMySQL.POSControl.CDBUtil().List(sql, cnn)
@@ -128,10 +130,9 @@ Public Class GenReportsSaleTests
                 "INSERT INTO OrderCommentDetail (TransactionID, ComputerID, CommentID, Amount) VALUES (1,1,2,2),(4,1,2,3)")
         HasRows(SaleReport(1, ReportByProduct:=True), "|P2|Green Tea|2|")
         ' The report drops the work table it made.
-        Dim countTables As String = "select TABLE_NAME from information_schema.TABLES where TABLE_SCHEMA=DATABASE() AND TABLE_NAME LIKE 'DummySaleReport%'"
-        Dim tables As Integer = Query(countTables).Rows.Count
+        Dim tables As Integer = Query(SaleReportTables).Rows.Count
         SaleReport(1, ReportByProduct:=True)
-        Assert.Equal(tables, Query(countTables).Rows.Count)
+        Assert.Equal(tables, Query(SaleReportTables).Rows.Count)
         ' Weighed goods: 1.5 Green Tea at 20 make 6.5 in all; Fried Rice is 5 / 6.5 of it.
         Db.Exec("UPDATE OrderDetail SET Amount=1.5 WHERE TransactionID=2")
         HasRows(SaleReport(1, ReportByProduct:=True), "|P1|Fried Rice|50.00|5|76.92%|", "|P2|Green Tea|20.00|2|23.08%|")
@@ -169,10 +170,9 @@ Public Class GenReportsSaleTests
         ' A void document type stored without a header still lists the receipts.
         Db.Exec("UPDATE DocumentType SET DocumentTypeHeader=NULL WHERE DocumentTypeID=35")
         ' It drops the work table it made.
-        Dim countTables As String = "select TABLE_NAME from information_schema.TABLES where TABLE_SCHEMA=DATABASE() AND TABLE_NAME LIKE 'DummySaleReport%'"
-        Dim tables As Integer = Query(countTables).Rows.Count
+        Dim tables As Integer = Query(SaleReportTables).Rows.Count
         HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|R2403/000003 : 02/03/2024 10:45:00|")
-        Assert.Equal(tables, Query(countTables).Rows.Count)
+        Assert.Equal(tables, Query(SaleReportTables).Rows.Count)
         ' An exempt VAT of 5 on bill 1 shows as -5.00 in the grand total, with VAT or without (E).
         Db.Exec("UPDATE OrderTransaction SET TransactionExemptVAT=5 WHERE TransactionID=1")
         HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|300.00|20.00|0.00|-5.00|275.00|")
