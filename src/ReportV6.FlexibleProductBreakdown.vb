@@ -33,6 +33,7 @@ Partial Public Class ReportV6
         lsShopList = ShopID
         ShopIDArray = lsShopList.Split(","c)
         blnIsAllShop = False
+        blnUseVATableData = getProp.CheckColumnExist("ordertransaction", "TransactionExemptVAT", objCnn)
         For i = 0 To ShopIDArray.Length - 1
             '--> All Shop
             If ShopIDArray(i) = "0" Then

@@ -219,10 +219,12 @@ Public Class ReportV6OtherTests
                     $"INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, TotalPrice, TotalRetailPrice, SalePrice) VALUES (2,{b.Item1},1,{b.Item3 * 40},{b.Item3 * 40},{b.Item3 * 40}),(3,{b.Item1},1,{b.Item3 * 20},{b.Item3 * 20},{b.Item3 * 20})",
                     $"INSERT INTO OrderProductLinkDetail (OrderDetailID, TransactionID, ComputerID, OrderLinkID) VALUES (2,{b.Item1},1,1),(3,{b.Item1},1,1)")
         Next
+        Db.Exec("UPDATE OrderTransaction SET TransactionExemptVAT=5 WHERE TransactionID=5")
         Dim report As New ReportV6, parts As DataTable = Nothing
         Dim byBill As DataTable = report.SaleReportByProductBreakDownByFlexibleProduct(parts, 1, "'2024-03-01'", "'2024-03-03'", "1", "1,2", 1, 0, 0, 1, cnn)
         Assert.Equal({"T=5:C=1 Lunch Set Fried Rice 40", "T=5:C=1 Lunch Set Green Tea 20", "T=6:C=1 Lunch Set Fried Rice 80", "T=6:C=1 Lunch Set Green Tea 40"},
                      byBill.Rows.Cast(Of DataRow).Select(Function(r) $"{r("TransactionKey")} {r("FlexibleProductName")} {r("ProductName")} {CDbl(r("RetailPrice"))}"))
+        Assert.Equal({5.0, 5.0, 0.0, 0.0}, byBill.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("TransactionExemptVAT"))))
         Dim byDay As DataTable = report.SaleReportByProductBreakDownByFlexibleProduct(parts, 2, "'2024-03-01'", "'2024-03-03'", "0", "1,2", 1, 0, 0, 1, cnn)
         Assert.Equal({"Fried Rice:4", "Green Tea:4"}, parts.Rows.Cast(Of DataRow).Select(Function(r) $"{r(0)}:{CDbl(r(1))}"))
         Assert.Equal({"01032024 Fried Rice 2 80 5", "01032024 Green Tea 2 40 5", "02032024 Fried Rice 2 80 2", "02032024 Green Tea 2 40 2"},
