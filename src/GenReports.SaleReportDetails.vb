@@ -193,9 +193,7 @@ Partial Public Class GenReports
                             sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strClass & Chr(34) & ">" & (dblTotalDiscountLineItem + dblDiscount).ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
                             sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strClass & Chr(34) & ">" & dblTotalBeforeDiscountWithVAT.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
                         Else
-                            ' In E mode the food subtotal is shown net of the receipt's
-                            ' accumulated VAT: 535 with 35 VAT shows as 500.
-                            sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strClass & Chr(34) & ">" & (TotalTotalFood - dblTotalVAT).ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
+                            sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strClass & Chr(34) & ">" & TotalTotalFood.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
                             sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strClass & Chr(34) & ">" & (dblTotalDiscountLineItem + dblDiscount).ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
                             sbResult = sbResult.Append("<td align=" & Chr(34) & "right" & Chr(34) & " class=" & Chr(34) & strClass & Chr(34) & ">" & dblTotalBeforeDiscount.ToString(FormatObject.CurrencyFormat, tmpCurrencyFormat) & "</td>")
                         End If

@@ -178,6 +178,9 @@ Public Class GenReportsSaleTests
         HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|300.00|20.00|0.00|-5.00|275.00|")
         Db.Exec("UPDATE ProductLevel SET DisplayReceiptVATableType=2 WHERE ProductLevelID=1")
         HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|300.00|20.00|0.00|-5.00|")
+        ' In E mode a receipt's sub total is the sum of its line totals, VAT or not.
+        Db.Exec("UPDATE OrderTransaction SET TransactionVAT=7 WHERE TransactionID=1")
+        HasRows(SaleReport(1, ViewOption:=0, ReportByBill:=True, ExpandReceipt:=True), "|Total|2.00|120.00|20.00|93.00|")
     End Sub
 
     <Fact>
