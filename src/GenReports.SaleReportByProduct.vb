@@ -501,7 +501,7 @@ Partial Public Class GenReports
                 If Not IsDBNull(dt10.Rows(0).Item("TotalVAT")) Then
                     strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & CDbl(dt10.Rows(0).Item("TotalVAT") + tmpVATOfServiceCharge).ToString(FormatObject.CurrencyFormat, myCulture) & "</td><td>&nbsp;</td><td>&nbsp;</td></tr>")
 
-                    SummaryPriceValue = SummaryPriceValue + SubTotalServiceCharge
+                    SummaryPriceValue = TotalAll + SubTotalServiceCharge
                     TotalAll = TotalAll + (SubTotalServiceCharge + dt10.Rows(0).Item("TotalVAT"))
                 Else
                     strBuilder = strBuilder.Append("<td align=""right"" class=""smallText"">" & CDbl(0).ToString(FormatObject.CurrencyFormat, myCulture) & "</td><td>&nbsp;</td><td>&nbsp;</td></tr>")

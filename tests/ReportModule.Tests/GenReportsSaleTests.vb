@@ -129,6 +129,10 @@ Public Class GenReportsSaleTests
         Db.Exec("INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue) VALUES (1,91,1,1)",
                 "INSERT INTO OrderCommentDetail (TransactionID, ComputerID, CommentID, Amount) VALUES (1,1,2,2),(4,1,2,3)")
         HasRows(SaleReport(1, ReportByProduct:=True), "|P2|Green Tea|2|")
+        ' A shop that shows amounts without VAT (E) still gives the summary its sale total.
+        Db.Exec("UPDATE ProductLevel SET DisplayReceiptVATableType=2 WHERE ProductLevelID=1")
+        HasRows(SaleReport(1, ReportByProduct:=True), "|Avg Per Bill|3|280.00|93.33|")
+        Db.Exec("UPDATE ProductLevel SET DisplayReceiptVATableType=0 WHERE ProductLevelID=1")
         ' The report drops the work table it made.
         Dim tables As Integer = Query(SaleReportTables).Rows.Count
         SaleReport(1, ReportByProduct:=True)
