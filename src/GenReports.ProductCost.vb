@@ -60,8 +60,8 @@ Partial Public Class GenReports
 
         'Calculate Material Use In Product
         strSQL = "SELECT od.ProductID,c.MaterialID,c.MaterialAmount, c.UnitSmallID,'" & SessionID & "'" & _
-                 " FROM OrderTransaction a inner join `orderspaproductsetlinkdetail` z ON a.computerid=z.computerid and a.transactionid=z.transactionid" & _
-                " inner join OrderDetail od ON z.OrderLinkID=od.OrderDetailID and z.ComputerID=od.ComputerID and z.TransactionID=od.TransactionID" & _
+                 " FROM OrderTransaction" & transactionName & " a inner join `orderspaproductsetlinkdetail" & transactionName & "` z ON a.computerid=z.computerid and a.transactionid=z.transactionid" & _
+                " inner join OrderDetail" & transactionName & " od ON z.OrderLinkID=od.OrderDetailID and z.ComputerID=od.ComputerID and z.TransactionID=od.TransactionID" & _
                  " left outer join pcomponentgroup b on z.productid=b.productid" & _
                  " left outer join productcomponent c on b.pgroupid=c.pgroupid and b.productid=c.productid" & _
                  " where b.EndDate is NULL and c.materialid is not NULL" & _
@@ -92,7 +92,7 @@ Partial Public Class GenReports
 
         ' This query gives the units sold per flexible product (set types 6 and 7) in the period.
         strSQL = "select b.ProductID,SUM(b.Amount) AS TotalAmount,'" & SessionID & "'" & _
-                 " from ordertransaction a, OrderDetail b" & _
+                 " from ordertransaction" & transactionName & " a, OrderDetail" & transactionName & " b" & _
                  " where a.computerid=b.computerid and a.transactionid=b.transactionid" & _
                  " AND ProductSetType IN (6,7) AND a.TransactionStatusID=2 " & _
                  " AND a.ShopID=" & ShopID.ToString & _
