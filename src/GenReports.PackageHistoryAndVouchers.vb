@@ -14,11 +14,16 @@ Partial Public Class GenReports
         dtConfig = preferences.PropertyInfo(1, objCnn)
         If dtConfig.Rows(0)("ImportDataToCopyTable") = 1 Then
             Dim zeroPadding As String
-            zeroPadding = ""
-            For i As Integer = 1 To 4 - Len(ShopList.ToString())
-                zeroPadding = zeroPadding & "0"
+            ShopListTemp = ""
+            ' Each shop has its own copy tables, so several shops give a comma list of codes.
+            For Each CopyShopID As String In ShopList.Split(","c)
+                zeroPadding = ""
+                For i As Integer = 1 To 4 - Len(CopyShopID)
+                    zeroPadding = zeroPadding & "0"
+                Next
+                ShopListTemp = ShopListTemp & "," & zeroPadding & CopyShopID
             Next
-            ShopListTemp = zeroPadding & ShopList.ToString()
+            ShopListTemp = Mid(ShopListTemp, 2)
         Else
             ShopListTemp = ""
         End If
@@ -73,8 +78,8 @@ Partial Public Class GenReports
                             " inner join ProductLevel f ON a.ProductLevelID=f.ProductLevelID" & _
                             " inner join DummyPackage1 dp ON a.packageid=dp.packageid and a.productlevelid=dp.productlevelid" & _
                             " left outer join members h on a.MemberID=h.MemberID" & _
-                            " left outer join OrderDiscountDetail" & ShopListTemp & " g ON a.OrderDetailID=g.OrderDetailID AND a.TransactionID=g.TransactionID AND a.ComputerID=g.ComputerID" & _
-                            " left outer join OrderTransaction" & ShopListTemp & " ot ON a.TransactionID=ot.TransactionID AND a.ComputerID=ot.ComputerID" & _
+                            " left outer join (select * from OrderDiscountDetail" & Replace(ShopListTemp, ",", " UNION ALL select * from OrderDiscountDetail") & ") g ON a.OrderDetailID=g.OrderDetailID AND a.TransactionID=g.TransactionID AND a.ComputerID=g.ComputerID" & _
+                            " left outer join (select * from OrderTransaction" & Replace(ShopListTemp, ",", " UNION ALL select * from OrderTransaction") & ") ot ON a.TransactionID=ot.TransactionID AND a.ComputerID=ot.ComputerID" & _
                             " left outer join DocumentType z ON ot.CloseComputerID=z.ComputerID AND z.LangID=1 AND z.DocumentTypeID=8" & _
                         " where a.deleted=0 " & strExtQry & " " & strOrderBy
 

@@ -165,7 +165,15 @@ Public Class GenReportsMemberTests
              "INSERT INTO PackageHistory (PackageHistoryID, PackageID, ProductLevelID, PackageStatus, CommissionPrice) VALUES (8,3,2,0,30)",
              "INSERT INTO PackageHistoryRecord (PackageID, ProductLevelID, HistoryStatus) VALUES (3,2,0)")
         dt = g.GetPackageHistory("-1", "", "", "", "", 0, cnn)
-        Assert.Equal({"Fried Rice|John Smith|2|1|4|1|100", "Green Tea|John Smith|1|0|1|0|120", "Green Tea|Mary Jones|1|0|3|1|30"}, Rows(dt, "ProductName", "MemberFullName", "TotalChangeRecord", "TotalDelRecord", "TotalNum", "TotalUsed", "SalePrice"))
+        Dim all As String() = {"Fried Rice|John Smith|2|1|4|1|100", "Green Tea|John Smith|1|0|1|0|120", "Green Tea|Mary Jones|1|0|3|1|30"}
+        Assert.Equal(all, Rows(dt, "ProductName", "MemberFullName", "TotalChangeRecord", "TotalDelRecord", "TotalNum", "TotalUsed", "SalePrice"))
+        ' With copy tables on, the bills of shops 1 and 2 are read from their copies (0001, 0002).
+        For Each shopID In {1, 2}
+            Exec($"CREATE TABLE OrderTransaction{shopID:0000} SELECT * FROM OrderTransaction WHERE ShopID={shopID}",
+                 $"CREATE TABLE OrderDiscountDetail{shopID:0000} SELECT d.* FROM OrderDiscountDetail d JOIN OrderTransaction{shopID:0000} t USING (TransactionID, ComputerID)")
+        Next
+        Exec("UPDATE Property SET ImportDataToCopyTable=1", "DELETE FROM OrderTransaction", "DELETE FROM OrderDiscountDetail")
+        Assert.Equal(all, Rows(g.GetPackageHistory("-1", "", "", "", "1,2", 0, cnn), "ProductName", "MemberFullName", "TotalChangeRecord", "TotalDelRecord", "TotalNum", "TotalUsed", "SalePrice"))
     End Sub
 
     <Fact>
