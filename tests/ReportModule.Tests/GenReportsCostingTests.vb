@@ -207,12 +207,19 @@ Public Class GenReportsCostingTests
         Near(150, rice("TotalPrice"))
         Near(0.25, Row(flexible, "MaterialName", "Tea Leaf")("MaterialAmount"))
         ' With copy tables on, the bills are read from shop 1's copies (0001) alone.
-        Exec("UPDATE Property SET ImportDataToCopyTable=1")
-        For Each name In {"OrderTransaction", "OrderDetail", "OrderDiscountDetail", "OrderSpaProductSetLinkDetail", "OrderUnselectComponent"}
-            Exec($"CREATE TABLE {name}0001 LIKE {name}", $"INSERT INTO {name}0001 SELECT * FROM {name}", $"DELETE FROM {name}")
-        Next
-        report.ProductCost(1, 3, 2024, "S1", cnn)
-        Near(1, Row(report.ProductFlexibleUnitCost(1, 3, 3, 2024, "S1", cnn), "MaterialName", "Rice")("MaterialAmount"))
+        Dim copies() As String = {"OrderTransaction", "OrderDetail", "OrderDiscountDetail", "OrderSpaProductSetLinkDetail", "OrderUnselectComponent"}
+        Try
+            For Each name In copies
+                Exec($"CREATE TABLE IF NOT EXISTS {name}0001 LIKE {name}", $"INSERT INTO {name}0001 SELECT * FROM {name}", $"DELETE FROM {name}")
+            Next
+            Exec("UPDATE Property SET ImportDataToCopyTable=1")
+            report.ProductCost(1, 3, 2024, "S1", cnn)
+            Near(1, Row(report.ProductFlexibleUnitCost(1, 3, 3, 2024, "S1", cnn), "MaterialName", "Rice")("MaterialAmount"))
+        Finally
+            For Each name In copies
+                Exec($"DROP TABLE IF EXISTS {name}0001")
+            Next
+        End Try
     End Sub
 
     <Fact>

@@ -168,12 +168,16 @@ Public Class GenReportsMemberTests
         Dim all As String() = {"Fried Rice|John Smith|2|1|4|1|100", "Green Tea|John Smith|1|0|1|0|120", "Green Tea|Mary Jones|1|0|3|1|30"}
         Assert.Equal(all, Rows(dt, "ProductName", "MemberFullName", "TotalChangeRecord", "TotalDelRecord", "TotalNum", "TotalUsed", "SalePrice"))
         ' With copy tables on, the bills of shops 1 and 2 are read from their copies (0001, 0002).
-        For Each shopID In {1, 2}
-            Exec($"CREATE TABLE OrderTransaction{shopID:0000} SELECT * FROM OrderTransaction WHERE ShopID={shopID}",
-                 $"CREATE TABLE OrderDiscountDetail{shopID:0000} SELECT d.* FROM OrderDiscountDetail d JOIN OrderTransaction{shopID:0000} t USING (TransactionID, ComputerID)")
-        Next
-        Exec("UPDATE Property SET ImportDataToCopyTable=1", "DELETE FROM OrderTransaction", "DELETE FROM OrderDiscountDetail")
-        Assert.Equal(all, Rows(g.GetPackageHistory("-1", "", "", "", "1,2", 0, cnn), "ProductName", "MemberFullName", "TotalChangeRecord", "TotalDelRecord", "TotalNum", "TotalUsed", "SalePrice"))
+        Try
+            For Each shopID In {1, 2}
+                Exec($"CREATE TABLE IF NOT EXISTS OrderTransaction{shopID:0000} LIKE OrderTransaction", $"INSERT INTO OrderTransaction{shopID:0000} SELECT * FROM OrderTransaction WHERE ShopID={shopID}",
+                     $"CREATE TABLE IF NOT EXISTS OrderDiscountDetail{shopID:0000} LIKE OrderDiscountDetail", $"INSERT INTO OrderDiscountDetail{shopID:0000} SELECT d.* FROM OrderDiscountDetail d JOIN OrderTransaction{shopID:0000} t USING (TransactionID, ComputerID)")
+            Next
+            Exec("UPDATE Property SET ImportDataToCopyTable=1", "DELETE FROM OrderTransaction", "DELETE FROM OrderDiscountDetail")
+            Assert.Equal(all, Rows(g.GetPackageHistory("-1", "", "", "", "1,2", 0, cnn), "ProductName", "MemberFullName", "TotalChangeRecord", "TotalDelRecord", "TotalNum", "TotalUsed", "SalePrice"))
+        Finally
+            Exec("DROP TABLE IF EXISTS OrderTransaction0001, OrderTransaction0002, OrderDiscountDetail0001, OrderDiscountDetail0002")
+        End Try
     End Sub
 
     <Fact>
