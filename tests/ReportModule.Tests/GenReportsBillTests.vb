@@ -165,10 +165,14 @@ Public Class GenReportsBillTests
         ' Every shop: each shop's computer with its receipts of the whole period.
         Columns(report.SaleVATReports(Start, Finish, 0, 1, 0, 1, False, cnn), "LinkRef:1:1|2:1", "ReceiptID:1|4", "MaxReceiptID:3|4")
         ' Bills kept in the shop copy tables: shop 2 (no picking) and shop 1 (picks) read them there.
-        Exec("UPDATE Property SET ImportDataToCopyTable=1", "CREATE TABLE OrderTransaction0001 LIKE OrderTransaction", "CREATE TABLE OrderTransaction0002 LIKE OrderTransaction",
-             "INSERT INTO OrderTransaction0001 SELECT * FROM OrderTransaction WHERE ShopID=1", "INSERT INTO OrderTransaction0002 SELECT * FROM OrderTransaction WHERE ShopID=2", "DELETE FROM OrderTransaction")
-        Columns(report.SaleVATReports_A(Start, Finish, 2, 1, 0, cnn), "ReceiptID:4", "MaxReceiptID:4", "TransactionVatable:120.0000")
-        Columns(report.SaleVATReports_A(Start, Finish, 1, 1, 0, cnn), "ReceiptID:11|13", "MaxReceiptID:12|13", "TransactionVatable:130.0000|150.0000")
+        Try
+            Exec("UPDATE Property SET ImportDataToCopyTable=1", "CREATE TABLE OrderTransaction0001 LIKE OrderTransaction", "CREATE TABLE OrderTransaction0002 LIKE OrderTransaction",
+                 "INSERT INTO OrderTransaction0001 SELECT * FROM OrderTransaction WHERE ShopID=1", "INSERT INTO OrderTransaction0002 SELECT * FROM OrderTransaction WHERE ShopID=2", "DELETE FROM OrderTransaction")
+            Columns(report.SaleVATReports_A(Start, Finish, 2, 1, 0, cnn), "ReceiptID:4", "MaxReceiptID:4", "TransactionVatable:120.0000")
+            Columns(report.SaleVATReports_A(Start, Finish, 1, 1, 0, cnn), "ReceiptID:11|13", "MaxReceiptID:12|13", "TransactionVatable:130.0000|150.0000")
+        Finally
+            Exec("DROP TABLE IF EXISTS OrderTransaction0001, OrderTransaction0002")
+        End Try
     End Sub
 
     <Fact>
